@@ -1,0 +1,11 @@
+Namespace Enums
+
+    ''' <summary>
+    ''' Implicit values give EqualToZero 0 and NotEqualToZero 1, so keep this order.
+    ''' </summary>
+    Public Enum BitmaskOperators As UInteger
+        EqualToZero
+        NotEqualToZero
+    End Enum
+
+End Namespace

@@ -1,0 +1,12 @@
+Namespace Enums
+
+    ''' <summary>
+    ''' Only 7 and 9 are named; check other cast values with Enum.IsDefined.
+    ''' </summary>
+    Public Enum ExchangeMessageTypeFromEntryID As Short
+        Unknown = 0
+        PrivateMessage = 7
+        PublicMessage = 9
+    End Enum
+
+End Namespace

@@ -1,0 +1,13 @@
+Namespace Enums
+
+    ''' <summary>
+    ''' Values start at 2, and no member uses bit &amp;H1.
+    ''' </summary>
+    Public Enum ModifyRecipientsFlags As UInteger
+        None = 0
+        Add = 2
+        Modify = 4
+        Remove = 8
+    End Enum
+
+End Namespace

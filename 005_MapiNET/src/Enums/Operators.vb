@@ -1,0 +1,16 @@
+Namespace Enums
+
+    ''' <summary>
+    ''' Comparison codes, not flags; LessThan is 0 and is the default.
+    ''' </summary>
+    Public Enum Operators As UInteger
+        GreaterOrEqual = &H3
+        GreaterThan = &H2
+        LessOrEqual = &H1
+        LessThan = &H0
+        NotEqual = &H5
+        [Like] = &H6
+        [Equal] = &H4
+    End Enum
+
+End Namespace

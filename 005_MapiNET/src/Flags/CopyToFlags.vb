@@ -1,0 +1,25 @@
+Namespace Flags
+
+    <Flags()>
+    Public Enum CopyToFlags As UInteger
+        None = &H0
+        ''' <summary>
+        ''' Fail fast if errors are returned by IMessage::CopyTo.
+        ''' </summary>
+        DeclineOk = &H4
+        ''' <summary>
+        ''' ShowDialog is &amp;H8 here, not &amp;H2 as in CopyMessagesFlags; here &amp;H2 means
+        ''' DoNotOverwrite.
+        ''' </summary>
+        ShowDialog = &H8
+        ''' <summary>
+        ''' Instead of copying properties from the source object, move them properties to the destination object
+        ''' </summary>
+        Move = &H1
+        ''' <summary>
+        ''' Do not overwrite any properties that are already set in the destination object.
+        ''' </summary>
+        DoNotOverwrite = &H2
+    End Enum
+
+End Namespace

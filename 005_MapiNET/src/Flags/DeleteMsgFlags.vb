@@ -1,0 +1,13 @@
+Namespace Flags
+
+    <Flags()>
+    Public Enum DeleteMsgFlags As UInteger
+        None = &H0
+        ''' <summary>
+        ''' Same bit values as DeleteFolderFlags HardDelete and ShowDialog.
+        ''' </summary>
+        HardDelete = &H10
+        ShowDialog = &H2
+    End Enum
+
+End Namespace

@@ -1,0 +1,13 @@
+Namespace Flags
+
+    <Flags()>
+    Public Enum GetAttachmentTableFlags As UInteger
+        None = &H0
+        Unicode = &H80000000UI
+        ''' <summary>
+        ''' DeferredErrors Or Unicode gives &amp;H80000008.
+        ''' </summary>
+        DeferredErrors = &H8
+    End Enum
+
+End Namespace

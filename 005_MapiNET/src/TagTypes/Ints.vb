@@ -1,0 +1,721 @@
+Namespace TagTypes
+''' <summary>
+''' Each member is a 32-bit property tag: the high 16 bits are the property ID and the low 16 bits
+''' are the type, which is always &amp;H0003 here, the 32-bit integer type. For example, MessageSize
+''' = &amp;HE080003 gives ID &amp;H0E08 from (tag &gt;&gt; 16) and type 3 from (tag And &amp;HFFFF).
+''' A new member should keep the low word &amp;H0003, or it no longer fits the purpose of this enum.
+''' Friendly names come first, then the constant names. Many members share a value. Enum.GetValues
+''' lists each alias separately. ToString and Enum.GetName return only one of the names that share a
+''' value.
+''' </summary>
+Public Enum Ints As UInteger
+    AbSearchPathCustomization = &H3D1B0003
+    Access = &HFF40003
+    AccessLevel = &HFF70003
+    AcknowledgementMode = &H10003
+    ''' <summary>
+    ''' The UI suffix is required on every literal at or above &amp;H80000000. Without it the hex
+    ''' literal is a negative Integer and does not convert to this UInteger enum. For example,
+    ''' &amp;H806A0003 as an Integer is -2140536829, while &amp;H806A0003UI is 2154430467.
+    ''' </summary>
+    AddressBookContainerId = &HFFFD0003UI
+    AddressBookDeliveryContentLength = &H806A0003UI
+    AddressBookDisplayTypeExtended = &H8C930003UI
+    AddressBookDistributionListExternalMemberCount = &H8CE30003UI
+    AddressBookDistributionListMemberCount = &H8CE20003UI
+    ''' <summary>
+    ''' This is &amp;H08070003, or 134676483, which is below &amp;H80000000, so it needs no UI
+    ''' suffix. It equals PR_EMS_AB_ROOM_CAPACITY.
+    ''' </summary>
+    AddressBookRoomCapacity = &H8070003
+    AddressBookSeniorityIndex = &H8CA00003UI
+    ArchivePeriod = &H301E0003
+    AssociatedContentCount = &H36170003
+    AttachFlags = &H37140003
+    AttachmentFlags = &H7FFD0003
+    AttachmentLinkId = &H7FFA0003
+    AttachMethod = &H37050003
+    AttachMimeSequence = &H37100003
+    AttachNumber = &HE210003
+    AttachSize = &HE200003
+    AutoResponseSuppress = &H3FDF0003
+    BlockStatus = &H10960003
+    BodyCrc = &HE1C0003
+    CodePageId = &H66C30003
+    ContactAddressBookStoreSupportMask = &H66110003
+    ContainerFlags = &H36000003
+    ContentCount = &H36020003
+    ContentFilterSpamConfidenceLevel = &H40760003
+    ''' <summary>
+    ''' Leading zeros are dropped, so this tag's property ID is &amp;H0009.
+    ''' </summary>
+    ContentLength = &H90003
+    ContentUnreadCount = &H36030003
+    ControlFlags = &H3F000003
+    ControlType = &H3F020003
+    DeferredSendNumber = &H3FEB0003
+    DeferredSendUnits = &H3FEC0003
+    DeliveryPoint = &HC070003
+    DeltaX = &H3F030003
+    DeltaY = &H3F040003
+    Depth = &H30050003
+    DiscardReason = &H110003
+    DisplayType = &H39000003
+    DisplayTypeEx = &H39050003
+    EcWarning = &H400F0003
+    EndAttach = &H400E0003
+    EndEmbed = &H40020003
+    EndFolder = &H400B0003
+    EndMessage = &H400D0003
+    EndToRecip = &H40040003
+    ExpiryNumber = &H3FED0003
+    ExpiryUnits = &H3FEE0003
+    ExplicitConversion = &HC010003
+    ExtendedRuleSizeLimit = &HE9B0003
+    FaxNumberOfPages = &H68040003
+    FlagStatus = &H10900003
+    FolderType = &H36010003
+    FollowupIcon = &H10950003
+    FormMessageBehavior = &H330A0003
+    FreeBusyCountMonths = &H68690003
+    ''' <summary>
+    ''' FreeBusyPublishEnd has the same number as SearchFolderEfpFlags and PR_WB_SF_EFP_FLAGS.
+    ''' FreeBusyPublishStart has the same number as SearchFolderTag and WlinkSaveStamp. A value read
+    ''' back cannot show which of these names was meant.
+    ''' </summary>
+    FreeBusyPublishEnd = &H68480003
+    FreeBusyPublishStart = &H68470003
+    FXDelProp = &H40160003
+    FXErrorInfo = &H40180003
+    HierarchyChangeNumber = &H663E0003
+    IconIndex = &H10800003
+    IdsetGiven = &H40170003
+    Importance = &H170003
+    IncrSyncChg = &H40120003
+    IncrSyncChgPartial = &H407D0003
+    IncrSyncDel = &H40130003
+    IncrSyncEnd = &H40140003
+    IncrSyncGroupId = &H407C0003
+    IncrSyncMsg = &H40150003
+    IncrSyncMsgPartial = &H407A0003
+    IncrSyncRead = &H402F0003
+    IncrSyncStateBegin = &H403A0003
+    IncrSyncStateEnd = &H403B0003
+    ''' <summary>
+    ''' InetMailOverrideFormat and InternetMailOverrideFormat are the same value under two
+    ''' spellings. Both names parse, but formatting the value yields only one of them.
+    ''' </summary>
+    InetMailOverrideFormat = &H59020003
+    InitialDetailsPane = &H3F080003
+    InstanceNum = &H674E0003
+    InternetArticleNumber = &HE230003
+    ''' <summary>
+    ''' InternetCodepage and InternetCpid are equal, so comparing either one against a value read
+    ''' from a message gives the same result.
+    ''' </summary>
+    InternetCodepage = &H3FDE0003
+    InternetCpid = &H3FDE0003
+    InternetLines = &H10340003
+    InternetMailOverrideFormat = &H59020003
+    ItemTemporaryflags = &H10970003
+    JunkAddRecipientsToSafeSendersList = &H61030003
+    JunkIncludeContacts = &H61000003
+    JunkPermanentlyDelete = &H61020003
+    JunkThreshold = &H61010003
+    LastVerbExecuted = &H10810003
+    LatestPstEnsure = &H66FA0003
+    LISErrorCode = &H65AA0003
+    LISErrorItemType = &H65AB0003
+    LISErrorOperation = &H65AC0003
+    LISExtendedErrorinfo = &H65B00003
+    LISUnreadCount = &H65010003
+    LocaleId = &H66A10003
+    LtpParentNid = &H67F10003
+    LtpRowId = &H67F20003
+    LtpRowVer = &H67F30003
+    MaximumSubmitMessageSize = &H666D0003
+    MemberRights = &H66730003
+    MessageCodepage = &H3FFD0003
+    MessageDownloadTime = &HE180003
+    ''' <summary>
+    ''' MessageEditorFormat and MsgEditorFormat are equal, as are MessageStatus and MsgStatus. The
+    ''' short forms follow the constant names below.
+    ''' </summary>
+    MessageEditorFormat = &H59090003
+    MessageFlags = &HE070003
+    MessageLocaleId = &H3FF10003
+    MessageSize = &HE080003
+    MessageStatus = &HE170003
+    MsgEditorFormat = &H59090003
+    MsgStatus = &HE170003
+    NativeBodyInfo = &H10160003
+    NewAttach = &H40000003
+    NonDeliveryReportDiagCode = &HC050003
+    NonDeliveryReportReasonCode = &HC040003
+    NonReceiptReason = &H3E0003
+    NormalMessageSize = &H66B30003
+    ObjectType = &HFFE0003
+    OfflineAddressBookMessageClass = &H68030003
+    ''' <summary>
+    ''' OfflineAddressBookSequence has the same number as VoiceMessageDuration. Code that dispatches
+    ''' on the value cannot tell them apart.
+    ''' </summary>
+    OfflineAddressBookSequence = &H68010003
+    OrdinalMost = &H36E20003
+    OriginalSensitivity = &H2E0003
+    OwnerAppointmentId = &H620003
+    PhysicalDeliveryMode = &HC0B0003
+    PhysicalDeliveryReportRequest = &HC0C0003
+    Priority = &H260003
+    ''' <summary>
+    ''' These two members share their numbers with PstHiddenCount and PstHiddenUnread. The number
+    ''' alone does not show which meaning applies.
+    ''' </summary>
+    ProfileOabCountAttemptedFulldn = &H66350003
+    ProfileOabCountAttemptedIncrdn = &H66360003
+    ProfileType = &H660A0003
+    ProhibitReceiveQuota = &H666A0003
+    ProhibitSendQuota = &H666E0003
+    ProviderOrdinal = &H300D0003
+    PstBestBodyPro = &H661D0003
+    PstConfigurationFlags = &H67700003
+    ''' <summary>
+    ''' This is equal to ProfileOabCountAttemptedFulldn, and the next member is equal to
+    ''' ProfileOabCountAttemptedIncrdn.
+    ''' </summary>
+    PstHiddenCount = &H66350003
+    PstHiddenUnread = &H66360003
+    PstPassword = &H67FF0003
+    PstSubTreeContainer = &H67720003
+    RcvdByFlags = &H401B0003
+    RcvdRepresentingFlags = &H401C0003
+    RecipientFlags = &H5FFD0003
+    RecipientNumber = &H66620003
+    RecipientOrder = &H5FDF0003
+    RecipientResourceState = &H5FDE0003
+    RecipientStatus = &HE150003
+    RecipientTrackStatus = &H5FFF0003
+    RecipientType = &HC150003
+    RegisteredMailType = &HC160003
+    RemoteProgress = &H3E0B0003
+    RenderingPosition = &H370B0003
+    ReplFlags = &HE380003
+    RequestedDeliveryMethod = &HC180003
+    ResolveMethod = &H3FE70003
+    ResourceFlags = &H30090003
+    ResourceMethods = &H3E020003
+    ResourceType = &H3E030003
+    RetentionFlags = &H301D0003
+    RetentionPeriod = &H301A0003
+    ''' <summary>
+    ''' Rights is the same number as PR_PROFILE_ABP_ALLOW_RECONNECT.
+    ''' </summary>
+    Rights = &H66390003
+    RoamingDatatypes = &H7C060003
+    RowId = &H30000003
+    RowType = &HFF50003
+    RTFSyncBodyCount = &H10070003
+    RTFSyncBodyCRC = &H10060003
+    RtfSyncPrefixCount = &H10100003
+    RtfSyncTrailingCount = &H10110003
+    RuleActionNumber = &H66500003
+    RuleActionType = &H66490003
+    RuleError = &H66480003
+    RuleLevel = &H66830003
+    ''' <summary>
+    ''' Each RuleMessage* member is equal to the RuleMsg* member with the same suffix. Only one name
+    ''' of each pair can come back from ToString.
+    ''' </summary>
+    RuleMessageLevel = &H65ED0003
+    RuleMessageSequence = &H65F30003
+    RuleMessageState = &H65E90003
+    RuleMessageUserFlags = &H65EA0003
+    RuleMsgLevel = &H65ED0003
+    RuleMsgSequence = &H65F30003
+    RuleMsgState = &H65E90003
+    RuleMsgUserFlags = &H65EA0003
+    RuleSequence = &H66760003
+    RuleState = &H66770003
+    RuleUserFlags = &H66780003
+    ''' <summary>
+    ''' ScheduleInfoResourceType is the same number as SearchFolderTemplateId and
+    ''' PR_WB_SF_TEMPLATE_ID.
+    ''' </summary>
+    ScheduleInfoResourceType = &H68410003
+    SearchFolderEfpFlags = &H68480003
+    SearchFolderExpiration = &H683A0003
+    SearchFolderLastUsed = &H68340003
+    SearchFolderStorageType = &H68460003
+    SearchFolderTag = &H68470003
+    SearchFolderTemplateId = &H68410003
+    SecureSubmitFlags = &H65C60003
+    Security = &H340003
+    SenderFlags = &H40190003
+    SenderIdStatus = &H40790003
+    SendInternetEncoding = &H3A710003
+    Sensitivity = &H360003
+    SentRepresentingFlags = &H401A0003
+    SortLocaleId = &H67050003
+    SpamThreshold = &H41B0003
+    SpoolerStatus = &HE100003
+    StartEmbed = &H40010003
+    StartFAIMsg = &H40100003
+    StartMessage = &H400C0003
+    StartRecip = &H40030003
+    StartSubFld = &H400A0003
+    StartTopFld = &H40090003
+    Status = &H360B0003
+    StatusCode = &H3E040003
+    StoreState = &H340E0003
+    StoreSupportMask = &H340D0003
+    StoreUnicodeMask = &H340F0003
+    SubmitFlags = &HE140003
+    ToDoItemFlags = &HE2B0003
+    TransportKey = &HE160003
+    TransportStatus = &HE110003
+    TrustSender = &HE790003
+    TypeOfX400User = &HC1C0003
+    ValidFolderMask = &H35DF0003
+    ViewDescriptorFlags = &H70030003
+    ViewDescriptorVersion = &H70070003
+    VoiceMessageDuration = &H68010003
+    WlinkCalendarColor = &H68530003
+    WlinkFlags = &H684A0003
+    WlinkROGroupType = &H68920003
+    WlinkSaveStamp = &H68470003
+    WlinkSection = &H68520003
+    WlinkType = &H68490003
+    XCoordinate = &H3F050003
+    YCoordinate = &H3F060003
+
+    'CdoTags
+    PR_AB_SEARCH_PATH_CUSTOMIZATION = &H3D1B0003
+    PR_ACCESS = &HFF40003
+    PR_ACCESS_LEVEL = &HFF70003
+    ''' <summary>
+    ''' &amp;H00010003 is the same value as &amp;H10003. The leading zeros change nothing. This
+    ''' value is also shared with PR_CERT_PROP_VERSION.
+    ''' </summary>
+    PR_ACKNOWLEDGEMENT_MODE = &H00010003
+    PR_AGING_DEFAULT = &H685E0003
+    PR_AGING_GRANULARITY = &H36EE0003
+    PR_AGING_PERIOD = &H36EC0003
+    PR_ANTIVIRUS_SCAN_STATUS = &HE870003
+    PR_ANTIVIRUS_VERSION = &HE860003
+    PR_ARCHIVE_PERIOD = &H301E0003
+    PR_ASSOC_CONTENT_COUNT = &H36170003
+    PR_ASSOC_MESSAGE_SIZE = &H66B40003
+    PR_ASSOC_MSG_W_ATTACH_COUNT = &H66AE0003
+    PR_ATTACH_FLAGS = &H37140003
+    PR_ATTACH_METHOD = &H37050003
+    PR_ATTACH_MIME_SEQUENCE = &H37100003
+    PR_ATTACH_NUM = &HE210003
+    PR_ATTACH_ON_ASSOC_MSG_COUNT = &H66B20003
+    PR_ATTACH_ON_NORMAL_MSG_COUNT = &H66B10003
+    PR_ATTACH_SIZE = &HE200003
+    PR_ATTACHMENT_FLAGS = &H7FFD0003
+    PR_ATTACHMENT_LINKID = &H7FFA0003
+    PR_AUTO_RESPONSE_SUPPRESS = &H3FDF0003
+    PR_BLOCK_STATUS = &H10960003
+    PR_BODY_CRC = &HE1C0003
+    PR_CACHED_COLUMN_COUNT = &H66AC0003
+    PR_CATEG_COUNT = &H66AB0003
+    PR_CERT_DEFAULTS = &H200003
+    PR_CERT_MESSAGE_ENCODING = &H00060003
+    ''' <summary>
+    ''' PR_CERT_PROP_VERSION equals PR_ACKNOWLEDGEMENT_MODE and AcknowledgementMode.
+    ''' </summary>
+    PR_CERT_PROP_VERSION = &H00010003
+    PR_CODE_PAGE_ID = &H66C30003
+    PR_CONTAB_STORE_SUPPORT_MASK = &H66110003
+    PR_CONTACT_COUNT = &H66B70003
+    PR_CONTACT_DEFAULT_ADDRESS_INDEX = &H3A550003
+    PR_CONTAINER_FLAGS = &H36000003
+    PR_CONTENT_COUNT = &H36020003
+    PR_CONTENT_FILTER_PCL = &H40840003
+    PR_CONTENT_FILTER_SCL = &H40760003
+    PR_CONTENT_LENGTH = &H90003
+    PR_CONTENT_UNREAD = &H36030003
+    PR_CONTROL_FLAGS = &H3F000003
+    PR_CONTROL_TYPE = &H3F020003
+    PR_CONVERSION_STATE = &H67780003
+    PR_DEFERRED_SEND_NUMBER = &H3FEB0003
+    PR_DEFERRED_SEND_UNITS = &H3FEC0003
+    PR_DELETED_ASSOC_MSG_COUNT = &H66430003
+    PR_DELETED_COUNT_TOTAL = &H670B0003
+    PR_DELETED_FOLDER_COUNT = &H66410003
+    PR_DELETED_MSG_COUNT = &H66400003
+    PR_DELIVERY_POINT = &HC070003
+    PR_DELTAX = &H3F030003
+    PR_DELTAY = &H3F040003
+    PR_DEPTH = &H30050003
+    PR_DISABLE_WINSOCK = &H66180003
+    PR_DISCARD_REASON = &H110003
+    PR_DISPLAY_TYPE = &H39000003
+    PR_DISPLAY_TYPE_EX = &H39050003
+    PR_DL_REPORT_FLAGS = &H3FDB0003
+    PR_DOTSTUFF_STATE = &H60010003
+    PR_EFORMS_LOCALE_ID = &H3FE90003
+    ''' <summary>
+    ''' Every PR_EMS_AB_ member with a UI suffix lies above Integer.MaxValue. CInt on such a member
+    ''' throws OverflowException unless integer overflow checks are turned off. An API that takes a
+    ''' signed 32-bit tag needs the bit pattern reinterpreted, not a checked conversion.
+    ''' </summary>
+    PR_EMS_AB_ACCESS_CATEGORY = &H80440003UI
+    PR_EMS_AB_ACTIVATION_STYLE = &H80460003UI
+    PR_EMS_AB_ASSOCIATION_LIFETIME = &H80520003UI
+    PR_EMS_AB_CLOCK_ALERT_OFFSET = &H80610003UI
+    PR_EMS_AB_CLOCK_WARNING_OFFSET = &H80630003UI
+    PR_EMS_AB_CONNECTION_LIST_FILTER_TYPE = &H81B40003UI
+    PR_EMS_AB_CONTAINER_INFO = &H80670003UI
+    PR_EMS_AB_CONTAINERID = &HFFFD0003UI
+    PR_EMS_AB_CONTENT_TYPE = &H81860003UI
+    PR_EMS_AB_COST = &H80680003UI
+    PR_EMS_AB_DELIV_CONT_LENGTH = &H806A0003UI
+    PR_EMS_AB_DELIVERY_MECHANISM = &H806E0003UI
+    PR_EMS_AB_DISPLAY_TYPE_EX = &H8C930003UI
+    PR_EMS_AB_DL_EXTERNAL_MEMBER_COUNT = &H8CE30003UI
+    PR_EMS_AB_DL_TOTAL_MEMBER_COUNT = &H8CE20003UI
+    PR_EMS_AB_DO_OAB_VERSION = &H8C3A0003UI
+    ''' <summary>
+    ''' PR_EMS_AB_DOS_ENTRYID is equal to PR_EMS_AB_CONTAINERID and AddressBookContainerId.
+    ''' </summary>
+    PR_EMS_AB_DOS_ENTRYID = &HFFFD0003UI
+    PR_EMS_AB_DXA_ADMIN_UPDATE = &H807A0003UI
+    PR_EMS_AB_DXA_CONF_SEQ_USN = &H807F0003UI
+    PR_EMS_AB_DXA_EXCHANGE_OPTIONS = &H80800003UI
+    PR_EMS_AB_DXA_FLAGS = &H80820003UI
+    PR_EMS_AB_DXA_IMP_SEQ_USN = &H80850003UI
+    PR_EMS_AB_DXA_LOGGING_LEVEL = &H80890003UI
+    PR_EMS_AB_DXA_PREV_EXCHANGE_OPTIONS = &H808D0003UI
+    PR_EMS_AB_DXA_PREV_IN_EXCHANGE_SENSITIVITY = &H808F0003UI
+    PR_EMS_AB_DXA_PREV_REPLICATION_SENSITIVITY = &H80910003UI
+    PR_EMS_AB_DXA_PREV_TEMPLATE_OPTIONS = &H80920003UI
+    PR_EMS_AB_DXA_PREV_TYPES = &H80930003UI
+    PR_EMS_AB_DXA_REQ_SEQ_USN = &H80980003UI
+    PR_EMS_AB_DXA_SVR_SEQ_USN = &H809C0003UI
+    PR_EMS_AB_DXA_TASK = &H809D0003UI
+    PR_EMS_AB_DXA_TEMPLATE_OPTIONS = &H809E0003UI
+    PR_EMS_AB_DXA_TYPES = &H80A00003UI
+    PR_EMS_AB_ENABLED_PROTOCOLS = &H817F0003UI
+    PR_EMS_AB_ENCAPSULATION_METHOD = &H80A20003UI
+    PR_EMS_AB_GARBAGE_COLL_PERIOD = &H80AF0003UI
+    PR_EMS_AB_HAB_SENIORITY_INDEX = &H8CA00003UI
+    PR_EMS_AB_HEURISTICS = &H80B70003UI
+    PR_EMS_AB_HTTP_PUB_GAL_LIMIT = &H819C0003UI
+    PR_EMS_AB_IMPORT_SENSITIVITY = &H80BB0003UI
+    PR_EMS_AB_INCOMING_MSG_SIZE_LIMIT = &H81900003UI
+    PR_EMS_AB_INSTANCE_TYPE = &H80BD0003UI
+    PR_EMS_AB_LANGUAGE = &H81780003UI
+    PR_EMS_AB_LDAP_SEARCH_CFG = &H8C1D0003UI
+    PR_EMS_AB_LINE_WRAP = &H80C40003UI
+    PR_EMS_AB_LINK_ID = &H80C50003UI
+    PR_EMS_AB_LOG_ROLLOVER_INTERVAL = &H80CB0003UI
+    PR_EMS_AB_MAPI_DISPLAY_TYPE = &H80CD0003UI
+    PR_EMS_AB_MAPI_ID = &H80CE0003UI
+    PR_EMS_AB_MDB_BACKOFF_INTERVAL = &H80CF0003UI
+    PR_EMS_AB_MDB_MSG_TIME_OUT_PERIOD = &H80D00003UI
+    PR_EMS_AB_MDB_OVER_QUOTA_LIMIT = &H80D10003UI
+    PR_EMS_AB_MDB_STORAGE_QUOTA = &H80D20003UI
+    PR_EMS_AB_MDB_UNREAD_LIMIT = &H80D30003UI
+    PR_EMS_AB_MONITORING_ALERT_DELAY = &H80DC0003UI
+    PR_EMS_AB_MONITORING_ALERT_UNITS = &H80DD0003UI
+    PR_EMS_AB_MONITORING_AVAILABILITY_STYLE = &H80DE0003UI
+    PR_EMS_AB_MONITORING_HOTSITE_POLL_INTERVAL = &H80E30003UI
+    PR_EMS_AB_MONITORING_HOTSITE_POLL_UNITS = &H80E40003UI
+    PR_EMS_AB_MONITORING_MAIL_UPDATE_INTERVAL = &H80E50003UI
+    PR_EMS_AB_MONITORING_MAIL_UPDATE_UNITS = &H80E60003UI
+    PR_EMS_AB_MONITORING_NORMAL_POLL_INTERVAL = &H80E70003UI
+    PR_EMS_AB_MONITORING_NORMAL_POLL_UNITS = &H80E80003UI
+    PR_EMS_AB_MONITORING_RPC_UPDATE_INTERVAL = &H80EB0003UI
+    PR_EMS_AB_MONITORING_RPC_UPDATE_UNITS = &H80EC0003UI
+    PR_EMS_AB_MONITORING_WARNING_DELAY = &H80ED0003UI
+    PR_EMS_AB_MONITORING_WARNING_UNITS = &H80EE0003UI
+    PR_EMS_AB_N_ADDRESS_TYPE = &H80F20003UI
+    PR_EMS_AB_NEWSFEED_TYPE = &H81940003UI
+    PR_EMS_AB_NUM_OF_OPEN_RETRIES = &H80F40003UI
+    PR_EMS_AB_NUM_OF_TRANSFER_RETRIES = &H80F50003UI
+    PR_EMS_AB_OBJECT_CLASS_CATEGORY = &H80F60003UI
+    PR_EMS_AB_OBJECT_VERSION = &H80F70003UI
+    PR_EMS_AB_OFF_LINE_AB_STYLE = &H80FB0003UI
+    PR_EMS_AB_OID_TYPE = &H80FC0003UI
+    PR_EMS_AB_OM_SYNTAX = &H80FE0003UI
+    PR_EMS_AB_OPEN_RETRY_INTERVAL = &H81000003UI
+    PR_EMS_AB_OUTGOING_MSG_SIZE_LIMIT = &H818F0003UI
+    PR_EMS_AB_PERIOD_REPL_STAGGER = &H810B0003UI
+    PR_EMS_AB_PORT_NUMBER = &H81B50003UI
+    PR_EMS_AB_QUOTA_NOTIFICATION_STYLE = &H81120003UI
+    PR_EMS_AB_RANGE_LOWER = &H81130003UI
+    PR_EMS_AB_RANGE_UPPER = &H81140003UI
+    PR_EMS_AB_REPLICATED_OBJECT_VERSION = &H8C620003UI
+    PR_EMS_AB_REPLICATION_MAIL_MSG_SIZE = &H81680003UI
+    PR_EMS_AB_REPLICATION_SENSITIVITY = &H811E0003UI
+    PR_EMS_AB_REPLICATION_STAGGER = &H811F0003UI
+    PR_EMS_AB_REQ_SEQ = &H81220003UI
+    ''' <summary>
+    ''' This member has no UI suffix because &amp;H08070003 is below &amp;H80000000, even though its
+    ''' neighbours have one.
+    ''' </summary>
+    PR_EMS_AB_ROOM_CAPACITY = &H8070003
+    PR_EMS_AB_RTS_CHECKPOINT_SIZE = &H81270003UI
+    PR_EMS_AB_RTS_RECOVERY_TIMEOUT = &H81280003UI
+    PR_EMS_AB_RTS_WINDOW_SIZE = &H81290003UI
+    PR_EMS_AB_SCHEMA_FLAGS = &H81730003UI
+    PR_EMS_AB_SEARCH_FLAGS = &H812D0003UI
+    PR_EMS_AB_SENIORITY_INDEX = &H8CA00003UI
+    PR_EMS_AB_SERVICE_ACTION_FIRST = &H81310003UI
+    PR_EMS_AB_SERVICE_ACTION_OTHER = &H81320003UI
+    PR_EMS_AB_SERVICE_ACTION_SECOND = &H81330003UI
+    PR_EMS_AB_SERVICE_RESTART_DELAY = &H81340003UI
+    PR_EMS_AB_SESSION_DISCONNECT_TIMER = &H81360003UI
+    PR_EMS_AB_SUBMISSION_CONT_LENGTH = &H813C0003UI
+    PR_EMS_AB_TEMP_ASSOC_THRESHOLD = &H81440003UI
+    PR_EMS_AB_TOMBSTONE_LIFETIME = &H81450003UI
+    PR_EMS_AB_TRANS_RETRY_MINS = &H81470003UI
+    PR_EMS_AB_TRANS_TIMEOUT_MINS = &H81480003UI
+    PR_EMS_AB_TRANSFER_RETRY_INTERVAL = &H81490003UI
+    PR_EMS_AB_TRANSFER_TIMEOUT_NON_URGENT = &H814A0003UI
+    PR_EMS_AB_TRANSFER_TIMEOUT_NORMAL = &H814B0003UI
+    PR_EMS_AB_TRANSFER_TIMEOUT_URGENT = &H814C0003UI
+    PR_EMS_AB_TRANSLATION_TABLE_USED = &H814D0003UI
+    PR_EMS_AB_TRUST_LEVEL = &H814F0003UI
+    PR_EMS_AB_TURN_REQUEST_THRESHOLD = &H81500003UI
+    PR_EMS_AB_USN_CHANGED = &H80290003UI
+    PR_EMS_AB_USN_CREATED = &H81540003UI
+    PR_EMS_AB_USN_DSA_LAST_OBJ_REMOVED = &H81550003UI
+    PR_EMS_AB_USN_INTERSITE = &H817A0003UI
+    PR_EMS_AB_USN_LAST_OBJ_REM = &H81560003UI
+    PR_EMS_AB_USN_SOURCE = &H81570003UI
+    PR_EMS_AB_VIEW_FLAGS = &H8C180003UI
+    PR_EMS_AB_VOICE_MAIL_SPEED = &H8C420003UI
+    PR_EMS_AB_VOICE_MAIL_VOLUME = &H8C410003UI
+    PR_EMS_AB_X400_SELECTOR_SYNTAX = &H81610003UI
+    PR_EMS_AB_XMIT_TIMEOUT_NON_URGENT = &H81630003UI
+    PR_EMS_AB_XMIT_TIMEOUT_NORMAL = &H81640003UI
+    PR_EMS_AB_XMIT_TIMEOUT_URGENT = &H81650003UI
+    PR_EXCESS_STORAGE_USED = &H3FF60003
+    PR_EXPIRY_NUMBER = &H3FED0003
+    PR_EXPIRY_UNITS = &H3FEE0003
+    PR_EXPLICIT_CONVERSION = &HC010003
+    PR_EXTENDED_RULE_SIZE_LIMIT = &HE9B0003
+    PR_FILE_SIZE = &H67470003
+    PR_FLAG_STATUS = &H10900003
+    PR_FOLDER_CHILD_COUNT = &H66380003
+    PR_FOLDER_DESIGN_FLAGS = &H3FE20003
+    PR_FOLDER_FLAGS = &H66A80003
+    PR_FOLDER_TYPE = &H36010003
+    PR_FOLLOWUP_ICON = &H10950003
+    PR_FORM_MESSAGE_BEHAVIOR = &H330A0003
+    PR_FREEBUSY_COUNT_MONTHS = &H68690003
+    PR_FREEBUSY_PUBLISH_END = &H68480003
+    PR_FREEBUSY_PUBLISH_START = &H68470003
+    PR_GW_ADMIN_OPERATIONS = &H66580003
+    PR_HIERARCHY_CHANGE_NUM = &H663E0003
+    PR_ICON_INDEX = &H10800003
+    PR_IMPORTANCE = &H00170003
+    PR_INETMAIL_OVERRIDE_FORMAT = &H59020003
+    PR_INITIAL_DETAILS_PANE = &H3F080003
+    PR_INTERNET_ARTICLE_NUMBER = &HE230003
+    PR_INTERNET_CPID = &H3FDE0003
+    PR_INTERNET_LINES = &H10340003
+    PR_ITEM_TMPFLAGS = &H10970003
+    PR_JUNK_ADD_RECIPS_TO_SSL = &H61030003
+    PR_JUNK_INCLUDE_CONTACTS = &H61000003
+    PR_JUNK_PERMANENTLY_DELETE = &H61020003
+    PR_JUNK_THRESHOLD = &H61010003
+    PR_LAST_VERB_EXECUTED = &H10810003
+    PR_LATEST_PST_ENSURE = &H66FA0003
+    PR_LOCALE_ID = &H66A10003
+    PR_LOCK_DEPTH = &H38080003
+    PR_LOCK_TIMEOUT = &H38090003
+    PR_LTP_PARENT_NID = &H67F10003
+    PR_LTP_ROW_ID = &H67F20003
+    PR_LTP_ROW_VER = &H67F30003
+    PR_MAX_CACHED_VIEWS = &HE680003
+    PR_MAX_INDICES = &HE5E0003
+    PR_MAX_SUBMIT_MESSAGE_SIZE = &H666D0003
+    PR_MEMBER_RIGHTS = &H66730003
+    PR_MESSAGE_CODEPAGE = &H3FFD0003
+    PR_MESSAGE_DOWNLOAD_TIME = &HE180003
+    PR_MESSAGE_FLAGS = &HE070003
+    PR_MESSAGE_LOCALE_ID = &H3FF10003
+    PR_MESSAGE_SIZE = &HE080003
+    PR_MIME_SIZE = &H67460003
+    PR_MSG_BODY_ID = &H3FDD0003
+    PR_MSG_EDITOR_FORMAT = &H59090003
+    PR_MSG_STATUS = &HE170003
+    PR_NATIVE_BODY_INFO = &H10160003
+    PR_NDR_DIAG_CODE = &HC050003
+    PR_NDR_REASON_CODE = &HC040003
+    PR_NICK_NAME_WEIGHT = &H60040003
+    PR_NON_RECEIPT_REASON = &H003E0003
+    PR_NORMAL_MESSAGE_SIZE = &H66B30003
+    PR_NORMAL_MSG_W_ATTACH_COUNT = &H66AD0003
+    PR_OAB_COMPRESSED_SIZE = &H68090003
+    PR_OAB_FILE_SIZE = &H680A0003
+    PR_OAB_FILETYPE = &H68080003
+    PR_OAB_LANGID = &H68070003
+    PR_OAB_MESSAGE_CLASS = &H68030003
+    PR_OAB_SEQUENCE = &H68010003
+    ''' <summary>
+    ''' The leading zero does not change the value, so this is equal to ObjectType (&amp;HFFE0003).
+    ''' </summary>
+    PR_OBJECT_TYPE = &H0FFE0003
+    PR_OFFLINE_FLAGS = &H663D0003
+    PR_OFFLINE_FOLDER = &H7C050003
+    PR_ORDINAL_MOST = &H36E20003
+    PR_ORIGINAL_SENSITIVITY = &H002E0003
+    PR_OST_ENCRYPTION = &H67020003
+    PR_OVERALL_AGE_LIMIT = &H66990003
+    PR_OVERALL_MSG_AGE_LIMIT = &H66930003
+    PR_OWNER_APPT_ID = &H00620003
+    PR_OWNER_COUNT = &H66B60003
+    PR_PHYSICAL_DELIVERY_MODE = &HC0B0003
+    PR_PHYSICAL_DELIVERY_REPORT_REQUEST = &HC0C0003
+    PR_PRIORITY = &H00260003
+    ''' <summary>
+    ''' This equals PR_RIGHTS and Rights. The next two members likewise reuse numbers from outside
+    ''' the profile group.
+    ''' </summary>
+    PR_PROFILE_ABP_ALLOW_RECONNECT = &H66390003
+    PR_PROFILE_ABP_MTHREAD_TIMEOUT_SECS = &H663A0003
+    PR_PROFILE_AUTH_PACKAGE = &H66190003
+    PR_PROFILE_CONFIG_FLAGS = &H66010003
+    PR_PROFILE_CONNECT_FLAGS = &H66040003
+    PR_PROFILE_MAX_RESTRICT = &H660D0003
+    PR_PROFILE_MOAB_SEQ = &H667D0003
+    PR_PROFILE_OPEN_FLAGS = &H66090003
+    PR_PROFILE_RECONNECT_INTERVAL = &H661A0003
+    PR_PROFILE_RPC_PROXY_SERVER_AUTH_PACKAGE = &H66270003
+    PR_PROFILE_RPC_PROXY_SERVER_FLAGS = &H66230003
+    PR_PROFILE_SERVER_VERSION = &H661B0003
+    PR_PROFILE_TRANSPORT_FLAGS = &H66050003
+    PR_PROFILE_TYPE = &H660A0003
+    PR_PROFILE_UI_STATE = &H66060003
+    PR_PROFILE_VERSION = &H66000003
+    PR_PROHIBIT_RECEIVE_QUOTA = &H666A0003
+    PR_PROHIBIT_SEND_QUOTA = &H666E0003
+    PR_PROVIDER_ORDINAL = &H300D0003
+    PR_PST_BEST_BODY_PRO = &H661D0003
+    PR_PST_CONFIG_FLAGS = &H67700003
+    ''' <summary>
+    ''' PR_PST_ENCRYPTION and PR_OST_ENCRYPTION are the same tag.
+    ''' </summary>
+    PR_PST_ENCRYPTION = &H67020003
+    PR_PST_HIDDEN_COUNT = &H66350003
+    PR_PST_HIDDEN_UNREAD = &H66360003
+    PR_PST_PASSWORD = &H67FF0003
+    PR_PST_SUBTREE_CONTAINER = &H67720003
+    PR_QUOTA_RECEIVE = &H341C0003
+    PR_QUOTA_RECEIVE_THRESHOLD = &H67230003
+    PR_QUOTA_SEND = &H341B0003
+    PR_QUOTA_SEND_THRESHOLD = &H67220003
+    PR_QUOTA_WARNING = &H341A0003
+    PR_QUOTA_WARNING_THRESHOLD = &H67210003
+    PR_RANK = &H67120003
+    PR_RECIPIENT_FLAGS = &H5FFD0003
+    PR_RECIPIENT_NUMBER = &H66620003
+    PR_RECIPIENT_ON_ASSOC_MSG_COUNT = &H66B00003
+    PR_RECIPIENT_ON_NORMAL_MSG_COUNT = &H66AF0003
+    PR_RECIPIENT_ORDER = &H5FDF0003
+    PR_RECIPIENT_RESOURCESTATE = &H5FDE0003
+    PR_RECIPIENT_STATUS = &HE150003
+    PR_RECIPIENT_TRACKSTATUS = &H5FFF0003
+    PR_RECIPIENT_TYPE = &HC150003
+    PR_REGISTERED_MAIL_TYPE = &HC160003
+    PR_REMOTE_PROGRESS = &H3E0B0003
+    PR_RENDERING_POSITION = &H370B0003
+    PR_REPL_FLAGS = &HE380003
+    PR_REPLICATION_ALWAYS_INTERVAL = &H66940003
+    PR_REPLICATION_MESSAGE_PRIORITY = &H66920003
+    PR_REPLICATION_MSG_SIZE = &H66950003
+    PR_REPLICATION_STYLE = &H66900003
+    PR_REQUESTED_DELIVERY_METHOD = &HC180003
+    PR_RESOLVE_METHOD = &H3FE70003
+    PR_RESOURCE_FLAGS = &H30090003
+    PR_RESOURCE_METHODS = &H3E020003
+    PR_RESOURCE_TYPE = &H3E030003
+    PR_RESTRICTION_COUNT = &H66AA0003
+    PR_RETENTION_AGE_LIMIT = &H66C40003
+    PR_RETENTION_FLAGS = &H301D0003
+    PR_RETENTION_PERIOD = &H301A0003
+    PR_RIGHTS = &H66390003
+    PR_ROAMING_DATATYPES = &H7C060003
+    ''' <summary>
+    ''' PR_ROH_FLAGS equals PR_PROFILE_RPC_PROXY_SERVER_FLAGS, and PR_ROH_PROXY_AUTH_SCHEME equals
+    ''' PR_PROFILE_RPC_PROXY_SERVER_AUTH_PACKAGE.
+    ''' </summary>
+    PR_ROH_FLAGS = &H66230003
+    PR_ROH_PROXY_AUTH_SCHEME = &H66270003
+    PR_ROW_TYPE = &HFF50003
+    PR_ROWID = &H30000003
+    PR_RTF_SYNC_BODY_COUNT = &H10070003
+    PR_RTF_SYNC_BODY_CRC = &H10060003
+    PR_RTF_SYNC_PREFIX_COUNT = &H10100003
+    PR_RTF_SYNC_TRAILING_COUNT = &H10110003
+    PR_RULE_ACTION_NUMBER = &H66500003
+    PR_RULE_ACTION_TYPE = &H66490003
+    PR_RULE_ERROR = &H66480003
+    PR_RULE_LEVEL = &H66830003
+    PR_RULE_MSG_LEVEL = &H65ED0003
+    PR_RULE_MSG_SEQUENCE = &H65F30003
+    PR_RULE_MSG_STATE = &H65E90003
+    PR_RULE_MSG_USER_FLAGS = &H65EA0003
+    PR_RULE_SEQUENCE = &H66760003
+    PR_RULE_STATE = &H66770003
+    PR_RULE_USER_FLAGS = &H66780003
+    PR_SCHDINFO_RESOURCE_TYPE = &H68410003
+    PR_SEARCH_OWNER_ID = &H34190003
+    PR_SECURE_SUBMIT_FLAGS = &H65C60003
+    PR_SECURITY = &H340003
+    PR_SECURITY_FLAGS = &H6E010003
+    PR_SEND_INTERNET_ENCODING = &H3A710003
+    PR_SENDER_ID_STATUS = &H40790003
+    PR_SENSITIVITY = &H00360003
+    PR_SORT_LOCALE_ID = &H67050003
+    PR_SPAM_THRESHOLD = &H41B0003
+    PR_SPOOLER_STATUS = &HE100003
+    PR_STATUS = &H360B0003
+    PR_STATUS_CODE = &H3E040003
+    PR_STORAGE_LIMIT_INFORMATION = &H66A40003
+    PR_STORAGE_QUOTA_LIMIT = &H3FF50003
+    PR_STORE_STATE = &H340E0003
+    PR_STORE_SUPPORT_MASK = &H340D0003
+    PR_STORE_UNICODE_MASK = &H340F0003
+    PR_SUBMIT_FLAGS = &HE140003
+    PR_SYNCHRONIZE_FLAGS = &H65E40003
+    ''' <summary>
+    ''' This value is above &amp;H80000000 like the PR_EMS_AB_ block, so the UI suffix is required
+    ''' here too.
+    ''' </summary>
+    PR_TCV_CONST_LONG_ONE = &H80080003UI
+    PR_TODO_ITEM_FLAGS = &HE2B0003
+    PR_TRANSPORT_KEY = &HE160003
+    PR_TRANSPORT_STATUS = &HE110003
+    PR_TRUST_SENDER = &HE790003
+    PR_TYPE_OF_MTS_USER = &HC1C0003
+    PR_VALID_FOLDER_MASK = &H35DF0003
+    PR_VD_FLAGS = &H70030003
+    PR_VD_VERSION = &H70070003
+    ''' <summary>
+    ''' The PR_WB_SF_ members equal the SearchFolder* members above. Three of them also collide with
+    ''' free/busy and schedule-info tags.
+    ''' </summary>
+    PR_WB_SF_EFP_FLAGS = &H68480003
+    PR_WB_SF_EXPIRATION = &H683A0003
+    PR_WB_SF_LAST_USED = &H68340003
+    PR_WB_SF_STORAGE_TYPE = &H68460003
+    PR_WB_SF_TAG = &H68470003
+    PR_WB_SF_TEMPLATE_ID = &H68410003
+    PR_WLINK_CALENDAR_COLOR = &H68530003
+    PR_WLINK_FLAGS = &H684A0003
+    PR_WLINK_RO_GROUP_TYPE = &H68920003
+    PR_WLINK_SECTION = &H68520003
+    PR_WLINK_TYPE = &H68490003
+    PR_X400_ENVELOPE_TYPE = &H66530003
+    PR_XPOS = &H3F050003
+    PR_YPOS = &H3F060003
+
+
+End Enum
+End Namespace
