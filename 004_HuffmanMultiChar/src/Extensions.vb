@@ -37,10 +37,10 @@ Public Module Extensions
                 'If value is not null then a leaf node was selected and the value should be added to the stream
                 If currentTreeNode.Value = Chr(0) Then
                     ' Each decoded char stands for one UTF-8 byte that Chr turned into a char
-                    ' during compression. Encoding.Default must map these chars back to the same
+                    ' during compression. The ANSI code page that Chr used maps these chars back to the same
                     ' bytes for the UTF-8 decode to see the original sequence. A two-byte
                     ' character such as é arrives here as two chars.
-                    Dim byteConvertedString As Byte() = System.Text.Encoding.Default.GetBytes(sbStringOut.ToString())
+                    Dim byteConvertedString As Byte() = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(sbStringOut.ToString())
                     Dim decompressedString As String = System.Text.Encoding.UTF8.GetString(byteConvertedString)
                     Return decompressedString
                 Else
@@ -53,7 +53,7 @@ Public Module Extensions
         Next
         ' Bits ran out without a terminator. The text decoded so far is returned, and the bits of
         ' an unfinished code are dropped.
-        Dim byteConvertedStringOut As Byte() = System.Text.Encoding.Default.GetBytes(sbStringOut.ToString())
+        Dim byteConvertedStringOut As Byte() = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(sbStringOut.ToString())
         Dim decompressedStringOut As String = System.Text.Encoding.UTF8.GetString(byteConvertedStringOut)
         Return decompressedStringOut
     End Function

@@ -458,7 +458,7 @@ Public Class JsonParser
                 If inQuotes = False Then
                     inQuotes = True
                 Else
-                    If Text.RegularExpressions.Regex.IsMatch(strBuilder.ToString(), "(?:\\\\)*$") Then
+                    If Text.RegularExpressions.Regex.IsMatch(strBuilder.ToString(), "(?<!\\)(?:\\\\)*$") Then
                         UnEscapeJsonText(strBuilder)
                         Return strBuilder.ToString
                     Else

@@ -82,9 +82,6 @@ Public Class SeekingTextReader
                 Exit Property
             ElseIf value > _baseStream.Length - 1 Then
                 Throw New EndOfStreamException("Cannot seek past the end of the stream.")
-            ElseIf value = _baseStream.Length - 1 Then
-                _baseStream.Position = value
-                Exit Property
             End If
 
             ' A forward seek reads in chunks of at most SeekBufferSize chars and throws the text

@@ -1,0 +1,39 @@
+Imports HuffmanMultiChar
+
+Public Class HuffmanTests
+    <Theory>
+    <InlineData("Inbox\Sub folder\Meeting notes")>
+    <InlineData("Héllo wörld – ünïcode ✓ Á")>
+    Public Sub CompressesAndDecompressesBack(text As String)
+        Assert.Equal(text, HuffmanDecompress(HuffmanCompress(text)))
+    End Sub
+
+    <Fact>
+    Public Sub CustomTreeRoundTripsNonAsciiText()
+        Dim tree As New HuffmanTree()
+        tree.Build("Größe Größe Ärger Ärger")
+        Assert.Equal("Größe Ärger", HuffmanDecompress(HuffmanCompress("Größe Ärger", tree), tree))
+    End Sub
+End Class
+
+Public Class JsonParserTests
+    Private Shared Function Parser(json As String) As JsonParser
+        Return New JsonParser(New SeekingTextReader(New MemoryStream(Encoding.UTF8.GetBytes(json)), Encoding.UTF8))
+    End Function
+
+    <Fact>
+    Public Sub FindsValuesByNameAndPath()
+        Dim json = "{""a"":""x"",""b"":{""c"":42},""d"":[10,20],""g"":true}"
+        Assert.Equal("x", Parser(json).FindValue("a"))
+        Assert.Equal("42", Parser(json).FindValue("b\c"))
+        Assert.Equal("20", Parser(json).FindValue("d[1]"))
+        Assert.Equal("true", Parser(json).FindValue("g"))
+    End Sub
+
+    <Fact>
+    Public Sub StringWithEscapedQuoteIsWhole()
+        Dim json = "{""a"":""say \""hi\"" now"",""b"":1}"
+        Assert.Equal("say \""hi\"" now", Parser(json).FindValue("a"))
+        Assert.Equal("1", Parser(json).FindValue("b"))
+    End Sub
+End Class

@@ -1,5 +1,0 @@
-Public Class SmokeTests
-    <Fact> Public Sub Runs()
-        Assert.True(True)
-    End Sub
-End Class
