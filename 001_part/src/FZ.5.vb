@@ -1,3 +1,4 @@
+Imports EnEx.Serialization.Interfaces
 Partial Public Class FZ
 
 #Region " COM Support "

@@ -29,7 +29,7 @@ Public Class CmdLineParser(Of RequiredParams, OptionalParams)
     End Set
   End Property
 
-  Public Function ContainsParameter(parameterName As OptionalParams) As Boolean
+  Public Overloads Function ContainsParameter(parameterName As OptionalParams) As Boolean
     ' Keys are enum member names, matching the names registered in the constructors.
     Return _parameters.ContainsKey(parameterName.ToString)
   End Function
@@ -66,7 +66,7 @@ Public Class CmdLineParser(Of RequiredParams)
     Next
   End Sub
 
-  Public Function ContainsParameter(parameterName As RequiredParams) As Boolean
+  Public Overloads Function ContainsParameter(parameterName As RequiredParams) As Boolean
     Return _parameters.ContainsKey(parameterName.ToString)
   End Function
 

@@ -195,7 +195,7 @@ Module modMain
 							Dim deserializedJob = ServiceTaskItem.Descriptor.Serializer.FromBytes(storageBuffer)
 							If deserializedJob IsNot Nothing Then
 								_taskID = taskID
-								Return deserializedJob.SyncTask
+								GetTask = deserializedJob.SyncTask
 							End If
 						End If
 					End Using
@@ -211,7 +211,7 @@ Module modMain
 			Logger.Log(Diagnostics.TraceEventType.Error, EventSources.Main, $"Unable to get task details from the task engine.  The expected IPC channel never became available. {ex.ToString()}", -1, True)
 		End Try
 
-		Return Nothing
+		Return GetTask
 	End Function
 
 	Public Sub SetupLogging(logFileName As String)
