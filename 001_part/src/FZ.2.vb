@@ -6,7 +6,8 @@ Imports System.Globalization
 
 Partial Public Class FZ
     ''' <summary>
-    ''' Writes a string array once; later copies become a Reference to its oref index. Returns the
+    ''' Writes a string array once, its items as plain strings (Nothing as ""); later copies become an
+    ''' ElementIsLinkedRef to its oref index. Returns the
     ''' bytes written, measured from BaseStream.Position, so the stream must support Position.
     ''' </summary>
     Private Shared Function FreezeArrayElementStringArray(e As String(), oref As objRefs, sref As strRefs, bw As BinaryWriter) As Integer
@@ -17,46 +18,24 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.StringArray))
+        bw.Write(GetMarker(Markers.ElementIsStringArray))
         bw.Write(e.Length)
         For Each str As String In e
-            ' Both lookups run before either registry is updated, and each registry gains the
-            ' string only when it lacks it. A string seen for the first time is written raw and
-            ' added to both.
-            Dim srcStringIdx As Integer = GetStrIndex(str, sref)
-            If srcStringIdx = -1 Then sref.Add(str)
-            idx = GetRefIndex(str, oref)
-            If idx = -1 Then oref.Add(str)
-            ' An oref hit wins over an sref hit. ReferenceToString is written only for text
-            ' already known as a string but not yet as an object, such as a type name written
-            ' earlier.
-            If idx = -1 Then
-                If srcStringIdx <> -1 Then
-                    bw.Write(GetMarker(Markers.ReferenceToString))
-                    bw.Write(srcStringIdx)
-                Else
-                    bw.Write(GetMarker(Markers.RawString))
-                    bw.Write(str)
-                End If
-            Else
-                bw.Write(GetMarker(Markers.Reference))
-                bw.Write(idx)
-            End If
+            bw.Write(If(str, ""))
         Next
 
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
-    ''' Deduplicates by text, not by builder instance. Two different builders holding equal text
-    ''' produce one StringBuilder record and one Reference. The string, not the builder, is stored
-    ''' in oref.
+    ''' Text already in sref is written as an ElementIsLinkedStrBldr index, so the reader still gets a
+    ''' new StringBuilder. The string, not the builder, is stored in oref.
     ''' </summary>
     Private Shared Function FreezeArrayElementStringBuilder(sb As StringBuilder, oref As objRefs, sref As strRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -67,34 +46,33 @@ Partial Public Class FZ
         Dim srcStringIdx As Integer = GetStrIndex(s, sref)
         If srcStringIdx = -1 Then sref.Add(s)
 
-        Dim idx As Integer = GetRefIndex(s, oref)
+        Dim idx As Integer = GetRefIndex(sb, oref)
         If idx = -1 Then oref.Add(s)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         Else
             ' Text first met as a plain string is written as an sref index under
-            ' ReferenceToStringBuilder, so the reader still gets a StringBuilder rather than a
+            ' ElementIsLinkedStrBldr, so the reader still gets a StringBuilder rather than a
             ' String.
             If srcStringIdx <> -1 Then
-                bw.Write(GetMarker(Markers.ReferenceToStringBuilder))
+                bw.Write(GetMarker(Markers.ElementIsLinkedStrBldr))
                 bw.Write(srcStringIdx)
-                bw.Write(GetMarker(Markers.EndOfElement))
+                bw.Write(GetMarker(Markers.ElementEnd))
                 Return bw.BaseStream.Position - start
             End If
         End If
 
-        bw.Write(GetMarker(Markers.StringBuilder))
+        bw.Write(GetMarker(Markers.ElementIsStringBuilder))
         bw.Write(s)
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
-    ''' Repeated Type objects use InlineTypeReference, unlike the Reference marker the other element
-    ''' kinds use for repeats.
+    ''' The type name is written as a plain string, which is what the reader of ElementIsType reads.
     ''' </summary>
     Private Shared Function FreezeArrayElementType(e As Type, oref As objRefs, sref As strRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -102,12 +80,11 @@ Partial Public Class FZ
         Dim asmName As String
 
         idx = GetRefIndex(e, oref)
-        If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
@@ -117,26 +94,15 @@ Partial Public Class FZ
         If Not e.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then asmName = "," & e.Assembly.GetName.Name
         Dim fullName As String = e.FullName & asmName
 
-        bw.Write(GetMarker(Markers.Type))
+        bw.Write(GetMarker(Markers.ElementIsType))
 
-        Dim idxOfString As Integer = GetStrIndex(fullName, sref)
+        bw.Write(fullName)
 
-        If idxOfString = -1 Then
-            bw.Write(GetMarker(Markers.InlineRawString))
-            bw.Write(fullName)
-            ' Added after writing, so later writes of the same name use InlineReferenceToString.
-            sref.Add(fullName)
-        Else
-            bw.Write(GetMarker(Markers.InlineReferenceToString))
-            bw.Write(idxOfString)
-        End If
-
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
-    ''' Only the array enters oref. The element Type objects do not, and their names are shared
-    ''' through sref only.
+    ''' Only the array enters oref. The element type names are written as plain strings.
     ''' </summary>
     Private Shared Function FreezeArrayElementTypeArray(e As Type(), oref As objRefs, sref As strRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -147,37 +113,29 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = e.GetType
 
-        bw.Write(GetMarker(Markers.TypeArray))
+        bw.Write(GetMarker(Markers.ElementIsTypeArray))
         bw.Write(e.Length)
         For Each elem As Type In e
             asmName = ""
             If Not elem.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then asmName = "," & elem.Assembly.GetName.Name
             Dim fullName As String = elem.FullName & asmName
-            Dim idxOfString As Integer = GetStrIndex(fullName, sref)
-            If idxOfString = -1 Then
-                bw.Write(GetMarker(Markers.InlineRawString))
-                bw.Write(fullName)
-                sref.Add(fullName)
-            Else
-                bw.Write(GetMarker(Markers.InlineReferenceToString))
-                bw.Write(idxOfString)
-            End If
+            bw.Write(fullName)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
 
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
-    ''' Layout: marker, Int32 count, count values of 2 bytes each, then EndOfElement. Three elements
+    ''' Layout: marker, Int32 count, count values of 2 bytes each, then ElementEnd. Three elements
     ''' give 4 + 6 bytes between the markers.
     ''' </summary>
     Private Shared Function FreezeArrayElementUInt16Array(e As UInt16(), oref As objRefs, bw As BinaryWriter) As Integer
@@ -188,22 +146,22 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = e.GetType
 
-        bw.Write(GetMarker(Markers.UInt16Array))
+        bw.Write(GetMarker(Markers.ElementIsUInt16Array))
         bw.Write(e.Length)
 
         For Each elem As UInt16 In e
             bw.Write(CUShort(elem))
         Next
 
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -218,22 +176,22 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = e.GetType
 
-        bw.Write(GetMarker(Markers.UInt32Array))
+        bw.Write(GetMarker(Markers.ElementIsUInt32Array))
         bw.Write(e.Length)
 
         For Each elem As UInteger In e
             bw.Write(CUInt(elem))
         Next
 
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -247,26 +205,26 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = e.GetType
 
-        bw.Write(GetMarker(Markers.UInt64Array))
+        bw.Write(GetMarker(Markers.ElementIsUInt64Array))
         bw.Write(e.Length)
 
         For Each elem As ULong In e
             bw.Write(CULng(elem))
         Next
 
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
-    ''' A Uri is stored as its ToString text. A repeated Uri instance becomes a Reference.
+    ''' A Uri is stored as its ToString text. A repeated Uri instance becomes an ElementIsLinkedRef.
     ''' </summary>
     Private Shared Function FreezeArrayElementURI(e As Uri, oref As objRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -276,15 +234,15 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(e)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.Reference))
+            bw.Write(GetMarker(Markers.ElementIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.Uri))
+        bw.Write(GetMarker(Markers.ElementIsURI))
         bw.Write(e.ToString)
-        bw.Write(GetMarker(Markers.EndOfElement))
+        bw.Write(GetMarker(Markers.ElementEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -294,82 +252,82 @@ Partial Public Class FZ
         Dim start As Long = bw.BaseStream.Position
 
         If TypeOf e Is Boolean Then
-            bw.Write(GetMarker(Markers.Boolean))
+            bw.Write(GetMarker(Markers.ElementIsBoolean))
             bw.Write(CBool(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Char Then
-            bw.Write(GetMarker(Markers.Char))
+            bw.Write(GetMarker(Markers.ElementIsChar))
             bw.Write(CChar(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Byte Then
-            bw.Write(GetMarker(Markers.Byte))
+            bw.Write(GetMarker(Markers.ElementIsByte))
             bw.Write(CByte(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Int16 Then
-            bw.Write(GetMarker(Markers.Int16))
+            bw.Write(GetMarker(Markers.ElementIsInt16))
             bw.Write(CShort(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Int32 Then
-            bw.Write(GetMarker(Markers.Int32))
+            bw.Write(GetMarker(Markers.ElementIsInt32))
             bw.Write(CInt(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Long Then
-            bw.Write(GetMarker(Markers.Int64))
+            bw.Write(GetMarker(Markers.ElementIsInt64))
             bw.Write(CLng(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is UInt16 Then
-            bw.Write(GetMarker(Markers.UInt16))
+            bw.Write(GetMarker(Markers.ElementIsUInt16))
             bw.Write(CUShort(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is UInt32 Then
-            bw.Write(GetMarker(Markers.UInt32))
+            bw.Write(GetMarker(Markers.ElementIsUInt32))
             bw.Write(CUInt(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is UInt64 Then
-            bw.Write(GetMarker(Markers.UInt64))
+            bw.Write(GetMarker(Markers.ElementIsUInt64))
             bw.Write(CULng(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Single Then
-            bw.Write(GetMarker(Markers.Single))
+            bw.Write(GetMarker(Markers.ElementIsSingle))
             bw.Write(CSng(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Double Then
-            bw.Write(GetMarker(Markers.Double))
+            bw.Write(GetMarker(Markers.ElementIsDouble))
             bw.Write(CDbl(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Decimal Then
-            bw.Write(GetMarker(Markers.Decimal))
+            bw.Write(GetMarker(Markers.ElementIsDecimal))
             bw.Write(CDec(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Date Then
-            bw.Write(GetMarker(Markers.DateTime))
+            bw.Write(GetMarker(Markers.ElementIsDate))
             ' Only Ticks are written; DateTime.Kind is not part of the record.
             bw.Write(CDate(e).Ticks)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is SByte Then
-            bw.Write(GetMarker(Markers.SByte))
+            bw.Write(GetMarker(Markers.ElementIsSByte))
             bw.Write(CSByte(e))
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         ElseIf TypeOf e Is Guid Then
-            bw.Write(GetMarker(Markers.Guid))
+            bw.Write(GetMarker(Markers.ElementIsGuid))
             ' Guid.ToByteArray gives 16 bytes, and Write(Byte()) adds no length, so the reader
             ' must take exactly 16.
             bw.Write(DirectCast(e, Guid).ToByteArray)
-            bw.Write(GetMarker(Markers.EndOfElement))
+            bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
 
@@ -378,7 +336,7 @@ Partial Public Class FZ
         Dim OBJ_T As Type = e.GetType
         Dim members As FieldInfo() = OBJ_T.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
 
-        bw.Write(GetMarker(Markers.ObjectStart))
+        bw.Write(GetMarker(Markers.ElementObjectStart))
 
         Dim typeAssemblyString As String = ""
         If Not OBJ_T.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then typeAssemblyString = "," & OBJ_T.Assembly.GetName.Name
@@ -387,11 +345,11 @@ Partial Public Class FZ
         Dim idxOfString As Integer = GetStrIndex(typeName, sref)
 
         If idxOfString = -1 Then
-            bw.Write(GetMarker(Markers.InlineRawString))
+            bw.Write(GetMarker(Markers.ObjectTypeName))
             bw.Write(typeName)
             sref.Add(typeName)
         Else
-            bw.Write(GetMarker(Markers.InlineReferenceToString))
+            bw.Write(GetMarker(Markers.ObjectTypeNameRef))
             bw.Write(idxOfString)
         End If
         bw.Write(CByte(0))
@@ -411,10 +369,10 @@ Partial Public Class FZ
             ' already appear in members, and this filter keeps them from being written twice.
             Dim privateMembers = From x In members2 Where x.IsPrivate AndAlso x.DeclaringType Is tmp
 
-            ' A base with no such fields writes nothing, not even its BaseClassFields header.
+            ' A base with no such fields writes nothing, not even its BaseTypeStart header.
             If privateMembers.Count <> 0 Then
 
-                bw.Write(GetMarker(Markers.BaseClassFields))
+                bw.Write(GetMarker(Markers.BaseTypeStart))
 
                 ' Same name format as elsewhere: a ",AssemblyName" suffix, cleared for mscorlib.
                 Dim tmpTypeName = ","
@@ -429,11 +387,11 @@ Partial Public Class FZ
                 Dim idxOfString2 As Integer = GetStrIndex(fullName, sref)
 
                 If idxOfString2 = -1 Then
-                    bw.Write(GetMarker(Markers.InlineRawString))
+                    bw.Write(GetMarker(Markers.ObjectTypeName))
                     bw.Write(fullName)
                     sref.Add(fullName)
                 Else
-                    bw.Write(GetMarker(Markers.InlineReferenceToString))
+                    bw.Write(GetMarker(Markers.ObjectTypeNameRef))
                     bw.Write(idxOfString2)
                 End If
 
@@ -446,13 +404,13 @@ Partial Public Class FZ
             tmp = tmp.BaseType
         End While
 
-        bw.Write(GetMarker(Markers.ObjectEnd))
+        bw.Write(GetMarker(Markers.ElementObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
 
     ''' <summary>
-    ''' Primitive arrays close with PrimitiveArray rather than EndOfElement. This holds for full
-    ''' records and for repeats, and repeats use InlineTypeReference.
+    ''' Primitive arrays close with ObjectEnd. This holds for full records and for repeats, and
+    ''' repeats use ObjectIsLinkedRef.
     ''' </summary>
     Private Shared Function FreezeBooleanArray(obj As Boolean(), oref As objRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -462,18 +420,18 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.BooleanArray))
+        bw.Write(GetMarker(Markers.ObjectIsBooleanArray))
         bw.Write(obj.Length)
         For Each bool As Boolean In obj
             bw.Write(bool)
         Next
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     Private Shared Function FreezeByteArray(obj As Byte(), oref As objRefs, bw As BinaryWriter) As Integer
@@ -484,20 +442,20 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = obj.GetType
-        bw.Write(GetMarker(Markers.ByteArray))
+        bw.Write(GetMarker(Markers.ObjectIsByteArray))
         bw.Write(obj.Length)
         ' Write(Byte()) emits the raw bytes only. The length written just above is the reader's
         ' sole count.
         bw.Write(obj)
 
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     Private Shared Function FreezeChar(obj As Object, bw As BinaryWriter) As Integer
@@ -513,17 +471,17 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.CharArray))
+        bw.Write(GetMarker(Markers.ObjectIsCharArray))
         ' Stored as one string, so BinaryWriter's own length prefix takes the place of an element
         ' count.
         bw.Write(New String(obj))
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -538,23 +496,23 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.CultureInfo))
+        bw.Write(GetMarker(Markers.ObjectIsCultureInfo))
         Dim idxOfString As Integer = GetStrIndex(obj.Name, sref)
         If idxOfString = -1 Then
-            bw.Write(GetMarker(Markers.RawCultureName))
+            bw.Write(GetMarker(Markers.CultureInfoName))
             bw.Write(obj.Name)
             sref.Add(obj.Name)
         Else
-            bw.Write(GetMarker(Markers.InlineReferenceToString))
+            bw.Write(GetMarker(Markers.ObjectTypeNameRef))
             bw.Write(idxOfString)
         End If
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -563,10 +521,10 @@ Partial Public Class FZ
     Private Shared Function FreezeDate(obj As Date, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
 
-        bw.Write(GetMarker(Markers.DateTimeValue))
+        bw.Write(GetMarker(Markers.ObjectIsDate))
         bw.Write(obj.Ticks)
 
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     Private Shared Function FreezeDateArray(obj As Date(), oref As objRefs, bw As BinaryWriter) As Integer
@@ -577,21 +535,21 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = obj.GetType
 
-        bw.Write(GetMarker(Markers.DateTimeArray))
+        bw.Write(GetMarker(Markers.ObjectIsDateArray))
         bw.Write(obj.Length)
         For Each v As Date In obj
             bw.Write(v.Ticks)
         Next
 
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -605,21 +563,21 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = obj.GetType
 
-        bw.Write(GetMarker(Markers.DecimalArray))
+        bw.Write(GetMarker(Markers.ObjectIsDecimalArray))
         bw.Write(obj.Length)
         For Each v As Decimal In obj
             bw.Write(CDec(v))
         Next
 
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
     ''' <summary>
@@ -633,22 +591,22 @@ Partial Public Class FZ
         If idx = -1 Then oref.Add(obj)
 
         If idx <> -1 Then
-            bw.Write(GetMarker(Markers.InlineTypeReference))
+            bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
             bw.Write(idx)
-            bw.Write(GetMarker(Markers.PrimitiveArray))
+            bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
 
         Dim t As Type = obj.GetType
 
-        bw.Write(GetMarker(Markers.DoubleArray))
+        bw.Write(GetMarker(Markers.ObjectIsDoubleArray))
         bw.Write(obj.Length)
 
         For Each v As Double In obj
             bw.Write(CDbl(v))
         Next
 
-        bw.Write(GetMarker(Markers.PrimitiveArray))
+        bw.Write(GetMarker(Markers.ObjectEnd))
         Return bw.BaseStream.Position - start
     End Function
 

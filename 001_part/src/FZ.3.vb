@@ -9,14 +9,14 @@ Partial Public Class FZ
 
         'Check for ignore attribute:
         If 1 = f.GetCustomAttributes(GetType(IgnoreAttribute), False).Count Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
         Dim fObj As Object = f.GetValue(parentObj)
         Dim ts As Long = bw.BaseStream.Position
         If fObj Is Nothing Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
@@ -24,28 +24,28 @@ Partial Public Class FZ
 
         'Check for ignore attribute:
         If 1 = objTypes.GetCustomAttributes(GetType(IgnoreAttribute), False).Length Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
         'check if it's in ignored my type.FullName : 
         If IgnoredTypes.Contains(objTypes) Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         ElseIf IgnoredMembers.Contains(parentObj.GetType.FullName & "." & f.Name) Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
         'Check for method:
         If TypeOf fObj Is MulticastDelegate Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
         'Check for any handle type
         If TypeIsAHandleType(objTypes) Then
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
@@ -56,7 +56,7 @@ Partial Public Class FZ
            objTypes Is GetType(UIntPtr) OrElse
            objTypes Is GetType(Reflection.Pointer) Then
 
-            bw.Write(GetMarker(Markers.FieldIsNothing))
+            bw.Write(GetMarker(Markers.FieldIsEmpty))
             Return 2
         End If
 
@@ -145,26 +145,26 @@ Partial Public Class FZ
 
             If objRefIndex <> -1 Then
                 'Write that this field is a reference to a type that has already been saved.
-                bw.Write(GetMarker(Markers.ContainsFieldData))
+                bw.Write(GetMarker(Markers.FieldIsLinkedRef))
                 bw.Write(f.Name)
 
                 bw.Write(objRefIndex)
 
-                bw.Write(GetMarker(Markers.EndOfField))
+                bw.Write(GetMarker(Markers.FieldEnd))
                 Return bw.BaseStream.Position - start
             End If
 
             If Not fObj Is Nothing Then
-                bw.Write(GetMarker(Markers.ContainsUnknownTypeObject))
+                bw.Write(GetMarker(Markers.FieldIsObject))
                 bw.Write(f.Name)
 
                 Dim result As Integer = FreezeObject(fObj, oref, sref, bw, IgnoreUnsupportedTypes)
                 If result <> 0 Then
-                    bw.Write(GetMarker(Markers.EndOfObject))
+                    bw.Write(GetMarker(Markers.FieldEnd))
                 Else
                     'remove last field: we were not able to serialize it:
                     bw.BaseStream.Position = ts
-                    bw.Write(GetMarker(Markers.FieldIsNothing))
+                    bw.Write(GetMarker(Markers.FieldIsEmpty))
                     Return 2
                 End If
 
@@ -181,22 +181,22 @@ Partial Public Class FZ
         objRefIndex = GetRefIndex(fObj, oref)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
         If Not fObj Is Nothing Then
-            bw.Write(GetMarker(Markers.ArrayTypeAndDimentions))
+            bw.Write(GetMarker(Markers.FieldIsArray))
             bw.Write(f.Name)
 
             FreezeArray(fObj, oref, sref, bw, IgnoreUnsupportedTypes)
 
-            bw.Write(GetMarker(Markers.EndOfArray))
+            bw.Write(GetMarker(Markers.FieldEnd))
         End If
         Return bw.BaseStream.Position - start
     End Function
@@ -210,16 +210,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsBooleanDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsBooleanArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -228,7 +228,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -242,22 +242,22 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsByteDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsByteArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
         bw.Write(fObj)
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -272,29 +272,28 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsCharDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsCharArray))
         bw.Write(f.Name)
 
-        bw.Write(fObj.Length)
         bw.Write(New String(fObj))
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
 
     Private Shared Function FreezeFieldDate(ByVal fObj As Date, ByVal f As Reflection.FieldInfo, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
-        bw.Write(GetMarker(Markers.ContainsDateData))
+        bw.Write(GetMarker(Markers.FieldIsDate))
         bw.Write(f.Name)
 
         bw.Write(fObj.Ticks)
@@ -311,16 +310,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsDateDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsDateArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -329,7 +328,7 @@ Partial Public Class FZ
             bw.Write(tmp.Ticks)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -344,16 +343,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsDecimalDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsDecimalArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -362,7 +361,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -376,16 +375,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsDoubleDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsDoubleArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -394,14 +393,14 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
 
     Private Shared Function FreezeFieldGuid(ByVal fObj As Guid, ByVal f As Reflection.FieldInfo, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
-        bw.Write(GetMarker(Markers.ContainsGuidData))
+        bw.Write(GetMarker(Markers.FieldIsGuid))
         bw.Write(f.Name)
 
         bw.Write(fObj.ToByteArray)
@@ -418,16 +417,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsGuidDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsGuidArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -436,7 +435,7 @@ Partial Public Class FZ
             bw.Write(tmp.ToByteArray)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -451,16 +450,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsInt16DataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsInt16Array))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -469,7 +468,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -484,16 +483,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsInt32DataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsInt32Array))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -502,7 +501,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -517,16 +516,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsInt64DataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsInt64Array))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -535,7 +534,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -549,16 +548,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsSByteDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsSByteArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -567,7 +566,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -590,21 +589,21 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
 
-        bw.Write(GetMarker(Markers.ContainsSecureStringAndData))
+        bw.Write(GetMarker(Markers.FieldIsSecureString))
         bw.Write(f.Name)
         bw.Write(str)
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -618,16 +617,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsSingleDataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsSingleArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -636,7 +635,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -655,28 +654,28 @@ Partial Public Class FZ
 
         If objRefIndex = -1 Then
             If strIndex <> -1 Then
-                bw.Write(GetMarker(Markers.ContainsString))
+                bw.Write(GetMarker(Markers.FieldIsLinkedStr))
                 bw.Write(f.Name)
 
                 bw.Write(strIndex)
-                bw.Write(GetMarker(Markers.EndOfField))
+                bw.Write(GetMarker(Markers.FieldEnd))
                 Return bw.BaseStream.Position - start
             End If
         Else
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ContainsStringData))
+        bw.Write(GetMarker(Markers.FieldIsString))
         bw.Write(f.Name)
 
         bw.Write(fObj)
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -691,23 +690,23 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsStringOneDim))
+        bw.Write(GetMarker(Markers.FieldIsStringArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
 
         For Each tmp As String In fObj
             If tmp Is Nothing Then
-                bw.Write(GetMarker(Markers.ElementIsNothing))
+                bw.Write(GetMarker(Markers.ElementIsEmpty))
             Else
 
                 Dim strIndex2 As Integer = GetStrIndex(tmp, sref)
@@ -718,20 +717,20 @@ Partial Public Class FZ
 
                 If objRefIndex = -1 Then
                     If strIndex2 <> -1 Then
-                        bw.Write(GetMarker(Markers.ContainsString))
+                        bw.Write(GetMarker(Markers.FieldIsLinkedStr))
                         bw.Write(strIndex2)
                     Else
-                        bw.Write(GetMarker(Markers.ContainsStringData))
+                        bw.Write(GetMarker(Markers.FieldIsString))
                         bw.Write(tmp)
                     End If
                 Else
-                    bw.Write(GetMarker(Markers.ContainsFieldData))
+                    bw.Write(GetMarker(Markers.FieldIsLinkedRef))
                     bw.Write(objRefIndex)
                 End If
             End If
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -745,32 +744,32 @@ Partial Public Class FZ
         Dim strIndex As Integer = GetStrIndex(str, sref)
         If strIndex = -1 Then sref.Add(str)
 
-        Dim comboIndex As Integer = GetRefIndex(str, oref)
+        Dim comboIndex As Integer = GetRefIndex(fObj, oref)
         If comboIndex = -1 Then oref.Add(str)
 
 
         Dim start As Long = bw.BaseStream.Position
         If comboIndex = -1 Then
             If strIndex <> -1 Then
-                bw.Write(GetMarker(Markers.ContainsStringBuilder))
+                bw.Write(GetMarker(Markers.FieldIsLinkedStrBdr))
                 bw.Write(f.Name)
                 bw.Write(strIndex)
-                bw.Write(GetMarker(Markers.EndOfField))
+                bw.Write(GetMarker(Markers.FieldEnd))
                 Return bw.BaseStream.Position - start
             End If
         Else
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
             bw.Write(comboIndex)
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ContainsStringBuilderAndData))
+        bw.Write(GetMarker(Markers.FieldIsStringBuilder))
         bw.Write(f.Name)
         bw.Write(str)
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -784,12 +783,12 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
@@ -797,22 +796,22 @@ Partial Public Class FZ
         Dim tmpAssemblyName As String = ""
         If Not fObj.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then tmpAssemblyName = "," & fObj.Assembly.GetName.Name
 
-        bw.Write(GetMarker(Markers.ContainsTypeAtEndOfStream))
+        bw.Write(GetMarker(Markers.FieldIsType))
         bw.Write(f.Name)
 
         Dim TypeString As String = fObj.FullName & tmpAssemblyName
 
         Dim strIndex As Integer = GetStrIndex(TypeString, sref)
         If strIndex = -1 Then
-            bw.Write(GetMarker(Markers.AddNewString))
+            bw.Write(GetMarker(Markers.ObjectTypeName))
             bw.Write(TypeString)
             sref.Add(TypeString)
         Else
-            bw.Write(GetMarker(Markers.RetrieveString))
+            bw.Write(GetMarker(Markers.ObjectTypeNameRef))
             bw.Write(strIndex)
         End If
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -828,23 +827,23 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsTypesOneDim))
+        bw.Write(GetMarker(Markers.FieldIsTypeArray))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
 
         For Each tmp As Type In fObj
             If tmp Is Nothing Then
-                bw.Write(GetMarker(Markers.ElementIsNothing))
+                bw.Write(GetMarker(Markers.ElementIsEmpty))
             Else
 
                 Dim tmpAssemblyName As String = ""
@@ -854,11 +853,11 @@ Partial Public Class FZ
 
                 Dim strIndex As Integer = GetStrIndex(TypeString, sref)
                 If strIndex = -1 Then
-                    bw.Write(GetMarker(Markers.AddNewString))
+                    bw.Write(GetMarker(Markers.ObjectTypeName))
                     bw.Write(TypeString)
                     sref.Add(TypeString)
                 Else
-                    bw.Write(GetMarker(Markers.RetrieveString))
+                    bw.Write(GetMarker(Markers.ObjectTypeNameRef))
                     bw.Write(strIndex)
                 End If
 
@@ -866,7 +865,7 @@ Partial Public Class FZ
 
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function
@@ -881,16 +880,16 @@ Partial Public Class FZ
         If objRefIndex = -1 Then oref.Add(fObj)
 
         If objRefIndex <> -1 Then
-            bw.Write(GetMarker(Markers.ContainsFieldData))
+            bw.Write(GetMarker(Markers.FieldIsLinkedRef))
             bw.Write(f.Name)
 
             bw.Write(objRefIndex)
 
-            bw.Write(GetMarker(Markers.EndOfField))
+            bw.Write(GetMarker(Markers.FieldEnd))
             Return bw.BaseStream.Position - start
         End If
 
-        bw.Write(GetMarker(Markers.ArrayAndContainsUInt16DataOneDim))
+        bw.Write(GetMarker(Markers.FieldIsUInt16Array))
         bw.Write(f.Name)
 
         bw.Write(fObj.Length)
@@ -899,7 +898,7 @@ Partial Public Class FZ
             bw.Write(tmp)
         Next
 
-        bw.Write(GetMarker(Markers.EndOfField))
+        bw.Write(GetMarker(Markers.FieldEnd))
 
         Return bw.BaseStream.Position - start
     End Function

@@ -25,14 +25,14 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.REFERENCE))
+			bw.Write(GetMarker(Markers.FieldIsLinkedRef))
 			bw.Write(f.Name)
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'write out a begin uint array marker
-		bw.Write(GetMarker(Markers.BEGIN_UINT32_ARRAY))
+		bw.Write(GetMarker(Markers.FieldIsUInt32Array))
 		bw.Write(f.Name)
 		' The layout is marker, name, Int32 count, then the elements; three UInt32 values give a
 		' 4-byte count plus 12 bytes of data, and an empty array writes a count of 0 and no
@@ -42,7 +42,7 @@ Partial Public Class FZ
 			bw.Write(u)
 		Next
 		'write out an end block marker
-		bw.Write(GetMarker(Markers.END_BLOCK))
+		bw.Write(GetMarker(Markers.FieldEnd))
 		Return CInt(bw.BaseStream.Position - start)
 	End Function
 
@@ -59,14 +59,14 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.REFERENCE))
+			bw.Write(GetMarker(Markers.FieldIsLinkedRef))
 			bw.Write(f.Name)
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'write out a begin ulong array marker
-		bw.Write(GetMarker(Markers.BEGIN_UINT64_ARRAY))
+		bw.Write(GetMarker(Markers.FieldIsUInt64Array))
 		bw.Write(f.Name)
 		' Same layout at 8 bytes per element, so three values give 24 bytes of data.
 		bw.Write(fobj.Length)
@@ -74,7 +74,7 @@ Partial Public Class FZ
 			bw.Write(u)
 		Next
 		'write out an end block marker
-		bw.Write(GetMarker(Markers.END_BLOCK))
+		bw.Write(GetMarker(Markers.FieldEnd))
 		Return CInt(bw.BaseStream.Position - start)
 	End Function
 
@@ -91,20 +91,20 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.REFERENCE))
+			bw.Write(GetMarker(Markers.FieldIsLinkedRef))
 			bw.Write(f.Name)
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'write out a begin uri marker
-		bw.Write(GetMarker(Markers.BEGIN_URI))
+		bw.Write(GetMarker(Markers.FieldIsURI))
 		bw.Write(f.Name)
 		' ToString returns the canonical unescaped text rather than OriginalString, so the stored
 		' text can differ from the text the Uri was built from.
 		bw.Write(fobj.ToString)
 		'write out an end block marker
-		bw.Write(GetMarker(Markers.END_BLOCK))
+		bw.Write(GetMarker(Markers.FieldEnd))
 		Return CInt(bw.BaseStream.Position - start)
 	End Function
 
@@ -120,155 +120,155 @@ Partial Public Class FZ
 		End If
 		'entry for Boolean types...
 		If TypeOf fobj Is Boolean OrElse enumTypeCode = TypeCode.Boolean Then
-			bw.Write(GetMarker(Markers.BEGIN_BOOLEAN))
+			bw.Write(GetMarker(Markers.FieldIsBoolean))
 			' Every field record carries its name as a length-prefixed string between the marker
 			' and the value.
 			bw.Write(f.Name)
 			Dim b As Boolean
 			b = CType(fobj, Boolean)
 			bw.Write(b)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for Char types...
 		If TypeOf fobj Is Char Then
-			bw.Write(GetMarker(Markers.BEGIN_CHAR))
+			bw.Write(GetMarker(Markers.FieldIsChar))
 			bw.Write(f.Name)
 			' BinaryWriter encodes a Char with its encoding, UTF-8 by default, and throws
 			' ArgumentException for a lone surrogate.
 			bw.Write(CType(fobj, Char))
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the byte type...
 		If TypeOf fobj Is System.Byte OrElse enumTypeCode = TypeCode.Byte Then
-			bw.Write(GetMarker(Markers.BEGIN_BYTE))
+			bw.Write(GetMarker(Markers.FieldIsByte))
 			bw.Write(f.Name)
 			Dim byt As Byte
 			byt = CType(fobj, Byte)
 			bw.Write(byt)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the int16 type...
 		If TypeOf fobj Is System.Int16 OrElse enumTypeCode = TypeCode.Int16 Then
-			bw.Write(GetMarker(Markers.BEGIN_INT16))
+			bw.Write(GetMarker(Markers.FieldIsInt16))
 			bw.Write(f.Name)
 			Dim i16 As Int16
 			i16 = CType(fobj, Int16)
 			bw.Write(i16)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the int32 type...
 		If TypeOf fobj Is System.Int32 OrElse enumTypeCode = TypeCode.Int32 Then
-			bw.Write(GetMarker(Markers.BEGIN_INT32))
+			bw.Write(GetMarker(Markers.FieldIsInt32))
 			bw.Write(f.Name)
 			Dim i32 As Int32
 			i32 = CType(fobj, Int32)
 			bw.Write(i32)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the long type...
 		If TypeOf fobj Is System.Int64 OrElse enumTypeCode = TypeCode.Int64 Then
-			bw.Write(GetMarker(Markers.BEGIN_INT64))
+			bw.Write(GetMarker(Markers.FieldIsInt64))
 			bw.Write(f.Name)
 			Dim i64 As Long
 			i64 = CType(fobj, Long)
 			bw.Write(i64)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the UInt16 type...
 		If TypeOf fobj Is System.UInt16 OrElse enumTypeCode = TypeCode.UInt16 Then
-			bw.Write(GetMarker(Markers.BEGIN_UINT16))
+			bw.Write(GetMarker(Markers.FieldIsUInt16))
 			bw.Write(f.Name)
 			Dim u16 As UInt16
 			u16 = CType(fobj, UInt16)
 			bw.Write(u16)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the UInt32 type...
 		If TypeOf fobj Is System.UInt32 OrElse enumTypeCode = TypeCode.UInt32 Then
-			bw.Write(GetMarker(Markers.BEGIN_UINT32))
+			bw.Write(GetMarker(Markers.FieldIsUInt32))
 			bw.Write(f.Name)
 			Dim u32 As UInt32
 			u32 = CType(fobj, UInt32)
 			bw.Write(u32)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the UInt64 type...
 		If TypeOf fobj Is System.UInt64 OrElse enumTypeCode = TypeCode.UInt64 Then
-			bw.Write(GetMarker(Markers.BEGIN_UINT64))
+			bw.Write(GetMarker(Markers.FieldIsUInt64))
 			bw.Write(f.Name)
 			Dim u64 As UInt64
 			u64 = CType(fobj, UInt64)
 			bw.Write(u64)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the Single type...
 		If TypeOf fobj Is System.Single Then
-			bw.Write(GetMarker(Markers.BEGIN_SINGLE))
+			bw.Write(GetMarker(Markers.FieldIsSingle))
 			bw.Write(f.Name)
 			Dim s16 As Single
 			s16 = CType(fobj, Single)
 			bw.Write(s16)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the double type...
 		If TypeOf fobj Is System.Double Then
-			bw.Write(GetMarker(Markers.BEGIN_DOUBLE))
+			bw.Write(GetMarker(Markers.FieldIsDouble))
 			bw.Write(f.Name)
 			Dim d As Double
 			d = CType(fobj, Double)
 			bw.Write(d)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the Decimal type...
 		If TypeOf fobj Is System.Decimal Then
-			bw.Write(GetMarker(Markers.BEGIN_DECIMAL))
+			bw.Write(GetMarker(Markers.FieldIsDecimal))
 			bw.Write(f.Name)
 			Dim dec As Decimal
 			dec = CType(fobj, Decimal)
 			bw.Write(dec)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the datetime type...
 		If TypeOf fobj Is System.DateTime Then
-			bw.Write(GetMarker(Markers.BEGIN_DATETIME))
+			bw.Write(GetMarker(Markers.FieldIsDate))
 			bw.Write(f.Name)
 			Dim d As DateTime
 			d = CType(fobj, DateTime)
 			' Only Ticks are stored, so the DateTime's Kind is not part of the record.
 			bw.Write(d.Ticks)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the sbyte type...
 		If TypeOf fobj Is System.SByte OrElse enumTypeCode = TypeCode.SByte Then
-			bw.Write(GetMarker(Markers.BEGIN_SBYTE))
+			bw.Write(GetMarker(Markers.FieldIsSByte))
 			bw.Write(f.Name)
 			Dim sb As SByte
 			sb = CType(fobj, SByte)
 			bw.Write(sb)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'entry for the system.guid type...
 		If TypeOf fobj Is System.Guid Then
-			bw.Write(GetMarker(Markers.BEGIN_GUID))
+			bw.Write(GetMarker(Markers.FieldIsGuid))
 			bw.Write(f.Name)
 			' ToByteArray gives 16 bytes, and Write of a byte array puts them out with no length
 			' prefix, so a reader must take exactly 16.
 			bw.Write(DirectCast(fobj, System.Guid).ToByteArray)
-			bw.Write(GetMarker(Markers.END_BLOCK))
+			bw.Write(GetMarker(Markers.FieldEnd))
 			Return CInt(bw.BaseStream.Position - intialPos)
 		End If
 		'dont deal with references in value types!!!
@@ -276,7 +276,7 @@ Partial Public Class FZ
 		Dim objType As Type = fobj.GetType()
 		Dim fields As FieldInfo() = objType.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
 		'write out a begin structure marker
-		bw.Write(GetMarker(Markers.BEGIN_STRUCTURE))
+		bw.Write(GetMarker(Markers.FieldObjectStart))
 		'***************************************************
 		'
 		'write out the name of the field
@@ -304,13 +304,13 @@ Partial Public Class FZ
 		strIndex = GetStrIndex(name, sref)
 		'
 		If strIndex = (-1) Then
-			bw.Write(GetMarker(Markers.BEGIN_TYPE_DEF))
+			bw.Write(GetMarker(Markers.ObjectTypeName))
 			' The name is written before it is added, so its index is the number of names stored
 			' ahead of it.
 			bw.Write(name)
 			sref.Add(name)
 		Else
-			bw.Write(GetMarker(Markers.BEGIN_TYPE_DEF_REF))
+			bw.Write(GetMarker(Markers.ObjectTypeNameRef))
 			bw.Write(strIndex)
 		End If
 		'
@@ -331,12 +331,12 @@ Partial Public Class FZ
 			Dim bFields As FieldInfo() = baseType.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
 			Dim bFieldEnum As IEnumerable(Of FieldInfo)
 			bFieldEnum = bFields.Where(Function(m) Not (m.IsPrivate))
-			' CHANGE_TYPE and a type record are written only for a base type with at least one
+			' BaseTypeStart and a type record are written only for a base type with at least one
 			' non-private field; a level with none adds nothing to the stream.
 			If bFieldEnum.Count <> 0 Then
 				'if the object was a value type, then we need to preface the fields with
 				'the type information - assuming that we actually have some to write out...
-				bw.Write(GetMarker(Markers.CHANGE_TYPE))
+				bw.Write(GetMarker(Markers.BaseTypeStart))
 				Dim asmName2 As String
 				' The same mscorlib naming rule as the struct's own type name applies to each base
 				' type name.
@@ -352,11 +352,11 @@ Partial Public Class FZ
 				strIndex2 = GetStrIndex(name2, sref)
 				'
 				If strIndex2 = (-1) Then
-					bw.Write(GetMarker(Markers.BEGIN_TYPE_DEF))
+					bw.Write(GetMarker(Markers.ObjectTypeName))
 					bw.Write(name2)
 					sref.Add(name2)
 				Else
-					bw.Write(GetMarker(Markers.BEGIN_TYPE_DEF_REF))
+					bw.Write(GetMarker(Markers.ObjectTypeNameRef))
 					bw.Write(strIndex2)
 				End If
 				'
@@ -367,7 +367,7 @@ Partial Public Class FZ
 			End If
 			baseType = baseType.BaseType
 		End While
-		bw.Write(GetMarker(Markers.END_STRUCTURE))
+		bw.Write(GetMarker(Markers.FieldObjectEnd))
 		Return CInt(bw.BaseStream.Position - intialPos)
 	End Function
 #End Region
@@ -381,16 +381,16 @@ Partial Public Class FZ
 	Private Shared Function FreezeGuid(ByVal obj As System.Guid, ByVal bw As BinaryWriter) As Integer
 
 		Dim start As Long = bw.BaseStream.Position
-		bw.Write(GetMarker(Markers.BEGIN_GUID_VALUE))
+		bw.Write(GetMarker(Markers.ObjectIsGuid))
 		bw.Write(obj.ToByteArray)
-		bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+		bw.Write(GetMarker(Markers.ObjectEnd))
 		Return CInt(bw.BaseStream.Position - start)
 
 	End Function
 
 	''' <summary>
-	''' The standalone writers use the VALUE_ markers and write no field name, unlike the field
-	''' writers above; a repeated array becomes VALUE_REFERENCE followed by its Int32 index.
+	''' The standalone writers use the ObjectIs* markers and write no field name, unlike the field
+	''' writers above; a repeated array becomes ObjectIsLinkedRef followed by its Int32 index.
 	''' </summary>
 	Private Shared Function FreezeGuidArray(ByVal obj As System.Guid(), ByVal oref As objRefs, ByVal bw As BinaryWriter) As Integer
 
@@ -406,14 +406,14 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.VALUE_REFERENCE))
+			bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+			bw.Write(GetMarker(Markers.ObjectEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'
 		'write out a begin array marker
-		bw.Write(GetMarker(Markers.BEGIN_GUID_ARRAY))
+		bw.Write(GetMarker(Markers.ObjectIsGuidArray))
 		'write how many items there are in our array...
 		bw.Write(obj.Length)
 		'enumerate the array...
@@ -422,7 +422,7 @@ Partial Public Class FZ
 			' example 2 Guids give 36.
 			bw.Write(g.ToByteArray)
 		Next
-		bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+		bw.Write(GetMarker(Markers.ObjectEnd))
 		Return CInt(bw.BaseStream.Position - start)
 
 	End Function
@@ -441,14 +441,14 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.VALUE_REFERENCE))
+			bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+			bw.Write(GetMarker(Markers.ObjectEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'
 		'write out a begin array marker
-		bw.Write(GetMarker(Markers.BEGIN_INT16_ARRAY))
+		bw.Write(GetMarker(Markers.ObjectIsInt16Array))
 		'write how many items there are in our array...
 		bw.Write(obj.Length)
 		'enumerate the array...
@@ -457,7 +457,7 @@ Partial Public Class FZ
 			' bytes.
 			bw.Write(i)
 		Next
-		bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+		bw.Write(GetMarker(Markers.ObjectEnd))
 		Return CInt(bw.BaseStream.Position - start)
 
 	End Function
@@ -476,21 +476,21 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.VALUE_REFERENCE))
+			bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+			bw.Write(GetMarker(Markers.ObjectEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'
 		'write out a begin array marker
-		bw.Write(GetMarker(Markers.BEGIN_INT32_ARRAY))
+		bw.Write(GetMarker(Markers.ObjectIsInt32Array))
 		'write how many items there are in our array...
 		bw.Write(obj.Length)
 		'enumerate the array...
 		For Each i As Int32 In obj
 			bw.Write(i)
 		Next
-		bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+		bw.Write(GetMarker(Markers.ObjectEnd))
 		Return CInt(bw.BaseStream.Position - start)
 
 	End Function
@@ -509,14 +509,14 @@ Partial Public Class FZ
 		'the index...
 		If objIdx <> (-1) Then
 			'write out a reference marker and the object index
-			bw.Write(GetMarker(Markers.VALUE_REFERENCE))
+			bw.Write(GetMarker(Markers.ObjectIsLinkedRef))
 			bw.Write(objIdx)
-			bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+			bw.Write(GetMarker(Markers.ObjectEnd))
 			Return CInt(bw.BaseStream.Position - start)
 		End If
 		'
 		'write out a begin array marker
-		bw.Write(GetMarker(Markers.BEGIN_INT64_ARRAY))
+		bw.Write(GetMarker(Markers.ObjectIsInt64Array))
 		'write how many items there are in our array...
 		bw.Write(obj.Length)
 		'enumerate the array...
@@ -525,7 +525,7 @@ Partial Public Class FZ
 			' bytes.
 			bw.Write(i)
 		Next
-		bw.Write(GetMarker(Markers.VALUE_END_BLOCK))
+		bw.Write(GetMarker(Markers.ObjectEnd))
 		Return CInt(bw.BaseStream.Position - start)
 
 	End Function

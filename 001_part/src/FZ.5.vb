@@ -62,8 +62,8 @@ Partial Public Class FZ
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If Not refIndex = -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim cons As Reflection.ConstructorInfo() = t.GetConstructors(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
@@ -197,13 +197,13 @@ Partial Public Class FZ
                     bf.Serialize(ms, obj)
 
                     'Start the object
-                    bw.Write(CUShort(GetMarker(Markers.Object_Serialized)))
+                    bw.Write(CUShort(GetMarker(Markers.ObjectIsSerialized)))
                     Dim nms As New System.IO.MemoryStream
                     bf.Serialize(nms, obj)
                     bw.Write(nms.ToArray)
 
                     'End the object
-                    bw.Write(CUShort(GetMarker(Markers.Object_End)))
+                    bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
                     Return CInt(bw.BaseStream.Position - startPos)
 
                 Catch
@@ -219,23 +219,23 @@ Partial Public Class FZ
 
 GotConstructor:
 
-        bw.Write(CUShort(GetMarker(Markers.Object_Start)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectStart)))
 
         If t.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then
             Dim strIndex As Integer = GetStrIndex(t.FullName, sref)
             If strIndex = -1 Then
                 sref.Add(t.FullName)
-                bw.Write(CUShort(GetMarker(Markers.String_Full))) : bw.Write(t.FullName)
+                bw.Write(CUShort(GetMarker(Markers.ObjectTypeName))) : bw.Write(t.FullName)
             Else
-                bw.Write(CUShort(GetMarker(Markers.String_Ref))) : bw.Write(strIndex)
+                bw.Write(CUShort(GetMarker(Markers.ObjectTypeNameRef))) : bw.Write(strIndex)
             End If
         Else
             Dim strIndex As Integer = GetStrIndex(t.FullName & "," & t.Assembly.GetName.Name, sref)
             If strIndex = -1 Then
                 sref.Add(t.FullName & "," & t.Assembly.GetName.Name)
-                bw.Write(CUShort(GetMarker(Markers.String_Full))) : bw.Write(t.FullName & "," & t.Assembly.GetName.Name)
+                bw.Write(CUShort(GetMarker(Markers.ObjectTypeName))) : bw.Write(t.FullName & "," & t.Assembly.GetName.Name)
             Else
-                bw.Write(CUShort(GetMarker(Markers.String_Ref))) : bw.Write(strIndex)
+                bw.Write(CUShort(GetMarker(Markers.ObjectTypeNameRef))) : bw.Write(strIndex)
             End If
         End If
         bw.Write(CByte(consType))
@@ -272,7 +272,7 @@ GotConstructor:
                                              Not inhType Is GetType(ValueType))
             Dim flds As IEnumerable(Of Reflection.FieldInfo) = inhType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).Where(Function(fld) fld.GetCustomAttributes(GetType(HasHiddenFields), False).Length > 0)
             If flds.Count <> 0 Then
-                bw.Write(CUShort(GetMarker(Markers.Inherits_Start)))
+                bw.Write(CUShort(GetMarker(Markers.BaseTypeStart)))
 
                 ' Write the inheriting object type information
                 Dim CurrentAssemblyName As String = "," & inhType.Assembly.GetName.Name
@@ -281,9 +281,9 @@ GotConstructor:
                 Dim refIndex3 As Integer = GetStrIndex(inheritRefKey, sref)
                 If refIndex3 = -1 Then
                     sref.Add(inheritRefKey)
-                    bw.Write(CUShort(GetMarker(Markers.String_Full))) : bw.Write(inheritRefKey)
+                    bw.Write(CUShort(GetMarker(Markers.ObjectTypeName))) : bw.Write(inheritRefKey)
                 Else
-                    bw.Write(CUShort(GetMarker(Markers.String_Ref))) : bw.Write(refIndex3)
+                    bw.Write(CUShort(GetMarker(Markers.ObjectTypeNameRef))) : bw.Write(refIndex3)
                 End If
 
                 ' Write all the fields of the inhereting object type at this level
@@ -297,7 +297,7 @@ GotConstructor:
         End While
 
         'End the object
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -307,16 +307,16 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.SByteArray_1))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsSByteArray))) : bw.Write(obj.Length)
         For Each val As SByte In obj
             bw.Write(val)
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -326,6 +326,7 @@ GotConstructor:
         Dim startPos As Long = bw.BaseStream.Position
         Dim ptr As IntPtr = Runtime.InteropServices.Marshal.SecureStringToBSTR(obj)
         Dim str As String = Runtime.InteropServices.Marshal.PtrToStringUni(ptr)
+        Runtime.InteropServices.Marshal.ZeroFreeBSTR(ptr)
 
         Dim ed As New EncryptionHelper.Data("SecureString")
         Dim encr As New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
@@ -335,13 +336,13 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
 
-        bw.Write(CUShort(GetMarker(Markers.SecureString))) : bw.Write(str)
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsSecureString))) : bw.Write(str)
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -351,16 +352,16 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.SingleArray_1))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsSingleArray))) : bw.Write(obj.Length)
         For Each val As Single In obj
             bw.Write(val)
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -373,14 +374,14 @@ GotConstructor:
         Dim startPos As Integer = CInt(bw.BaseStream.Position)
         If refIndex = -1 Then
             If Not strRefIndex = -1 Then
-                bw.Write(CUShort(GetMarker(Markers.objStr_Ref))) : bw.Write(strRefIndex)
+                bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedStr))) : bw.Write(strRefIndex)
             Else
-                bw.Write(CUShort(GetMarker(Markers.objStr_Str))) : bw.Write(obj)
+                bw.Write(CUShort(GetMarker(Markers.ObjectIsString))) : bw.Write(obj)
             End If
         Else
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
         End If
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -390,28 +391,29 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        bw.Write(CUShort(GetMarker(Markers.ArrayOfStr))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsStringArray))) : bw.Write(obj.Length)
 
         For Each s As String In obj
+            If s Is Nothing Then bw.Write(CUShort(GetMarker(Markers.ElementIsEmpty))) : Continue For
             Dim strRefIndex As Integer = GetStrIndex(s, sref)
             If strRefIndex = -1 Then sref.Add(s)
             refIndex = GetRefIndex(s, oref)
             If refIndex = -1 Then oref.Add(s)
             If refIndex = -1 Then
                 If Not strRefIndex = -1 Then
-                    bw.Write(CUShort(GetMarker(Markers.objStr_Ref))) : bw.Write(strRefIndex)
+                    bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedStr))) : bw.Write(strRefIndex)
                 Else
-                    bw.Write(CUShort(GetMarker(Markers.objStr_Str))) : bw.Write(s)
+                    bw.Write(CUShort(GetMarker(Markers.ObjectIsString))) : bw.Write(s)
                 End If
             Else
-                bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
+                bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
             End If
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -420,21 +422,21 @@ GotConstructor:
 
         Dim strRefIndex As Integer = GetStrIndex(sobj, sref)
         If strRefIndex = -1 Then sref.Add(sobj)
-        Dim refIndex As Integer = GetRefIndex(sobj, oref)
+        Dim refIndex As Integer = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(sobj)
 
         Dim t As Type = sobj.GetType
         Dim startPos As Integer = CInt(bw.BaseStream.Position)
         If refIndex = -1 Then
             If Not strRefIndex = -1 Then
-                bw.Write(CUShort(GetMarker(Markers.objStrB_Ref))) : bw.Write(strRefIndex)
+                bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedStrBldr))) : bw.Write(strRefIndex)
             Else
-                bw.Write(CUShort(GetMarker(Markers.objStrB_Str))) : bw.Write(sobj)
+                bw.Write(CUShort(GetMarker(Markers.ObjectIsStringBuilder))) : bw.Write(sobj)
             End If
         Else
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
         End If
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -444,7 +446,7 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
             Return CInt(bw.BaseStream.Position - startPos)
         End If
 
@@ -454,8 +456,8 @@ GotConstructor:
         End If
 
         'Write the object start marker and object type
-        bw.Write(CUShort(GetMarker(Markers.System_Type))) : bw.Write(obj.FullName & asName)
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsType))) : bw.Write(obj.FullName & asName)
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -465,12 +467,12 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.ArrayOfType))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsTypeArray))) : bw.Write(obj.Length)
         For Each f As Type In obj
             If f Is Nothing Then
                 bw.Write("")
@@ -482,7 +484,7 @@ GotConstructor:
                 bw.Write(f.FullName & asName)
             End If
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -492,16 +494,16 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.UInt16Array_1))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt16Array))) : bw.Write(obj.Length)
         For Each val As UInt16 In obj
             bw.Write(val)
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -511,16 +513,16 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.UInt32Array_1))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt32Array))) : bw.Write(obj.Length)
         For Each val As UInt32 In obj
             bw.Write(val)
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 
@@ -530,16 +532,16 @@ GotConstructor:
         refIndex = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
-            bw.Write(CUShort(GetMarker(Markers.Enum_RefID))) : bw.Write(refIndex)
-            bw.Write(CUShort(GetMarker(Markers.Object_End)))
+            bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
         Dim t As Type = obj.GetType
-        bw.Write(CUShort(GetMarker(Markers.UInt64Array_1))) : bw.Write(obj.Length)
+        bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt64Array))) : bw.Write(obj.Length)
         For Each val As UInt64 In obj
             bw.Write(val)
         Next
-        bw.Write(CUShort(GetMarker(Markers.Object_End)))
+        bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
         Return CInt(bw.BaseStream.Position - startPos)
     End Function
 

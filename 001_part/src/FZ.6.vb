@@ -11,14 +11,14 @@ Partial Public Class FZ
         refidx = GetRefIndex(obj, oref)
         If refidx = -1 Then oref.Add(obj)
         If refidx <> -1 Then
-            bw.Write(DirectCast(GetMarker(Markers.objRef), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsLinkedRef), UInt16))
             bw.Write(refidx)
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         Else
-            bw.Write(DirectCast(GetMarker(Markers.frozenString), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsURI), UInt16))
             bw.Write(obj.ToString)
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         End If
     End Function
@@ -31,85 +31,85 @@ Partial Public Class FZ
         Dim pos As Integer = bw.BaseStream.Position
         'Primitive types
         If TypeOf obj Is Boolean Then
-            bw.Write(DirectCast(GetMarker(Markers.[Boolean]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsBoolean), UInt16))
             bw.Write(CBool(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is Char Then
-            bw.Write(DirectCast(GetMarker(Markers.[Char]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsChar), UInt16))
             bw.Write(CChar(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is [Byte] Then
-            bw.Write(DirectCast(GetMarker(Markers.[Byte]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsByte), UInt16))
             bw.Write(CByte(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is Int16 Then
-            bw.Write(DirectCast(GetMarker(Markers.Int16), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsInt16), UInt16))
             bw.Write(CShort(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is Int32 Then
-            bw.Write(DirectCast(GetMarker(Markers.Int32), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsInt32), UInt16))
             bw.Write(CInt(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is Int64 Then
-            bw.Write(DirectCast(GetMarker(Markers.Int64), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsInt64), UInt16))
             bw.Write(CLng(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is UInt16 Then
-            bw.Write(DirectCast(GetMarker(Markers.UInt16), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsUInt16), UInt16))
             bw.Write(CUShort(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is UInt32 Then
-            bw.Write(DirectCast(GetMarker(Markers.UInt32), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsUInt32), UInt16))
             bw.Write(CUInt(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is UInt64 Then
-            bw.Write(DirectCast(GetMarker(Markers.UInt64), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsUInt64), UInt16))
             bw.Write(CULng(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is [Single] Then
-            bw.Write(DirectCast(GetMarker(Markers.[Single]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsSingle), UInt16))
             bw.Write(CSng(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is [Double] Then
-            bw.Write(DirectCast(GetMarker(Markers.[Double]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsDouble), UInt16))
             bw.Write(CDbl(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is [Decimal] Then
-            bw.Write(DirectCast(GetMarker(Markers.[Decimal]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsDecimal), UInt16))
             bw.Write(CDec(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is DateTime Then
-            bw.Write(DirectCast(GetMarker(Markers.DateTime), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsDate), UInt16))
             bw.Write(CDate(obj).Ticks)
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is [SByte] Then
-            bw.Write(DirectCast(GetMarker(Markers.[SByte]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsSByte), UInt16))
             bw.Write(CSByte(obj))
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         ElseIf TypeOf obj Is System.Guid Then
-            bw.Write(DirectCast(GetMarker(Markers.System_Guid), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectIsGuid), UInt16))
             bw.Write(CType(obj, System.Guid).ToByteArray())
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         Else
             'Handle beginning marker
             ots = obj.GetType
             fields = ots.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-            bw.Write(DirectCast(GetMarker(Markers.[BeginObj]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectStart), UInt16))
             vstr = ""
             If Not ots.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then
                 If _acceptedAssemblies IsNot Nothing Then
@@ -118,13 +118,13 @@ Partial Public Class FZ
                 vstr = "," & ots.Assembly.GetName.Name
             End If
             tstr = ots.FullName & vstr
-            idx = GetStrIndex(vstr, sref)
+            idx = GetStrIndex(tstr, sref)
             If idx = -1 Then
-                bw.Write(DirectCast(GetMarker(Markers.FullName), UInt16))
+                bw.Write(DirectCast(GetMarker(Markers.ObjectTypeName), UInt16))
                 bw.Write(tstr)
                 sref.Add(tstr)
             Else
-                bw.Write(DirectCast(GetMarker(Markers.LinkedStr), UInt16))
+                bw.Write(DirectCast(GetMarker(Markers.ObjectTypeNameRef), UInt16))
                 bw.Write(idx)
             End If
             bw.Write(System.Convert.ToByte(0))
@@ -138,7 +138,7 @@ Partial Public Class FZ
                 Dim pfields = bt.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
                 Dim pf = (From mb In pfields Where mb.IsPrivate())
                 If pf.Count <> 0 Then
-                    bw.Write(DirectCast(GetMarker(Markers.BasePrivateFields), UInt16))
+                    bw.Write(DirectCast(GetMarker(Markers.BaseTypeStart), UInt16))
                     vstr = "," & bt.Assembly.GetName.Name
                     If bt.Assembly.GetName.Name.Equals("mscorlib", StringComparison.OrdinalIgnoreCase) Then
                         vstr = ""
@@ -146,11 +146,11 @@ Partial Public Class FZ
                     tstr = bt.FullName & vstr
                     idx = GetStrIndex(tstr, sref)
                     If idx = -1 Then
-                        bw.Write(DirectCast(GetMarker(Markers.FullName), UInt16))
+                        bw.Write(DirectCast(GetMarker(Markers.ObjectTypeName), UInt16))
                         bw.Write(tstr)
                         sref.Add(tstr)
                     Else
-                        bw.Write(DirectCast(GetMarker(Markers.LinkedStr), UInt16))
+                        bw.Write(DirectCast(GetMarker(Markers.ObjectTypeNameRef), UInt16))
                         bw.Write(idx)
                     End If
                     For Each fld As FieldInfo In pf
@@ -161,7 +161,7 @@ Partial Public Class FZ
                 bt = bt.BaseType
             End While
             'Complete
-            bw.Write(DirectCast(GetMarker(Markers.[End]), UInt16))
+            bw.Write(DirectCast(GetMarker(Markers.ObjectEnd), UInt16))
             Return bw.BaseStream.Position - pos
         End If
     End Function

@@ -20,8 +20,6 @@ Partial Public Class FZ
 
                 Case Markers.ElementIsEmpty
                     data.BaseStream.Position -= 2
-                    data.BaseStream.Write(BitConverter.GetBytes(CUShort(5)), 0, 2)
-                    data.BaseStream.Position -= 2
                     Return Nothing
 
                 Case Markers.ElementIsArray
@@ -41,13 +39,13 @@ Partial Public Class FZ
 
                     ' Create the array of the appropriate type and size
                     Dim arr = Array.CreateInstance(objType, data.ReadInt32)
+                    oref.Add(arr)
 
                     ' Thaw out each element from the stream into the array
                     For i = 0 To arr.Length - 1
                         arr(i) = ThawArrayElement(data, oref, sref)
                     Next
 
-                    oref.Add(arr)
 
                     Return arr
 
@@ -76,6 +74,7 @@ Partial Public Class FZ
                     For i = 0 To arr.Length - 1
                         arr(i) = bytes(i)
                     Next
+                    oref.Add(arr)
                     Return arr
 
                 Case Markers.ElementIsByteArray
@@ -198,8 +197,7 @@ Partial Public Class FZ
                         If endMarker <> Markers.ObjectEnd Then Throw New ObjectEndExpectedException()
                         Return obj
                     Catch ex As Exception
-                        Stop
-                        'Skip
+                        Throw
                     End Try
 
                 Case Markers.ElementIsSByte
@@ -322,7 +320,7 @@ Partial Public Class FZ
         Finally
 
             Marker = GetMarker(data)
-            If Marker <> Markers.ElementEnd _
+            If Marker <> Markers.ElementEnd AndAlso Marker <> Markers.ElementIsEmpty _
                 AndAlso Marker <> Markers.ElementObjectEnd _
                 AndAlso Marker <> Markers.ElementArrayEnd Then
                 Throw New EndOfArrayElementException(Marker.ToString)

@@ -13,7 +13,7 @@ Partial Public Class FZ
                  Markers.FieldIsInt64, Markers.FieldIsInt64Array, Markers.FieldIsLinkedRef, Markers.FieldIsLinkedStr, Markers.FieldIsObject, Markers.FieldIsSByte, Markers.FieldIsSByteArray,
                  Markers.FieldIsSingle, Markers.FieldIsSingleArray, Markers.FieldIsString, Markers.FieldIsStringArray, Markers.FieldIsType,
                  Markers.FieldIsTypeArray, Markers.FieldIsUInt16, Markers.FieldIsUInt16Array, Markers.FieldIsUInt32, Markers.FieldIsUInt32Array, Markers.FieldIsUInt64, Markers.FieldIsUInt64Array,
-                 Markers.FieldIsURI
+                 Markers.FieldIsURI, Markers.FieldIsStringBuilder, Markers.FieldIsLinkedStrBdr
 
                 Dim fldName As String = data.ReadString
                 Dim fi As FieldInfo = fObjType.GetField(fldName, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)

@@ -19,7 +19,7 @@ Partial Public Class FZ
 
 	Private Shared ReadOnly ReaderTypeNames As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 	<ThreadStatic>
-	Private Shared _acceptedAssemblies As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+	Private Shared _acceptedAssemblies As HashSet(Of String)
 	Private Shared _prevLoadedTypes As Dictionary(Of String, Type) = New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
 
 
@@ -139,7 +139,7 @@ Partial Public Class FZ
 		If oIdx = -1 Then
 			oref.Add(obj)
 		End If
-		bw.Write(GetMarker(markers.ArrayStart))
+		bw.Write(GetMarker(markers.ObjectIsArray))
 		Dim asmNm As String = baseType.GetElementType().Assembly.GetName().Name
 		If asmNm = "mscorlib" Then
 			asmNm = ""
@@ -151,38 +151,37 @@ Partial Public Class FZ
 		Dim etnIdx As Integer = GetStrIndex(etn, sref)
 
 		If etnIdx = -1 Then
-			bw.Write(GetMarker(markers.String))
+			bw.Write(GetMarker(markers.ObjectTypeName))
 			bw.Write(etn)
 			sref.Add(etn)
 		Else
-			bw.Write(GetMarker(markers.StringRef))
+			bw.Write(GetMarker(markers.ObjectTypeNameRef))
 			bw.Write(CInt(etnIdx))
 		End If
 		bw.Write(obj.Length)
 		For Each e As Object In obj
 			FreezeArrayElement(e, oref, sref, bw, IgnoreUnsupportedTypes)
 		Next
-		bw.Write(GetMarker(markers.ArrayEnd))
 		Return CInt((bw.BaseStream.Position - stPosition))
 	End Function
 
 	Private Shared Function FreezeArrayElement(e As Object, oref As objRefs, sref As strRefs, bw As BinaryWriter, IgnoreUnsupportedTypes As Boolean) As Integer
 		Dim stPosition As Long = bw.BaseStream.Position
 		If e Is Nothing Then
-			bw.Write(GetMarker(markers.Null))
+			bw.Write(GetMarker(markers.ElementIsEmpty))
 			Return 2
 		Else
 			Dim baseType As Type = e.GetType()
 			If baseType.GetCustomAttributes(GetType(IgnoreAttribute), False).Length = 1 Then
-				bw.Write(GetMarker(markers.Null))
+				bw.Write(GetMarker(markers.ElementIsEmpty))
 				Return 2
 			End If
 			If TypeIsAHandleType(baseType) Then
-				bw.Write(GetMarker(markers.Null))
+				bw.Write(GetMarker(markers.ElementIsEmpty))
 				Return 2
 			ElseIf baseType.IsCOMObject OrElse baseType.IsInterface OrElse baseType Is GetType(IntPtr) OrElse baseType Is GetType(UIntPtr) Then
 				' Can't freeze interop or abstract objects
-				bw.Write(GetMarker(markers.Null))
+				bw.Write(GetMarker(markers.ElementIsEmpty))
 				Return 2
 			End If
 
@@ -244,20 +243,20 @@ Partial Public Class FZ
 				Dim oIdx As Integer = -1
 				oIdx = GetRefIndex(e, oref)
 				If oIdx <> -1 Then
-					bw.Write(GetMarker(markers.ObjectRef))
+					bw.Write(GetMarker(markers.ElementIsLinkedRef))
 					bw.Write(oIdx)
-					bw.Write(GetMarker(markers.End))
+					bw.Write(GetMarker(markers.ElementEnd))
 					Return CInt((bw.BaseStream.Position - stpos))
 				End If
 
 				If e IsNot Nothing Then
-					bw.Write(GetMarker(markers.NewObject))
+					bw.Write(GetMarker(markers.ElementIsObject))
 					Dim fres As Integer = FreezeObject(e, oref, sref, bw, IgnoreUnsupportedTypes)
 					If fres <> 0 Then
-						bw.Write(GetMarker(markers.End))
+						bw.Write(GetMarker(markers.ElementEnd))
 					Else
 						bw.BaseStream.Position = stPosition
-						bw.Write(GetMarker(markers.Null))
+						bw.Write(GetMarker(markers.ElementIsEmpty))
 						Return 2
 					End If
 				End If
@@ -277,9 +276,9 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 
@@ -294,7 +293,7 @@ Partial Public Class FZ
 					End If
 				Next
 				If cntr = e.Length Then
-					bw.Write(GetMarker(markers.ByteArrayElement))
+					bw.Write(GetMarker(markers.ElementIsByteArrayInObjectArray))
 					bw.Write(e.Length)
 					Dim data As Byte() = New Byte(e.Length - 1) {}
 					For i As Integer = 0 To e.Length - 1
@@ -304,14 +303,14 @@ Partial Public Class FZ
 
 					bw.Write(GetMarker(markers.ElementEnd))
 				Else
-					bw.Write(GetMarker(markers.Array))
+					bw.Write(GetMarker(markers.ElementIsArray))
 
 					Dim fres As Integer = FreezeArray(e, oref, sref, bw, IgnoreUnsupportedTypes)
 					bw.Write(GetMarker(markers.ElementEnd))
 				End If
 			Else
 
-				bw.Write(GetMarker(markers.Null))
+				bw.Write(GetMarker(markers.ElementIsEmpty))
 			End If
 
 		Catch ex As Exception
@@ -331,22 +330,22 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.BooleanArray))
+			bw.Write(GetMarker(markers.ElementIsBooleanArray))
 			bw.Write(e.Length)
 
 			For Each v As Boolean In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
@@ -362,16 +361,16 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 
-			bw.Write(GetMarker(markers.ByteArray))
+			bw.Write(GetMarker(markers.ElementIsByteArray))
 			bw.Write(e.Length)
 			bw.Write(e)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 
 
 			Return CInt((bw.BaseStream.Position - strtPosition))
@@ -388,18 +387,17 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.CharArray))
-			bw.Write(e.Length)
+			bw.Write(GetMarker(markers.ElementIsCharArray))
 			bw.Write(New String(e))
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
@@ -407,7 +405,7 @@ Partial Public Class FZ
 
 	Private Shared Function FreezeArrayElementDate(e As DateTime, bw As BinaryWriter) As Integer
 		Dim strtPosition As Long = bw.BaseStream.Position
-		bw.Write(GetMarker(markers.Date))
+		bw.Write(GetMarker(markers.ElementIsDate))
 		bw.Write(e.Ticks)
 		Return CInt((bw.BaseStream.Position - strtPosition))
 	End Function
@@ -422,20 +420,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.DateArray))
+			bw.Write(GetMarker(markers.ElementIsDateArray))
 			bw.Write(e.Length)
 			For Each v As DateTime In e
 				bw.Write(v.Ticks)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -450,20 +448,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.DecimalArray))
+			bw.Write(GetMarker(markers.ElementIsDecimalArray))
 			bw.Write(e.Length)
 			For Each v As Decimal In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -478,20 +476,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.DoubleArray))
+			bw.Write(GetMarker(markers.ElementIsDoubleArray))
 			bw.Write(e.Length)
 			For Each v As Double In e
 				bw.Write(CDbl(v))
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -500,7 +498,7 @@ Partial Public Class FZ
 	Private Shared Function FreezeArrayElementGuid(e As Guid, bw As BinaryWriter) As Integer
 		Dim strtPosition As Long = bw.BaseStream.Position
 
-		bw.Write(GetMarker(markers.Guid))
+		bw.Write(GetMarker(markers.ElementIsGuid))
 		bw.Write(e.ToByteArray())
 		Return CInt((bw.BaseStream.Position - strtPosition))
 	End Function
@@ -515,20 +513,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.GuidArray))
+			bw.Write(GetMarker(markers.ElementIsGuidArray))
 			bw.Write(e.Length)
 			For Each v As Guid In e
 				bw.Write(v.ToByteArray())
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -543,20 +541,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.Int16Array))
+			bw.Write(GetMarker(markers.ElementIsInt16Array))
 			bw.Write(e.Length)
 			For Each v As Int16 In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -571,20 +569,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.Int32Array))
+			bw.Write(GetMarker(markers.ElementIsInt32Array))
 			bw.Write(e.Length)
 			For Each v As Int32 In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -599,20 +597,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.Int64Array))
+			bw.Write(GetMarker(markers.ElementIsInt64Array))
 			bw.Write(e.Length)
 			For Each v As Int64 In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -627,20 +625,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.SByteArray))
+			bw.Write(GetMarker(markers.ElementIsSByteArray))
 			bw.Write(e.Length)
 			For Each v As SByte In e
 				bw.Write(v)
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -655,9 +653,9 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim val As IntPtr = Marshal.SecureStringToBSTR(e)
@@ -672,10 +670,10 @@ Partial Public Class FZ
 			strVal = s.Encrypt(New EncryptionHelper.Data(strVal), dt).ToBase64()
 
 
-			bw.Write(GetMarker(markers.SecureString))
+			bw.Write(GetMarker(markers.ElementIsSecureString))
 			bw.Write(strVal)
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -690,20 +688,20 @@ Partial Public Class FZ
 		End If
 
 		If oIdx <> -1 Then
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 			Dim baseType As Type = e.GetType()
 
-			bw.Write(GetMarker(markers.SingleArray))
+			bw.Write(GetMarker(markers.ElementIsSingleArray))
 			bw.Write(e.Length)
 			For Each v As Single In e
 				bw.Write(CSng(v))
 			Next
 
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 	End Function
@@ -722,21 +720,21 @@ Partial Public Class FZ
 
 		If oIdx = -1 Then
 			If eIdx <> -1 Then
-				bw.Write(GetMarker(markers.StringItem))
+				bw.Write(GetMarker(markers.ElementIsLinkedStr))
 				bw.Write(eIdx)
-				bw.Write(GetMarker(markers.End))
+				bw.Write(GetMarker(markers.ElementEnd))
 				Return CInt((bw.BaseStream.Position - strtPosition))
 			End If
 		Else
-			bw.Write(GetMarker(markers.ObjectRef))
+			bw.Write(GetMarker(markers.ElementIsLinkedRef))
 			bw.Write(oIdx)
-			bw.Write(GetMarker(markers.End))
+			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		End If
 
-		bw.Write(GetMarker(markers.SimpleString))
+		bw.Write(GetMarker(markers.ElementIsString))
 		bw.Write(e)
-		bw.Write(GetMarker(markers.End))
+		bw.Write(GetMarker(markers.ElementEnd))
 		Return CInt((bw.BaseStream.Position - strtPosition))
 	End Function
 

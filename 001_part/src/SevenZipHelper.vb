@@ -16,10 +16,11 @@ Namespace Ellerix.CommonClasses.Compression
             Return DirectCast(Decompress(New MemoryStream(input)), MemoryStream).ToArray()
         End Function
 
-        ''' <summary>Packs the rest of the input, from its current position, into a new MemoryStream positioned at 0.</summary>
+        ''' <summary>Packs the whole input (from its start where it can seek) into a new MemoryStream positioned at 0.</summary>
         Public Shared Function Compress(input As Stream) As Stream
             Dim packed As New MemoryStream()
             Dim plain As New MemoryStream()
+            If input.CanSeek Then input.Position = 0
             input.CopyTo(plain)
             Using lz As New LzmaStream(New LzmaEncoderProperties(), False, packed)
                 packed.Write(lz.Properties, 0, lz.Properties.Length)
@@ -29,10 +30,11 @@ Namespace Ellerix.CommonClasses.Compression
             Return New MemoryStream(packed.ToArray())
         End Function
 
-        ''' <summary>Unpacks from the input's current position into a new MemoryStream positioned at 0.</summary>
+        ''' <summary>Unpacks the whole input (from its start where it can seek) into a new MemoryStream positioned at 0.</summary>
         Public Shared Function Decompress(input As Stream) As Stream
             Dim props(4) As Byte
             Dim size(7) As Byte
+            If input.CanSeek Then input.Position = 0
             If input.Read(props, 0, 5) <> 5 OrElse input.Read(size, 0, 8) <> 8 Then Throw New InvalidDataException("The LZMA header is incomplete.")
             Dim plainLength As Long = BitConverter.ToInt64(size, 0)
             Dim plain As New MemoryStream()

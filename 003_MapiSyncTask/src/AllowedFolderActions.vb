@@ -55,15 +55,15 @@ Public Class AllowedFolderActions
             End Select
         Next
         ' This is a second pass so the restore checks see every delete flag, whatever the token
-        ' order: "RSFT ASD" fails just like "ASD RSFT". When several PP codes appear, the last one
+        ' order: "RSFT ATD" fails just like "ATD RSFT". When several PP codes appear, the last one
         ' wins.
         For Each match In RX.Matches(var).OfType(Of Text.RegularExpressions.Match)
             Select Case match.Value.ToUpper
                 Case "RSFT"
-                    If RetVal.AllowSourceDelete Then Throw New FormatException("The folder sync rights string has ambiguous settings.  Cannot have both ASD and RSFT at the same time.")
+                    If RetVal.AllowTargetDelete Then Throw New FormatException("The folder sync rights string has ambiguous settings.  Cannot have both ATD and RSFT at the same time.")
                     RetVal.RestoreSourceFromTargetIfDeleted = True
                 Case "RTFS"
-                    If RetVal.AllowTargetDelete Then Throw New FormatException("The folder sync rights string has ambiguous settings.  Cannot have both ATD and RTFS at the same time.")
+                    If RetVal.AllowSourceDelete Then Throw New FormatException("The folder sync rights string has ambiguous settings.  Cannot have both ASD and RTFS at the same time.")
                     RetVal.RestoreTargetFromSourceIfDeleted = True
                 Case "PPLM" : RetVal.PropertyPreference = EnvironmentPreference.LastModified
                 Case "PPS" : RetVal.PropertyPreference = EnvironmentPreference.Source

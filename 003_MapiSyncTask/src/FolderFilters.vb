@@ -245,7 +245,7 @@ Public Class FolderFilters
       If fs.StartsWith("RX:") Then
         Me.AddPathPattern(fs.Substring(3))
       ElseIf fs.StartsWith("LP:") Then
-        Me.AddExactPath(fs.Substring(3))
+        Me.AddExactPath(fs.Substring(3), PathnameDelimiter)
       End If
     Next
   End Sub

@@ -2,6 +2,8 @@ Imports System.Text.RegularExpressions
 
 Public Class FolderSyncPair
 	Public Enum FolderCreateOptions As Byte
+		' The target mirrors the source path, as with CreateFullPath.
+		None = 0
 		CreateFullPath = 0
 		CreateFolderName = 1
 		MergeWithTarget = 2

@@ -102,7 +102,7 @@ Public Class FolderSyncPairs
     ' order is removed.
     Dim fPair As FolderSyncPair = (From fp As FolderSyncPair In Me._folderPairs Where fp.SourceFolderPath.Equals(path, StringComparison.OrdinalIgnoreCase) OrElse fp.TargetFolderPath.Equals(path, StringComparison.OrdinalIgnoreCase)).FirstOrDefault
 
-    If Not String.IsNullOrEmpty(fPair.SourceFolderPath) Then
+    If fPair IsNot Nothing AndAlso Not String.IsNullOrEmpty(fPair.SourceFolderPath) Then
       Return Me._folderPairs.Remove(fPair)
     End If
     Return False

@@ -15,21 +15,36 @@ Public Class ServiceTaskItem
         ' put in status that user wants it in
         [New] = 1
         ' not yet started
-        Unstarted = 2
+        NotStarted = 2
         ' re-running or ... ?
         Reset = 5
+        ' put back in the queue by the service
+        Queued = 6
+        ' the service takes the next task from the states up to this one
+        Created = 9
         ' working - stopping - confirming install...
         [Starting] = 10
-        ' un-used
-        Processing = 20
+        ' the worker is running the task
+        InProcess = 20
         ' done processing
         Completing = 30
-        ' Done processing ...
-        Completed = 40
+        ' the service requeues a task from Starting up to this state that has no worker
+        Paused = 35
+
+        ' below Complete: Reset-SyncTask resets them only on request or by name
+        Complete_NoChanges = 37
+        DeadException = 38
+        ' Done processing: this state and every later one are finished states
+        Complete = 40
 
         Canceled = 41
+        ' the states the worker ends a task with
+        CompletedSuccess = 42
+        CompletedIncompleteUserCancelled = 43
+        CompletedIncompleteTemporaryError = 44
         ' done working - error ?
         Exited = 45
+        CompletedHasUnscannedContent = 46
 
         ' manually marked do not run
         Excluded = 50
@@ -37,10 +52,12 @@ Public Class ServiceTaskItem
         Removed = 60
 
         [Error] = 200
-        ErrorStartingProcess = 201
+        StartError = 201
         ErrorServiceUnreachable = 202
         MapiReconnect = 203
         ProcessingStalled = 204
+        Failed = 205
+        aborted_by_user = 206
 
     End Enum
 
@@ -96,7 +113,7 @@ Public Class ServiceTaskItem
         End Sub
 
         Public Sub CancelRunningTask()
-            MyBase.Do("cancel", Nothing)
+            MyBase.Do("cancel", CType(Nothing, Dictionary(Of String, Object)))
         End Sub
     End Class
 
@@ -427,7 +444,7 @@ Public Class ServiceTaskItem
             Buffer.BlockCopy({Me.Timestamp.Ticks}, 0, a, 128, 8)
 
             ' Offsets, not declaration order, set the layout. Source modify sits at 140 and target
-            ' create at 144, and the reader at 243 to 246 must use the same offsets.
+            ' create at 144, and the reader in New(Bytes) must use the same offsets.
             Buffer.BlockCopy({Me.SourceItemCreateSkippedDeniedBySyncOption}, 0, a, 136, 4)
             Buffer.BlockCopy({Me.SourceItemModifySkippedDeniedBySyncOption}, 0, a, 140, 4)
             Buffer.BlockCopy({Me.TargetItemCreateSkippedDeniedBySyncOption}, 0, a, 144, 4)

@@ -21,6 +21,10 @@ Public MustInherit Class SyncTask
       Archive = 2
       PST = 3
       PublicFolder = 4
+      ' Other names the callers use for the same stores; declared after the first names, which
+      ' ToString keeps returning.
+      ArchiveMailbox = Archive
+      ExchangeServer = Mailbox
    End Enum
 
    ''' <summary>
@@ -40,6 +44,11 @@ Public MustInherit Class SyncTask
 #End Region
 
 #Region " Constants and Private Members "
+   ''' <summary>
+   ''' Separates the folder names of a MAPI folder path (U+FFFE, as in FolderFilters).
+   ''' </summary>
+   Public Const MapiFolderPathDelimiter As String = ChrW(65534)
+
    Private _sourceStoreType As StoreTypes
    Private _targetStoreType As StoreTypes
 
@@ -269,7 +278,7 @@ Public MustInherit Class SyncTask
             ' A relative range holds day counts, e.g. RangeTop 30 and RangeBottom 0 prints
             ' "between 30 and 0 days ago". Otherwise both values are DateTime ticks, printed in
             ' the sortable "s" format.
-            If Me.SyncOptions.ItemSyncRange.Style = DateRangeStyles.Relative Then
+            If Me.SyncOptions.ItemSyncRange.Style = DateRangeOption.BetweenStyles.Age Then
                results.AppendLine(String.Format("  Only items modified between {0} and {1} days ago will be synchronized.", Me.SyncOptions.ItemSyncRange.RangeTop, Me.SyncOptions.ItemSyncRange.RangeBottom))
             Else
                results.AppendLine(String.Format("  Only items modified between {0} (UTC) and {1} (UTC) will be synchronized.", New DateTime(Me.SyncOptions.ItemSyncRange.RangeTop).ToString("s"), New DateTime(Me.SyncOptions.ItemSyncRange.RangeBottom).ToString("s")))
@@ -305,7 +314,6 @@ Public MustInherit Class SyncTask
       wtr.Write(Me.TaskID.ToByteArray())
       Me.FolderExclusions.ToStream(stm)
       Me.StartingFolders.ToStream(stm)
-      Me.FolderSpecificRights = New AllowedActionsCollection
       Me.FolderSpecificRights.ToStream(stm)
       ' FromStream reads the folder mask as UInt32 and the item mask as UInt16, so the widths
       ' written here must match.

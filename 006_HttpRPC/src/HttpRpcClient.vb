@@ -98,17 +98,18 @@ Public Class HttpRpcClient
             If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
                 If rsp.ContentType = "object/exception" Then
                     'Deserialize the included object, toss it if ThrowExcetpions is False
+                    Dim ob As Exception = Nothing
                     Try
                         Using receiveStream As Stream = rsp.GetResponseStream
                             Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                 receiveStream.CopyTo(ms)
                                 ms.Position = 0
-                                Dim ob As Exception = FZ.Thaw(ms)
-                                If ThrowExceptions Then Throw ob
+                                ob = FZ.Thaw(ms)
                             End Using
                         End Using
                     Catch expEx As Exception
                     End Try
+                    If ThrowExceptions AndAlso ob IsNot Nothing Then Throw ob
                     Return False
                 ElseIf rsp.ContentType = "authentication/tokenexpired" Then
                     Dim suppressExceptions As Boolean
@@ -204,17 +205,18 @@ Public Class HttpRpcClient
                             End Using
                         ElseIf response.ContentType = "object/exception" Then
                             'Deserialize the included object
+                            Dim ob As Exception = Nothing
                             Try
                                 Using receiveStream As Stream = response.GetResponseStream
                                     Using ms As New MemoryStream(CInt(response.ContentLength))
                                         receiveStream.CopyTo(ms)
                                         ms.Position = 0
-                                        Dim ob As Exception = FZ.Thaw(ms)
-                                        Throw ob
+                                        ob = FZ.Thaw(ms)
                                     End Using
                                 End Using
                             Catch expEx As Exception
                             End Try
+                            If ob IsNot Nothing Then Throw ob
                             Return False
                         Else
                             Throw New WebException($"Server responded with a content of: '{rsp.ContentType}'.", WebExceptionStatus.UnknownError)
@@ -362,20 +364,21 @@ Dimension1:
                         _connectionLostSignaler.Set()
                 End Select
                 Using rsp As WebResponse = ex.Response
-                    If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
+                    If rsp IsNot Nothing AndAlso rsp.ContentType = "object/exception" Then
                         If rsp.ContentType = "object/exception" Then
                             'Deserialize the included object
+                            Dim ob As Exception = Nothing
                             Try
                                 Using receiveStream As Stream = rsp.GetResponseStream
                                     Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                         receiveStream.CopyTo(ms)
                                         ms.Position = 0
-                                        Dim ob As Exception = FZ.Thaw(ms)
-                                        Throw ob
+                                        ob = FZ.Thaw(ms)
                                     End Using
                                 End Using
                             Catch expEx As Exception
                             End Try
+                            If ob IsNot Nothing Then Throw ob
                             Return False
                         Else
                             Throw New WebException($"{ex.Status.ToString}+{CType(rsp, HttpWebResponse).StatusCode.ToString}. Server responded with a content of: '{rsp.ContentType}'.", WebExceptionStatus.UnknownError)
@@ -446,17 +449,18 @@ Dimension1:
                 If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
                     If rsp.ContentType = "object/exception" Then
                         'Deserialize the included object
+                        Dim ob As Exception = Nothing
                         Try
                             Using receiveStream As Stream = rsp.GetResponseStream
                                 Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                     receiveStream.CopyTo(ms)
                                     ms.Position = 0
-                                    Dim ob As Exception = FZ.Thaw(ms)
-                                    Throw ob
+                                    ob = FZ.Thaw(ms)
                                 End Using
                             End Using
                         Catch expEx As Exception
                         End Try
+                        If ob IsNot Nothing Then Throw ob
                         Return False
                     ElseIf rsp.ContentType = "authentication/tokenexpired" Then
                         Dim suppressExceptions As Boolean
@@ -547,17 +551,19 @@ Dimension1:
                     If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
                         If rsp.ContentType = "object/exception" Then
                             'Deserialize the included object
+                            Dim ob As Exception = Nothing
                             Try
                                 Using receiveStream As Stream = rsp.GetResponseStream
                                     Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                         receiveStream.CopyTo(ms)
                                         ms.Position = 0
-                                        Dim ob As Exception = FZ.Thaw(ms)
-                                        Throw ob
+                                        ob = FZ.Thaw(ms)
                                     End Using
                                 End Using
                             Catch expEx As Exception
                             End Try
+                            If ob IsNot Nothing Then Throw ob
+                            Return Nothing
                         ElseIf rsp.ContentType = "authentication/tokenexpired" Then
                             Dim suppressExceptions As Boolean
                             Dim retryRequest As Boolean
@@ -653,17 +659,18 @@ Dimension1:
                 If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
                     If rsp.ContentType = "object/exception" Then
                         'Deserialize the included object
+                        Dim ob As Exception = Nothing
                         Try
                             Using receiveStream As Stream = rsp.GetResponseStream
                                 Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                     receiveStream.CopyTo(ms)
                                     ms.Position = 0
-                                    Dim ob As Exception = FZ.Thaw(ms)
-                                    Throw ob
+                                    ob = FZ.Thaw(ms)
                                 End Using
                             End Using
                         Catch expEx As Exception
                         End Try
+                        If ob IsNot Nothing Then Throw ob
                     ElseIf rsp.ContentType = "authentication/tokenexpired" Then
                         Dim suppressExceptions As Boolean
                         Dim retryRequest As Boolean
@@ -749,8 +756,8 @@ Dimension1:
 Dimension1:
 
         req = GetRequest("SET", objectName)
-        If parameters IsNot Nothing Then
-            Dim p() As Dictionary(Of String, Object) = {parameters}
+        If parameters IsNot Nothing OrElse value IsNot Nothing Then
+            Dim p() As Object = {parameters, value}
             Dim fms As IO.MemoryStream = FZ.Freeze(p, True, Nothing)
             req.ContentLength = fms.Length
             Try
@@ -765,20 +772,21 @@ Dimension1:
                         _connectionLostSignaler.Set()
                 End Select
                 Using rsp As WebResponse = ex.Response
-                    If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
+                    If rsp IsNot Nothing AndAlso rsp.ContentType = "object/exception" Then
                         If rsp.ContentType = "object/exception" Then
                             'Deserialize the included object
+                            Dim ob As Exception = Nothing
                             Try
                                 Using receiveStream As Stream = rsp.GetResponseStream
                                     Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                         receiveStream.CopyTo(ms)
                                         ms.Position = 0
-                                        Dim ob As Exception = FZ.Thaw(ms)
-                                        Throw ob
+                                        ob = FZ.Thaw(ms)
                                     End Using
                                 End Using
                             Catch expEx As Exception
                             End Try
+                            If ob IsNot Nothing Then Throw ob
                             Return False
                         Else
                             Throw New WebException($"{ex.Status.ToString}+{CType(rsp, HttpWebResponse).StatusCode.ToString}. Server responded with a content of: '{rsp.ContentType}'.", WebExceptionStatus.UnknownError)
@@ -850,17 +858,18 @@ Dimension1:
                 If rsp IsNot Nothing AndAlso rsp.ContentLength <> 0 Then
                     If rsp.ContentType = "object/exception" Then
                         'Deserialize the included object
+                        Dim ob As Exception = Nothing
                         Try
                             Using receiveStream As Stream = rsp.GetResponseStream
                                 Using ms As New MemoryStream(CInt(rsp.ContentLength))
                                     receiveStream.CopyTo(ms)
                                     ms.Position = 0
-                                    Dim ob As Exception = FZ.Thaw(ms)
-                                    Throw ob
+                                    ob = FZ.Thaw(ms)
                                 End Using
                             End Using
                         Catch expEx As Exception
                         End Try
+                        If ob IsNot Nothing Then Throw ob
                         Return False
                     ElseIf rsp.ContentType = "authentication/tokenexpired" Then
                         Dim suppressExceptions As Boolean

@@ -76,7 +76,7 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
 
     Protected Overrides Sub ProcessRecord()
         Dim writeTask = Sub(TaskID As Guid, task As ServiceTaskItem)
-                            If task.State <> ServiceTaskItem.WorkStatus.Processing Then
+                            If task.State <> ServiceTaskItem.WorkStatus.InProcess Then
                                 Me.WriteWarning("The task is not currently being processed.  This cmdlet shows stats of active tasks.")
                                 Return
                             End If

@@ -90,7 +90,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
                     Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                         Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
@@ -98,7 +98,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
                     For Each taskID As Guid In taskIDs
                         Me._monitor.RemoveTask(taskID)
@@ -122,7 +122,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (-1, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (-1, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
                     Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                         Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
@@ -130,7 +130,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (-1, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (-1, Me.PagingParameters.First), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
                     For Each taskID As Guid In taskIDs
                         Me._monitor.RemoveTask(taskID)
                     Next
@@ -151,7 +151,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (Me.PagingParameters.Skip, -1), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (Me.PagingParameters.Skip, -1), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
                     Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                         Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
@@ -159,7 +159,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, (Me.PagingParameters.Skip, -1), $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, (Me.PagingParameters.Skip, -1), $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
                     For Each taskID As Guid In taskIDs
                         Me._monitor.RemoveTask(taskID)
                     Next
@@ -180,7 +180,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
                     Loader._ostTaskQueueTable.ProcessItems(
                         Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
@@ -188,7 +188,7 @@ Imports Mapi.Net
                                 Me._monitor.AddTask(taskID, task.Process.Id, task.TaskName)
                                 taskIDs.Remove(taskID)
                             End If
-                        End Sub, $"{NameOf(ServiceTaskItem.State)} = {CType(MapiSyncEngine.ServiceTaskState.Running, Integer)}")
+                        End Sub, $"{NameOf(ServiceTaskItem.State)} = {CType(ServiceTaskItem.WorkStatus.InProcess, Integer)}")
 
 
                     For Each taskID As Guid In taskIDs
