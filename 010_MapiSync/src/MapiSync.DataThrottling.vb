@@ -97,6 +97,10 @@ Partial Public Class MapiSync
                 ' value.
                 returnData = _lastDataUseValue
                 success = True
+            Case "credentialcache"
+                ' Nothing when the service has no credential cache.
+                If IO.File.Exists(_credentialCacheFile) Then returnData = IO.File.ReadAllBytes(_credentialCacheFile)
+                success = True
         End Select
     End Sub
 

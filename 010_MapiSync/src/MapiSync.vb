@@ -58,8 +58,8 @@ Partial Public Class MapiSync
     Private _eventTaskProcessExited As EventWaitHandle
 
     ''' <summary>
-    ''' Starts signalled. Sync waits on it before taking any task, so resetting it through Paused
-    ''' holds the sync thread before its first launch.
+    ''' Starts signalled. Sync waits on it before taking any task, and takes no task while it is
+    ''' reset through Paused.
     ''' </summary>
     Private _pausedEvent As EventWaitHandle
 
@@ -233,7 +233,7 @@ Partial Public Class MapiSync
             Try
                 _ostJobQueue = New Data.NoSQL.ObjectStore.ObjectStore("TaskQueue", _settings.TaskQueuePath, Nothing)
             Catch ex As Exception
-                Throw New LicenseException(Nothing, Nothing, "Unable to initialize the task queue.  The current license does not match the license used by the current installation.")
+                Throw New System.ComponentModel.LicenseException(Nothing, Nothing, "Unable to initialize the task queue.  The current license does not match the license used by the current installation.")
 
             End Try
 
@@ -267,6 +267,10 @@ Partial Public Class MapiSync
             ' The port in use is written back to settings so local callers can find the RPC
             ' server.
             _settings.RpcPort = _rpc.Port
+            ' Both are published in this process's environment: each worker inherits them, and the
+            ' module's credential-cache client reads them from the service host's process.
+            Environment.SetEnvironmentVariable("RpcPort", _rpc.Port.ToString)
+            Environment.SetEnvironmentVariable("AuthID", RpcAuthID)
 
             _started = True
             _starting = False
@@ -301,7 +305,7 @@ Partial Public Class MapiSync
             ' No worker from this run exists yet, so a working item without a Process is treated
             ' as orphaned. With AutoRestartCount 3 it is requeued at ResetCount 0, 1 and 2, and
             ' set to Error when found orphaned a fourth time.
-            _ostJobWorkingTable.ProcessItems(Sub(id, task, tag, cancel)
+            _ostJobWorkingTable.ProcessItems(Sub(id As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
                                                  If task.Process Is Nothing Then
                                                      If task.ResetCount < _settings.AutoRestartCount Then
                                                          task.State = ServiceTaskItem.WorkStatus.Queued
@@ -326,7 +330,7 @@ Partial Public Class MapiSync
             Dim NonWorkingTasks As New Dictionary(Of Guid, ServiceTaskItem)
             ' Queue items in a state from Starting through Paused with no worker are put back to
             ' Queued, so they can be taken again.
-            _ostJobQueueTable.ProcessItems(Sub(id, task, tag, cancel)
+            _ostJobQueueTable.ProcessItems(Sub(id As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
                                                If task.Process Is Nothing Then
                                                    task.State = ServiceTaskItem.WorkStatus.Queued
 
@@ -386,7 +390,7 @@ Partial Public Class MapiSync
             Try
                 While Not _stopRequested
                     Dim qItem As New ValueTuple(Of Guid, ServiceTaskItem)
-                    Do While takeNextItem(qItem)
+                    Do While _pausedEvent.WaitOne(0) AndAlso takeNextItem(qItem)
 
                         Dim sessionID As Guid = Guid.NewGuid()
                         Logger.Log(TraceEventType.Information, EventSources.Main, $"Starting Sync Task:  {vbNewLine}  SyncSessionID = {sessionID}  {vbNewLine}  TaskName = {qItem.Item2.TaskName}", -1, False)
@@ -586,7 +590,7 @@ Partial Public Class MapiSync
 
     ''' <summary>
     ''' Raised on a worker exit. It frees the worker's concurrency slot, then returns the task to
-    ''' the queue table, marked Error unless the worker left it Complete.
+    ''' the queue table under its ID, marked Error unless the worker left it in a finished state (Complete or later).
     ''' </summary>
     Private Sub TaskProcessExited(s As Object, e As EventArgs)
 
@@ -606,10 +610,10 @@ Partial Public Class MapiSync
                     Dim npkg = _ostJobWorkingTable.TakeOneItem(_procToTaskMap(proc.Id))
                     If npkg IsNot Nothing Then
                         Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited with a last status of: {npkg.Value.Item2.State}", -1, False)
-                        If npkg.Value.Item2.State <> ServiceTaskItem.WorkStatus.Complete Then
+                        If npkg.Value.Item2.State < ServiceTaskItem.WorkStatus.Complete Then
                             npkg.Value.Item2.State = ServiceTaskItem.WorkStatus.Error
                         End If
-                        _ostJobQueueTable.AddOrUpdate(npkg.Value.Item2)
+                        _ostJobQueueTable.AddOrUpdate(npkg.Value.Item2, npkg.Value.Item1, False)
                     End If
                 ElseIf _ostJobQueueTable.Contains(_procToTaskMap(proc.Id)) Then
                     ' The task is already in the queue table, so only its state is updated in
@@ -617,10 +621,10 @@ Partial Public Class MapiSync
                     Dim npkg = _ostJobQueueTable(_procToTaskMap(proc.Id))
                     If npkg IsNot Nothing Then
                         Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has been requeued with a last status of: {npkg.State}", -1, False)
-                        If npkg.State <> ServiceTaskItem.WorkStatus.Complete Then
+                        If npkg.State < ServiceTaskItem.WorkStatus.Complete Then
                             npkg.State = ServiceTaskItem.WorkStatus.Error
                         End If
-                        _ostJobQueueTable.AddOrUpdate(npkg)
+                        _ostJobQueueTable.AddOrUpdate(npkg, _procToTaskMap(proc.Id), False)
                     End If
                 Else
                     Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited but could not be mapped to a SyncTask.", -1, False)
@@ -637,15 +641,49 @@ Partial Public Class MapiSync
 
 
 #Region "RPC Event Handlers"
+    ''' <summary>
+    ''' The one auth ID of the service's RPC, published as the environment variable AuthID.
+    ''' </summary>
+    Private Const RpcAuthID As String = "RPC_AUTH_ID_PLACEHOLDER"
+
     Private Sub _rpc_ConnectionRequest(clientTimeOffset As Single, caller As IPAddress, authID As String, ByRef accept As Boolean, ByRef exception As Exception) Handles _rpc.ConnectionRequest
         ' Only a matching ID sets accept. Otherwise an exception is returned and accept keeps its
         ' incoming value.
-        If authID = "RPC_AUTH_ID_PLACEHOLDER" Then
+        If authID = RpcAuthID Then
             accept = True
         Else
             exception = New Exception("The AuthID was not valid")
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' The credential cache of the service's account: credential.cache in its application data
+    ''' folder, the file the module keeps for each user. GET credentialcache returns its bytes.
+    ''' </summary>
+    Private ReadOnly _credentialCacheFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "credential.cache")
+
+    ''' <summary>
+    ''' DO updatecredentialcache: the cache sent (cachebytes) replaces the service's cache when
+    ''' overwrite is set or the service has none, else its entries are added after the cache's own
+    ''' (a cache file is a run of entries, the later entry for a server winning).
+    ''' </summary>
+    Private Sub _rpc_DoRequest(clientTimeOffset As Single, actionName As String, parameters As Dictionary(Of String, Object), ByRef success As Boolean, ByRef exception As Exception) Handles _rpc.DoRequest
+        Select Case actionName.ToLower
+            Case "updatecredentialcache"
+                If parameters Is Nothing OrElse Not parameters.ContainsKey("cachebytes") Then
+                    exception = New ArgumentException("No credential cache was sent.", NameOf(parameters))
+                ElseIf CBool(parameters("overwrite")) OrElse Not File.Exists(_credentialCacheFile) Then
+                    Directory.CreateDirectory(Path.GetDirectoryName(_credentialCacheFile))
+                    File.WriteAllBytes(_credentialCacheFile, parameters("cachebytes"))
+                    success = True
+                Else
+                    Using fs As New FileStream(_credentialCacheFile, FileMode.Append)
+                        fs.Write(parameters("cachebytes"), 0, parameters("cachebytes").Length)
+                    End Using
+                    success = True
+                End If
+        End Select
     End Sub
 
     Private Sub _rpc_SetDataRequest(clientTimeOffset As Single, setDataName As String, parameters As Dictionary(Of String, Object), valueToSet As Object, ByRef success As Boolean, ByRef exception As Exception) Handles _rpc.SetDataRequest

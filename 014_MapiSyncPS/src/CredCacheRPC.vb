@@ -41,7 +41,7 @@ Friend Class CredCacheRPC
     Public Sub New()
         ' Each call reads the service environment again, so the port and the auth ID come from
         ' separate reads.
-        MyBase.New(".", GetRemotePortAndAuthID().Item1, "")
+        MyBase.New(".", GetRemotePortAndAuthID().Item1, "mapisyncsvc")
 
         Connect(GetRemotePortAndAuthID().Item2, True)
     End Sub
