@@ -66,11 +66,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
         If TypeConverters IsNot Nothing Then
 
             For Each cnvtr As IObjectTypeConverter In TypeConverters
-                If cnvtr.GetType.ContainsGenericParameters = False Then
-                Else
-                    ' The first generic argument of the converter's type is the key.
-                    Me.TypeConverters(cnvtr.GetType.GetGenericArguments.First) = cnvtr
-                End If
+                Me.TypeConverters(cnvtr.ObjectType) = cnvtr
             Next
         End If
     End Sub

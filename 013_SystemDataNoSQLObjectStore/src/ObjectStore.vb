@@ -20,6 +20,36 @@ Public Class ObjectStore
 #End Region
 
   ''' <summary>
+  ''' Opens the store file "&lt;storePath&gt;\&lt;storeName&gt;.obs", creating it when missing. An
+  ''' empty password is left out of the connection string; a wrong one fails here.
+  ''' </summary>
+  Public Sub New(storeName As String, storePath As String, password As String)
+    Dim storeFile = GetStoreFile(storeName, storePath)
+    Dim isNewStore = Not storeFile.Exists
+    _connBuilder = New SQLiteConnectionStringBuilder With {.DataSource = storeFile.FullName}
+    If Not String.IsNullOrEmpty(password) Then _connBuilder.Password = password
+    _connectionManager = New ConnectionManager(_connBuilder.ConnectionString)
+    Try
+      ' Reading the schema makes a wrong or missing password fail in the constructor.
+      Using cmd = CN.CreateCommand
+        cmd.CommandText = "select count(*) from sqlite_master"
+        cmd.ExecuteScalar()
+      End Using
+      ' A new store gets a random identity; each half stays below 2^31, since the pragmas are signed.
+      If isNewStore Then
+        Dim rnd As New Random
+        SetIdentityHash((CULng(rnd.Next(1, Integer.MaxValue)) << 32) Or CULng(rnd.Next(1, Integer.MaxValue)))
+      End If
+      _tableMeta = New ObjectTable(Of TableMeta)(Me, NameOf(TableMeta), TableMeta.Descriptor)
+      _tables = New ObjectTables(Me)
+      _Settings = New StoreSettings(Me)
+    Catch
+      _connectionManager.Dispose()
+      Throw
+    End Try
+  End Sub
+
+  ''' <summary>
   ''' Creates the directory if missing, even though it only builds a path. A trailing ".obs" is
   ''' stripped, so "main" and "main.obs" both give "&lt;path&gt;\main.obs". The match is
   ''' case-sensitive, so "main.OBS" becomes "main.OBS.obs".
@@ -27,7 +57,7 @@ Public Class ObjectStore
   Public Shared Function GetStoreFile(storeName As String, storePath As String) As IO.FileInfo
     If Not IO.Directory.Exists(storePath) Then IO.Directory.CreateDirectory(storePath)
     If storeName.EndsWith(".obs") Then storeName = storeName.Substring(0, storeName.Length - 4)
-    Return New IO.FileInfo(String.Format("{0}\{1}.obs", storePath, storeName))
+    Return New IO.FileInfo(IO.Path.Combine(storePath, storeName & ".obs"))
   End Function
 
   ''' <summary>
@@ -36,7 +66,7 @@ Public Class ObjectStore
   Public Shared Function StoreExists(storeName As String, storePath As String) As Boolean
     If Not IO.Directory.Exists(storePath) Then IO.Directory.CreateDirectory(storePath)
     If storeName.EndsWith(".obs") Then storeName = storeName.Substring(0, storeName.Length - 4)
-    Return IO.File.Exists(String.Format("{0}\{1}.obs", storePath, storeName))
+    Return IO.File.Exists(IO.Path.Combine(storePath, storeName & ".obs"))
   End Function
 
   Public Sub ChangePassword(newPassword As String)

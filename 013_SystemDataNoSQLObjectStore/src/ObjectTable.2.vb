@@ -8,10 +8,6 @@ Imports System.Threading
 Partial Public Class ObjectTable(Of T)
     Implements IObjectTable, IDisposable
 
-    Public Property ConcurrentWrites As Boolean
-
-    Public Property Descriptor As ObjectDescriptor(Of T)
-
     ''' <summary>
     ''' Gets or sets the update trigger for the table.  Setting this value to null will remove and existing trigger
     ''' </summary>
@@ -34,7 +30,7 @@ Partial Public Class ObjectTable(Of T)
                 Return
             End If
 
-            If _onRemoveTrigger IsNot Nothing Then
+            If _onUpdateTrigger IsNot Nothing Then
                 _store.RemoveTableFunction(Me, "on_update_trigger")
                 Using DbTrans = _store.CN.BeginTransaction
                     Dim cmd = _store.CN.CreateCommand
@@ -396,6 +392,7 @@ CheckList:
                     ' remains and the exception leaves this method.
                     fFile.Delete()
                 Next
+                _concurrentWriteProcessorWaiting = True
             End SyncLock
         End While
     End Sub

@@ -62,7 +62,7 @@ Partial Public Class ObjectTable(Of T)
                 containsCMD.Transaction = sqTRN
                 ' The key must be bound in the same form as the ObjID column was created in
                 ' CreateTable: TEXT when StoreObjIDAsText is set, BLOB otherwise.
-                containsCMD.Parameters("objid").Value = If(Descriptor.StoreObjIDAsText, ObjID.ToString, ObjID)
+                containsCMD.Parameters("ObjID").Value = If(Descriptor.StoreObjIDAsText, ObjID.ToString, ObjID)
                 Dim resultObj As Object = containsCMD.ExecuteScalar
                 ' Only an integer result counts as an answer. Any non-zero value gives True, and
                 ' any other result, including no row, gives False.

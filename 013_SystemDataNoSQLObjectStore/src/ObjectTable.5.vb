@@ -240,7 +240,7 @@ SELECT CASE changes()
 
         ' Create and add the Get command.
         _cmdGet = New SQLiteCommand
-        _cmdGet.CommandText = $"select ObjBlob from OBJTBL_{_tableName} where ObjID=@objid"
+        _cmdGet.CommandText = $"select ObjBlob from OBJTBL_{_tableName} where ObjID=@ObjID"
         If Descriptor.StoreObjIDAsText Then
             _cmdGet.Parameters.Add("ObjID", DbType.String)
         Else : _cmdGet.Parameters.Add("ObjID", DbType.Guid)
@@ -249,7 +249,7 @@ SELECT CASE changes()
 
         ' Create and add the Contains command.
         _cmdContains = New SQLiteCommand
-        _cmdContains.CommandText = $"select count(ObjID) from OBJTBL_{_tableName} where ObjID=@objid"
+        _cmdContains.CommandText = $"select count(ObjID) from OBJTBL_{_tableName} where ObjID=@ObjID"
         If Descriptor.StoreObjIDAsText Then
             _cmdContains.Parameters.Add("ObjID", DbType.String)
         Else : _cmdContains.Parameters.Add("ObjID", DbType.Guid)
@@ -258,7 +258,7 @@ SELECT CASE changes()
 
         ' Create and add the set command
         _cmdSet = New SQLiteCommand
-        _cmdSet.CommandText = $"update OBJTBL_{_tableName} set ObjBlob=@objblob where ObjID=@objid"
+        _cmdSet.CommandText = $"update OBJTBL_{_tableName} set ObjBlob=@objblob where ObjID=@ObjID"
         If Descriptor.StoreObjIDAsText Then
             _cmdSet.Parameters.Add("ObjID", DbType.String)
         Else : _cmdSet.Parameters.Add("ObjID", DbType.Guid)

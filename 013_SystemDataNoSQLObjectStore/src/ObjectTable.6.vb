@@ -438,7 +438,7 @@ Partial Public Class ObjectTable(Of T)
                     End Using
 
                     cmd.CommandText = String.Format("delete from OBJTBL_{0} where ObjID = @objid", _tableName)
-                    cmd.Parameters.AddWithValue("objid", result.ObjID)
+                    cmd.Parameters.Remove(cmd.Parameters("objid"))
                     If Descriptor.StoreObjIDAsText Then
                         cmd.Parameters.AddWithValue("objid", ObjID.ToString)
                     Else
@@ -583,7 +583,7 @@ Partial Public Class ObjectTable(Of T)
                     End Using
 
                     cmd.CommandText = String.Format("delete from OBJTBL_{0} where ObjID = @objid", _tableName)
-                    cmd.Parameters.AddWithValue("objid", result.ObjID)
+                    cmd.Parameters.AddWithValue("objid", If(Descriptor.StoreObjIDAsText, result.ObjID.ToString, result.ObjID))
 
                     ' Only a delete that removes a row returns the pair. Otherwise the method ends
                     ' with Nothing after the commit.

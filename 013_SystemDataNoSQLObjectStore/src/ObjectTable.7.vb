@@ -142,7 +142,7 @@ Partial Public Class ObjectTable(Of T)
                     ' The same command is reused, so the select's parameters are still
                     ' attached when the delete runs.
                     cmd.CommandText = $"delete from OBJTBL_{_tableName} where ObjID = @objid"
-                    cmd.Parameters.AddWithValue("objid", result.ObjID)
+                    cmd.Parameters.AddWithValue("objid", If(Descriptor.StoreObjIDAsText, result.ObjID.ToString, result.ObjID))
                     ' The item is handed back only if the delete removed a row, so a caller
                     ' never receives an item that is still stored.
                     If cmd.ExecuteNonQuery() <> 0 Then
@@ -163,7 +163,7 @@ Partial Public Class ObjectTable(Of T)
 
     ''' <summary>
     ''' Types with a registered converter are stored in converted form and mapped to String.
-    ''' Other types use SQLite's own non-public mapping, found by reflection. If that method
+    ''' Other types use SQLite's own mapping, found by reflection. If that method
     ''' cannot be found, the result falls back to String.
     ''' </summary>
     Private Shared Function TypeToDBType(netType As Type, TableDescriptor As ObjectDescriptor(Of T)) As DbType
@@ -171,7 +171,7 @@ Partial Public Class ObjectTable(Of T)
             Return DbType.String
         End If
 
-        Dim mi As MethodInfo = GetType(SQLiteConvert).GetMethod("TypeToDbType", BindingFlags.IgnoreCase Or BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim mi As MethodInfo = GetType(SQLiteConvert).GetMethod("TypeToDbType", BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
         If mi IsNot Nothing Then
             Return CType(mi.Invoke(Nothing, New Object() {netType}), DbType)
         End If

@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports ExtensionsAndUtils.ObjectExtensions
 
-Partial Public Class ObjectTable(Of T As Class)
+Partial Public Class ObjectTable(Of T)
     Implements IDisposable, IObjectTable
 
 

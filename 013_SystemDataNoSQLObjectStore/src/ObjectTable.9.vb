@@ -21,8 +21,8 @@ Partial Public Class ObjectTable(Of T)
        ByVal WhereClause As String, ByVal ParamArray Parameters() As (ParamName As String, ParameterValue As Object)) As IEnumerable(Of (T, RelatedTableType))
 
         ' -1 for both counts returns every matching pair, unpaged.
-        For Each item In IterateEnjoinedItems(RelatedTable, RelatedTableJoiningProperty, ThisTableJoiningProperty, -1, -1, WhereClause, Parameters)
-            Yield item
+        For Each pair In IterateEnjoinedItems(RelatedTable, RelatedTableJoiningProperty, ThisTableJoiningProperty, -1, -1, WhereClause, Parameters)
+            Yield pair
         Next
     End Function
 

@@ -194,8 +194,8 @@ Partial Public Class ObjectTable(Of T)
         '  Turn On Concurrent Writes
         _concurrentCachePath = New DirectoryInfo($"{_store.ConcurrentWriteCachePath}\{_tableName}")
         If Not _concurrentCachePath.Exists Then _concurrentCachePath.Create
-        _ccFsw = New FileSystemWatcher(_concurrentCachePath.FullName, "*.add|*.Mod|*.del")
-        _ccFsw.NotifyFilter = NotifyFilters.CreationTime
+        _ccFsw = New FileSystemWatcher(_concurrentCachePath.FullName, "*.add")
+        _ccFsw.NotifyFilter = NotifyFilters.FileName
         _ccFsw.EnableRaisingEvents = True
         AddHandler _ccFsw.Created, AddressOf ConcurrentWriteNotification
 
@@ -401,7 +401,7 @@ Partial Public Class ObjectTable(Of T)
   Public Default Property Item(ByVal objID As Guid) As T
     Get
       Using t As SQLiteTransaction = _store.CN.BeginTransaction(IsolationLevel.ReadCommitted)
-        Dim getCmd As SQLiteCommand = _store.Item($"{_tableName}_get")
+        Dim getCmd As SQLiteCommand = _store($"{_tableName}_get")
         ' A new command is built from the registered "_get" command's text and parameters so it
         ' can be attached to this transaction.
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
@@ -412,7 +412,7 @@ Partial Public Class ObjectTable(Of T)
           cmd.Transaction = t
           ' The key is bound as text or as a Guid according to the descriptor, and must match the
           ' form used when the row was written or no row is found.
-          cmd.Parameters("objid").Value = If(Descriptor.StoreObjIDAsText, objID.ToString, objID)
+          cmd.Parameters("ObjID").Value = If(Descriptor.StoreObjIDAsText, objID.ToString, objID)
           Dim res = cmd.ExecuteScalar
           If TypeOf res Is Byte() Then
             Dim o As T = Descriptor.Serializer.FromBytes(CType(res, Byte()))
@@ -428,7 +428,7 @@ Partial Public Class ObjectTable(Of T)
             Return o
           ElseIf ConcurrentWrites Then
             ' Check for Concurrent Write Hold
-            Dim fi As FileInfo = _concurrentCachePath.GetFiles($"{res.ToString}.add").FirstOrDefault
+            Dim fi As FileInfo = _concurrentCachePath.GetFiles($"{objID.ToString}.add").FirstOrDefault
             If fi Is Nothing Then
               Return Nothing
             End If
@@ -451,14 +451,14 @@ Partial Public Class ObjectTable(Of T)
     End Get
     Set(value As T)
       Using t As SQLiteTransaction = _store.CN.BeginTransaction
-        Dim setCmd As SQLiteCommand = _store.Item($"{_tableName}_set")
+        Dim setCmd As SQLiteCommand = _store($"{_tableName}_set")
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
           cmd.CommandText = setCmd.CommandText
           For Each p In CType(setCmd.Parameters, IEnumerable)
             cmd.Parameters.Add(p)
           Next
           cmd.Transaction = t
-          cmd.Parameters("objid").Value = If(Descriptor.StoreObjIDAsText, objID.ToString, objID)
+          cmd.Parameters("ObjID").Value = If(Descriptor.StoreObjIDAsText, objID.ToString, objID)
           ' The object is serialized before its row-id member is assigned, so the blob holds
           ' whatever id the object had on entry.
           cmd.Parameters("objblob").Value = Descriptor.Serializer.ToBytes(value)

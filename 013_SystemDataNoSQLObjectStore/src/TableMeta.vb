@@ -23,7 +23,7 @@ Friend Class TableMeta
 
         ''' <summary>
         ''' Write order must match FromBytes: name, assembly-qualified type name, ticks, version
-        ''' string. DescriptorType is not part of this byte form.
+        ''' string, then the descriptor's assembly-qualified type name (absent in older rows).
         ''' </summary>
         Public Overrides Function ToBytes(obj As TableMeta) As Byte()
             Using wtr As New IO.BinaryWriter(New IO.MemoryStream)
@@ -33,6 +33,7 @@ Friend Class TableMeta
                 wtr.Write(obj.TableType.AssemblyQualifiedName)
                 wtr.Write(obj.UtcCreateDate.Ticks)
                 wtr.Write(obj.Version.ToString)
+                wtr.Write(If(obj.DescriptorType?.AssemblyQualifiedName, ""))
                 Return CType(wtr.BaseStream, IO.MemoryStream).ToArray
             End Using
         End Function
@@ -49,6 +50,8 @@ Friend Class TableMeta
                 ' Unspecified.
                 retval.UtcCreateDate = New Date(rdr.ReadInt64)
                 retval.Version = New Version(rdr.ReadString)
+                Dim descriptorName = If(rdr.BaseStream.Position < rdr.BaseStream.Length, rdr.ReadString, "")
+                If descriptorName <> "" Then retval.DescriptorType = Type.GetType(descriptorName)
                 Return retval
             End Using
         End Function
@@ -70,7 +73,7 @@ Friend Class TableMeta
         Inherits ObjectDescriptor(Of TableMeta)
 
         Public Sub New()
-            MyBase.New({NameOf([TableName]), NameOf([TableType])}, {NameOf([TableName]), NameOf([TableType])})
+            MyBase.New({NameOf(TableMeta.TableName), NameOf(TableMeta.TableType)}, {NameOf(TableMeta.TableName), NameOf(TableMeta.TableType)})
             MyBase.Serializer = New ObjectSerializer
             ' Lets TableType be stored as its assembly-qualified name string.
             AddTypeConverter(New RuntimeTypeConverter)
