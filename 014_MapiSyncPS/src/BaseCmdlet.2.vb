@@ -20,12 +20,13 @@ Public MustInherit Class BaseCmdlet
         Set(value As Boolean)
             _forceVerbose = value
             ' Verbose is set both in BoundParameters and through the runtime's non-public Verbose
-            ' property. The reflection call throws if the runtime type has no such property.
+            ' property. The reflection call throws if the runtime type has no such property. A
+            ' -Verbose the user passed is left as given when forcing.
             If _forceVerbose AndAlso Not MyInvocation.BoundParameters.ContainsKey("Verbose") Then
                 MyInvocation.BoundParameters("Verbose") = True
                 Me.CommandRuntime.GetType.GetProperty("Verbose", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Me.CommandRuntime, True)
-            Else
-                MyInvocation.BoundParameters("Verbose") = True
+            ElseIf Not _forceVerbose Then
+                MyInvocation.BoundParameters("Verbose") = False
                 Me.CommandRuntime.GetType.GetProperty("Verbose", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Me.CommandRuntime, False)
             End If
         End Set

@@ -75,7 +75,7 @@ Friend Class CredCacheRPC
     ''' NOTE:  We write the file on the client OS.
     '''</summary>
     Public Function GetServiceCredentials() As CustomCredentialCache
-        Dim b As Byte() = [Get]("credentialcache", Nothing)
+        Dim b As Byte() = [Get]("credentialcache", CType(Nothing, Dictionary(Of String, Object)))
 
         ' A null reply yields Nothing rather than an empty cache.
         If b IsNot Nothing Then

@@ -70,6 +70,8 @@ Public Class ExportTrackingTable
                     Catch ex As Exception
 
                     End Try
+                    ' Whatever ends the export, the paused service is resumed.
+                    Try
 
                     ' A task is looked up in the queue table first, and only then in the working
                     ' table. A working task with a live Process aborts the record with an
@@ -100,6 +102,7 @@ Public Class ExportTrackingTable
                                 fs.Flush()
                             End Using
                             localTaskCount += 1
+                            _tskQueueTable.Add(New Guid(_taskId))
                         End If
                     Next
 
@@ -107,6 +110,7 @@ Public Class ExportTrackingTable
                     ' Otherwise the earlier consent covers it.
                     If localTaskCount <> 0 OrElse yta OrElse Me.ShouldContinue($"Export tracking table with ID: {SyncTrackingID}?", "Continue Export?", yta, nta) OrElse yta Then
                         Loader._ostTaskQueueTable.RemoveItems(_tskQueueTable)
+                        Loader._ostTaskWorkingTable.RemoveItems(_tskQueueTable)
                         'remove all partial export files with a wildcard that matches task ID.
                         For Each _streamparts In taskFiles
                             ' Deletes every store file whose name begins with the task file name,
@@ -196,6 +200,13 @@ Public Class ExportTrackingTable
                             End Try
                         Next
                     End If
+                    Finally
+                        Try
+                            svpause.Continue()
+                        Catch ex As Exception
+
+                        End Try
+                    End Try
                 Else
                     Throw New ApplicationException($"Could not find the tracking table description file.  There is an issue with the tracking table for the SyncTrackingID provided.  Please contact support.")
                 End If

@@ -99,8 +99,8 @@ Public Class GetSyncTask
                                                 items.Add(itemID, item)
                                             End Sub
 
-                    Loader._ostTaskWorkingTable.ProcessItems(combinedItemAdder, Nothing, (-1, Me.PagingParameters.First))
-                    Loader._ostTaskQueueTable.ProcessItems(combinedItemAdder, Nothing, (-1, Me.PagingParameters.First))
+                    Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (-1, Me.PagingParameters.First))
+                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, (-1, Me.PagingParameters.First))
 
                     For Each item In items
                         writeTaskItem(item.Key, item.Value)

@@ -210,6 +210,18 @@ Public Class Loader
         End If
     End Sub
 
+    ''' <summary>
+    ''' Called first by every BaseCmdlet. When the provider's start did not make the licence object
+    ''' (a load without MAPI or without elevation, whose warning says the cmdlets will fail), the
+    ''' cmdlet stops here with that reason instead of a NullReferenceException further on; with
+    ''' requireTaskQueue the task queue must be open too.
+    ''' </summary>
+    Friend Shared Sub bf(requireTaskQueue As Boolean)
+        If be Is Nothing OrElse (requireTaskQueue AndAlso _ostTaskQueueTable Is Nothing) Then
+            Throw New InvalidOperationException("The module's provider did not start (see the warnings of Import-Module), so its cmdlets cannot be used.")
+        End If
+    End Sub
+
     Public Shared Function IsExpired() As Boolean
         ' Date.MaxValue means the licence never expires.
         If Not Date.Compare(be.DateValue("ExpireDate", True), Date.MaxValue) = 0 AndAlso
@@ -277,7 +289,7 @@ Public Class Loader
         OutputHandle = -11
     End Enum
 
-    <Security.SecurityCritical, Security.SuppressUnmanagedCodeSecurity(), DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)> Private Shared Function LoadLibrary(lpFileName As String) As IntPtr : End Function
+    <System.Security.SecurityCritical, System.Security.SuppressUnmanagedCodeSecurity(), DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)> Private Shared Function LoadLibrary(lpFileName As String) As IntPtr : End Function
 
     ''' <summary>
     ''' Both tables are disposed before the store that created them.

@@ -36,7 +36,7 @@ Public Class NewLicenseRequest
 
 
     Protected Overrides Sub ProcessRecord()
-        Dim request As String = New Almevan.Dmett("Contoso", "SuperExMerge").CreateRequest(CompanyName, ContactName, ContactEmail, ContactPhone)
+        Dim request As String = New Almevan.Dmett("Ellerix", "SuperExMerge").CreateRequest(CompanyName, ContactName, ContactEmail, ContactPhone)
         Dim sb As New StringBuilder(request)
 
         ' Integer division gives the number of full 32-character blocks.

@@ -30,12 +30,12 @@ Public Class RemoveSyncTask
 
             ' With Force every ID is removed up front and no prompt is shown; the loop then
             ' only retries IDs still left in either table.
+            Dim removedCount As Integer = 0
             If .Force.ToBool Then
                 bForceAll = True
-                .RemoveAll(.TaskID)
+                removedCount = .RemoveAll(.TaskID)
             End If
 
-            Dim removedCount As Integer = 0
             For Each taskid As Guid In .TaskID
                 ' An empty Guid skips the prompt. "Yes to All" sets bForceAll so later IDs are
                 ' not asked about, and "No to All" sets bSkipAll and stops the loop.

@@ -7,7 +7,7 @@ Imports MapiSyncTask
 ''' The default set binds when no task IDs are given, which resets every task in the queue table and
 ''' the working table.
 ''' </summary>
-<Cmdlet(VerbsCommon.Reset, "SyncTask", DefaultParameterSetName:=NameOf(SetNames.Simple))>
+<Cmdlet(VerbsCommon.Reset, "SyncTask", DefaultParameterSetName:=NameOf(ResetSyncTask.SetNames.Simple))>
 Public Class ResetSyncTask
 
     Inherits BaseCmdlet

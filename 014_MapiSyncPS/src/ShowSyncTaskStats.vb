@@ -56,47 +56,47 @@ Public Class ShowSyncTaskStats
             ' The same Skip and First values go to each table separately, so up to twice First
             ' objects can come back. A -1 leaves that bound unset.
             If Me.PagingParameters.First < Int32.MaxValue AndAlso Me.PagingParameters.Skip > 0 Then
-                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                        If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                            Call gatherStats(taskID, task)
                                                                        End If
                                                                    End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First))
-                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                      If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                          Call gatherStats(taskID, task)
                                                                      End If
                                                                  End Sub, (Me.PagingParameters.Skip, Me.PagingParameters.First))
 
             ElseIf Me.PagingParameters.First < Int32.MaxValue Then
-                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                        If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                            Call gatherStats(taskID, task)
                                                                        End If
                                                                    End Sub, (-1, Me.PagingParameters.First))
-                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                      If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                          Call gatherStats(taskID, task)
                                                                      End If
                                                                  End Sub, (-1, Me.PagingParameters.First))
             ElseIf Me.PagingParameters.Skip <> 0 Then
-                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskWorkingTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                        If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                            Call gatherStats(taskID, task)
                                                                        End If
                                                                    End Sub, (Me.PagingParameters.Skip, -1))
-                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskQueueTable.ProcessItemsWithLimits(Sub(taskID, task, tag, ByRef cancel)
                                                                      If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                          Call gatherStats(taskID, task)
                                                                      End If
                                                                  End Sub, (Me.PagingParameters.Skip, -1))
 
             Else
-                Loader._ostTaskWorkingTable.ProcessItems(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskWorkingTable.ProcessItems(Sub(taskID, task, tag, ByRef cancel)
                                                              If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                  Call gatherStats(taskID, task)
                                                              End If
                                                          End Sub)
-                Loader._ostTaskQueueTable.ProcessItems(Sub(taskID, task, tag, cancel)
+                Loader._ostTaskQueueTable.ProcessItems(Sub(taskID, task, tag, ByRef cancel)
                                                            If task.State = ServiceTaskItem.WorkStatus.InProcess Then
                                                                Call gatherStats(taskID, task)
                                                            End If

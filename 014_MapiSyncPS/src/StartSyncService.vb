@@ -5,7 +5,7 @@ Imports System.ServiceProcess
 ''' Write methods may only be called from the pipeline thread, so the start runs on a worker
 ''' thread while the loop below reports progress.
 ''' </summary>
-<Cmdlet(VerbsCommon.Start, "SyncService")>
+<Cmdlet(VerbsLifecycle.Start, "SyncService")>
 Public Class StartSyncService : Inherits BaseCmdlet
 
     Private _completedEvent As New System.Threading.ManualResetEventSlim(False)

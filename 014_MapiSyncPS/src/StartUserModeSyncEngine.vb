@@ -1,6 +1,6 @@
 Imports System.Management.Automation
 
-<Cmdlet(VerbsCommon.Start, "UserModeSyncEngine")>
+<Cmdlet(VerbsLifecycle.Start, "UserModeSyncEngine")>
 Public Class StartUserModeSyncEngine : Inherits PSCmdlet
 
     Protected Overrides Sub ProcessRecord()

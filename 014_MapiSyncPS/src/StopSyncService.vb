@@ -1,7 +1,7 @@
 Imports System.Management.Automation
 Imports System.ServiceProcess
 
-<Cmdlet(VerbsCommon.Stop, "SyncService")>
+<Cmdlet(VerbsLifecycle.Stop, "SyncService")>
 Public Class StopSyncService : Inherits PSCmdlet
 
     Protected Overrides Sub ProcessRecord()

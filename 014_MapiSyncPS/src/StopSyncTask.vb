@@ -113,7 +113,7 @@ Public Class StopSyncTask
 		End If
 
 		' With IDs given, matching tasks are cancelled rather than their processes killed.
-		Loader._ostTaskWorkingTable.ProcessItems(Sub(taskID, task, tag, cancel)
+		Loader._ostTaskWorkingTable.ProcessItems(Sub(taskID, task, tag, ByRef cancel)
 													  If taskIDs.Any(Function(__) __ = taskID) Then
 														  If Not task.Process Is Nothing Then
 															  task.CancelIfActive

@@ -28,9 +28,9 @@ Friend Class TrackingTablePropsConverter
     Public TargetStoreServer As String
     Public TargetStoreEntryID As String
     Public Sub New(ByVal props As String)
-        ' Splits on CR only; an LF left at the start of the next line is skipped because the
-        ' pattern is not anchored to the line start.
-        Dim propList() As String = props.Split(ControlChars.Cr)
+        ' Splits on CR and on LF, so files written with either line end (CRLF on Windows, LF
+        ' under Mono) give one entry per line.
+        Dim propList() As String = props.Split(ControlChars.CrLf.ToCharArray)
 
         For Each prop As String In propList
             Dim m As Match = rx.Match(prop)

@@ -43,7 +43,9 @@ Public Class UpdateSyncTask
                 taskObj.TaskName = taskName
             End If
 
-            Dim resultantTaskID As Guid = Loader._ostTaskQueueTable.AddOrUpdate(taskObj)
+            Dim resultantTaskID As Guid = Loader._ostTaskQueueTable.AddOrUpdate(TaskID, taskObj)
+            ' Under its own ID, so it stands in the queue table only, not also in the working table.
+            Loader._ostTaskWorkingTable.RemoveItem(TaskID)
 
             ' Only the resulting TaskID is written to the pipeline.
             Dim psObj As New PSObject()

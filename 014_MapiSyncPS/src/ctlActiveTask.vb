@@ -4,7 +4,7 @@ Imports ProgressAndPerformanceManger
 ''' One row per monitored sync process; it reads that process's shared counters and shows each phase
 ''' as a percentage, counts and a bar.
 ''' </summary>
-Public Class ctlActiveTask
+Friend Class ctlActiveTask
     Public TaskPID As Integer
     Public HostForm As frmTaskMonitor
     Private _floatCounters As SharedMemoryCounter(Of MapiSyncFloatCounters)
@@ -37,6 +37,7 @@ Public Class ctlActiveTask
         ' Dispose waits in a loop while this flag is true, so it must be cleared after the Try
         ' block, even when an update fails, or disposal never finishes.
         _updating = True
+        Try
         Dim sourceFolderCount As Integer = CInt(_intCounters.Counter(MapiSyncInt32Counters.SourceFolderCount))
         Dim sourceFoldersEnumerated As Integer = CInt(_intCounters.Counter(MapiSyncInt32Counters.SourceFoldersEnumerated))
         Dim targetFolderCount As Integer = CInt(_intCounters.Counter(MapiSyncInt32Counters.TargetFolderCount))
@@ -57,7 +58,6 @@ Public Class ctlActiveTask
         Dim targetItemsProcessed As Integer = CInt(_intCounters.Counter(MapiSyncInt32Counters.TargetItemsProcessed))
         Dim itemsCompleted As Integer = CInt(_intCounters.Counter(MapiSyncInt32Counters.ItemsCompleted))
 
-        Try
             ' The P0 format multiplies by 100, so the counter is read as a fraction; 0.25 is shown
             ' as 25%.
             lblStartupProgressValue.Text = $"{_floatCounters.Counter(MapiSyncFloatCounters.SyncEngineStartupPercentage) / 1:P0}"

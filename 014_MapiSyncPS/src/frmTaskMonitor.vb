@@ -1,4 +1,4 @@
-Public Class frmTaskMonitor
+Friend Class frmTaskMonitor
 
     ''' <summary>
     ''' Shared counters other code can reach through the form.
