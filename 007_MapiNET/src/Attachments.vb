@@ -46,7 +46,7 @@ Public Class Attachments
     ''' <summary>
     ''' Same as Clear(True): the message is saved after the deletions.
     ''' </summary>
-    Public Sub Clear()
+    Public Sub Clear() Implements ICollection(Of Attachment).Clear
         Clear(True)
     End Sub
     ''' <summary>

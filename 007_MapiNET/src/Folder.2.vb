@@ -542,7 +542,7 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
         UpdateLastUseOfInterface()
         ' When OverwriteExisting is False, NoReplace keeps properties that already exist on the
         ' target.
-        CopyPropsInternal(toObject, Guids.IID_IMAPIFolder, If(OverwriteExisting, Nothing, CopyToFlags.NoReplace), propsToCopy, Nothing)
+        CopyPropsInternal(toObject, MapiGuids.Guids.IID_IMAPIFolder, If(OverwriteExisting, Nothing, CopyToFlags.NoReplace), propsToCopy, Nothing)
     End Sub
 
 

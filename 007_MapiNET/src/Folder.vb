@@ -187,7 +187,7 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
       End If
       Dim conID As Integer = 0
       contentsTableAdviseSink = New AdviseSink
-      h = contentsTableForNotify.Advise(ntfy_flags.fnevTableModified, contentsTableAdviseSink, conID)
+      h = contentsTableForNotify.Advise(MapiConstants.fnevTableModified, contentsTableAdviseSink, conID)
       If h.Success Then
         Dim r As Integer = 0
         contentsTableForNotify.GetRowCount(r)

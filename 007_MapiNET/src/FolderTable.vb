@@ -252,7 +252,7 @@ Public Class FolderTable(Of RowType As Mapi.NET.Wrappers.ITableRow)
             ' permissions page size.
             Case FolderTableTypes.Contents To FolderTableTypes.DeletedAssociatedContents
                 rowRequestCount = Folder.__contentsTableRowRequestCount
-            Case FolderTableTypes.Hierarchy To FolderTableTypes.DeletedHierarchy
+            Case FolderTableTypes.DeletedFolders To FolderTableTypes.HierarchySubtree
                 rowRequestCount = Folder.__hierarchyTableRowRequestCount
             Case Else
                 rowRequestCount = Folder.__permissionsTableRowRequestCount

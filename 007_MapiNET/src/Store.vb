@@ -975,7 +975,7 @@ Partial Public Class Store
         Return FolderFromID(GetWellknownFolderID(wellKnownFolderType), flags)
     End Function
 
-    <EditorBrowsable(ComponentModel.EditorBrowsableState.Never)>
+    <EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)>
     <Obsolete("Note that this method is a misspelling.  Please use the correctly spelled method: WellKnownFolder()")>
     Public Function WellKnonwFolder(wellKnownFolderType As WellKnownFolderTypes, flags As StoreOpenEntryFlags) As Folder
         Return WellKnownFolder(wellKnownFolderType, flags)

@@ -101,7 +101,7 @@ Public Class Stores
         If key.Key = Guid.Empty Then Return Nothing '<<<couldn't find default store
         Return _storeList(key.Key)
     End Function
-    Default Public ReadOnly Property Store(StoreEntryID As EIDs.EntryID) As Store
+    Default Public ReadOnly Property Store(StoreEntryID As EntryID) As Store
         Get
             ' Unlike the Guid lookup, a miss here returns Nothing without refreshing.
             Dim key = _storeEntrids.FirstOrDefault(Function(__) __.Value = StoreEntryID)

@@ -20,6 +20,10 @@ Namespace Enums
         AddressTemplate = &H102
         Search = &H200
         UnknownType = &HF0000000UI
+        ' Names the callers use for the members above (aliases).
+        DT_MAILUSER = MailUser
+        DT_DISTLIST = DistributionList
+        DT_ACL_TEMPLATE = Template
     End Enum
 
 End Namespace

@@ -6,6 +6,9 @@ Namespace Enums
     Public Enum BitmaskOperators As UInteger
         EqualToZero
         NotEqualToZero
+        ' Names the callers use for the members above (aliases).
+        BMR_EQZ = EqualToZero
+        BMR_NEZ = NotEqualToZero
     End Enum
 
 End Namespace

@@ -8,6 +8,8 @@ Namespace Enums
         PersonalStore = 1
         PrivateStore = 2
         PublicFolderStore = 3
+        ' Names the callers use for the members above (aliases).
+        PublicStore = PublicFolderStore
     End Enum
 
 End Namespace

@@ -7,6 +7,9 @@ Namespace Enums
         Unknown = 0
         PrivateMessage = 7
         PublicMessage = 9
+        ' Names the callers use for the members above (aliases).
+        MessagePrivateTypeID = PrivateMessage
+        MessagePublicTypeID = PublicMessage
     End Enum
 
 End Namespace

@@ -172,6 +172,22 @@ Namespace Enums
         UserCancel = &H80040113UI
         Version = &H80040110UI
         Wait = &H80040500UI
+        ' Names the callers use for the members above (aliases).
+        SUCCESS_SUCCESS = Success
+        NOT_FOUND = NotFound
+        MAPI_E_NOT_FOUND = NotFound
+        NO_ACCESS = NoAccess
+        MAPI_E_NO_ACCESS = NoAccess
+        NO_SUPPORT = NoSupport
+        BAD_VALUE = BadValue
+        MAPI_E_COLLISION = Collision
+        ObjectExists = Collision
+        MAPI_E_INVALID_ENTRYID = InvalidEntryId
+        MAPI_E_USER_CANCEL = UserCancel
+        OBJECT_BUSY = Busy
+        TABLE_BUSY = Busy
+        PropertyProblems = &H40380
+        PartialComplete = PartialCompletion
     End Enum
 
 End Namespace

@@ -8,6 +8,10 @@ Namespace Enums
         Add = 2
         Modify = 4
         Remove = 8
+        ' Names the callers use for the members above (aliases).
+        MODRECIP_ADD = Add
+        MODRECIP_MODIFY = Modify
+        MODRECIP_REMOVE = Remove
     End Enum
 
 End Namespace

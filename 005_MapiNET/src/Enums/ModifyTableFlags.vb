@@ -7,6 +7,8 @@ Namespace Enums
         None = 0
         ReplaceRows = 1
         NewFreeBusyRights = 2
+        ' Names the callers use for the members above (aliases).
+        SingleRow = ReplaceRows
     End Enum
 
 End Namespace

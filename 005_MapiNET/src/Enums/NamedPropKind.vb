@@ -6,6 +6,10 @@ Namespace Enums
     Public Enum NamedPropKind As UInteger
         Numeric
         Text
+        ' Names the callers use for the members above (aliases).
+        MNID_ID = Numeric
+        MNID_STRING = Text
+        kindName = Text
     End Enum
 
 End Namespace

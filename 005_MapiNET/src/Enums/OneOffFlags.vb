@@ -23,6 +23,9 @@ Namespace Enums
         MacAttachmentAsAppleDouble = &H60
         DoNotAllowAddressBookLookups = &H1000
         UnicodeAddressAndDisplayName = &H8000
+        ' Names the callers use for the members above (aliases).
+        MAC_ENCODING_MASK = &H60
+        MESSAGE_FORMAT_MASK = &H1E
     End Enum
 
     ''' <summary>

@@ -11,6 +11,8 @@ Namespace Enums
         NotEqual = &H5
         [Like] = &H6
         [Equal] = &H4
+        ' Names the callers use for the members above (aliases).
+        EQ = [Equal]
     End Enum
 
 End Namespace

@@ -39,6 +39,10 @@ Namespace Enums
         PT_FLOAT = PT_R4
         PT_R8 = PT_DOUBLE
         PT_LONGLONG = PT_I8
+        ' Names the callers use for the members above (aliases).
+        PT_SRESTRICTION = PT_RESTRICT
+        PT_ACTIONS = PT_ACTION
+        PT_TSTRING = PT_UNICODE
     End Enum
 
 End Namespace

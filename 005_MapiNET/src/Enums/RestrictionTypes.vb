@@ -17,6 +17,27 @@ Namespace Enums
         SubRestriction = &H9
         Annotation = &HC
         Count = &HB
+        ' Names the callers use for the members above (aliases).
+        RES_AND = [And]
+        RES_OR = [Or]
+        RES_NOT = [Not]
+        RES_CONTENT = Content
+        RES_PROPERTY = [Property]
+        RES_COMPAREPROPS = CompareProps
+        RES_BITMASK = Bitmask
+        RES_SIZE = Size
+        RES_EXIST = [Exist]
+        RES_SUBRESTRICTION = SubRestriction
+        RES_COMMENT = Comment
+        RES_COUNT = Count
+        RES_ANNOTATION = Annotation
+        ANDOP = [And]
+        OROP = [Or]
+        NOTOP = [Not]
+        CONTENTCOMPARE = Content
+        VALUECOMPARE = [Property]
+        PROPCOMPARE = CompareProps
+        ATTACHMENT = SubRestriction
     End Enum
 
 End Namespace

@@ -9,6 +9,10 @@ Namespace Enums
         ''' Empty is 5, which is Add Or Remove, not zero.
         ''' </summary>
         [Empty] = Add Or Remove
+        ' Names the callers use for the members above (aliases).
+        ROW_ADD = Add
+        ROW_MODIFY = Modify
+        ROW_REMOVE = Remove
     End Enum
 
 End Namespace

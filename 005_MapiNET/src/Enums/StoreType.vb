@@ -13,6 +13,35 @@ Namespace Enums
         Local = 6
         PersistedStore = 7
         ArchiveMailbox = 8
+        ' Names the callers use for the members above (aliases).
+        StoreTypeUnknown = Unknown
+        UnknownStoreType = Unknown
+        [Delegate] = DelegateMailbox
+        StoreTypePrivateMailbox = DelegateMailbox
+        ExchangeMailbox = PrimaryMailbox
+        Primary = PrimaryMailbox
+        PrimaryUser = PrimaryMailbox
+        MSP = PrimaryMailbox
+        StoreTypePrimaryMailbox = PrimaryMailbox
+        [Public] = PublicFolders
+        PublicFolder = PublicFolders
+        StoreTypePublic = PublicFolders
+        Personal = PersonalStore
+        IrisStore = Iris
+        StoreTypeIris = Iris
+        LocalStore = Local
+        PST = Local
+        PSTStore = Local
+        ESTStore = Local
+        StoreTypePst = Local
+        StoreTypeLocalStore = Local
+        PersistStore = PersistedStore
+        Persistant = PersistedStore
+        OST = PersistedStore
+        StoreTypeSharedPersistStore = PersistedStore
+        Archive = ArchiveMailbox
+        ArchiveStore = ArchiveMailbox
+        StoreTypeArchive = ArchiveMailbox
     End Enum
 
 End Namespace

@@ -11,6 +11,9 @@ Namespace Flags
         ModalDialog = &H1
         OptionsDialog = &H4
         ModelessDialog = &H2
+        ' Names the callers use for the members above (aliases).
+        Modal = ModalDialog
+        AddressOne = SingleRecip
     End Enum
 
 End Namespace

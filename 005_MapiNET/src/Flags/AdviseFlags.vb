@@ -36,6 +36,22 @@ Namespace Flags
         ''' </summary>
         ReturnLongTermEntryIDs = &H20000000
         Extended = &H80000000UI
+        ' Names the callers use for the members above (aliases).
+        fnevCriticalError = CriticalError
+        fnevNewMail = NewMail
+        fnevObjectCreated = ObjectCreated
+        fnevObjectDeleted = ObjectDeleted
+        fnevObjectModified = ObjectModified
+        fnevObjectMoved = ObjectMoved
+        fnevObjectCopied = ObjectCopied
+        fnevSearchComplete = SearchComplete
+        fnevTableModified = TableModified
+        fnevStatusObjectModified = StatusObjectModified
+        fnevConnectionDropped = ConnectionDropped
+        fnevReserved = &H40000000
+        fnevExtended = Extended
+        AllFlags = CriticalError Or NewMail Or ObjectCreated Or ObjectDeleted Or ObjectModified Or ObjectMoved Or ObjectCopied Or SearchComplete Or TableModified Or StatusObjectModified
+        MAPI_ERRORS_RETURNED = &H40380
     End Enum
 
 End Namespace

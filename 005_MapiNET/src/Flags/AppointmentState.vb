@@ -9,6 +9,8 @@ Namespace Flags
         Meeting = 1
         ReceivedOrForwarded = 2
         Canceled = 4
+        ' Names the callers use for the members above (aliases).
+        MeetingFlag = Meeting
     End Enum
 
 End Namespace

@@ -21,6 +21,11 @@ Namespace Flags
 
         'Helper using the older flag from AB
         BestModify = Modify Or BestAccess
+        ' Names the callers use for the members above (aliases).
+        MAPI_BEST_ACCESS = BestAccess
+        Write = Modify
+        MapiModify = Modify
+        OpenEntryAsMessage = None
     End Enum
 
 End Namespace

@@ -12,5 +12,8 @@ Namespace Flags
         ShowDialog = &H2
         'A move operation should be performed instead of a copy. 
         MoveItem = &H1
+        ' Names the callers use for the members above (aliases).
+        MOVE = MoveItem
+        ASYNC_COPY = ShowDialog
     End Enum
 End Namespace

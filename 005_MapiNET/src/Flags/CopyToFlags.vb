@@ -20,6 +20,14 @@ Namespace Flags
         ''' Do not overwrite any properties that are already set in the destination object.
         ''' </summary>
         DoNotOverwrite = &H2
+        ' Names the callers use for the members above (aliases).
+        _NONE = None
+        NoReplace = DoNotOverwrite
+        MAPI_NOREPLACE = DoNotOverwrite
+        DontOverwrite = DoNotOverwrite
+        DontOverwriteProps = DoNotOverwrite
+        CopyToDontOverwriteProps = DoNotOverwrite
+        DoNotOverwriteExistingProps = DoNotOverwrite
     End Enum
 
 End Namespace

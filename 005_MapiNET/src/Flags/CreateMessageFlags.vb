@@ -8,6 +8,8 @@ Namespace Flags
         ''' </summary>
         AssociatedItem = &H40
         DeferredErrors = &H8
+        ' Names the callers use for the members above (aliases).
+        Associated = AssociatedItem
     End Enum
 
 End Namespace

@@ -8,6 +8,8 @@ Namespace Flags
         ''' </summary>
         ShowDialog = &H8
         Unicode = &H80000000UI
+        ' Names the callers use for the members above (aliases).
+        MAPI_UNICODE = Unicode
     End Enum
 
 End Namespace

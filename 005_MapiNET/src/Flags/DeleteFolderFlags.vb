@@ -27,6 +27,10 @@ Namespace Flags
         ''' The deletion should not be a soft delete--the object will not be moved to the Deleted Items folder but will instead be immediately deleted. 
         ''' </summary>
         HardDelete = &H10
+        ' Names the callers use for the members above (aliases).
+        DELETE_HARD_DELETE = HardDelete
+        Recursive = AllSubfolders
+        FolderPartial = AllItems
     End Enum
 
 End Namespace

@@ -8,6 +8,8 @@ Namespace Flags
         ''' </summary>
         HardDelete = &H10
         ShowDialog = &H2
+        ' Names the callers use for the members above (aliases).
+        ASYNC_DELETE = ShowDialog
     End Enum
 
 End Namespace

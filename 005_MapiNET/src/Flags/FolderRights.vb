@@ -116,6 +116,8 @@ Namespace Flags
         ''' them.
         ''' </summary>
         Custom = &HF0000000UI
+        ' Names the callers use for the members above (aliases).
+        ROLE_NONE = None
     End Enum
 
 End Namespace

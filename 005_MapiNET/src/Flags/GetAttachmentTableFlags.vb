@@ -8,6 +8,8 @@ Namespace Flags
         ''' DeferredErrors Or Unicode gives &amp;H80000008.
         ''' </summary>
         DeferredErrors = &H8
+        ' Names the callers use for the members above (aliases).
+        USE_UNICODE = Unicode
     End Enum
 
 End Namespace

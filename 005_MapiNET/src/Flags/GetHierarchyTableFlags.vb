@@ -10,6 +10,8 @@ Namespace Flags
         DeferredErrors = &H8
         Unicode = &H80000000UI
         ShowSoftDeletes = &H2
+        ' Names the callers use for the members above (aliases).
+        Depth = Subtree
     End Enum
 
 End Namespace

@@ -10,6 +10,8 @@ Namespace Flags
         InformationalUpdate = 131072
         OutOfDate = 524288
         DelegatorCopy = 1048576
+        ' Names the callers use for the members above (aliases).
+        Info = InformationalUpdate
     End Enum
 
 End Namespace

@@ -21,6 +21,10 @@ Namespace Flags
         '''  Open object for read-write access
         ''' </summary>
         Modify = &H00000001
+        ' Names the callers use for the members above (aliases).
+        [ReadOnly] = None
+        ' Names the callers use for the members above (aliases).
+        DenyWrite = None
     End Enum
 
 End Namespace

@@ -22,6 +22,9 @@ Namespace Flags
         ''' BestAccess.
         ''' </summary>
         CommonRead = NoDialog Or BestAccess Or NoMail Or Online Or Temporary
+        ' Names the callers use for the members above (aliases).
+        MAPI_BEST_ACCESS = BestAccess
+        ReadWrite = Write
     End Enum
 
 End Namespace

@@ -9,6 +9,13 @@ Namespace Flags
         ''' </summary>
         ForceAccess = &H80000
         Modify = &H1
+        ' Names the callers use for the members above (aliases).
+        MAPI_MODIFY = Modify
+        fModify = Modify
+        MAPI_FORCE_ACCESS = ForceAccess
+        fMapPublic = ForceAccess
+        FullWrite = ForceAccess
+        NoCache = &H200
     End Enum
 
 End Namespace

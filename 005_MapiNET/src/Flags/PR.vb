@@ -10,6 +10,8 @@ Namespace Flags
         [ReadOnly] = 0
 
         Modify = 1
+        ' Names the callers use for the members above (aliases).
+        ReadWrite = Modify
     End Enum
 
     <Flags()>
@@ -459,6 +461,9 @@ Namespace Flags
         CommonAdminPublicFolder = [Public] Or 1025
 
         CommonPublicFolder = 1027
+        ' Names the callers use for the members above (aliases).
+        OPENSTORE_PUBLIC = [Public]
+        OPENSTORE_TAKE_OWNERSHIP = TakeOwnership
     End Enum
 
     <Flags()>
@@ -551,6 +556,10 @@ Namespace Flags
         MAPI_SUBSYSTEM = 39%
 
         MAPI_HOOK_PROVIDER = 40%
+        ' Names the callers use for the members above (aliases).
+        MAPI_STORE = MAPI_STORE_PROVIDER
+        PR_RT_PST = MAPI_STORE_PROVIDER
+        MAPI_GLOBAL_TRANSPORT = MAPI_TRANSPORT_PROVIDER
     End Enum
 
     <Flags()>
@@ -574,6 +583,12 @@ Namespace Flags
         AllFlags = UseRpcOnHttp Or UseSslOnly Or MutuallyAuthenticate Or HttpFirstOnFast Or HttpFirstOnSlow
 
         [AllExceptMutualAuth] = UseRpcOnHttp Or UseSslOnly Or HttpFirstOnFast Or HttpFirstOnSlow
+        ' Names the callers use for the members above (aliases).
+        ROH_USE_RPC_HTTP = UseRpcOnHttp
+        ROH_SSL_ONLY = UseSslOnly
+        ROH_MUTUAL_AUTH_ONLY = MutuallyAuthenticate
+        ROH_HTTP_FIRST_ON_FAST = HttpFirstOnFast
+        ROH_HTTP_FIRST_ON_SLOW = HttpFirstOnSlow
     End Enum
 
     Public Enum PR_ROH_PROXY_AUTH_SCHEME As UInteger
@@ -717,6 +732,18 @@ Namespace Flags
 
         <Description("ncacn_np")>
         NamedPipes
+        ' Names the callers use for the members above (aliases).
+        Modern_HTTPS = HTTP
+        TCP_IP = TCP
+        SPX_IPX = SPX
+        Microsoft_SPX_IPX = NetBIOS_IPX
+        NetBIOS_LAN_Manager = Netbios
+        NetBIOS_TCP = TCP_NBT
+        Banyan_VINES = Banyan
+        Local_procedure_call = LocalRPC
+        Datagrams_IPX = IPX
+        Datagrams_IP_UDP = UDP
+        Named_pipes = NamedPipes
     End Enum
 
     <Flags()>
@@ -848,6 +875,10 @@ Namespace Flags
         FORCE_SAVE = &H4
 
         MAPI_DEFERRED_ERRORS = &H8
+        ' Names the callers use for the members above (aliases).
+        KeepOpenReadWrite = KEEP_OPEN_READWRITE
+        ForceSave = FORCE_SAVE
+        Commit = KEEP_OPEN_READWRITE
     End Enum
 
     <Flags()>
@@ -899,6 +930,9 @@ Namespace Flags
         ''' 16 Or 1 = 17.
         ''' </summary>
         BestModify = BestAccess Or Modify
+        ' Names the callers use for the members above (aliases).
+        Read = None
+        Write = Modify
     End Enum
 
     <Flags()>
@@ -908,6 +942,8 @@ Namespace Flags
         Async = 1%
 
         AsBatch = 2%
+        ' Names the callers use for the members above (aliases).
+        [False] = None
     End Enum
 
     <Flags()>
@@ -997,6 +1033,8 @@ Namespace Flags
         HasScript = &H2000
 
         OpenToPermDelete = &H4000
+        ' Names the callers use for the members above (aliases).
+        OpenForCtxMenu = OpenForContextMenu
     End Enum
 
     <Flags()>
@@ -1053,6 +1091,12 @@ Namespace Flags
         ''' 16 Or 1 = 17.
         ''' </summary>
         BestModify = BestAccess Or Modify
+        ' Names the callers use for the members above (aliases).
+        MAPI_BEST_ACCESS = BestAccess
+        MAPI_MODIFY = Modify
+        Write = Modify
+        Read = None
+        DontThrowIfResource = DontThrowIfEntryIsMissing
     End Enum
 
     ''' <summary>
@@ -1120,5 +1164,13 @@ Namespace Flags
         Connection
 
         Address
+        ' Names the callers use for the members above (aliases).
+        PSETID_LEGACY_GLOBAL = LegacyGlobalProfSect
+        PSETID_OUTLOOK_9 = Outlook
+        GlobalIdentity = Accounts
+        StoreProvider = Capone
+        ProviderTable = Capone
+        RegistryProfile = Address
+        PrimaryStoreProvider = 6
     End Enum
 End Namespace

@@ -71,7 +71,7 @@ Namespace COM
 
         Private __OpenEntry As D_OpenEntry
 
-        Private Delegate Function D_OpenEntry(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, EntryIDLength As Integer, EntryID As IntPtr, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Guid)))> InterfaceID As MarshalledGuid, OpenFlags As AddrBookOpenEntryFlags, ByRef ObjType As PR_OBJECT_TYPE, <Out> obj As IntPtr) As HResult
+        Private Delegate Function D_OpenEntry(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, EntryIDLength As Integer, EntryID As IntPtr, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Guid)))> InterfaceID As MarshalledGuid, OpenFlags As AddrBookOpenEntryFlags, ByRef ObjType As PR_OBJECT_TYPE, <Out> ByRef obj As IntPtr) As HResult
 
 
         Private __CompareEntryIDs As D_CompareEntryIDs
@@ -268,7 +268,7 @@ Namespace COM
 
         Private __GetDefaultDir As D_GetDefaultDir
 
-        Private Delegate Function D_GetDefaultDir(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, <Out> EntryIDLen As Integer, EntryID As IntPtr) As HResult
+        Private Delegate Function D_GetDefaultDir(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, <Out> ByRef EntryIDLen As Integer, <Out> ByRef EntryID As IntPtr) As HResult
 
 
         Private __SetDefaultDir As D_SetDefaultDir

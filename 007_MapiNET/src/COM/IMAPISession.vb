@@ -12,7 +12,7 @@ Namespace COM
 ''' Wraps the native session interface by binding each vtable entry to a managed delegate. Every
 ''' native call passes Me as the this pointer through the custom marshaller.
 ''' </summary>
-Class IMAPISession
+Public Class IMAPISession
     Inherits IUnknown
 
     ''' <summary>
@@ -21,7 +21,7 @@ Class IMAPISession
     ''' </summary>
     Private Delegate Function D_GETLASTERROR_UNI(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown,
                                                 ByVal hResult As HResult,
-                                                ByVal ulFlags As Integer, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.Wrappers.MapiError]", MarshalCookie:="ANSI")> ByRef er As MapiError) As HResult
+                                                ByVal ulFlags As Integer, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.Wrappers.MapiError]", MarshalCookie:="UNI")> ByRef er As MapiError) As HResult
 
 
     Private Delegate Function D_GETLASTERROR_ANSI(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown,

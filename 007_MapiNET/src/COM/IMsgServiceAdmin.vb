@@ -71,7 +71,7 @@ Public Class IMsgServiceAdmin
 
 
     Private __GETLASTERROR_UNI As D_GETLASTERROR_UNI
-    Private Delegate Function D_GETLASTERROR_UNI(<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> [this] As IUnknown, hResult As HResult, ulFlags As Integer, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of MapiError)), MarshalCookie:="ANSI")> ByRef er As MapiError) As HResult
+    Private Delegate Function D_GETLASTERROR_UNI(<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> [this] As IUnknown, hResult As HResult, ulFlags As Integer, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of MapiError)), MarshalCookie:="UNI")> ByRef er As MapiError) As HResult
     Private __GETLASTERROR_ANSI As D_GETLASTERROR_ANSI
     Private Delegate Function D_GETLASTERROR_ANSI(<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> [this] As IUnknown, hResult As HResult, ulFlags As Integer, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of MapiError)), MarshalCookie:="ANSI")> ByRef er As MapiError) As HResult
     Public Overloads Function GETLASTERROR(hResult As HResult, ulFlags As Integer, ByRef er As MapiError) As HResult

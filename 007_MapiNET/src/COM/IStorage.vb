@@ -230,7 +230,7 @@ Namespace COM
         <UnmanagedFunctionPointer(CallingConvention.StdCall)>
         Private Delegate Function D_SetStateBits(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown, ByVal grfStateBits As UInt32, ByVal grfMask As UInt32) As Mapi.NET.Structs.HResult
         <UnmanagedFunctionPointer(CallingConvention.StdCall)>
-        Private Delegate Function D_Stat(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.StructuredStorage.StatStg]")> ByRef pstatstg As StatStg, ByVal grfStatFlag As StatStg.Flags) As Mapi.NET.Structs.HResult
+        Private Delegate Function D_Stat(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.StatStg]")> ByRef pstatstg As StatStg, ByVal grfStatFlag As StatStg.Flags) As Mapi.NET.Structs.HResult
 
         Public Function Stat(ByVal status As StatStg, ByVal flags As StatStg.Flags) As Mapi.NET.Structs.HResult
             Return __Stat(Me, status, flags)

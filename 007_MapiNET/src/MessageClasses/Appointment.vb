@@ -92,12 +92,12 @@ Public Class Appointment : Inherits Message
         ' This value is overwritten further down by IntendedBusyStatus.
         MapiAppointmentProperties.BusyStatus = Enums.BusyStatus.Busy
 
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Common, &H8580, PROP_TYPE.PT_STRING8, False))
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Common, &H8581, PROP_TYPE.PT_STRING8, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Common, &H8580, PROP_TYPE.PT_STRING8, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Common, &H8581, PROP_TYPE.PT_STRING8, False))
         MapiCommonProperties.SideEffects = Flags.SideEffects.OpenToDelete Or Flags.SideEffects.CoerceToInbox Or
                       Flags.SideEffects.OpenToCopy Or Flags.SideEffects.OpenToMove Or Flags.SideEffects.OpenForCtxMenu
 
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Common, &H8586, PROP_TYPE.PT_STRING8, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Common, &H8586, PROP_TYPE.PT_STRING8, False))
 
         MapiCommonProperties.ReminderDelta = ReminderMinutes
         ' This needs AppointmentStartWhole to be set already. For example, a 10:00 start with the
@@ -112,9 +112,9 @@ Public Class Appointment : Inherits Message
         MapiAppointmentProperties.AutoFillLocation = False
 
         '' remove the named props
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Meeting, &H2, PROP_TYPE.PT_STRING8, False))
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Appointment, &H8244, PROP_TYPE.PT_BOOLEAN, False))
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Appointment, &H8238, PROP_TYPE.PT_BOOLEAN, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Meeting, &H2, PROP_TYPE.PT_STRING8, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Appointment, &H8244, PROP_TYPE.PT_BOOLEAN, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Appointment, &H8238, PROP_TYPE.PT_BOOLEAN, False))
 
         ' This must run before the next line, which resets the value read here to -1.
         MapiAppointmentProperties.BusyStatus = MapiAppointmentProperties.IntendedBusyStatus
@@ -125,8 +125,8 @@ Public Class Appointment : Inherits Message
         MapiMeetingProperties.CalendarType = 0
         MapiMeetingProperties.DayInterval = 0
 
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Appointment, &H823E, PROP_TYPE.PT_BOOLEAN, False))
-        tagstoDelete.Add(GetIDFromName(Guids.PropSet_Common, &H8582, PROP_TYPE.PT_BOOLEAN, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Appointment, &H823E, PROP_TYPE.PT_BOOLEAN, False))
+        tagstoDelete.Add(GetIDFromName(MapiGuids.Guids.PropSet_Common, &H8582, PROP_TYPE.PT_BOOLEAN, False))
 
 
         '' delete the tags gathered above

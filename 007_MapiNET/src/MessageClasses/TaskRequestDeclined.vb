@@ -24,15 +24,15 @@ Namespace MessageClasses
             MyBase.New(iMsg, store, disposeWithStore)
         End Sub
 
-        Friend Sub New(messageID As Structs.EntryID, parentFolder As Folder, Flags As ContainerOpenEntryFlags)
+        Friend Sub New(messageID As EntryID, parentFolder As Folder, Flags As ContainerOpenEntryFlags)
             MyBase.New(messageID, parentFolder, Flags)
         End Sub
 
-        Friend Sub New(messageID As Structs.EntryID, store As Store, Flags As StoreOpenEntryFlags)
+        Friend Sub New(messageID As EntryID, store As Store, Flags As StoreOpenEntryFlags)
             MyBase.New(messageID, store, Flags)
         End Sub
 
-        Friend Sub New(messageID As Structs.EntryID, sess As Session, Flags As SessionOpenEntryFlags)
+        Friend Sub New(messageID As EntryID, sess As Session, Flags As SessionOpenEntryFlags)
             MyBase.New(messageID, sess, Flags)
         End Sub
 

@@ -31,8 +31,8 @@ Public Class ExchangeMailboxService
         Get
             Dim hooks As Guid() = {}
             Dim mailboxHooks As New List(Of Provider)
-            If HasProp(CType(PropIDs.PR_FILTERING_HOOKS, Tags), False) Then
-                hooks = Me(PropIDs.PR_FILTERING_HOOKS).BytesAsGuidArray
+            If HasProp(CType(Mapi.NET.PropIDs.PR_FILTERING_HOOKS, Tags), False) Then
+                hooks = Me(Mapi.NET.PropIDs.PR_FILTERING_HOOKS).BytesAsGuidArray
 
                 ' GUIDs with no matching provider are skipped, so the result can be shorter than
                 ' the stored list. Stored order is kept.
@@ -52,8 +52,8 @@ Public Class ExchangeMailboxService
         Get
             Dim hooks As Guid() = {}
             Dim mailboxHooks As New List(Of Provider)
-            If HasProp(CType(PropIDs.PR_AB_PROVIDERS, Tags), False) Then
-                hooks = Me(PropIDs.PR_AB_PROVIDERS).BytesAsGuidArray
+            If HasProp(CType(Mapi.NET.PropIDs.PR_AB_PROVIDERS, Tags), False) Then
+                hooks = Me(Mapi.NET.PropIDs.PR_AB_PROVIDERS).BytesAsGuidArray
 
 
                 For Each providerGuid In hooks
@@ -72,8 +72,8 @@ Public Class ExchangeMailboxService
         Get
             Dim hooks As Guid() = {}
             Dim mailboxHooks As New List(Of Provider)
-            If HasProp(CType(PropIDs.PR_STORE_PROVIDERS, Tags), False) Then
-                hooks = Me(PropIDs.PR_STORE_PROVIDERS).BytesAsGuidArray
+            If HasProp(CType(Mapi.NET.PropIDs.PR_STORE_PROVIDERS, Tags), False) Then
+                hooks = Me(Mapi.NET.PropIDs.PR_STORE_PROVIDERS).BytesAsGuidArray
 
 
                 For Each providerGuid In hooks
@@ -92,8 +92,8 @@ Public Class ExchangeMailboxService
         Get
             Dim hooks As Guid() = {}
             Dim mailboxHooks As New List(Of Provider)
-            If HasProp(CType(PropIDs.PR_TRANSPORT_PROVIDERS, Tags), False) Then
-                hooks = Me(PropIDs.PR_TRANSPORT_PROVIDERS).BytesAsGuidArray
+            If HasProp(CType(Mapi.NET.PropIDs.PR_TRANSPORT_PROVIDERS, Tags), False) Then
+                hooks = Me(Mapi.NET.PropIDs.PR_TRANSPORT_PROVIDERS).BytesAsGuidArray
 
 
                 For Each providerGuid In hooks
@@ -134,19 +134,19 @@ Public Class ExchangeMailboxService
             ' A provider without PR_MDB_PROVIDER yields Nothing from ?., which If(..., False)
             ' treats as no match. Returns Nothing if none matches, and CType throws if the match
             ' is not a PrimaryStoreProvider.
-            Return CType(Providers.FirstOrDefault(Function(__) If(__.Prop(PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_PrimaryUser, False)), PrimaryStoreProvider)
+            Return CType(Providers.FirstOrDefault(Function(__) If(__.Prop(Mapi.NET.PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_PrimaryUser, False)), PrimaryStoreProvider)
         End Get
     End Property
     Public ReadOnly Property DelegateMailboxProviders As DelegateStoreProvider()
         Get
             ' Cast is lazy, so ToArray throws InvalidCastException if any matching provider is not
             ' a DelegateStoreProvider.
-            Return Providers.Where(Function(__) If(__.Prop(PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_Delegate, False)).Cast(Of DelegateStoreProvider)().ToArray()
+            Return Providers.Where(Function(__) If(__.Prop(Mapi.NET.PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_Delegate, False)).Cast(Of DelegateStoreProvider)().ToArray()
         End Get
     End Property
     Public ReadOnly Property PublicFolderProvider As PublicFolderStoreProvider
         Get
-            Return CType(Providers.FirstOrDefault(Function(__) If(__.Prop(PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_Public, False)), PublicFolderStoreProvider)
+            Return CType(Providers.FirstOrDefault(Function(__) If(__.Prop(Mapi.NET.PropIDs.PR_MDB_PROVIDER)?.AsGuid = Guids.MDB_Public, False)), PublicFolderStoreProvider)
         End Get
     End Property
 End Class

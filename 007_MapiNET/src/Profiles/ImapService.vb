@@ -13,10 +13,10 @@ Public Class ImapService
 
     Public ReadOnly Property MDBProviderID As Guid
         Get
-            If HasProp(CType(PropIDs.PR_MDB_PROVIDER, Tags), False) Then
+            If HasProp(CType(Mapi.NET.PropIDs.PR_MDB_PROVIDER, Tags), False) Then
                 ' The Guid constructor needs exactly 16 bytes and throws ArgumentException
                 ' otherwise.
-                Return New Guid(BinaryProp(PropIDs.PR_MDB_PROVIDER))
+                Return New Guid(BinaryProp(Mapi.NET.PropIDs.PR_MDB_PROVIDER))
             Else
 
             End If
@@ -32,8 +32,8 @@ Public Class ImapService
             Dim mailboxHooks As New List(Of Provider)
             ' If the property is absent, the result is an empty array. GUIDs that match no
             ' provider are skipped.
-            If HasProp(CType(PropIDs.PR_STORE_PROVIDERS, Tags), False) Then
-                hooks = Me(PropIDs.PR_STORE_PROVIDERS).BytesAsGuidArray
+            If HasProp(CType(Mapi.NET.PropIDs.PR_STORE_PROVIDERS, Tags), False) Then
+                hooks = Me(Mapi.NET.PropIDs.PR_STORE_PROVIDERS).BytesAsGuidArray
 
 
                 For Each providerGuid In hooks

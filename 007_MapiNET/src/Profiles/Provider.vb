@@ -155,7 +155,7 @@ Namespace Profiles
                                     Else
                                         ' A missing section is not an error here: the cached
                                         ' properties stay as they were and no exception is raised.
-                                        If hr.MapiError = CInt(MapiErrors.NOT_FOUND) Then
+                                        If hr.MapiError = Enums.Mapi_Error.NotFound Then
                                             'we're probably refreshing, see sync code
                                         Else
                                             Throw hr(New Delegates.D_GETLASTERROR(AddressOf pMSA.GETLASTERROR), "")

@@ -183,7 +183,7 @@ Namespace Profiles
       End Get
     End Property
 
-    Public Sub ConfigureService(ConfigFlags As Flags.ConfigureMsgServiceFlags, creds As Net.NetworkCredential, ParamArray PropsToSet() As Wrappers.PropValue)
+    Public Sub ConfigureService(ConfigFlags As Flags.ConfigureMsgServiceFlags, creds As System.Net.NetworkCredential, ParamArray PropsToSet() As Wrappers.PropValue)
       Dim ProfAdmin As COM.IProfAdmin = Nothing
       Try
 

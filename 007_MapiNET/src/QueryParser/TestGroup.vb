@@ -402,7 +402,7 @@ Namespace QueryParser
 		''' <summary>
 		''' New items join the next item with And unless set otherwise.
 		''' </summary>
-		Public Property CompareOp As Mapi.NET.Enums.ComparisonOperators = ComparisonOperators.And Implements ITestable.CompareOp
+		Public Property CompareOp As ComparisonOperators = ComparisonOperators.And Implements ITestable.CompareOp
 
 	End Class
 

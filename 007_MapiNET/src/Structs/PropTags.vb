@@ -632,7 +632,7 @@ Namespace Structs
         Dim ID As UInt16
     End Structure
 
-    Structure HResult
+    Public Structure HResult
         Dim _result As UInt32
         ReadOnly Property Success As Boolean
             Get

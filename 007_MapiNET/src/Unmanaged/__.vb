@@ -13,7 +13,7 @@ Public Module __
     ''' below resolves against it. The path from OLMapi32DLL therefore decides which mapi32 build
     ''' all these calls reach.
     ''' </summary>
-    Private mapi32ModulePtr As IntPtr = LoadLibrary(ExtensionsAndUtils.OLMapi32DLL.Item1.FullName)
+    Private mapi32ModulePtr As IntPtr = LoadLibrary(AutoDiscoverUtils.OLMapi32DLL.File.FullName)
 
     Private _hrDispatchNotificationsFunctionPointer As IntPtr
     Private _hrDispatchNotificationsDelegate As D_HrDispatchNotifications
@@ -216,7 +216,7 @@ Public Module __
 
             ' Loading an already loaded module returns the same handle and raises its reference
             ' count.
-            Dim mspst32PathPtr = LoadLibrary(ExtensionsAndUtils.OLMapi32DLL.Item1.FullName)
+            Dim mspst32PathPtr = LoadLibrary(AutoDiscoverUtils.OLMapi32DLL.File.FullName)
             Dim func As IntPtr = GetProcAddressByName(mspst32PathPtr, "FGetComponentPath")
             Dim fGetComponentPath As D_FGetComponentPath = Marshal.GetDelegateForFunctionPointer(Of D_FGetComponentPath)(func)
             ' False only looks the component up and never starts an install.

@@ -64,7 +64,7 @@ Friend Class MapiMarshaller(Of T)
 
         If type = GetType(Wrappers.PropValue) Then
             MapiBuffers.Release(pNativeData, BufferManager.ReleaseType.FreeBuffer, True)
-        ElseIf type = GetType(Tags()) OrElse type = GetType(Structs.PropTag()) OrElse type = GetType(Structs.MAPIERROR) OrElse
+        ElseIf type = GetType(Tags()) OrElse type = GetType(Structs.PropTag()) OrElse type = GetType(Structs.SMAPIERROR) OrElse
                type = GetType(StatStg) Then
             MapiBuffers.Release(pNativeData, BufferManager.ReleaseType.FreeBuffer, True)
         ElseIf type = GetType(Wrappers.NamedProp()) Then
@@ -216,12 +216,14 @@ Friend Class MapiMarshaller(Of T)
             Dim namedProps = CType(ManagedObj, NamedProp())
             ' A single null entry is passed as a null pointer rather than as a one-element array.
             If (namedProps.Length = 1) AndAlso (namedProps(0).IsNull) Then Return IntPtr.Zero
-            Dim hr = __.MapiAllocateBuffer(IntPtr.Size, ret)
+            Dim hr = __.MapiAllocateBuffer(IntPtr.Size * namedProps.Length, ret)
             Dim pPropNames As IntPtr
             hr = __.MapiAllocateMore(namedProps.Length * PropName.Size, ret, pPropNames)
-            Marshal.WriteIntPtr(ret, pPropNames)
+            ' GetIDsFromNames takes an array of pointers, one cell per entry.
+            Dim cell = ret
             Dim ctr = pPropNames
             For Each prop In namedProps
+                Marshal.WriteIntPtr(cell, ctr) : cell += IntPtr.Size
                 Dim pGuid As IntPtr
                 ' Each guid and name string is allocated with ret as its parent, so releasing ret
                 ' covers every entry.
@@ -394,7 +396,7 @@ Friend Class MapiMarshaller(Of T)
             Dim ret = CType(pNativeData, LPSPropTagArray).Tags
             MapiBuffers.Add(pNativeData)
             Return ret
-        ElseIf type Is GetType(MAPIERROR) Then
+        ElseIf type Is GetType(Structs.SMAPIERROR) Then
             Debug.WriteLine("Marshalled buffer of MAPIERROR received...", "=Mapi Buffer: " & pNativeData.ToString("X"))
             Dim ret = CType(pNativeData, MAPIERROR_PTR).Error
             MapiBuffers.Add(pNativeData)

@@ -69,7 +69,7 @@ Namespace Wrappers
         ''' These constructors set MemberID to 0. An entry built with a Nothing entry ID therefore
         ''' reads as the default entry.
         ''' </summary>
-        Public Sub New(entryID As EIDs.EntryID, memberName As String, rights As FolderRights)
+        Public Sub New(entryID As EntryID, memberName As String, rights As FolderRights)
             Me.EntryID = entryID
             Me.MemberName = memberName
             Me.Rights = rights
@@ -78,7 +78,7 @@ Namespace Wrappers
         End Sub
 
 
-        Public Sub New(entryID As EIDs.EntryID, rights As FolderRights)
+        Public Sub New(entryID As EntryID, rights As FolderRights)
 
             Me.EntryID = entryID
             Me.Rights = rights

@@ -145,7 +145,7 @@ Namespace Wrappers
         Implements IDisposable
         Protected _sess As Session
 
-        Public Sub New(sess As Session, AddrBookEntryID As EIDs.EntryID)
+        Public Sub New(sess As Session, AddrBookEntryID As EntryID)
             MyBase.New(True)
             _sess = sess
             Dim abnk As COM.IAddrBook = sess.GetAddrBook(Flags.OpenAddressBookFlags.NoMAPIDefaultSession, IntPtr.Zero)

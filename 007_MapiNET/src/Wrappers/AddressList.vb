@@ -15,7 +15,7 @@ Namespace Wrappers
     ''' by ToLPAdrList or ToMapiBuffer.
     ''' </summary>
     Public Class AddressList
-        Inherits List(Of Mapi.NET.PropValue())
+        Inherits List(Of PropValue())
         Private _ptr As IntPtr
 
 

@@ -262,6 +262,13 @@ Namespace Wrappers
             End If
         End Function
 
+        ''' <summary>
+        ''' Gets the PropID for a Named Property given by its numeric ID (MNID_ID)
+        ''' </summary>
+        Public Function GetIDFromName(NamedPropGuid As System.Guid, NamedPropID As Integer, PropType As PROP_TYPE, Optional CreateIfNotExist As Boolean = False) As PropTag
+            Return CType(GetIDsFromNames(CreateIfNotExist, New NamedProp(NamedPropGuid, NamedPropID))(0).Prop Or CUInt(PropType), PropTag)
+        End Function
+
         Public Function GetIDsFromNames(CreateIfNotExist As Boolean, ParamArray Names() As NamedProp) As PropTag()
             _mapiProp?.UpdateLastUseOfInterface()
             Dim opt As GetIdsFromNamesFlags = 0
@@ -337,7 +344,7 @@ Namespace Wrappers
             Dim propTable As IMAPITable
             Dim modifyFlags As OpenPropertyFlags = 0
             If Modify = True Then modifyFlags = MAPI_MODIFY
-            Dim hr = _mapiProp.OpenProperty(Of IUnknown)(propTag, Guids.IID_IMAPITable, 0, modifyFlags, view)
+            Dim hr = _mapiProp.OpenProperty(Of IUnknown)(propTag, MapiGuids.Guids.IID_IMAPITable, 0, modifyFlags, view)
 
             If hr.Success Then
                 propTable = New IMAPITable(view)
@@ -357,7 +364,7 @@ Namespace Wrappers
         ''' <param name="proptag">PropTag:  The PropTag of the property you want to look up.  You must include the proper prop type</param>
         ''' <value>PropValue class object</value>
         ''' <returns>the single PropValue class that matched the proptag and specific type</returns>
-        Default Public ReadOnly Property PropByID(proptag As PropTag) As PropValue
+        Default Public Property PropByID(proptag As PropTag) As PropValue
             Get
                 _mapiProp?.UpdateLastUseOfInterface()
                 If Not HasProp(CType(proptag, Tags)) AndAlso _mapiProp IsNot Nothing Then RefreshProps(CType(proptag, Tags))
@@ -365,6 +372,9 @@ Namespace Wrappers
                 ' for.
                 Return _props.FirstOrDefault(Function(__) __.Key.ID = proptag.ID AndAlso __.Value IsNot Nothing).Value
             End Get
+            Set(value As PropValue)
+                Prop(proptag) = value
+            End Set
         End Property
 
         ''' <summary>
@@ -425,7 +435,7 @@ Namespace Wrappers
             If propsToExclude IsNot Nothing AndAlso propsToExclude.Length = 0 Then propsToExclude = Nothing
 
             ' The copy always goes through the IMessage interface.
-            Dim _hr = _mapiProp.CopyTo(Nothing, propsToExclude, IntPtr.Zero, Nothing, Guids.IID_IMessage, toObject, flags, pf)
+            Dim _hr = _mapiProp.CopyTo(Nothing, propsToExclude, IntPtr.Zero, Nothing, MapiGuids.Guids.IID_IMessage, toObject, flags, pf)
 
             If _hr.Success = True Then
                 If pf IsNot Nothing Then
@@ -1512,7 +1522,7 @@ NotLoaded:
         ''' <summary>
         ''' shared function for returning ansi properties
         ''' </summary>
-        Public ReadOnly Property AnsiProp(stringTag As TagTypes.Strings) As String
+        Public Property AnsiProp(stringTag As TagTypes.Strings) As String
             Get
                 If CType(stringTag, PropTag).Type = PROP_TYPE.PT_UNICODE Then stringTag = stringTag - 1
                 _mapiProp?.UpdateLastUseOfInterface()
@@ -1527,12 +1537,16 @@ NotLoaded:
                     Return ""
                 End If
             End Get
+            Set(value As String)
+                If CType(stringTag, PropTag).Type = PROP_TYPE.PT_UNICODE Then stringTag = stringTag - 1
+                Prop(CType(stringTag, Tags)) = PropValue.Factory(stringTag, value)
+            End Set
         End Property
 
         ''' <summary>
         ''' Shared function for returning unicode properties
         ''' </summary>
-        Public ReadOnly Property StringProp(stringTag As UniStrings) As String
+        Public Property StringProp(stringTag As UniStrings) As String
             Get
                 If CType(stringTag, PropTag).Type = PROP_TYPE.PT_STRING8 Then stringTag = stringTag + 1
                 _mapiProp?.UpdateLastUseOfInterface()
@@ -1542,12 +1556,16 @@ NotLoaded:
                     Return _props(stringTag).String
                 End If
             End Get
+            Set(value As String)
+                If CType(stringTag, PropTag).Type = PROP_TYPE.PT_STRING8 Then stringTag = stringTag + 1
+                Prop(CType(stringTag, Tags)) = PropValue.Factory(stringTag, value)
+            End Set
         End Property
 
         ''' <summary>
         ''' Retrieves the value of a PT_SYSTIME (FILETIME) property for the specified PropTag
         ''' </summary>
-        Public ReadOnly Property DateProp(dateTag As Dates) As DateTime?
+        Public Property DateProp(dateTag As Dates) As DateTime?
             Get
                 _mapiProp?.UpdateLastUseOfInterface()
                 If Not HasProp(dateTag) AndAlso _mapiProp IsNot Nothing Then RefreshProps(dateTag)
@@ -1555,6 +1573,9 @@ NotLoaded:
                     Return _props(dateTag).SysTime
                 End If
             End Get
+            Set(value As DateTime?)
+                Prop(CType(dateTag, Tags)) = PropValue.Factory(dateTag, value)
+            End Set
         End Property
 
         ''' <summary>
@@ -1614,7 +1635,7 @@ NotLoaded:
         ''' <summary>
         ''' shared routine to return binary properties
         ''' </summary>
-        Public ReadOnly Property BinaryProp(binaryTag As Binaries) As Byte()
+        Public Property BinaryProp(binaryTag As Binaries) As Byte()
             Get
                 If Not HasProp(binaryTag) AndAlso _mapiProp IsNot Nothing Then RefreshProps(binaryTag)
 
@@ -1672,12 +1693,15 @@ NotLoaded:
                     Return _props(binaryTag).Bytes
                 End If
             End Get
+            Set(value As Byte())
+                Prop(CType(binaryTag, Tags)) = PropValue.Factory(binaryTag, value)
+            End Set
         End Property
 
         ''' <summary>
         ''' shared routine for returning boolean properties
         ''' </summary>
-        Public ReadOnly Property BooleanProp(booleanTag As Booleans) As Boolean
+        Public Property BooleanProp(booleanTag As Booleans) As Boolean
             Get
                 _mapiProp?.UpdateLastUseOfInterface()
                 If Not HasProp(booleanTag) AndAlso _mapiProp IsNot Nothing Then RefreshProps(booleanTag)
@@ -1685,12 +1709,15 @@ NotLoaded:
                     Return _props(booleanTag).Boolean
                 End If
             End Get
+            Set(value As Boolean)
+                Prop(CType(booleanTag, Tags)) = PropValue.Factory(booleanTag, value)
+            End Set
         End Property
 
         ''' <summary>
         ''' shared routine for returning entry id properties
         ''' </summary>
-        Public ReadOnly Property EntryIDProp(entryIDTag As EntryIDs) As EntryID
+        Public Property EntryIDProp(entryIDTag As EntryIDs) As EntryID
             Get
                 _mapiProp?.UpdateLastUseOfInterface()
                 If Not HasProp(entryIDTag) AndAlso _mapiProp IsNot Nothing Then RefreshProps(entryIDTag)
@@ -1698,6 +1725,9 @@ NotLoaded:
                     Return _props(entryIDTag).Bytes
                 End If
             End Get
+            Set(value As EntryID)
+                Prop(CType(entryIDTag, Tags)) = PropValue.Factory(entryIDTag, value)
+            End Set
         End Property
 
         ''' <summary>

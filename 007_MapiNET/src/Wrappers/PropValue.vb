@@ -3,7 +3,6 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 
 Namespace Wrappers
-<Reflection.DefaultMember("Value")>
 Partial Public Class PropValue
 
   Private _propTag As Structs.PropTag
@@ -733,8 +732,8 @@ Partial Public Class PropValue
     End If
   End Sub
 
-  <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)>
-  <ComponentModel.Browsable(False)>
+  <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)>
+  <System.ComponentModel.Browsable(False)>
   Friend Sub NoFinalizer()
     ' This stops the runtime from calling this instance's finalizer.
     GC.SuppressFinalize(Me)
@@ -1630,9 +1629,9 @@ Partial Public Class PropValue
     ' An empty value still gets its union slot zeroed, rather than leaving whatever memory was
     ' there before.
     If prop.Value._structData.Length = 0 Then
-      Marshal.Copy(New Byte(Structs.SPropValue.SizeOf - 1) {}, 0, buffer + bufferOffset + 8, Structs.PropValue.SizeOf)
+      Marshal.Copy(New Byte(Structs.SPropValue.SizeOf - 1) {}, 0, buffer + bufferOffset + 8, Structs.PropValueUnion.SizeOf)
     Else
-      Marshal.Copy(prop.Value._structData, 0, buffer + bufferOffset + 8, Structs.PropValue.SizeOf)
+      Marshal.Copy(prop.Value._structData, 0, buffer + bufferOffset + 8, Structs.PropValueUnion.SizeOf)
     End If
     ' This lets the caller stop the finalizer once the native buffer holds the value.
     If NoFinalizer Then Me.NoFinalizer()
@@ -1648,9 +1647,9 @@ Partial Public Class PropValue
     Marshal.WriteInt32(buffer, CInt(prop.PropTag))
     Marshal.WriteInt32(buffer, 4, 0)
     If prop.Value._structData.Length = 0 Then
-      Marshal.Copy(New Byte(Structs.PropValue.SizeOf - 1) {}, 0, buffer + 8, Structs.PropValue.SizeOf)
+      Marshal.Copy(New Byte(Structs.PropValueUnion.SizeOf - 1) {}, 0, buffer + 8, Structs.PropValueUnion.SizeOf)
     Else
-      Marshal.Copy(prop.Value._structData, 0, buffer + 8, Structs.PropValue.SizeOf)
+      Marshal.Copy(prop.Value._structData, 0, buffer + 8, Structs.PropValueUnion.SizeOf)
     End If
   End Sub
 
@@ -1663,9 +1662,9 @@ Partial Public Class PropValue
     Marshal.WriteInt32(value._rootBuffer, CInt(prop.PropTag))
     Marshal.WriteInt32(value._rootBuffer, 4, 0)
     If prop.Value._structData.Length = 0 Then
-      StructuredStorage.API.ZeroMemory(value._rootBuffer + 8, CUInt(Structs.PropValue.SizeOf))
+      StructuredStorage.API.ZeroMemory(value._rootBuffer + 8, CUInt(Structs.PropValueUnion.SizeOf))
     Else
-      Marshal.Copy(prop.Value._structData, 0, value._rootBuffer + 8, Structs.PropValue.SizeOf)
+      Marshal.Copy(prop.Value._structData, 0, value._rootBuffer + 8, Structs.PropValueUnion.SizeOf)
     End If
     Return value._rootBuffer
   End Operator

@@ -1,7 +1,7 @@
 Imports Mapi.NET.MAPIImports
 Imports Mapi.NET.PropIDs
 Imports Mapi.NET.PropIDs.TagsExtensions
-Imports Mapi.NET.Utility
+Imports Mapi.NET.Profiles.RegistryProfile.Utility
 Imports SettingsManager
 
 

@@ -1,4 +1,4 @@
-Imports Mapi.NET.Utility
+Imports Mapi.NET.Profiles.RegistryProfile.Utility
 
 Namespace Profiles.RegistryProfile
 ''' <summary>

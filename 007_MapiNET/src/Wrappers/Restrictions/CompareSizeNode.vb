@@ -15,11 +15,11 @@ Namespace Wrappers.Restrictions
 
         End Sub
 
-        Public Property Prop As Enums.Tags
+        Public Property Prop As Tags
             Get
                 _node.Properties.TryGetValue("prop", Prop)
             End Get
-            Set(value As Enums.Tags)
+            Set(value As Tags)
                 _node.Properties("prop") = value
             End Set
         End Property

@@ -15,21 +15,21 @@ Namespace Wrappers.Restrictions
 
         End Sub
 
-        Public Property LeftProp As Enums.Tags
+        Public Property LeftProp As Tags
             Get
                 ' An absent key yields tag value 0.
                 _node.Properties.TryGetValue("prop1", LeftProp)
             End Get
-            Set(value As Enums.Tags)
+            Set(value As Tags)
                 _node.Properties("prop1") = value
             End Set
         End Property
 
-        Public Property RightProp As Enums.Tags
+        Public Property RightProp As Tags
             Get
                 _node.Properties.TryGetValue("prop2", RightProp)
             End Get
-            Set(value As Enums.Tags)
+            Set(value As Tags)
                 _node.Properties("prop2") = value
             End Set
         End Property
