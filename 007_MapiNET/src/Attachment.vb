@@ -6,7 +6,7 @@ Imports Mapi.NET.StructuredStorage
 Imports Mapi.NET.Unmanaged
 Imports Mapi.NET.Utils
 Imports Mapi.NET.Wrappers
-Imports Mapi.NET.MapiGuids, Mapi.NET.TagTypes, Mapi.NET.Tags, Mapi.NET.COM
+Imports Mapi.NET.MapiGuids, Mapi.NET.MapiGuids.Guids, Mapi.NET.TagTypes, Mapi.NET.Tags, Mapi.NET.COM
 
 ''' <summary>
 ''' Wraps one attachment of a Message through its IAttach interface. The property cache is filled
@@ -72,10 +72,10 @@ Public Class Attachment
 
     Public ReadOnly Property AccessLevel As PR_ACCESS_LEVEL
         Get
-            If HasProp(PR_ACCESS_LEVEL, False) Then
-                Return [Uint32Prop](PR_ACCESS_LEVEL)
+            If HasProp(Tags.PR_ACCESS_LEVEL, False) Then
+                Return [Uint32Prop](Tags.PR_ACCESS_LEVEL)
             Else
-                Return PR_ACCESS_LEVEL.Value1
+                Return Flags.PR_ACCESS_LEVEL.Value1
             End If
         End Get
     End Property
@@ -146,24 +146,24 @@ Public Class Attachment
 
     Public ReadOnly Property AttachMethod As PR_ATTACH_METHOD
         Get
-            If HasProp(PR_ATTACH_METHOD, False) Then
-                Return [Uint32Prop](PR_ATTACH_METHOD)
+            If HasProp(Tags.PR_ATTACH_METHOD, False) Then
+                Return [Uint32Prop](Tags.PR_ATTACH_METHOD)
             Else
-                Return PR_ATTACH_METHOD.None
+                Return Flags.PR_ATTACH_METHOD.None
             End If
         End Get
     End Property
 
     Public Property AttachFlags As PR_ATTACH_FLAGS
         Get
-            If HasProp(PR_ATTACH_FLAGS, False) Then
-                Return [Uint32Prop](PR_ATTACH_FLAGS)
+            If HasProp(Tags.PR_ATTACH_FLAGS, False) Then
+                Return [Uint32Prop](Tags.PR_ATTACH_FLAGS)
             Else
-                Return PR_ATTACH_FLAGS.Value1
+                Return Flags.PR_ATTACH_FLAGS.Value1
             End If
         End Get
         Set(value As PR_ATTACH_FLAGS)
-            [Uint32Prop](PR_ATTACH_FLAGS) = value
+            [Uint32Prop](Tags.PR_ATTACH_FLAGS) = value
         End Set
     End Property
 
@@ -231,7 +231,7 @@ Public Class Attachment
     Public ReadOnly Property Data As Stream
 
         Get
-            If Me.AttachMethod = PR_ATTACH_METHOD.ATTACH_EMBEDDED_MSG Then
+            If Me.AttachMethod = Flags.PR_ATTACH_METHOD.ATTACH_EMBEDDED_MSG Then
                 Dim olebuf As ILockBytes = Nothing
                 Dim storage As IStorage = Nothing
                 Dim usermsg As IMessage = Nothing
@@ -302,9 +302,9 @@ Public Class Attachment
 
                     End Try
                 End Try
-            ElseIf AttachMethod = PR_ATTACH_METHOD.ATTACH_OLE Then
+            ElseIf AttachMethod = Flags.PR_ATTACH_METHOD.ATTACH_OLE Then
                 Return DocFileStream(PR_ATTACH_DATA_OBJ, _att)
-            ElseIf AttachMethod = PR_ATTACH_METHOD.ATTACH_BY_VALUE Then
+            ElseIf AttachMethod = Flags.PR_ATTACH_METHOD.ATTACH_BY_VALUE Then
                 Return PropStream(PR_ATTACH_DATA_BIN, False)
             End If
         End Get
@@ -380,7 +380,7 @@ Public Class Attachment
 
         ' When OverwriteExisting is False, properties that already exist on the target keep their
         ' values.
-        MyBase.CopyPropsInternal(toObject, IID_IAttachment, If(OverwriteExisting, CopyToFlags.None, CopyToFlags.DontOverwriteProps), propsToCopy)
+        MyBase.CopyPropsInternal(toObject, IID_IAttachment, If(OverwriteExisting, CopyToFlags.None, CopyToFlags.DontOverwriteProps), propsToCopy, Nothing)
 
 
     End Sub

@@ -9,6 +9,7 @@ Imports Mapi.NET.MapiGuids
 Imports Mapi.NET.Restrictions
 Imports Mapi.NET.Structs
 Imports Mapi.NET.TagTypes
+Imports Mapi.NET.Tags
 Imports Mapi.NET.Unmanaged
 Imports Mapi.NET.Utils.Utils
 Imports Mapi.NET.Wrappers

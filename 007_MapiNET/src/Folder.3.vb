@@ -54,7 +54,15 @@ Partial Public Class Folder
     ''' This is a lazy iterator, so the query is parsed and names are resolved only on the first
     ''' MoveNext, not at call time.
     ''' </summary>
-    Public Iterator Function SearchAssociated(
+    Public Function SearchAssociated(SearchQuery As String, dateFilterTag As TagTypes.Dates, OnOrAfter As Date, OnOrBefore As Date, Recurse As Boolean, ParamArray PropertiesToReturn As Tags()) As IEnumerable(Of MessageRow)
+        Return SearchContents(True, SearchQuery, dateFilterTag, OnOrAfter, OnOrBefore, Recurse, PropertiesToReturn)
+    End Function
+
+    Public Function Search(SearchQuery As String, dateFilterTag As TagTypes.Dates, OnOrAfter As Date, OnOrBefore As Date, Recurse As Boolean, ParamArray PropertiesToReturn As Tags()) As IEnumerable(Of MessageRow)
+        Return SearchContents(False, SearchQuery, dateFilterTag, OnOrAfter, OnOrBefore, Recurse, PropertiesToReturn)
+    End Function
+
+    Private Iterator Function SearchContents(associated As Boolean,
                    SearchQuery As String,
                    dateFilterTag As TagTypes.Dates,
                    OnOrAfter As Date,
@@ -124,7 +132,7 @@ Partial Public Class Folder
 
         ' Duplicates are skipped, so a tag already named in the query keeps the query's name as
         ' its value.
-        For Each prop In PropertiesToReturn
+        For Each prop As Tags In PropertiesToReturn
             If Not p.ContainsKey(prop) Then
                 p(prop) = prop.ToString
             End If
@@ -133,7 +141,7 @@ Partial Public Class Folder
         Dim noPathEnabled = False
 
         Dim OuterLoop As New Func(Of Folder, IEnumerable(Of MessageRow))(
-                    AddressOf GetMessagesProcessor)
+                    Function(f) GetMessagesProcessor(f, associated, ParsedResultFromQuery, p.Keys, dateFilterTag, OnOrAfter, OnOrBefore))
 
         'Yield from this folder first.
         For Each MessageRow In OuterLoop(Me)

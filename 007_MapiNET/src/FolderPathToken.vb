@@ -179,6 +179,9 @@ Public Class FolderPathToken : Implements ICloneable
         ''' Proper tokens in the form {token:name} otherwsise the display name.
         ''' </summary>
         TokenAndDisplayName
+        ' Names the engine uses: the relative display-name path (as FullPath's default) and the plain names.
+        SafeDisplayName = DisplayNameOnlyRootEmpty
+        NamesOnly = DisplayNameOnly
     End Enum
 
     ''' <summary>

@@ -2510,7 +2510,7 @@ CreateTimeMessage:
                                 Using SessionUser
                                     OrgExchangeShortCode = ""
                                     'This gets the OrgDN for basic mailbox - not for office365...
-                                    OrgExchangeShortCode = SessionUser.Prop(PR_PARENT_DISPLAY)?.String
+                                    OrgExchangeShortCode = SessionUser.Prop(Tags.PR_PARENT_DISPLAY)?.String
 
                                     ' With no parent display name, the org DN is built from
                                     ' the tenant's onmicrosoft.com domain. That domain is
@@ -2537,7 +2537,7 @@ CreateTimeMessage:
                                     Dim Org As AddressBookEntryID = AddressBookEntryID.Create(OrgExchangeShortCode, AddrEntryDisplayType.MailUser)
                                     Using OrgUser As Wrappers.AddressBookRecipient = Session.GetAddressBookEntry(ab, False, Org)
                                         'This will set the OrgID for the rest of the processes.
-                                        _orgID = OrgUser.Prop(PR_EMS_AB_OBJECT_GUID).AsGuid
+                                        _orgID = OrgUser.Prop(Tags.PR_EMS_AB_OBJECT_GUID).AsGuid
                                         _orgIDs(EmsmdbSectionUID) = _orgID
                                         _orgName = OrgUser.DisplayName
                                         _orgNames(EmsmdbSectionUID) = _orgName

@@ -43,7 +43,7 @@ Public Class Stores
             Using ptable
                 ' Every row must carry a 16-byte PR_OST_GUID, because the Guid constructor rejects
                 ' any other length.
-                Dim t As MapiTable(Of TableRow) = ptable.QuerryAllRows(PR_OST_GUID, PR_MSG_STORE_TYPE, PR_DEFAULT_STORE, PR_DISPLAY_NAME, PR_ENTRYID, PR_RESOURCE_FLAGS, PR_RESOURCE_TYPE, PR_STORE_RECORD_KEY, PR_MAILBOX_OWNER_ENTRYID, PR_MAILBOX_OWNER_NAME)
+                Dim t As MapiTable(Of TableRow) = ptable.QuerryAllRows(PR_OST_GUID, PR_MSG_STORE_TYPE, PR_DEFAULT_STORE, PR_DISPLAY_NAME, PR_ENTRYID, Tags.PR_RESOURCE_FLAGS, Tags.PR_RESOURCE_TYPE, PR_STORE_RECORD_KEY, PR_MAILBOX_OWNER_ENTRYID, PR_MAILBOX_OWNER_NAME)
                 ' The keys are copied first because entries are removed inside the loop.
                 Dim kvp = _storeList.Keys.ToArray
                 For i As Integer = 0 To kvp.Length - 1
@@ -65,9 +65,9 @@ Public Class Stores
                     ' A store that fails to open gets no entry in any dictionary, and the next
                     ' refresh tries it again.
                     Try
-                        Dim AC As New Store(_session, a.EntryIDProp(PR_ENTRYID), OpenMsgStoreFlags.ReadWrite, a.Int32Prop(PR_RESOURCE_FLAGS), True)
+                        Dim AC As New Store(_session, a.EntryIDProp(PR_ENTRYID), OpenMsgStoreFlags.ReadWrite, a.Int32Prop(Tags.PR_RESOURCE_FLAGS), True)
                         _storeList.Add(New Guid(CType(a.BinaryProp(PR_OST_GUID), Byte())), AC)
-                        _storeResourceFlags.Add(New Guid(CType(a.BinaryProp(PR_OST_GUID), Byte())), a.Int32Prop(PR_RESOURCE_FLAGS))
+                        _storeResourceFlags.Add(New Guid(CType(a.BinaryProp(PR_OST_GUID), Byte())), a.Int32Prop(Tags.PR_RESOURCE_FLAGS))
                         _storeEntrids.Add(New Guid(CType(a.BinaryProp(PR_OST_GUID), Byte())), a.EntryIDProp(PR_ENTRYID))
                     Catch ex As Exception
 
@@ -89,14 +89,14 @@ Public Class Stores
         ' call returns a new Store that the caller must dispose, because Dispose here never sees
         ' it.
         Dim eid As PublicStoreEntryID = DirectCast(EntryID.FromHexString("0000000038A1BB1005E5101AA1BB08002B2A56C20000454D534D44422E444C4C00000000000000001C830210AA6611CD9BC800AA002FC45A0600000000"), PublicStoreEntryID)
-        eid.MDBOpenFlags = eid.MDBOpenFlags Or PR_PROFILE_OPEN_FLAGS.OPENSTORE_PUBLIC
-        Return New Store(_session, eid, OpenMsgStoreFlags.MAPI_BEST_ACCESS, PR_RESOURCE_FLAGS.RESOURCE_CONTAINER, True, Nothing)
+        eid.MDBOpenFlags = eid.MDBOpenFlags Or Flags.PR_PROFILE_OPEN_FLAGS.OPENSTORE_PUBLIC
+        Return New Store(_session, eid, OpenMsgStoreFlags.MAPI_BEST_ACCESS, Flags.PR_RESOURCE_FLAGS.RESOURCE_CONTAINER, True, Nothing)
     End Function
     Public Function GetDefaultStore() As Store
         ' A lone store is returned whatever its flags.
         If Me.Count = 1 Then Return Me.First
-        Dim key = _storeResourceFlags.FirstOrDefault(Function(__) (__.Value And PR_RESOURCE_FLAGS.RESOURCE_DEFAULT_STORE) = PR_RESOURCE_FLAGS.RESOURCE_DEFAULT_STORE _
-            OrElse (__.Value And PR_RESOURCE_FLAGS.RESOURCE_TYPE_DEFAULT_STORE) = PR_RESOURCE_FLAGS.RESOURCE_TYPE_DEFAULT_STORE)
+        Dim key = _storeResourceFlags.FirstOrDefault(Function(__) (__.Value And Flags.PR_RESOURCE_FLAGS.RESOURCE_DEFAULT_STORE) = Flags.PR_RESOURCE_FLAGS.RESOURCE_DEFAULT_STORE _
+            OrElse (__.Value And Flags.PR_RESOURCE_FLAGS.RESOURCE_TYPE_DEFAULT_STORE) = Flags.PR_RESOURCE_FLAGS.RESOURCE_TYPE_DEFAULT_STORE)
         ' No match, including an empty list, yields a default pair whose Key is Guid.Empty.
         If key.Key = Guid.Empty Then Return Nothing '<<<couldn't find default store
         Return _storeList(key.Key)

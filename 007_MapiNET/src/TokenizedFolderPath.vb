@@ -95,7 +95,7 @@ Public Class TokenizedFolderPath
 
     Public Function Concat(ByVal subPath As TokenizedFolderPath) As TokenizedFolderPath
         Dim thisCopy As TokenizedFolderPath = Me.Clone
-        For Each folder In subPath._parts
+        For Each folder As FolderPathToken In subPath._parts
             thisCopy._parts.Add(folder)
         Next
 
@@ -397,7 +397,7 @@ Public Class TokenizedFolderPath
     Public Function Insert(ByVal subPath As TokenizedFolderPath) As TokenizedFolderPath
         ' The sub-path is walked in reverse and each token is put at index 0, so its order is
         ' kept. Inserting A,B in front of X gives A,B,X.
-        For Each folder In subPath._parts.AsEnumerable.Reverse
+        For Each folder As FolderPathToken In subPath._parts.AsEnumerable.Reverse
             Me._parts.Insert(0, folder)
         Next
         Return Me
@@ -422,7 +422,7 @@ Public Class TokenizedFolderPath
 
     Public Function Append(ByVal subPath As TokenizedFolderPath) As TokenizedFolderPath
 
-        For Each folder In subPath._parts
+        For Each folder As FolderPathToken In subPath._parts
             Me._parts.Add(folder)
         Next
         Return Me

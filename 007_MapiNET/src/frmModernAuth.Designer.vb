@@ -22,11 +22,11 @@ Partial Class frmModernAuth
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        components = New ComponentModel.Container()
-        Dim resources As ComponentModel.ComponentResourceManager = New ComponentModel.ComponentResourceManager(GetType(frmModernAuth))
+        components = New System.ComponentModel.Container()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmModernAuth))
         web = New Microsoft.Web.WebView2.WinForms.WebView2()
         timerCheckPW = New Timer(components)
-        CType(web, ComponentModel.ISupportInitialize).BeginInit()
+        CType(web, System.ComponentModel.ISupportInitialize).BeginInit()
         SuspendLayout()
         ' 
         ' web
@@ -56,7 +56,7 @@ Partial Class frmModernAuth
         Name = "frmModernAuth"
         StartPosition = FormStartPosition.CenterParent
         Text = "Modern Authentication Requested"
-        CType(web, ComponentModel.ISupportInitialize).EndInit()
+        CType(web, System.ComponentModel.ISupportInitialize).EndInit()
         ResumeLayout(False)
     End Sub
 

@@ -16,6 +16,18 @@ Namespace Enums
         Tag = 9
         Delete = 10
         MarkAsRead = 11
+        ' Names the callers use for the members above (aliases).
+        OP_MOVE = Move
+        OP_COPY = Copy
+        OP_REPLY = Reply
+        OP_OOF_REPLY = OOF_Reply
+        OP_DEFER_ACTION = DeferedAction
+        OP_BOUNCE = Bounce
+        OP_FORWARD = Forward
+        OP_DELEGATE = [Delegate]
+        OP_TAG = Tag
+        OP_DELETE = Delete
+        OP_MARKREAD = MarkAsRead
     End Enum
 
 End Namespace

@@ -188,6 +188,11 @@ Namespace Enums
         TABLE_BUSY = Busy
         PropertyProblems = &H40380
         PartialComplete = PartialCompletion
+        ' Connection-loss codes the engine catches (COM/Win32 HRESULTs): CO_E_OBJNOTREG,
+        ' HRESULT_FROM_WIN32(ERROR_BAD_UNIT), HRESULT_FROM_WIN32(ERROR_CONNECTION_ABORTED).
+        OBJECT_UNREGISTERED = &H800401FBUI
+        UNKNOWN_DEVICE = &H80070014UI
+        CONNECTION_TERMINATED = &H800704D4UI
     End Enum
 
 End Namespace

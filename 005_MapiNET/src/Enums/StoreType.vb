@@ -13,6 +13,8 @@ Namespace Enums
         Local = 6
         PersistedStore = 7
         ArchiveMailbox = 8
+        ' The engine's name for a Zarafa/Kopano store; StoreType never reports it.
+        Zarafa = 9
         ' Names the callers use for the members above (aliases).
         StoreTypeUnknown = Unknown
         UnknownStoreType = Unknown

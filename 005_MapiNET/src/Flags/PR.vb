@@ -12,6 +12,7 @@ Namespace Flags
         Modify = 1
         ' Names the callers use for the members above (aliases).
         ReadWrite = Modify
+        Value1 = [ReadOnly]
     End Enum
 
     <Flags()>
@@ -23,6 +24,8 @@ Namespace Flags
         InvisibleInRTF = 2
 
         MHTMLReference = 4
+        ' Names the callers use for the members above (aliases).
+        Value1 = None
     End Enum
 
     ''' <summary>
@@ -44,6 +47,8 @@ Namespace Flags
         [ATTACH_EMBEDDED_MSG] = &H5
 
         [ATTACH_OLE] = &H6
+        ' Names the callers use for the members above (aliases).
+        None = NO_ATTACHMENT
     End Enum
 
     Public Enum PR_IMPORTANCE As UInteger
@@ -304,6 +309,8 @@ Namespace Flags
         [MAPI_SESSION] = &HB
 
         [MAPI_FORMINFO] = &HC
+        ' Names the callers use (AddressBookRecipient.ObjectType's default: DT_ROOM).
+        AB_ROOM = 7
     End Enum
 
     ''' <summary>
@@ -537,6 +544,11 @@ Namespace Flags
         STATUS_NO_DEFAULT_STORE = 64%
 
         STATUS_PRIMARY_STORE = 4096%
+        ' Names the callers use (Stores.vb): STATUS_DEFAULT_STORE (2) and the service's default-store bit;
+        ' the public store, opened outside the stores table, gets no resource bits.
+        RESOURCE_DEFAULT_STORE = 2%
+        RESOURCE_TYPE_DEFAULT_STORE = SERVICE_DEFAULT_STORE
+        RESOURCE_CONTAINER = 0%
     End Enum
 
     <Flags()>
@@ -1097,6 +1109,10 @@ Namespace Flags
         Write = Modify
         Read = None
         DontThrowIfResource = DontThrowIfEntryIsMissing
+        ' Caller-side bits above MAPI's: Store's FolderFromID/ItemFromID mask all but QuotaExemptRead (which no caller sets) off before OpenEntry.
+        OpenWhereFolderIsProcessed = &H10000000UI
+        UniqueItemID = &H20000000UI
+        QuotaExemptRead = &H40000000UI
     End Enum
 
     ''' <summary>
@@ -1108,6 +1124,9 @@ Namespace Flags
         Recipients = &HE12000D
 
         Attachments = &HE13000D
+        ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
+        PR_MESSAGE_ATTACHMENTS = Attachments
+        PR_MESSAGE_RECIPIENTS = Recipients
     End Enum
 
     <Flags()>

@@ -687,5 +687,7 @@ Public Enum Binaries As UInteger
     PR_XMT_SECURITY_ROLE_6 = 1026162946
     PR_XMT_SECURITY_ROLE_7 = 1026228482
     PR_XMT_SECURITY_ROLE_8 = 1026294018
+    ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
+    PidTagMessageTrackingIdentifier = &H67C30102UI
 End Enum
 End Namespace

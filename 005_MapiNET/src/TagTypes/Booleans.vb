@@ -301,5 +301,7 @@ Public Enum Booleans As UInt32
     PR_WIZARD_NO_PAB_PAGE = 1728118795
     PR_WIZARD_NO_PST_PAGE = 1728053259
     PR_X400_DEFERRED_DELIVERY_CANCEL = 1040777227
+    ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
+    PR_MDB_STORE_OFFLINE = &H6632000BUI
 End Enum
 End Namespace

@@ -101,5 +101,7 @@ Public Enum EntryIDs As UInt32
     PR_WLINK_ENTRYID = 1749811458
     PR_WLINK_STORE_ENTRYID = 1749942530
     PTAG_SourceEntryId = 1739063554
+    ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
+    PR_IPM_COMMON_VIEWS_ENTRYID = &H35E60102UI
 End Enum
 End Namespace

@@ -430,6 +430,8 @@ Public Enum MV_Ansi As UInteger
     PR_SCHDINFO_DELEGATE_NAMES_A = ScheduleInfoDelegateNames
     PR_SERVICE_DELETE_FILES_A = ServiceDeleteFiles
     PR_SERVICE_SUPPORT_FILES_A = ServiceSupportFiles
+    ' Names the callers use for tags not listed above (multi-valued: type 101F / 101E).
+    PR_EMS_AB_PROXY_ADDRESSES = &H800F101EUI
 End Enum
 ''' <summary>
 ''' Every tag here ends in 101F, which is the multi-value bit 0x1000 Or'd with 0x001F, UTF-16
@@ -570,6 +572,14 @@ Public Enum MV_Uni As UInteger
     PR_SERVICE_DELETE_FILES_W = &H3D10101FUI                  'Tag: PR_SERVICE_DELETE_FILES Type: MVUnicode
     PR_SERVICE_SUPPORT_FILES_W = &H3D0F101FUI                 'Tag: PR_SERVICE_SUPPORT_FILES Type: MVUnicode
 
+    ' Names the callers use for tags not listed above (multi-valued: type 101F / 101E).
+    PR_ADMIN_DESCRIPTION = &H8030101FUI
+    PR_BUSINESS2_TELEPHONE_NUMBER = &H3A1B101FUI
+    PR_EMS_AB_NOTES = &H3004101FUI
+    PR_EMS_AB_PAGER_OTHER = &H8C6A101FUI
+    PR_EMS_AB_PROXY_ADDRESSES = &H800F101FUI
+    PR_EMS_AB_WWW_HOME_PAGE = &H8175101FUI
+    PR_HOME2_TELEPHONE_NUMBER = &H3A2F101FUI
 End Enum
 
 ''' <summary>

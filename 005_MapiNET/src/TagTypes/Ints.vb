@@ -717,5 +717,7 @@ Public Enum Ints As UInteger
     PR_YPOS = &H3F060003
 
 
+    ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
+    PR_STORE_SORT_LOCALE_ID = &H67050003UI
 End Enum
 End Namespace

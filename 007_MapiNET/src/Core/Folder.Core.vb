@@ -187,11 +187,18 @@ Partial Public Class Folder
         End Using
     End Function
 
-    ''' <summary>The message rows of one folder's contents table.</summary>
-    Private Iterator Function GetMessagesProcessor(folder As Folder) As IEnumerable(Of MessageRow)
-        Using tbl = folder.GetTable(Of MessageRow)(FolderTableTypes.Contents, Nothing)
+    ''' <summary>The rows of one folder's (associated) contents table that pass the query and, when a date tag is
+    ''' given, lie within the non-empty date bounds.</summary>
+    Private Iterator Function GetMessagesProcessor(folder As Folder, associated As Boolean, query As QueryParser.Parser, columns As IEnumerable(Of Tags),
+                                                   dateTag As Dates, onOrAfter As Date, onOrBefore As Date) As IEnumerable(Of MessageRow)
+        If dateTag <> 0 Then columns = columns.Concat({CType(dateTag, Tags)}).Distinct
+        Using tbl = folder.GetTable(Of MessageRow)(If(associated, FolderTableTypes.AssociatedContents, FolderTableTypes.Contents), columns)
             For Each row In tbl.IterateRows()
-                Yield row
+                If dateTag <> 0 Then
+                    Dim d = row.DateProp(dateTag)
+                    If Not d.HasValue OrElse (onOrAfter <> Date.MinValue AndAlso d < onOrAfter) OrElse (onOrBefore <> Date.MinValue AndAlso d > onOrBefore) Then Continue For
+                End If
+                If query.Test(folder, row) Then Yield row
             Next
         End Using
     End Function

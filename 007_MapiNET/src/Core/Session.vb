@@ -178,6 +178,16 @@ Public Class Session
         End Using
     End Function
 
+    ''' <summary>Reads an entry of an address-book container (e.g. the GAL) into a Recipient.</summary>
+    Public Function GetRecipient(container As COM.IABContainer, entryID As EntryID) As Recipient
+        Dim unk As COM.IUnknown = Nothing
+        Dim hr = container.OpenEntry(entryID, Nothing, AddrBookOpenEntryFlags.BestAccess, Nothing, unk)
+        If Not hr.Success Then Throw hr(AddressOf container.GETLASTERROR, "")
+        Using entry As New Wrappers.AddressBookRecipient(Me, New COM.IMailUser(unk.ToPointer(True)))
+            Return New Recipient(entry.ToArray)
+        End Using
+    End Function
+
 #Region "IDisposable Support"
     Private disposedValue As Boolean
 

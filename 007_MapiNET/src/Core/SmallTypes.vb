@@ -10,6 +10,11 @@ Public Class PropertyTags
     Public Const PR_SEARCH_KEY As Tags = CType(&H300B0102UI, Tags)
 End Class
 
+''' <summary>Protocol constants the engine names (PR_RECIPIENT_FLAGS: recipSendable, MS-OXOMSG).</summary>
+Public NotInheritable Class Constants
+    Public Const recipSendable As Integer = 1
+End Class
+
 ''' <summary>
 ''' The copy marker a message carries while it is being copied: the global counter of the
 ''' destination folder and of the source message, 8 bytes each (little-endian).

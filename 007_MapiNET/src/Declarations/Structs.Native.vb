@@ -616,8 +616,8 @@ End Structure
     End Sub
 End Structure
 
-''' <summary>Native SSortOrderSet (ULONG cSorts, cCategories, cExpanded; SSortOrder[]) in a MAPI buffer.</summary>
-Public Structure SSortOrderSet
+''' <summary>Native SSortOrderSet (ULONG cSorts, cCategories, cExpanded; SSortOrder[]) in a MAPI buffer. A class: callers test it against Nothing.</summary>
+<StructLayout(LayoutKind.Sequential)> Public Class SSortOrderSet
     Friend _ptr As IntPtr
     Public Shared Function Create(sorts As IEnumerable(Of SSortOrder), Optional categories As Integer = 0, Optional expanded As Integer = 0) As SSortOrderSet
         Dim l = If(sorts, {}).ToArray
@@ -647,7 +647,7 @@ Public Structure SSortOrderSet
     Public Shared Widening Operator CType(p As IntPtr) As SSortOrderSet
         Return New SSortOrderSet With {._ptr = p}
     End Operator
-End Structure
+End Class
 
 Public Structure LPSSortOrderSet
     Friend _ptr As IntPtr

@@ -97,8 +97,8 @@ Namespace Profiles
         Public ReadOnly Property ConfigFlags As PR_PST_CONFIG_FLAGS
             Get
 
-                If HasProp(PR_PST_CONFIG_FLAGS) Then
-                    Return Int32Prop(PR_PST_CONFIG_FLAGS)
+                If HasProp(Tags.PR_PST_CONFIG_FLAGS) Then
+                    Return Int32Prop(Tags.PR_PST_CONFIG_FLAGS)
                 Else
                     ' An absent property gives the enum's zero value, the same as stored flags of
                     ' 0.

@@ -92,7 +92,7 @@ Namespace Profiles
             Get
                 ' There is no presence check here, unlike the ID lists. Each integer is cast to
                 ' the mask enum in stored order.
-                Return Prop(PR_STORE_SUPPORT_MASK).IntegerArray().Cast(Of PR_STORE_SUPPORT_MASK).ToArray
+                Return Prop(Tags.PR_STORE_SUPPORT_MASK).IntegerArray().Cast(Of PR_STORE_SUPPORT_MASK).ToArray
             End Get
         End Property
 

@@ -76,24 +76,24 @@ Namespace Profiles
 
         Public ReadOnly Property ObjectType As PR_OBJECT_TYPE
             Get
-                If HasProp(PR_OBJECT_TYPE) Then
-                    Return CType(Int32Prop(PR_OBJECT_TYPE), PR_OBJECT_TYPE)
+                If HasProp(Tags.PR_OBJECT_TYPE) Then
+                    Return CType(Int32Prop(Tags.PR_OBJECT_TYPE), PR_OBJECT_TYPE)
                 End If
             End Get
         End Property
 
         Public ReadOnly Property ResourceFlags As PR_RESOURCE_FLAGS
             Get
-                If HasProp(PR_RESOURCE_FLAGS) Then
-                    Return CType(Int32Prop(PR_RESOURCE_FLAGS), PR_RESOURCE_FLAGS)
+                If HasProp(Tags.PR_RESOURCE_FLAGS) Then
+                    Return CType(Int32Prop(Tags.PR_RESOURCE_FLAGS), PR_RESOURCE_FLAGS)
                 Else
                 End If
             End Get
         End Property
         Public ReadOnly Property ResourceType As PR_RESOURCE_TYPE
             Get
-                If HasProp(PR_RESOURCE_TYPE) Then
-                    Return CType(Int32Prop(PR_RESOURCE_TYPE), PR_RESOURCE_TYPE)
+                If HasProp(Tags.PR_RESOURCE_TYPE) Then
+                    Return CType(Int32Prop(Tags.PR_RESOURCE_TYPE), PR_RESOURCE_TYPE)
                 Else
                 End If
             End Get
@@ -102,7 +102,7 @@ Namespace Profiles
         ''' Default indexer: opens any section of the same profile by its UID, not only this
         ''' provider's.
         ''' </summary>
-        Default Public ReadOnly Property ProfileSection(SectionUID As Guid) As ProfileSection
+        Default Public Overloads ReadOnly Property PropByID(SectionUID As Guid) As ProfileSection
             Get
                 Return Global.Mapi.NET.Profiles.ProfileSection.FromUID(ProfileName, SectionUID)
             End Get
@@ -144,7 +144,7 @@ Namespace Profiles
                     If WIN32.Functions.MAPIAdminProfiles(0, pA).Success Then
                         Dim pMSA As COM.IMsgServiceAdmin = Nothing
                         Try
-                            If pA.AdminServices(ProfileName,, 0, 0, pMSA).Success Then
+                            If pA.AdminServices(ProfileName, Nothing, IntPtr.Zero, 0, pMSA).Success Then
                                 Dim pA_STUPID As COM.IProfSect = Nothing
                                 Try
                                     ' Opened without MAPI_MODIFY because this path only reads.
@@ -201,7 +201,7 @@ Namespace Profiles
                     If WIN32.Functions.MAPIAdminProfiles(0, pA).Success Then
                         Dim pMSA As COM.IMsgServiceAdmin = Nothing
                         Try
-                            If pA.AdminServices(ProfileName,, 0, 0, pMSA).Success Then
+                            If pA.AdminServices(ProfileName, Nothing, IntPtr.Zero, 0, pMSA).Success Then
                                 Dim pA_STUPID As COM.IProfSect = Nothing
                                 Try
                                     ' MAPI_MODIFY is needed to write, and MAPI_FORCE_ACCESS is
@@ -243,7 +243,7 @@ Namespace Profiles
                     If WIN32.Functions.MAPIAdminProfiles(0, pA).Success Then
                         Dim pMSA As COM.IMsgServiceAdmin = Nothing
                         Try
-                            If pA.AdminServices(ProfileName,, 0, 0, pMSA).Success Then
+                            If pA.AdminServices(ProfileName, Nothing, IntPtr.Zero, 0, pMSA).Success Then
                                 Dim pA_STUPID As COM.IProfSect = Nothing
                                 Try
                                     If pMSA.OpenProfileSection(_providerUID, Nothing, OpenProfileSectionFlags.MAPI_FORCE_ACCESS Or OpenProfileSectionFlags.MAPI_MODIFY, pA_STUPID).Success Then
@@ -278,7 +278,7 @@ Namespace Profiles
                     If WIN32.Functions.MAPIAdminProfiles(0, pA).Success Then
                         Dim pMSA As COM.IMsgServiceAdmin = Nothing
                         Try
-                            If pA.AdminServices(ProfileName,, 0, 0, pMSA).Success Then
+                            If pA.AdminServices(ProfileName, Nothing, IntPtr.Zero, 0, pMSA).Success Then
                                 Dim pA_STUPID As COM.IProfSect = Nothing
                                 Try
                                     If pMSA.OpenProfileSection(_providerUID, Nothing, OpenProfileSectionFlags.MAPI_FORCE_ACCESS Or OpenProfileSectionFlags.MAPI_MODIFY, pA_STUPID).Success Then

@@ -50,7 +50,7 @@ Namespace Profiles
                     If hr.Success Then
                         Dim pMSA As IMsgServiceAdmin = Nothing
                         Try
-                            hr = pA.AdminServices(_svc.ProfileName, vbNullString, 0, Nothing, pMSA)
+                            hr = pA.AdminServices(_svc.ProfileName, vbNullString, IntPtr.Zero, Nothing, pMSA)
                             If hr.Success Then
                                 Dim pPA As IProviderAdmin = Nothing
                                 Try
@@ -126,7 +126,7 @@ Namespace Profiles
                     If hr.Success Then
                         Dim pMSA As IMsgServiceAdmin = Nothing
                         Try
-                            hr = pA.AdminServices(_svc.ProfileName, vbNullString, 0, Nothing, pMSA)
+                            hr = pA.AdminServices(_svc.ProfileName, vbNullString, IntPtr.Zero, Nothing, pMSA)
                             If hr.Success Then
                                 Dim pPA As IProviderAdmin = Nothing
                                 Try
@@ -136,7 +136,7 @@ Namespace Profiles
                                         Try
                                             hr = pPA.GetProviderTable(Nothing, pTable)
                                             If hr.Success Then
-                                                Using rows = pTable.MapiTable(20)
+                                                Dim rows = pTable.AsMapiTable(20)
                                                     For Each row In rows
                                                         ' A plain Provider is built first only to read the
                                                         ' resource type and store GUID, and is then replaced
@@ -196,7 +196,6 @@ Namespace Profiles
                                                                 _providers.Add(CType(newProvider, Provider))
                                                         End Select
                                                     Next
-                                                End Using
                                             Else
                                                 Throw hr(New Delegates.D_GETLASTERROR(AddressOf pMSA.GETLASTERROR), "")
                                             End If

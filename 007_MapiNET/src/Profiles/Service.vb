@@ -131,7 +131,7 @@ Namespace Profiles
     ''' Opens the Message Service Section.
     ''' </summary>
     ''' <param name="SectionUID">The GUID for the Provider.</param>
-    Default ReadOnly Property ProfileSection(SectionUID As Guid) As ProfileSection
+    Default Overloads ReadOnly Property PropByID(SectionUID As Guid) As ProfileSection
       Get
         ' Opens the section by profile name and UID. It does not go through this service's admin
         ' objects.
@@ -208,7 +208,7 @@ Namespace Profiles
                 ' ConfigureMsgService runs.
                 If Me.AnsiProp(TagTypes.Strings.PR_SERVICE_NAME_A).Equals("MSEMS", StringComparison.OrdinalIgnoreCase) Then
                   Dim [global] = Me(MapiGuids.Guids.PS_Global)
-                  For Each prop In PropsToSet
+                  For Each prop As Wrappers.PropValue In PropsToSet
                     [global].Prop(prop.PropTag) = prop
                   Next
                   [global].SaveChanges()

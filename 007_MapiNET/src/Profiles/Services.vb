@@ -114,7 +114,7 @@ Namespace Profiles
                 End Try
                 Try
                     If svcs.GetMsgServiceTable(svcTab).Success Then
-                        For Each svc In svcTab(20)
+                        For Each svc In svcTab.AsMapiTable(20)
                             Dim svcEntry = Service.FromProps(_profile.Name, svc)
                             ' A missing service name maps to "", and the match ignores case. Known
                             ' services get a typed wrapper, and any other service keeps the

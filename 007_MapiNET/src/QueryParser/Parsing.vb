@@ -320,7 +320,7 @@ Namespace QueryParser
 
 
 		Private Sub GetNames(grp As TestGroup, normal As HashSet(Of String), attach As HashSet(Of String), recip As HashSet(Of String))
-			For Each item In grp
+			For Each item As ITestable In grp
 				If TypeOf item Is TestGroup Then
 					GetNames(CType(item, TestGroup), normal, attach, recip)
 				ElseIf TypeOf item Is TestItem Then

@@ -266,7 +266,7 @@ Friend Class MapiMarshaller(Of T)
             If hr = Enums.Mapi_Error.Success Then
                 mapiPVs.ValueCount = pvs.Length
                 Dim ctr = 0
-                For Each pv In pvs
+                For Each pv As PropValue In pvs
                     ' Every element shares the start of the array as its root buffer but is
                     ' written at its own offset. With 3 values and S = SPropValue.SizeOf, the
                     ' offsets are 0, S and 2S.

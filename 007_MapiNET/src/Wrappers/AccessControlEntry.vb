@@ -153,6 +153,12 @@ Namespace Wrappers
             End Get
         End Property
 
+        ''' <summary>True when this entry's entry ID has the same bytes as other.</summary>
+        Public Function EqualsRawEntryID(other As EntryID) As Boolean
+            If EntryID Is Nothing OrElse other Is Nothing Then Return False
+            Return EntryID.ToArray().SequenceEqual(other.ToArray())
+        End Function
+
         Public MemberID As Long
         Public InstanceKey As Byte()
         Public EntryID As AddressBookEntryID

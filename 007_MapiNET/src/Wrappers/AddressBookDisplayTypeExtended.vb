@@ -9,6 +9,8 @@ Public Structure AddressBookDisplayTypeExtended
     Public HasRemoteType As Boolean
     Public RemoteType As AddrEntryDisplayType
     Public LocalType As AddrEntryDisplayType
+    ''' <summary>LocalType of a mail-enabled security group (DT_SEC_DISTLIST).</summary>
+    Public Const DTE_MAIL_SECURITY_GROUP As UInteger = 9
 
     Public Shared Widening Operator CType(var As UInt32) As AddressBookDisplayTypeExtended
         Dim r As New AddressBookDisplayTypeExtended

@@ -96,7 +96,7 @@ Namespace Wrappers
                 Using tbl
                     ' Only the entry ID is read, because each member is reopened through the
                     ' session.
-                    Dim tblMembers = MapiTable(Of Structs.RecipientRow).FromIMAPITable(tbl, Tags.PR_ENTRYID)
+                    Dim tblMembers = MapiTable(Of RecipientRow).FromIMAPITable(tbl, Tags.PR_ENTRYID)
 
                     Dim s = New List(Of Recipient)
                     For Each mem In tblMembers
@@ -119,7 +119,7 @@ Namespace Wrappers
             Dim tbl As COM.IMAPITable
             If _imapiContainer.GetContentsTable(Flags.GetContentsTableFlags.Unicode, tbl).Success Then
                 Using tbl
-                    Dim tblMembers = MapiTable(Of Structs.RecipientRow).FromIMAPITable(tbl, Tags.PR_ENTRYID)
+                    Dim tblMembers = MapiTable(Of RecipientRow).FromIMAPITable(tbl, Tags.PR_ENTRYID)
 
                     Dim s = New List(Of AddressBookRecipient)
                     For Each mem In tblMembers
@@ -288,6 +288,11 @@ Namespace Wrappers
                 End If
             End Get
         End Property
+
+        ''' <summary>The cached value with the tag's ID, whatever its type (as HasPropID matches).</summary>
+        Protected Function CacheProp(propTag As Tags) As PropValue
+            Return _props.FirstOrDefault(Function(__) __.Key.ID = propTag >> 16 AndAlso __.Value IsNot Nothing).Value
+        End Function
 
         Public ReadOnly Property TransmittableDisplayName As String
             Get

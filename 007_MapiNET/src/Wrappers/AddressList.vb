@@ -132,7 +132,7 @@ Namespace Wrappers
 
             Dim result As New AddressList
 
-            For Each item In list
+            For Each item As PropValue() In list
                 result.Add(item)
             Next
 

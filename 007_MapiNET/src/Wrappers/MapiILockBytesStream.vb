@@ -105,13 +105,13 @@ Public Class MapiILockBytesStream
     Public Overrides Function Seek(offset As Long, origin As SeekOrigin) As Long
         Select Case origin
             Case SeekOrigin.Begin
-                If offset < 0 Then Throw New ConstraintException("A stream cannot seek to a position before the origin")
+                If offset < 0 Then Throw New System.Data.ConstraintException("A stream cannot seek to a position before the origin")
                 ' Length itself is a valid target. For example, with Length 100, offsets 0 to 100
                 ' are accepted.
-                If offset > Length Then Throw New ConstraintException("A stream cannot seek to a position greater than the length of the stream")
+                If offset > Length Then Throw New System.Data.ConstraintException("A stream cannot seek to a position greater than the length of the stream")
                 _position = offset
             Case SeekOrigin.End
-                If offset > 0 Then Throw New ConstraintException("A stream cannot seek to a position beyond the end of the stream")
+                If offset > 0 Then Throw New System.Data.ConstraintException("A stream cannot seek to a position beyond the end of the stream")
                 ' The offset is zero or negative here. For example, Length 100 with offset -10
                 ' gives position 90.
                 _position = Length + offset

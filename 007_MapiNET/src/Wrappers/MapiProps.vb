@@ -3,11 +3,11 @@ Imports System.Text
 Imports Mapi.NET.COM
 Imports Mapi.NET.EIDs
 Imports Mapi.NET.Enums
-Imports Mapi.NET.Flags
+Imports Mapi.NET.Flags, Mapi.NET.Flags.MapiConstants
 Imports Mapi.NET.MapiGuids
 Imports Mapi.NET.Structs
 Imports Mapi.NET.StructuredStorage
-Imports Mapi.NET.TagTypes
+Imports Mapi.NET.TagTypes, Mapi.NET.Tags
 Imports Mapi.NET.Unmanaged
 Imports Mapi.NET.Utils
 Imports SettingsManager
@@ -31,6 +31,8 @@ Namespace Wrappers
             ReturnUnsignedIntegers = &H1
             ReturnBinaryAsString = &H2
             ReturnStringAsBinary = &H4
+            ' The query parser's name: the value is wanted as text, so binary bodies (PR_HTML) are decoded.
+            ForceUnicode = ReturnBinaryAsString
         End Enum
 
 #End Region
@@ -908,7 +910,7 @@ Namespace Wrappers
 
         Public ReadOnly Property CanModify As Boolean
             Get
-                Return (AccessLevel And PR_ACCESS_LEVEL.ReadWrite) = PR_ACCESS_LEVEL.ReadWrite
+                Return (AccessLevel And Flags.PR_ACCESS_LEVEL.ReadWrite) = Flags.PR_ACCESS_LEVEL.ReadWrite
             End Get
         End Property
 
@@ -1602,7 +1604,7 @@ NotLoaded:
                         End SyncLock
                     End If
                 End If
-                _props(int32Tag) = New PropValue(int32Tag, value)
+                _props(int32Tag) = PropValue.Factory(int32Tag, value)
             End Set
         End Property
 
@@ -1628,7 +1630,7 @@ NotLoaded:
                         End SyncLock
                     End If
                 End If
-                _props(int32Tag) = New PropValue(int32Tag, value)
+                _props(int32Tag) = PropValue.Factory(int32Tag, value)
             End Set
         End Property
 
@@ -1641,7 +1643,7 @@ NotLoaded:
 
                 ' Source keys are derived only when the store did not return them, after the
                 ' refresh above, and only for 24-byte entry IDs.
-                If (binaryTag = &H65E10102 OrElse binaryTag = PR_SOURCE_KEY) AndAlso (Not _props.ContainsKey(binaryTag) OrElse _props(binaryTag) Is Nothing) Then
+                If (binaryTag = &H65E10102 OrElse binaryTag = Tags.PR_SOURCE_KEY) AndAlso (Not _props.ContainsKey(binaryTag) OrElse _props(binaryTag) Is Nothing) Then
                     ' handle source key or parent source key explicitly
                     If EntryID.Length = 24 Then
                         If _mapiProp Is Nothing Then
@@ -1649,7 +1651,7 @@ NotLoaded:
                                 ' handle whether this is a public folder store/folder or a mailbox
                                 ' need to do this because of a bug in OL 2010 at least which causes stacks of errors and a significant slow down connecting to public folder stores whose PR_ENTRYID is the the format store_EID folder_EID + 24 bytes of something
                                 ' this bug also affects primary mailbox stores connected to an OL profile, but there is a known workaround for this one at least
-                                If binaryTag = PR_SOURCE_KEY Then
+                                If binaryTag = Tags.PR_SOURCE_KEY Then
                                     Return EntryID.AsSourceKey.ToArray
                                 ElseIf binaryTag = &H65E10102 AndAlso _props.ContainsKey(&HE090102UI) Then
                                     Dim inst As EntryID = _props(&HE090102UI).AsEntryID
@@ -1667,7 +1669,7 @@ NotLoaded:
                             If TypeOf Me Is Folder Then
                                 Dim oMe = CType(Me, Folder)
                                 If oMe.Store.StoreType = CType(4, StoreType) OrElse oMe.Store.IsCachedMode Then
-                                    If binaryTag = PR_SOURCE_KEY Then
+                                    If binaryTag = Tags.PR_SOURCE_KEY Then
                                         Return EntryID.AsSourceKey.ToArray
                                     ElseIf binaryTag = &H65E10102 Then
                                         Using parent = oMe.GetParentFolder
@@ -1678,7 +1680,7 @@ NotLoaded:
                             ElseIf TypeOf Me Is Message Then
                                 Dim oMe = CType(Me, Message)
                                 If oMe.Store.StoreType = CType(4, StoreType) OrElse oMe.Store.IsCachedMode Then
-                                    If binaryTag = PR_SOURCE_KEY Then
+                                    If binaryTag = Tags.PR_SOURCE_KEY Then
                                         Return EntryID.AsSourceKey.ToArray
                                     ElseIf binaryTag = &H65E10102 Then
                                         Return CType(oMe.ParentFolderID.AsSourceKey, Byte())
@@ -1752,7 +1754,7 @@ NotLoaded:
                         End SyncLock
                     End If
                 End If
-                _props(int16Tag) = New PropValue(int16Tag, value)
+                _props(int16Tag) = PropValue.Factory(int16Tag, value)
             End Set
         End Property
 
@@ -1778,7 +1780,7 @@ NotLoaded:
                         End SyncLock
                     End If
                 End If
-                _props(int64Tag) = New PropValue(int64Tag, value)
+                _props(int64Tag) = PropValue.Factory(int64Tag, value)
             End Set
         End Property
 
@@ -1804,14 +1806,14 @@ NotLoaded:
                         End SyncLock
                     End If
                 End If
-                _props(int64Tag) = New PropValue(int64Tag, value)
+                _props(int64Tag) = PropValue.Factory(int64Tag, value)
             End Set
         End Property
 
         ''' <summary>
         ''' gets the raw values back from a PT_MV_BINARY proptag
         ''' </summary>
-        Public ReadOnly Property BinaryArrayProp(binArrayTag As MV_Binary) As Byte()()
+        Public Property BinaryArrayProp(binArrayTag As MV_Binary) As Byte()()
             Get
                 _mapiProp?.UpdateLastUseOfInterface()
                 If Not HasProp(binArrayTag) AndAlso _mapiProp IsNot Nothing Then RefreshProps(binArrayTag)
@@ -1819,6 +1821,9 @@ NotLoaded:
                     Return _props(binArrayTag).BinaryArray
                 End If
             End Get
+            Set(value As Byte()())
+                Prop(CType(binArrayTag, Tags)) = PropValue.Factory(binArrayTag, value)
+            End Set
         End Property
 
 #Region "Inherited IEnumerator"

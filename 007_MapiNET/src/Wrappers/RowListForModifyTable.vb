@@ -15,12 +15,12 @@ Namespace Wrappers
             _list = New List(Of RowListItem)
         End Sub
 
-        Public Sub Add(RowAction As RowEntryFlags, ParamArray props() As PropValue)
-            _list.Add(New RowListItem(RowAction, props))
+        Public Sub Add(flags As RowEntryFlags, ParamArray props() As PropValue)
+            _list.Add(New RowListItem(flags, props))
         End Sub
 
-        Public Sub Add(RowAction As RowEntryFlags, rule As Rule)
-            _list.Add(New RowListItem(RowAction, CType(rule, PropValue())))
+        Public Sub Add(flags As RowEntryFlags, rule As Rule)
+            _list.Add(New RowListItem(flags, CType(rule, PropValue())))
         End Sub
 
         Public ReadOnly Property Count() As Integer

@@ -362,18 +362,18 @@ Public Class Profile
             service.PR_SERVICE_SUPPORT_FILES = {"mspst.dll"}
             Dim provider = service.Providers.AddNew(ProfileProvider.ProviderTypes.MessageStore)
             provider.PR_DISPLAY_NAME = service.PR_DISPLAY_NAME
-            provider.PropertyBagExtended(CType(Tags.PR_MDB_PROVIDER, PropID)).Value = Utility.GuidToRegBytes(Utility.PersonalStoreMDB)
+            provider.Prop(CType(Tags.PR_MDB_PROVIDER, PropID)).Value = Utility.GuidToRegBytes(Utility.PersonalStoreMDB)
             provider.PR_OBJECT_TYPE = 9
             provider.PR_PROFILE_NAME = Name
             provider.PR_PROVIDER_DISPLAY = "Outlook Data File"
             provider.PR_PROVIDER_DLL_NAME = "mspst.dll"
-            provider.PropertyBagExtended(CType(Tags.PR_PST_PATH_W, PropID)).Value = PstFile
-            provider.PropertyBagExtended(CType(Tags.PR_RECORD_KEY, PropID)).Value = Guid.NewGuid.ToByteArray
+            provider.Prop(CType(Tags.PR_PST_PATH_W, PropID)).Value = PstFile
+            provider.Prop(CType(Tags.PR_RECORD_KEY, PropID)).Value = Guid.NewGuid.ToByteArray
             provider.PR_RESOURCE_FLAGS = 2048
             provider.PR_RESOURCE_TYPE = 33
             provider.PR_SERVICE_INSTALL_ID = Utility.PR_SERVICE_INSTALL_ID
             provider.PR_SERVICE_NAME = service.PR_SERVICE_NAME
-            provider.PropertyBagExtended(CType(Tags.PR_SERVICE_UID, PropID)).Value = Utility.GuidToRegBytes(service.UID)
+            provider.Prop(CType(Tags.PR_SERVICE_UID, PropID)).Value = Utility.GuidToRegBytes(service.UID)
             ' Services and stores are only enumerated through the manifest lists, so both UIDs
             ' must be appended there.
             Dim newList As New List(Of Guid)

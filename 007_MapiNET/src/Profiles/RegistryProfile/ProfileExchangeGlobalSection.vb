@@ -347,7 +347,7 @@ Public Class ProfileExchangeGlobalSection
 				' When the secure-section value exists, its Guid replaces the legacy one. If no
 				' section exists under it, Nothing is returned with no fallback to the legacy
 				' Guid.
-				UID = service(False).Value
+				UID = service(Tags.UniversalMApiServiceSpecificGlobalSecureSectionUid).AsGuid(False).Value
 				If service.Profile(UID) Then Return New ProfileExchangeGlobalSection(service, UID, False)
 			ElseIf service.Profile(UID) Then
 				Return New ProfileExchangeGlobalSection(service, UID, False)

@@ -47,7 +47,7 @@ Namespace Profiles.RegistryProfile
         ''' </summary>
         Property PR_EMSMDB_SECTION_ID(Optional AlternateFormat As Boolean = False) As Guid?
             Get
-                Return Me(&H3D150102)(AlternateFormat)
+                Return Me(&H3D150102).AsGuid(AlternateFormat)
             End Get
             Set(value As Guid?)
                 Me(&H3D150102).Value = value.Value

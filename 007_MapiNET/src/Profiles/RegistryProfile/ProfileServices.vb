@@ -47,7 +47,7 @@ Namespace Profiles.RegistryProfile
                 Dim manifest = ProfileSection.Open(_profile, Utility.ManifestGuid)
                 If manifest Is Nothing Then Return Nothing
                 With manifest
-                    Dim services = .PropertyBag(CType(Tags.PR_SERVICES, PropID))
+                    Dim services = .Prop(CType(Tags.PR_SERVICES, PropID))
                     If Not services.IsNullOrEmpty Then
                         For Each serviceId As Guid In services.AsRegistryGuidArray
                             If serviceId = Name Then Return ProfileService.Open(_profile, Name)
@@ -64,7 +64,7 @@ Namespace Profiles.RegistryProfile
             Dim manifest = ProfileSection.Open(_profile, Utility.ManifestGuid)
             If manifest Is Nothing Then Return False
             With manifest
-                Dim services = .PropertyBag(CType(Tags.PR_SERVICES, PropID))
+                Dim services = .Prop(CType(Tags.PR_SERVICES, PropID))
                 If Not services.IsNullOrEmpty Then
                     For Each id As Guid In services.AsRegistryGuidArray
                         If id = serviceID Then Return True
@@ -98,7 +98,7 @@ Namespace Profiles.RegistryProfile
                 If manifestSection Is Nothing Then Return
                 If Not manifestSection.Exists Then Return
                 With manifestSection
-                    Dim services = .PropertyBag(CType(Tags.PR_SERVICES, PropID))
+                    Dim services = .Prop(CType(Tags.PR_SERVICES, PropID))
                     If Not services.Exists Then Return
 
                     If services.IsNullOrEmpty Then Return

@@ -707,7 +707,7 @@ Public Class Prop
                                 ' offset) pair per item, with data starting after the 4 + 8·count
                                 ' byte header. Example with items of 3 and 5 bytes: pairs (3, 20)
                                 ' and (5, 23), 28 bytes in all.
-                                Dim v() As Byte() = val
+                                Dim v As Byte()() = val
                                 Dim bw As New IO.BinaryWriter(New IO.MemoryStream)
                                 bw.Write(v.Length)
                                 Dim off As Integer = v.Length * 8 + 4

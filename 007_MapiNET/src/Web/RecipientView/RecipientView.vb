@@ -268,7 +268,7 @@ Module RecipientView
         ' manager may be Nothing. The Manager row is then skipped, because GetPropElement drops a
         ' Nothing value.
         Using mrab = recipient.OpenFromAddressBook(_sess)
-            manager = mrab(ab)
+            manager = mrab.Manager(ab)
         End Using
         Dim namediv As XElement
         If Not String.IsNullOrEmpty(recipient.DisplayName) Then
