@@ -689,5 +689,8 @@ Public Enum Binaries As UInteger
     PR_XMT_SECURITY_ROLE_8 = 1026294018
     ' Names the callers use for tags not listed above (values as in Mapi.NET.Tags).
     PidTagMessageTrackingIdentifier = &H67C30102UI
+    ' The engine's mailbox identity properties (009 MailboxSyncInfo.vb), as in Tags.
+    PR_IDENTITY_SOURCE = &H67800102UI
+    PR_IDENTITY_DESTINATION = &H67810102UI
 End Enum
 End Namespace

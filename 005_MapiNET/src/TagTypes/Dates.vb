@@ -101,5 +101,9 @@ Public Enum Dates As UInt32
     PR_RETENTION_DATE = 807141440
     PR_START_DATE = 6291520
     PR_WEDDING_ANNIVERSARY = 977338432
+    ' The engine's mailbox identity properties (009 MailboxSyncInfo.vb), as in Tags.
+    PR_IDENTITY_LAST_SYNC_BEGIN = &H67820040UI
+    PR_IDENTITY_LAST_SYNC_END = &H67830040UI
+    PR_IDENTITY_SYNC_CREATION = &H67840040UI
 End Enum
 End Namespace

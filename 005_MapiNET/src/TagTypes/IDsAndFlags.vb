@@ -161,6 +161,8 @@ Public Enum LargeInts As UInteger
 
 
 #End Region
+    ' The engine's mailbox identity properties (009 MailboxSyncInfo.vb), as in Tags.
+    PR_IDENTITY_HASH = &H67850014UI
 End Enum
 ''' <summary>
 ''' Every tag here ends in 1102, which is the multi-value bit 0x1000 Or'd with 0x0102, binary. A

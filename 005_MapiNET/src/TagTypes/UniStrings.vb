@@ -724,5 +724,10 @@ Public Enum UniStrings As UInteger
     ''' &amp;H80000000 or more needs the UI suffix.
     ''' </summary>
     PR_WLINK_GROUP_NAME = WlinkGroupName
+    ' The engine's mailbox identity properties (009 MailboxSyncInfo.vb), as in Tags.
+    PR_IDENTITY_LAST_DESTINATION_DISPLAY_NAME = &H6786001FUI
+    PR_IDENTITY_LAST_SOURCE_DISPLAY_NAME = &H6787001FUI
+    PR_IDENTITY_SYNC_HOST = &H6788001FUI
+    PR_IDENTITY_TRACKING_DB = &H6789001FUI
 End Enum
 End Namespace
