@@ -31,8 +31,3 @@ Public Enum M2MOptParams
     recreateSrcFolderDelete
     recreateDstFolderDelete
 End Enum
-
-Public Enum EventSources
-    Main
-    Mapi
-End Enum

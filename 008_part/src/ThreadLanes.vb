@@ -20,6 +20,7 @@ Public Class ThreadLanes
     <ThreadStatic()>
     Private Shared _laneID As Guid
     Private _laneLocks() As Object
+    Private _laneWoken() As Boolean
     Private _threadLanes As List(Of Thread)
     Private _requestedLaneCount As Integer
     Private _stopAll As Boolean
@@ -62,6 +63,7 @@ Public Class ThreadLanes
         ' An upper bound of MaximumLaneCount gives Max+1 locks, so lane numbers index directly and
         ' slot 0 is unused.
         ReDim _laneLocks(MaximumLaneCount)
+        ReDim _laneWoken(MaximumLaneCount)
         For i = 0 To MaximumLaneCount
             _laneLocks(i) = New Object()
         Next
@@ -96,7 +98,7 @@ Public Class ThreadLanes
     ReadOnly Property ActiveLaneCount As Integer
         Get
             For i = MaximumLaneCount To 1 Step -1
-                If _activeLanes And Math.Pow(2, i) Then
+                If _activeLanes And (1UL << i) Then
                     Return i
                 End If
             Next
@@ -128,9 +130,9 @@ Public Class ThreadLanes
             Else
                 Interlocked.Increment(_requestedLaneCount)
                 'Don't try and increment a lane until the requested has started (if it wasn't previously active):
-                Do While (_activeLanes And Math.Pow(2, _requestedLaneCount)) = 0
+                Do While Not _laneWoken(_requestedLaneCount)
                     ' A pulse is lost if the lane is not yet inside Monitor.Wait, so it is
-                    ' repeated until the lane sets its bit.
+                    ' repeated until the lane reports that it woke.
                     SyncLock _laneLocks(_requestedLaneCount)
                         Monitor.Pulse(_laneLocks(_requestedLaneCount))
                     End SyncLock
@@ -151,7 +153,7 @@ Public Class ThreadLanes
             ' Only clears the bit and lowers the count, so a lane that is already running finishes
             ' its action. The highest lane goes first, and the count never drops below
             ' MinimumLaneCount.
-            _activeLanes = _activeLanes And Not Math.Pow(2, _requestedLaneCount)
+            _activeLanes = _activeLanes And Not (1UL << _requestedLaneCount)
             If Interlocked.Decrement(_requestedLaneCount) = 0 Then
                 Exit For
             End If
@@ -179,7 +181,8 @@ Public Class ThreadLanes
                     End If
 
                 Loop
-                _activeLanes = _activeLanes Or Math.Pow(2, laneNumber)
+                _laneWoken(laneNumber) = True
+                _activeLanes = _activeLanes Or (1UL << laneNumber)
             End SyncLock
             If _stopAll Then
                 Exit Do
@@ -210,9 +213,10 @@ Public Class ThreadLanes
                 Exit While
             End While
 
-            _activeLanes = _activeLanes And Not Math.Pow(2, laneNumber)
+            _activeLanes = _activeLanes And Not (1UL << laneNumber)
+            _laneWoken(laneNumber) = False
         Loop
-        _activeLanes = _activeLanes And Not Math.Pow(2, laneNumber)
+        _activeLanes = _activeLanes And Not (1UL << laneNumber)
 
         _stoppingRsvp.Signal()
 

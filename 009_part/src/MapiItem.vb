@@ -100,9 +100,9 @@ Public Module modPowerShellMethods
                     attachPropName = p.PropTag.ToString
                   End If
                 End If
-                ' Only a returned tag equal to attach_data_bin is converted; every other
+                ' Only a returned tag equal to PR_ATTACH_DATA_BIN is converted; every other
                 ' attachment property keeps its raw value.
-                If p.PropTag = PropTag.attach_data_bin Then
+                If p.PropTag = CType(Tags.PR_ATTACH_DATA_BIN, PropTag) Then
                   Select Case AttachBinConvert
                     Case AttachConvert.None
                       attachO.Properties.Add(New PSNoteProperty(attachPropName, p.Value))

@@ -219,7 +219,7 @@ NoItems:
         Dim updateCounters = Sub()
 
                              End Sub
-        Dim si = New VoidCallback(updateCounters)
+        Dim si = New VoidCallback(AddressOf updateCounters.Invoke)
 
         Try
             Do Until _exiting OrElse _mapiReconnect OrElse _stopRequested
@@ -237,6 +237,7 @@ NoItems:
 
 
                 Try
+                    itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(5)))
                     While itemEntryId.HasValue AndAlso (Not _mapiReconnect AndAlso Not _exiting)
                         Dim item = itemEntryId.Value.Item2
                         ProcessItem(item)
@@ -283,7 +284,7 @@ NoItems:
                         End If
 
                         si()
-
+                        itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(5)))
                     End While
                     _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
                     Interlocked.Decrement(_itemProcessorBusyState)
@@ -330,7 +331,7 @@ NoItems:
 
                        End Sub
 
-        Dim si = New VoidCallback(counters)
+        Dim si = New VoidCallback(AddressOf counters.Invoke)
 
         Try
             While Not _exiting AndAlso Not _mapiReconnect AndAlso Not _stopRequested
@@ -349,7 +350,7 @@ NoItems:
                 si()
 
                 Try
-
+                    entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(11), CByte(12)))
                     While entryID.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
                         Dim item = entryID.Value.Item2
 
@@ -374,6 +375,7 @@ NoItems:
                         End If
 
                         si()
+                        entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(11), CByte(12)))
                     End While
                     _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
                     Interlocked.Decrement(_calendarProcessorBusyState)

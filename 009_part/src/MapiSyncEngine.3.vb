@@ -24,7 +24,7 @@ Partial Public Class MapiSyncEngine
                             ' there but not here.
                             If rec.HasProp(Tags.PR_RECIPIENT_FLAGS, False) AndAlso rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) = 3 Then
                                 rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) = Constants.recipSendable
-                                recips.ModifyRecipient(rec)
+                                recips.ModifyRecipients({rec})
                             End If
                         Next
                         ' The Zarafa path clears only the sent-representing id. Sender fields and
@@ -73,7 +73,7 @@ Partial Public Class MapiSyncEngine
                             ' 0, so it is kept.
                             If rec.HasProp(Tags.PR_RECIPIENT_FLAGS, False) AndAlso (rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) And 2) = 2 Then
                                 rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) = Constants.recipSendable
-                                recips.ModifyRecipient(rec)
+                                recips.ModifyRecipients({rec})
                             End If
                         Next
 
@@ -106,7 +106,7 @@ Partial Public Class MapiSyncEngine
                         For Each rec As Recipient In recips
                             If rec.HasProp(Tags.PR_RECIPIENT_FLAGS, False) AndAlso rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) = 3 Then
                                 rec.Int32Prop(Tags.PR_RECIPIENT_FLAGS) = Constants.recipSendable
-                                recips.ModifyRecipient(rec)
+                                recips.ModifyRecipients({rec})
                             End If
                         Next
                         m.SaveChanges(False)

@@ -20,7 +20,7 @@ Partial Public Class MapiSyncEngine
     ''' </summary>
     Private Sub FolderProcessor()
         ' Paired with Utils.Uninitialize near the end, on this same thread.
-        Utils.Initialize()
+        Mapi.NET.Utils.Utils.Initialize()
         ' Every create and update goes through this delegate. The create cases pass the existing
         ' folder first and the newly created one second, so argument order sets which side is
         ' written.
@@ -51,25 +51,25 @@ Partial Public Class MapiSyncEngine
                         Dim cameFromGreyFolderTrick As String = ""
                         Dim operationOK As Boolean = False
                         Dim usesWellKnownFolders = False
-                        If Not Item.WellKnownType = WellKnownFolderTypes.None Then
+                        If Not Item.WellKnownType = WellKnownFolderTypes.Unknown Then
                             ' Well-known folders only need special handling when both stores are
                             ' Exchange and the root paths match. In every other case the folder is
                             ' created like an ordinary one.
                             If _task.SourceStoreType = MapiSyncTask.SyncTask.StoreTypes.ExchangeServer AndAlso _task.TargetStoreType = MapiSyncTask.SyncTask.StoreTypes.ExchangeServer Then
                                 If Item.RootPathsAreEqual Then
                                     Select Case Item.WellKnownType
-                                        Case WellKnownFolderTypes.JunkEmail
+                                        Case WellKnownFolderTypes.Junk
                                             'This is a special case WellknownFolder
                                             dstPath = dstPath.ChangeFolderName("Old Junk E-Mail")
                                             cameFromGreyFolderTrick = "This folder was created by Ellerix's MapiSync and can be deleted without concern if undesired.  The folder was created this way so as not to break Outlook's ability to create the junk folder."
                                             operationOK = True
                                             usesWellKnownFolders = False
-                                        Case WellKnownFolderTypes.AllPublicFolders,
-                                             WellKnownFolderTypes.Favorites,
-                                             WellKnownFolderTypes.OutlookSearchFolders,
-                                             WellKnownFolderTypes.PublicFoldersRoot,
+                                        Case WellKnownFolderTypes.PublicFolders,
+                                             WellKnownFolderTypes.PublicFolders,
+                                             WellKnownFolderTypes.Finder,
+                                             WellKnownFolderTypes.PublicFolders,
                                              WellKnownFolderTypes.SyncIssues,
-                                             WellKnownFolderTypes.ConflictsFolder
+                                             WellKnownFolderTypes.SyncIssuesConflicts
                                             usesWellKnownFolders = True
                                             operationOK = True
                                         Case Else
@@ -130,7 +130,7 @@ Partial Public Class MapiSyncEngine
                             Else
                                 ' Path segments are separated by ChrW(&HFFFE), the same separator
                                 ' FolderPath uses; the log lines replace it with "\" for display.
-                                fDst = _targetStore.CreateFolderPath(dstPath.ToString(3), ChrW(&HFFFE), True)
+                                fDst = _targetStore.CreateFolderPath(dstPath.ToString(CType(3, FolderPathToken.TokenStyle), ChrW(&HFFFE)), ChrW(&HFFFE), True)
                             End If
 
                             If fDst IsNot Nothing Then
@@ -166,19 +166,19 @@ Partial Public Class MapiSyncEngine
                         Dim cameFromTrick As String = ""
                         Dim operationOK As Boolean = False
                         Dim usesWellKnownFolders = False
-                        If Not Item.WellKnownType = WellKnownFolderTypes.None Then
+                        If Not Item.WellKnownType = WellKnownFolderTypes.Unknown Then
                             If _task.SourceStoreType = MapiSyncTask.SyncTask.StoreTypes.ExchangeServer AndAlso _task.TargetStoreType = MapiSyncTask.SyncTask.StoreTypes.ExchangeServer Then
                                 If Item.RootPathsAreEqual Then
                                     Select Case Item.WellKnownType
-                                        Case WellKnownFolderTypes.JunkEmail
+                                        Case WellKnownFolderTypes.Junk
                                             'This is a special case WellknownFolder
                                             srcPath = srcPath.ChangeFolderName("Old Junk E-Mail")
                                             cameFromTrick = "This folder was created by Ellerix's MapiSync and can be deleted without concern if undesired.  The folder was created this way so as not to break Outlook's ability to create the junk folder."
                                             operationOK = True
-                                        Case WellKnownFolderTypes.AllPublicFolders,
-                                             WellKnownFolderTypes.Favorites,
-                                             WellKnownFolderTypes.OutlookSearchFolders,
-                                             WellKnownFolderTypes.PublicFoldersRoot,
+                                        Case WellKnownFolderTypes.PublicFolders,
+                                             WellKnownFolderTypes.PublicFolders,
+                                             WellKnownFolderTypes.Finder,
+                                             WellKnownFolderTypes.PublicFolders,
                                              WellKnownFolderTypes.SyncIssues
                                             usesWellKnownFolders = True
                                             operationOK = True
@@ -222,7 +222,7 @@ Partial Public Class MapiSyncEngine
                             If usesWellKnownFolders Then
                                 fSrcFold = _sourceStore.CreateWellKnownFolder(Item.WellKnownType)
                             Else
-                                fSrcFold = _sourceStore.CreateFolderPath(srcPath.ToString(3), ChrW(&HFFFE), True)
+                                fSrcFold = _sourceStore.CreateFolderPath(srcPath.ToString(CType(3, FolderPathToken.TokenStyle), ChrW(&HFFFE)), ChrW(&HFFFE), True)
                             End If
                             _folderCacheSource.Folder(fSrcFold.EntryID.AsSourceKey) = fSrcFold
 
@@ -240,7 +240,7 @@ Partial Public Class MapiSyncEngine
                         Logger.Log(TraceEventType.Information, EventSources.Main, CStr(<gray>[<%= ThreadLanes.LaneNumber %>] Processing folder action (<cyan><%= Item.Action.ToString() %></cyan>) for: <cyan><%= Item.FolderPath.Replace(ChrW(&HFFFE), "\") %></cyan></gray>))
                         ' Well-known folders are never deleted. They are still counted and marked
                         ' Completed, so their tracking row is removed.
-                        If Item.WellKnownType = WellKnownFolderTypes.None Then
+                        If Item.WellKnownType = WellKnownFolderTypes.Unknown Then
                             Try
                                 ' The delete is issued on the parent folder. The stored source key
                                 ' is first translated into an entry ID for the call.
@@ -257,9 +257,9 @@ Partial Public Class MapiSyncEngine
                         Item.State = FolderTrackingItem.WorkStates.Completed
                     Case FolderTrackingItem.FolderActions.DeleteSourceFolder
                         Logger.Log(TraceEventType.Information, EventSources.Main, CStr(<gray>[<%= ThreadLanes.LaneNumber %>] Processing folder action (<cyan><%= Item.Action.ToString() %></cyan>) for: <cyan><%= Item.FolderPath.Replace(ChrW(&HFFFE), "\") %></cyan></gray>))
-                        If Item.WellKnownType = WellKnownFolderTypes.None Then
+                        If Item.WellKnownType = WellKnownFolderTypes.Unknown Then
                             Try
-                                _folderCacheSource.Folder(Item.srcParentID).DeleteFolder(Item.srcFolderID, DeleteFolderFlags.FolderPartial + DeleteFolderFlags.Recursive)
+                                _folderCacheSource.Folder(Item.srcParentID).DeleteFolder(Item.srcFolderID, DeleteFolderFlags.FolderPartial Or DeleteFolderFlags.Recursive)
                             Catch ex As MapiException When ex.Error = Mapi_Error.NotFound
                                 'Already gone
                             Catch ex As MapiException When ex.Error = Mapi_Error.PartialComplete
@@ -329,7 +329,7 @@ Partial Public Class MapiSyncEngine
                         End If
                         ' After the move, the item keeps the new parent's source key, taken from
                         ' its entry ID.
-                        fMovedSrc.MoveCopyTo(fParentSrc, CopyFolderFlags.Move)
+                        fMovedSrc.MoveCopyTo(fParentSrc, CopyFolderFlags.DoMove)
                         fMovedSrc.RefreshProps(Tags.PR_LAST_MODIFICATION_TIME)
                         Item.srcLastModified = fMovedSrc.LastModificationTime
                         Item.srcParentID = fParentSrc.EntryID.AsSourceKey
@@ -365,7 +365,7 @@ Partial Public Class MapiSyncEngine
                                 blah.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
                             End If
                         End If
-                        fMovedDst.MoveCopyTo(fParentDst, CopyFolderFlags.Move)
+                        fMovedDst.MoveCopyTo(fParentDst, CopyFolderFlags.DoMove)
                         fMovedDst.RefreshProps(Tags.PR_LAST_MODIFICATION_TIME)
                         Item.dstLastModified = fMovedDst.LastModificationTime
                         Item.dstParentID = fParentDst.EntryID.AsSourceKey
@@ -462,7 +462,7 @@ Partial Public Class MapiSyncEngine
             Logger.Log(TraceEventType.Error, EventSources.Mapi, ex.ToString, , True)
 
         End Try
-        Utils.Uninitialize()
+        Mapi.NET.Utils.Utils.Uninitialize()
         ' Pulse must be called while holding the lock, hence the SyncLock. It wakes one thread
         ' waiting on this lock object.
         SyncLock _lockers(Lockers.FolderProcessor)

@@ -56,11 +56,16 @@ Partial Public Class MapiSyncEngine
                 ' the fresh destination tree is marked Deleted. With only the starting folders
                 ' read, _foldersDst holds one entry, so running this would mark every other
                 ' tracked folder as deleted.
+                Dim deletedFolders As New List(Of (Guid, FolderTrackingItem))
                 _ostTrackingTableFolders.ProcessItems(Sub(key As Guid, ftk As FolderTrackingItem, state As Object, ByRef cancel As Boolean)
                                                           If Not _foldersDst.ContainsKey(ftk.dstFolderID.GlobalCounter) Then
                                                               ftk.dstFolderDisposition = FolderTrackingItem.FolderDisposition.Deleted
+                                                              deletedFolders.Add((key, ftk))
                                                           End If
                                                       End Sub)  'End of _ostTrackingTableFolders Processor
+                For Each df In deletedFolders
+                    _ostTrackingTableFolders.AddOrUpdate(df.Item1, df.Item2)
+                Next
 
             End If 'End of check for deleted folders
 
@@ -190,12 +195,12 @@ Partial Public Class MapiSyncEngine
                                 ' updated.
                                 Case FolderTrackingItem.FolderDisposition.Modified
                                     'Which folder is more recent and trust that.
-                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferTarget Then
+                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
                                         If effectiveRights.AllowTargetModify Then
                                             item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
                                         Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
                                         End If
-                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferSource Then
+                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
                                         If effectiveRights.AllowSourceModify Then
                                             item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
                                         Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
@@ -304,12 +309,12 @@ Partial Public Class MapiSyncEngine
                                 Case FolderTrackingItem.FolderDisposition.Moved
                                     'Does the target read the same path? 
                                     If srcFolder.Path.Equals(dstFolder.Path, StringComparison.OrdinalIgnoreCase) Then
-                                        If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferTarget Then
+                                        If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
                                             If effectiveRights.AllowTargetModify Then
                                                 item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
                                             Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
                                             End If
-                                        ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferSource Then
+                                        ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
                                             If effectiveRights.AllowSourceModify Then
                                                 item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
                                             Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
@@ -366,9 +371,9 @@ Partial Public Class MapiSyncEngine
                                     item.dstParentID = dstFolder.ParentID
                                     item.dstLastModified = dstFolder.Modified
                                     item.dstFolderDisposition = dstFolder.Disposition
-                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferTarget Then
+                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
                                         item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferSource Then
+                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
                                         item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
                                     Else    'No preference rights
                                         'consider time drift and just go with mod dates 
@@ -561,9 +566,9 @@ Partial Public Class MapiSyncEngine
                                     item.srcParentID = matchingSrcFolder.ParentID
                                     item.srcLastModified = matchingSrcFolder.Modified
                                     item.srcFolderDisposition = matchingSrcFolder.Disposition
-                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferTarget Then
+                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
                                         item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.PreferSource Then
+                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
                                         item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
                                     Else
                                         'consider time drift and just go with mod dates 

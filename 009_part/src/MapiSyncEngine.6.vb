@@ -235,7 +235,7 @@ Partial Public Class MapiSyncEngine
         End If
 
         foInfo.RootPath = Folder.FullPath
-        foInfo.RootWKPath = Folder.FullPath(, WellKnownPaths.FolderPathToken.TokenStyle.NamesOnly)
+        foInfo.RootWKPath = Folder.FullPath(, FolderPathToken.TokenStyle.NamesOnly)
         foInfo.WellKnown = Folder.Store.IsWellKnownFolderID(Folder.EntryID)
         foInfo.ParentPath = ""
         foInfo.ParentWKPath = ""
@@ -331,7 +331,7 @@ Partial Public Class MapiSyncEngine
         _rpc = New HttpRPC.HttpRpc(rootFolder:="")
         ' The chosen port is published in the process environment, so this process and child
         ' processes started later can read it.
-        Environment.SetEnvironmentVariable("HttpRPCPort", CStr(_rpc.Port))
+        System.Environment.SetEnvironmentVariable("HttpRPCPort", CStr(_rpc.Port))
         _rpc.Start()
         ' These events are created only after initialization and the RPC start have succeeded.
         _folderProcessingEvent = New ManualResetEvent(initialState:=False)

@@ -24,12 +24,6 @@ Public Partial Class MapiSyncEngine
 #Region "Properties"
 
 
-    ''' <summary>
-    ''' Filled by SetupContentFilter, keyed by resolved property tag with the configured name as the
-    ''' value.
-    ''' </summary>
-    Private _srcItemProps As Dictionary(Of Tags, String), _srcRecipProps As Dictionary(Of Tags, String), _srcAttachProps As Dictionary(Of Tags, String),
-            _dstItemProps As Dictionary(Of Tags, String), _dstRecipProps As Dictionary(Of Tags, String), _dstAttachProps As Dictionary(Of Tags, String)
 
 #End Region
 

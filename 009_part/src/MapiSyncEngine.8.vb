@@ -102,14 +102,14 @@ Partial Public Class MapiSyncEngine
 
                     'the fix, then, is to force the target name to be updated to the version currently residing in source
 
-                    fromProps.Add([to].PropByID(CType(&H3001001E, Tags)))
+                    fromProps.Add(from.PropByID(CType(&H3001001E, Tags)))
 
                 End If
 
                 [to].SetMultipleProps(fromProps)
                 [to].SaveChanges(False)
             End If
-        Catch ex As MapiException When ex.Error = &H80040115 OrElse ex.Error = CType(23, Enums.Mapi_Error) OrElse ex.Error = &H80040125
+        Catch ex As MapiException When ex.Error = &H80040115UI OrElse ex.Error = CType(23, Enums.Mapi_Error) OrElse ex.Error = &H80040125UI
             Logger.Log(TraceEventType.Information, EventSources.Main, ex.Message, 2, False)
             _mapiReconnect = True
         End Try

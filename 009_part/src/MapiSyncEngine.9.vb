@@ -145,7 +145,7 @@ Partial Public Class MapiSyncEngine
 					If prev.srcParentID = folderSrc.ParentID Then
 						'check for modified
 						'milliseconds can be exactly the same in the db tracking file vs actual but by time its retrieved from mapi the time will be slightly off
-						If prev.srcLastModified.Subtract(folderSrc.Modified).TotalSeconds < 1 Then
+						If Math.Abs(prev.srcLastModified.Subtract(folderSrc.Modified).TotalSeconds) < 1 Then
 							folderSrc.Disposition = FolderTrackingItem.FolderDisposition.NoChange
 						Else
 							folderSrc.Disposition = FolderTrackingItem.FolderDisposition.Modified
@@ -193,7 +193,7 @@ Partial Public Class MapiSyncEngine
 					'check if moved (same parent and counter)
 					If prev.dstParentID = folderDst.ParentID Then
 						'check for modified
-						If prev.dstLastModified.Subtract(folderDst.Modified).TotalSeconds < 1 Then
+						If Math.Abs(prev.dstLastModified.Subtract(folderDst.Modified).TotalSeconds) < 1 Then
 							folderDst.Disposition = FolderTrackingItem.FolderDisposition.NoChange
 						Else
 							folderDst.Disposition = FolderTrackingItem.FolderDisposition.Modified

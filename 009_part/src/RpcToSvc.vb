@@ -20,7 +20,7 @@ Public Class RpcToSvc
 	End Sub
 
 	Public Function ConnectToSvc() As Boolean
-		Return Me.Connect("RPC_CLIENT_KEY_PLACEHOLDER", False)
+		Return Me.Connect(System.Environment.GetEnvironmentVariable("AuthID"), False)
 	End Function
 
 	''' <summary>

@@ -211,6 +211,8 @@ Namespace QueryParser
 				testItem.PropertyName = tstMatch.Groups("prop").Value
 				testItem.Operator = GetOp(tstMatch.Groups("op").Value)
 				testItem.Criteria = tstMatch.Groups("crit").Value
+				' A quoted criteria is compared without its quotes.
+				If testItem.Criteria.Length > 1 AndAlso testItem.Criteria.StartsWith("""") AndAlso testItem.Criteria.EndsWith("""") Then testItem.Criteria = testItem.Criteria.Substring(1, testItem.Criteria.Length - 2)
 
 				Select Case testItem.Operator
 					Case Operators.BitAnd, Operators.BitOr, Operators.BitXor

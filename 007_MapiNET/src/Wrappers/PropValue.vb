@@ -1196,12 +1196,12 @@ Partial Public Class PropValue
       If Me.IsError = True AndAlso Me.MapiError = -2147221233 Then Return Nothing
       SyncLock _locker
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Short
+        Dim outBytes(Me.Integer - 1) As Short
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
 
-        Marshal.Copy(rawhndle.AddrOfPinnedObject, outBytes, 0, outBytes.Length)
+        Marshal.Copy(rawhndle.AddrOfPinnedObject + 4, outBytes, 0, outBytes.Length)
 
 
         rawhndle.Free()
@@ -1214,10 +1214,10 @@ Partial Public Class PropValue
     Set(value As Int16())
       SyncLock _locker
 
-        ' Capacity must be raised before GetBuffer is called, because a new capacity replaces the
-        ' backing array. Setting it below the current Length throws. The layout is a 4-byte count
-        ' followed by the elements, so 3 shorts need 3 * 2 + 4 = 10 bytes.
-        _rawData.Capacity = value.Length * 2 + 4
+        ' The length is set before GetBuffer is called, because a new capacity replaces the
+        ' backing array. The layout is a 4-byte count followed by the elements, so 3 shorts need
+        ' 3 * 2 + 4 = 10 bytes.
+        _rawData.SetLength(value.Length * 2 + 4)
 
         ' The array is pinned so it cannot move while raw pointers are written into it, and the
         ' handle is freed right afterwards.
@@ -1238,7 +1238,7 @@ Partial Public Class PropValue
       If Me.IsError = True AndAlso Me.MapiError = -2147221233 Then Return Nothing
       SyncLock _locker
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Integer
+        Dim outBytes(Me.Integer - 1) As Integer
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1258,7 +1258,7 @@ Partial Public Class PropValue
 
         ' Integers use the same layout: {7, 8} needs 2 * 4 + 4 = 12 bytes, the count 2 followed by
         ' each value.
-        _rawData.Capacity = value.Length * 4 + 4
+        _rawData.SetLength(value.Length * 4 + 4)
 
         Dim rawHndl = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1278,7 +1278,7 @@ Partial Public Class PropValue
       SyncLock _locker
 
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Long
+        Dim outBytes(Me.Integer - 1) As Long
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1295,7 +1295,7 @@ Partial Public Class PropValue
     Set(value As Long())
       SyncLock _locker
 
-        _rawData.Capacity = value.Length * 8 + 4
+        _rawData.SetLength(value.Length * 8 + 4)
 
         Dim rawHndl = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1315,7 +1315,7 @@ Partial Public Class PropValue
       If Me.IsError = True AndAlso Me.MapiError = -2147221233 Then Return Nothing
       SyncLock _locker
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Single
+        Dim outBytes(Me.Integer - 1) As Single
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1333,7 +1333,7 @@ Partial Public Class PropValue
     Set(value As Single())
       SyncLock _locker
 
-        _rawData.Capacity = value.Length * Marshal.SizeOf(GetType(Single)) + 4
+        _rawData.SetLength(value.Length * Marshal.SizeOf(GetType(Single)) + 4)
 
         Dim rawHndl = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1351,7 +1351,7 @@ Partial Public Class PropValue
       If Me.IsError = True AndAlso Me.MapiError = -2147221233 Then Return Nothing
       SyncLock _locker
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Double
+        Dim outBytes(Me.Integer - 1) As Double
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1369,7 +1369,7 @@ Partial Public Class PropValue
     Set(value As Double())
       SyncLock _locker
 
-        _rawData.Capacity = value.Length * Marshal.SizeOf(GetType(Double)) + 4
+        _rawData.SetLength(value.Length * Marshal.SizeOf(GetType(Double)) + 4)
 
         Dim rawHndl = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1390,7 +1390,7 @@ Partial Public Class PropValue
       SyncLock _locker
 
         If _rawData.Length = 0 Then Return Nothing
-        Dim outBytes(Me.Integer) As Long
+        Dim outBytes(Me.Integer - 1) As Long
 
         Dim rawhndle As GCHandle = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
@@ -1412,14 +1412,14 @@ Partial Public Class PropValue
     Set(value As Date())
       SyncLock _locker
 
-        _rawData.Capacity = value.Length * Marshal.SizeOf(GetType(Long)) + 4
+        _rawData.SetLength(value.Length * Marshal.SizeOf(GetType(Long)) + 4)
 
         Dim rawHndl = GCHandle.Alloc(_rawData.GetBuffer, GCHandleType.Pinned)
 
         Dim hndlPtr = rawHndl.AddrOfPinnedObject
 
         Marshal.WriteInt32(hndlPtr, value.Length)
-        Marshal.Copy((From d As Date In value Select d.ToFileTime).ToArray, 0, hndlPtr + 4, value.Length)
+        Marshal.Copy((From d As Date In value Select d.Ticks).ToArray, 0, hndlPtr + 4, value.Length)
         rawHndl.Free()
       End SyncLock
     End Set
@@ -1433,12 +1433,12 @@ Partial Public Class PropValue
       SyncLock _locker
         If _rawData.Length = 0 Then Return Nothing
         _rawData.Position = 0
-        Dim arr(Me.Integer)() As Byte
+        Dim arr(Me.Integer - 1)() As Byte
         Dim lastPosition As Long = 0
         Dim readPosition = 4
         Dim numEntries = Me.Integer
 
-        For count As Integer = 0 To numEntries
+        For count As Integer = 0 To numEntries - 1
           lastPosition = BitConverter.ToInt32(_rawData.GetBuffer, readPosition)
           readPosition += 4
           ReDim arr(count)(lastPosition - 1)
