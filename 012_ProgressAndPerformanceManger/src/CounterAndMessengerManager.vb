@@ -127,11 +127,12 @@ Public Class CounterAndMessengerManager
         Return c
     End Function
     Private Sub AddMessenger(name As String)
-        Using theMutex As New Mutex(True, $"{CounterManagerKernelName}-Mutex")
+        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
             Try
                 theMutex.WaitOne()
             Catch ex As AbandonedMutexException
             End Try
+            Try
             Dim NameList = GetNames()
             If NameList.Contains(name) Then Exit Sub
             NameList.Add(name)
@@ -142,14 +143,18 @@ Public Class CounterAndMessengerManager
                 Bw.Write(itm)
             Next
             _acc.Flush()
+            Finally
+                theMutex.ReleaseMutex()
+            End Try
         End Using
     End Sub
     Private Sub AddCounter(name As String)
-        Using theMutex As New Mutex(True, $"{CounterManagerKernelName}-Mutex")
+        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
             Try
                 theMutex.WaitOne()
             Catch ex As AbandonedMutexException
             End Try
+            Try
             Dim NameList = GetNames()
             If NameList.Contains(name) Then Exit Sub
             NameList.Add(name)
@@ -160,14 +165,18 @@ Public Class CounterAndMessengerManager
                 Bw.Write(itm)
             Next
             _acc.Flush()
+            Finally
+                theMutex.ReleaseMutex()
+            End Try
         End Using
     End Sub
     Public Sub Remove(name As String)
-        Using theMutex As New Mutex(True, "ProgressManager-Mutex")
+        Using theMutex As New Mutex(False, "ProgressManager-Mutex")
             Try
                 theMutex.WaitOne()
             Catch ex As AbandonedMutexException
             End Try
+            Try
             Dim NameList = GetNames()
             If Not NameList.Contains(name) Then Exit Sub
             NameList.Remove(name)
@@ -178,6 +187,9 @@ Public Class CounterAndMessengerManager
                 Bw.Write(itm)
             Next
             _acc.Flush()
+            Finally
+                theMutex.ReleaseMutex()
+            End Try
         End Using
     End Sub
     Private Sub SetList(list As IEnumerable(Of String))
