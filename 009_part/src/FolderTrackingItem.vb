@@ -106,7 +106,7 @@ Public Class FolderTrackingItem
             MyBase.New("srcFolderID", "dstFolderID", "State", "Action")
             MyBase.Serializer = New Serializer()
             MyBase.AddTypeConverter(New MessageTrackingItem.SourceKeyConverter())
-            MyBase.AddMemberConverter(New StateConverter())
+            MyBase.AddMemberConverter(New MessageTrackingItem.WorkStateConverter())
             MyBase.AddMemberConverter(New ActionConverter())
         End Sub
     End Class
@@ -123,21 +123,6 @@ Public Class FolderTrackingItem
         End Function
         Protected Overrides Function ConvertFrom(value As Byte) As FolderActions
             Return CType(value, FolderActions)
-        End Function
-    End Class
-
-    Public Class StateConverter
-        Inherits MemberValueConverter(Of WorkStates, Byte)
-        Public Overrides ReadOnly Property MemberName As String
-            Get
-                Return "State"
-            End Get
-        End Property
-        Public Overrides Function ConvertTo(value As WorkStates) As Byte
-            Return CByte(value)
-        End Function
-        Protected Overrides Function ConvertFrom(value As Byte) As WorkStates
-            Return CType(value, WorkStates)
         End Function
     End Class
 
