@@ -11,29 +11,6 @@ Public Class CommandLineBuilderTests
     End Sub
   End Class
 
-  ' The worker's enums (008 Enumerations.vb), which the parser and builder are used with.
-  Public Enum Modes
-    None = 0
-    MailboxToMailboxSync
-    MailboxToPstSync
-    PublicFolderToMailboxSync
-  End Enum
-
-  Public Enum M2MReqParams
-    srcMailbox
-    dstMailbox
-    srcCreds
-    dstCreds
-    srcServer
-    dstServer
-  End Enum
-
-  Public Enum M2MOptParams
-    logPath
-    overwriteLog
-    srcFolderDeletes
-  End Enum
-
   Private Const AllRequired = "-srcMailbox a@x -dstMailbox b@y -srcCreds u:p -dstCreds ""v:q w"" -srcServer s1 -dstServer s2"
 
   <Fact>
