@@ -140,6 +140,14 @@ Public Class EngineTests
         Return Nothing
     End Function
 
+    Private Shared Function MailboxTask() As SyncTask(Of MailboxDescriptor, MailboxDescriptor)
+        Dim task As New SyncTask(Of MailboxDescriptor, MailboxDescriptor)
+        task.Source = New MailboxDescriptor With {.MailboxAddress = "a@example.test", .AutoDiscoverHost = "mail.example.test", .Creds = "NoEncryption:a@example.test:p"}
+        task.Target = New MailboxDescriptor With {.MailboxAddress = "b@example.test", .AutoDiscoverHost = "mail.example.test", .Creds = "NoEncryption:b@example.test:p"}
+        task.StartingFolders.Add(CType("1:Inbox", FolderSyncPair))
+        Return task
+    End Function
+
     <Fact>
     Public Sub EngineOnAQueuedTaskRunsToLogonAndLeavesTheTaskFailed()
         Dim settings As New SyncServiceSettings()
@@ -162,10 +170,7 @@ Public Class EngineTests
             serviceRpc.Start()
             settings.RpcPort = CUShort(serviceRpc.Port)
 
-            Dim task As New SyncTask(Of MailboxDescriptor, MailboxDescriptor)
-            task.Source = New MailboxDescriptor With {.MailboxAddress = "a@example.test", .AutoDiscoverHost = "mail.example.test", .Creds = "NoEncryption:a@example.test:p"}
-            task.Target = New MailboxDescriptor With {.MailboxAddress = "b@example.test", .AutoDiscoverHost = "mail.example.test", .Creds = "NoEncryption:b@example.test:p"}
-            task.StartingFolders.Add(CType("1:Inbox", FolderSyncPair))
+            Dim task = MailboxTask()
             Dim taskID As Guid
             Using store As New ObjectStore("TaskQueue", settings.TaskQueuePath, Nothing)
                 Dim working = store.CreateTable(Of ServiceTaskItem)(settings.TaskWorkingTableName, ServiceTaskItem.Descriptor)
@@ -214,6 +219,46 @@ Public Class EngineTests
             For i = 0 To names.Length - 1
                 settings.Value(names(i)) = saved(i)
             Next
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' An engine made without its constructor, with its loggers and the events that Stop sets.
+    ''' </summary>
+    Private Shared Function BareEngine() As MapiSyncEngine
+        Dim engine = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MapiSyncEngine)), MapiSyncEngine)
+        Dim log = New XmlEventLogger.EventLogger(Of EventSources)(1024 * 1024, New FileInfo(Path.Combine(TempFolder("EngineBare"), "bare")))
+        For Each f In {("Logger", CObj(log)), ("FailedItemsLogger", log), ("_engineStopEvent", New ManualResetEventSlim(False)),
+                       ("_itemProcessorEvent", New ManualResetEventSlim(False)), ("_calendarProcessorEvent", New ManualResetEventSlim(False))}
+            GetType(MapiSyncEngine).GetField(f.Item1, Flags).SetValue(engine, f.Item2)
+        Next
+        Return engine
+    End Function
+
+    <Fact>
+    Public Sub AFailedFolderAnalysisEndsTheRunAsFailed()
+        Dim settings As New SyncServiceSettings()
+        Dim saved = settings.TaskQueuePath
+        settings.TaskQueuePath = TempFolder("EngineAnalysis")
+        Try
+            Dim taskID As Guid
+            Using store As New ObjectStore("TaskQueue", settings.TaskQueuePath, Nothing)
+                taskID = store.CreateTable(Of ServiceTaskItem)(settings.TaskWorkingTableName, ServiceTaskItem.Descriptor).AddOrUpdate(
+                    New ServiceTaskItem With {.TaskName = "analysis", .State = ServiceTaskItem.WorkStatus.InProcess,
+                    .SyncTask = MailboxTask()})
+            End Using
+            Dim engine = BareEngine()
+            GetType(MapiSyncEngine).GetField("Settings", Flags).SetValue(engine, settings)
+            GetType(MapiSyncEngine).GetField("_taskID", Flags).SetValue(engine, taskID)
+            ' A pair whose folders could not be opened: the analysis fails on them.
+            GetType(MapiSyncEngine).GetMethod("FolderAnalyzer", Flags).Invoke(engine, {Nothing, Nothing, False})
+            Assert.True(engine.EngineStopEvent.IsSet)
+            Assert.Equal(ServiceTaskItem.WorkStatus.Failed, engine.Status)
+            Using store As New ObjectStore("TaskQueue", settings.TaskQueuePath, Nothing)
+                Assert.Equal(ServiceTaskItem.WorkStatus.Failed, store.CreateTable(Of ServiceTaskItem)(settings.TaskWorkingTableName, ServiceTaskItem.Descriptor)(taskID).State)
+            End Using
+        Finally
+            settings.TaskQueuePath = saved
         End Try
     End Sub
 

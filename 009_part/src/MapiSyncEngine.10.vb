@@ -52,6 +52,8 @@ Partial Public Class MapiSyncEngine
             _folderCacheSource.Folder(src.EntryID.AsSourceKey) = src
             _folderCacheTarget.Folder(dst.EntryID.AsSourceKey) = dst
             FolderAnalyzer(src, dst, pair.Subfolders)
+            ' A failed analysis has ended the run.
+            If _exiting Then Return
         Next
         _floatCounters.SetCounter(MapiSyncFloatCounters.StartupProgress, 1.0)
 

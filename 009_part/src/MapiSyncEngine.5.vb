@@ -12,7 +12,7 @@ Partial Public Class MapiSyncEngine
     ''' Reads the source and destination folder trees, gives each folder a disposition, and decides
     ''' one action per folder. It records the source/destination ID mappings and queues the
     ''' non-excluded items in _ostProcessingTableFolders. When the analysis finishes, it signals
-    ''' _folderProcessingEvent.
+    ''' _folderProcessingEvent; when it fails, it ends the run.
     ''' </summary>
     Private Sub FolderAnalyzer(sourceFolder As Folder, targetFolder As Folder, IncludeSubfolders As Boolean)
         Try
@@ -654,19 +654,22 @@ Partial Public Class MapiSyncEngine
             _folderProcessQueueCount = CInt(_ostProcessingTableFolders.Count)
             ' The queue count is stored before the event is set, so whoever wakes on
             ' _folderProcessingEvent reads the final count. If an exception escapes above, this
-            ' event is not set here.
+            ' event is not set here: the handlers below end the run instead.
             _folderProcessingEvent.Set()
 
         Catch MAPIEx As MapiException
             ' Errors raised while stopping or exiting are dropped without logging. Otherwise, a
-            ' MAPI error is logged and sets _mapiReconnect.
+            ' MAPI error is logged, sets _mapiReconnect and ends the run as a temporary error.
             If _stopRequested OrElse _exiting Then Return
             Logger.Log(TraceEventType.Error, EventSources.Mapi, MAPIEx.ToString, -1, True)
             _mapiReconnect = True
+            EndSync(ServiceTaskItem.WorkStatus.CompletedIncompleteTemporaryError)
         Catch ex As Exception
-            ' Non-MAPI errors are only logged; _mapiReconnect is left unchanged.
+            ' Other errors are logged and end the run as Failed, or as a temporary error where
+            ' _mapiReconnect is already set.
             If _stopRequested OrElse _exiting Then Return
             Logger.Log(TraceEventType.Error, EventSources.Mapi, ex.ToString, -1, True)
+            EndSync(If(_mapiReconnect, ServiceTaskItem.WorkStatus.CompletedIncompleteTemporaryError, ServiceTaskItem.WorkStatus.Failed))
         End Try
 
     End Sub
