@@ -262,4 +262,15 @@ Public Class EngineTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AnUnconfirmedCopyIsNotCopiedAgain()
+        Dim item As New MessageTrackingItem With {.Action = MessageTrackingItem.ItemActions.CopySourceToTarget, .FolderPath = "Inbox",
+            .srcItem = New PR_SOURCE_KEY(Guid.NewGuid(), 5), .srcParent = New PR_SOURCE_KEY(Guid.NewGuid(), 6), .dstParent = New PR_SOURCE_KEY(Guid.NewGuid(), 7)}
+        item.State = MessageTrackingItem.WorkStates.HasError
+        ' ProcessItem leaves it as it is, so that the item lane retires it.
+        GetType(MapiSyncEngine).GetMethod("ProcessItem", Flags).Invoke(BareEngine(), {item})
+        Assert.Equal(MessageTrackingItem.WorkStates.HasError, item.State)
+        Assert.Equal(MessageTrackingItem.ItemActions.CopySourceToTarget, item.Action)
+    End Sub
+
 End Class

@@ -419,9 +419,11 @@ Partial Public Class MapiSyncEngine
     ''' <summary>
     ''' Carries out one item action. A copy ends Completing (the completion processor confirms it
     ''' in the receiving folder); an update replaces the receiving item by a new copy; a delete
-    ''' ends Completed. Copied bytes are reported to the service's data budget.
+    ''' ends Completed. Copied bytes are reported to the service's data budget. A copy that could
+    ''' not be confirmed (HasError) is left as it is, so that the item lane retires it.
     ''' </summary>
     Private Sub ProcessItem(item As MessageTrackingItem)
+        If item.State = MessageTrackingItem.WorkStates.HasError Then Return
         Dim src = If(item.srcParent.IsEmpty, Nothing, _folderCacheSource.Folder(item.srcParent))
         Dim dst = If(item.dstParent.IsEmpty, Nothing, _folderCacheTarget.Folder(item.dstParent))
         item.State = MessageTrackingItem.WorkStates.Processing
