@@ -104,9 +104,15 @@ Partial Public Class MapiSyncEngine
 
     ''' <summary>
     ''' Stops the threads, lanes, connections, stores and the RPC server, then sets EngineStopEvent.
+    ''' A run that EndSync has not ended is ended through it first, with the state the monitor
+    ''' gives a stop: a temporary error on a reconnect, else cancelled.
     ''' </summary>
     Public Sub [Stop]()
         If _exiting Then Return
+        If _endSyncState = 0 Then
+            EndSync(If(_mapiReconnect, ServiceTaskItem.WorkStatus.CompletedIncompleteTemporaryError, ServiceTaskItem.WorkStatus.CompletedIncompleteUserCancelled))
+            Return
+        End If
         _stopRequested = True
         _exiting = True
         _itemProcessorEvent.Set()
