@@ -20,6 +20,7 @@ Partial Public Class MapiSyncEngine
             ' after both worker items have called Signal.
             _folderEnumerationBarrier = New CountdownEvent(2)
             Dim targetFoldersToSkip As New HashSet(Of PR_SOURCE_KEY)
+            Dim folders As New FolderSyncContext2(Nothing) With {.SourceFolder = sourceFolder, .TargetFolder = targetFolder, .Engine = Me}
             If IncludeSubfolders = True Then
                 Logger.Log(TraceEventType.Information, EventSources.Main, <gray>Requesting folder hierarchy from source and destination mailboxes...</gray>, -1, False)
                 'Get folder info from the source folder and destination folder
@@ -43,8 +44,8 @@ Partial Public Class MapiSyncEngine
                 Logger.Log(TraceEventType.Information, EventSources.Main, $"Subfolders not requested for this folder: {sourceFolder.FullPath("\", CType(1, FolderPathToken.TokenStyle), False)}", -1, False)
                 ' Without subfolders, each dictionary is given only its starting folder, keyed by
                 ' the source key's GlobalCounter.
-                _foldersSrc(sourceFolder.EntryID.AsSourceKey.GlobalCounter) = GetFolderInfo(sourceFolder)
-                _foldersDst(targetFolder.EntryID.AsSourceKey.GlobalCounter) = GetFolderInfo(targetFolder)
+                folders.EnumerateSourceFolder()
+                folders.EnumerateTargetFolder()
             End If
 
             ' This returns the countdown to its initial count of two.
@@ -66,6 +67,10 @@ Partial Public Class MapiSyncEngine
                 For Each df In deletedFolders
                     _ostTrackingTableFolders.AddOrUpdate(df.Item1, df.Item2)
                 Next
+                ' The tracked folders against the fresh trees: each found folder gets its
+                ' disposition (unchanged, modified or moved) and its link to the other side; a
+                ' missing one comes back as Deleted.
+                _ostTrackingTableFolders.ProcessItems(AddressOf folders.ReconcileFolder)
 
             End If 'End of check for deleted folders
 
