@@ -435,6 +435,25 @@ Partial Public Class MapiSyncEngine
         item.State = MessageTrackingItem.WorkStates.Processing
         _numCounters.IncrementCounter(MapiSyncInt32Counters.MapiItemActions)
         Try
+            ' The task's item filter for the side copied from: the item, as a MapiItem with the
+            ' properties that SetupContentFilter mapped, goes through the filter script in this
+            ' lane's runspace. A script that sets its Skip rejects it: recorded as skipped, not copied.
+            Dim toTarget = item.Action = MessageTrackingItem.ItemActions.CopySourceToTarget OrElse item.Action = MessageTrackingItem.ItemActions.UpdateTargetItem
+            Dim filter = If(toTarget, _task.SourceItemFilter, _task.TargetItemFilter)
+            If (toTarget OrElse item.Action = MessageTrackingItem.ItemActions.CopyTargetToSource OrElse item.Action = MessageTrackingItem.ItemActions.UpdateSourceItem) AndAlso
+                    Not String.IsNullOrWhiteSpace(filter?.FilterScript) AndAlso filter.CheckFolder(item.FolderPath) Then
+                Using msg = If(toTarget, src.ItemFromID(item.srcItem, Flags.ContainerOpenEntryFlags.BestAccess), dst.ItemFromID(item.dstItem, Flags.ContainerOpenEntryFlags.BestAccess))
+                    Dim candidate As New MapiItem(item, msg, If(toTarget, _srcItemProps, _dstItemProps), If(toTarget, _srcRecipProps, _dstRecipProps),
+                                                  If(toTarget, _srcAttachProps, _dstAttachProps), CType(filter.AttachmentDataConversion, MapiItem.AttachConvert))
+                    _ps.Commands.Clear()
+                    _ps.AddCommand("ForEach-Object").AddParameter("Process", Global.System.Management.Automation.ScriptBlock.Create(filter.FilterScript)).Invoke({candidate})
+                    If CBool(candidate.Properties("Skip").Value) Then
+                        item.Action = MessageTrackingItem.ItemActions.SkippedDueToFilter
+                        item.State = MessageTrackingItem.WorkStates.Completed
+                        Return
+                    End If
+                End Using
+            End If
             Select Case item.Action
                 Case MessageTrackingItem.ItemActions.UpdateTargetItem, MessageTrackingItem.ItemActions.CopySourceToTarget
                     If item.Action = MessageTrackingItem.ItemActions.UpdateTargetItem Then
