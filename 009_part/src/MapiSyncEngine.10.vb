@@ -25,7 +25,8 @@ Partial Public Class MapiSyncEngine
     ''' <summary>
     ''' The run: log on to both stores, prepare the tracking stores, analyse every starting folder
     ''' pair, then hand the queued folders to the folder lanes. MonitorFolderProcessing ends the
-    ''' run through EndSync. Any exception ends it through Start's handler with Failed.
+    ''' run through EndSync, as does a failed folder analysis. Any exception ends it through Start's
+    ''' handler with Failed.
     ''' </summary>
     Private Sub StartSync()
         Logger.Log(TraceEventType.Information, EventSources.Main, "Connecting to the source and target stores...", -1, False)
