@@ -442,7 +442,7 @@ Partial Public Class MapiSyncEngine
             Dim toTarget = item.Action = MessageTrackingItem.ItemActions.CopySourceToTarget OrElse item.Action = MessageTrackingItem.ItemActions.UpdateTargetItem
             Dim filter = If(toTarget, _task.SourceItemFilter, _task.TargetItemFilter)
             If (toTarget OrElse item.Action = MessageTrackingItem.ItemActions.CopyTargetToSource OrElse item.Action = MessageTrackingItem.ItemActions.UpdateSourceItem) AndAlso
-                    Not String.IsNullOrWhiteSpace(filter?.FilterScript) AndAlso filter.CheckFolder(item.FolderPath) Then
+                    Not String.IsNullOrWhiteSpace(filter?.FilterScript) AndAlso filter.CheckFolder(item.FormattedFolderPath) Then
                 Using msg = If(toTarget, src.ItemFromID(item.srcItem, Flags.ContainerOpenEntryFlags.BestAccess), dst.ItemFromID(item.dstItem, Flags.ContainerOpenEntryFlags.BestAccess))
                     Dim candidate As New MapiItem(item, msg, If(toTarget, _srcItemProps, _dstItemProps), If(toTarget, _srcRecipProps, _dstRecipProps),
                                                   If(toTarget, _srcAttachProps, _dstAttachProps), CType(filter.AttachmentDataConversion, MapiItem.AttachConvert))
