@@ -364,8 +364,9 @@ Public Class Loader
 
         Try
             ' Opening HKLM\Software\Microsoft for write throws when the process is not elevated.
-            ' The provider then starts without be, the task store or the settings being set.
-            Using stub = Registry.LocalMachine.OpenSubKey("Software\Microsoft", True)
+            ' The provider then starts without be, the task store or the settings being set. Where
+            ' the platform has no registry (LocalMachine is Nothing), the probe does not apply.
+            Using stub = Registry.LocalMachine?.OpenSubKey("Software\Microsoft", True)
             End Using
         Catch ex As Exception
             WriteWarning("SuperExMerge must be loaded into powershell from an instance that is running with elevated (administrative) privileges.  Attempting to use any loaded cmdlets will fail.")
