@@ -2,6 +2,7 @@
 # common application data folder's MapiSync and licence folders bind-mounted over by its own.
 $ErrorActionPreference = 'Stop'
 $m = "$PSScriptRoot/../out/Modules/MapiSyncPS"
+$env:PSModulePath = "$m/.." + [IO.Path]::PathSeparator + $env:PSModulePath  # Resolve-DnsName's stand-in (README, Start)
 $tmp = New-Item -ItemType Directory ([IO.Path]::Combine([IO.Path]::GetTempPath(), [guid]::NewGuid()))
 $passed = 0; $failed = 0
 function Test($name, [scriptblock]$body) {
@@ -10,9 +11,11 @@ function Test($name, [scriptblock]$body) {
 }
 
 # Tries begin behind the licence date check (README, Start): Almevan's 10-minute date cache is now.
-$u = [Reflection.Assembly]::LoadFrom("$m/Almevan.dll").GetType('Almevan.Utils')
-'LastNowUpdate', 'NowFromNetwork' | ForEach-Object { $u.GetField($_, 'NonPublic,Static').SetValue($null, [datetime]::Now) }
-Import-Module "$m/MapiSyncPS.dll" -ErrorAction Continue
+$import = "Import-Module '$m/MapiSyncPS.dll' -ErrorAction Continue"
+$behind = "`$u = [Reflection.Assembly]::LoadFrom('$m/Almevan.dll').GetType('Almevan.Utils'); 'LastNowUpdate', 'NowFromNetwork' | ForEach-Object { `$u.GetField(`$_, 'NonPublic,Static').SetValue(`$null, [datetime]::Now) }; $import"
+Invoke-Expression $behind
+Add-Type -Path "$m/MapiSyncEngine.dll"
+([ServiceSettings.SyncServiceSettings]::new()).ShowNewConnectionTestWarning = $false
 
 Test 'import reaches a started provider' { $null -ne [MapiSyncPS.Loader].GetField('_ostTaskQueueTable', 'NonPublic,Static').GetValue($null) }
 
@@ -23,20 +26,52 @@ Test 'settings: read, MaxConcurrency set and read back, 300 refused' {
 }
 
 Test 'licence: free-use licence shown; a start not behind the date check stops at it' {
-    $plain = & "$PSHOME/pwsh" -NoProfile -NonInteractive -Command "Import-Module '$m/MapiSyncPS.dll'; Get-SyncServiceSettings" 2>&1 | Out-String
+    $plain = & "$PSHOME/pwsh" -NoProfile -NonInteractive -Command "$import; Get-SyncServiceSettings" 2>&1 | Out-String
     $l = Show-License
     $l.LicenseID -eq '<FreeUseLicense>' -and $l.'Data Limit (MB)' -eq 10240 -and $plain -match 'TaskScheduler' -and $plain -notmatch 'TaskQueuePath'
 }
 
-Test 'queue: a task saved to a file is added, got back and removed' {
-    $t = [MapiSyncTask.SyncTask[MapiSyncTask.MailboxDescriptor, MapiSyncTask.MailboxDescriptor]]::new()
-    $t.Source = [MapiSyncTask.MailboxDescriptor]@{ MailboxAddress = 'a@localhost'; AutoDiscoverHost = 'localhost' }
-    $t.Target = [MapiSyncTask.MailboxDescriptor]@{ MailboxAddress = 'b@localhost'; AutoDiscoverHost = 'localhost' }
-    Save-SyncTask $t -FileName "$tmp/t.task"
-    $id = (Add-SyncTask (Import-SyncTask "$tmp/t.task")).TaskID
-    $back = Get-SyncTask $id
+Test 'build a task: connection info, task saved and imported back; a same-mailbox task refused' {
+    $conn = { param($to) New-ConnectionInfo Mailbox Mailbox -SourceSmtp a@localhost -SourceServer localhost -SourceCreds 'NoEncryption:a@localhost:p' -TargetSmtp $to -TargetServer localhost -TargetCreds "NoEncryption:${to}:p" }
+    $built = New-SyncTask (& $conn b@localhost)
+    Save-SyncTask $built -FileName "$tmp/t.task"
+    $script:task = Import-SyncTask "$tmp/t.task"
+    $refused = try { New-SyncTask (& $conn a@localhost); $false } catch { $true }
+    [Convert]::ToBase64String($task.ToStream().ToArray()) -eq [Convert]::ToBase64String($built.ToStream().ToArray()) -and $refused
+}
+
+Test 'queue: the task added, got, changed, positions reset, removed' {
+    $id = ($task | Add-SyncTask).TaskID
+    $got = (Get-SyncTask $id).SyncTask.TaskID -eq $task.TaskID
+    Set-SyncTask $id -QueuePosition 7
+    $set = (Get-SyncTask $id).QueuePosition
+    Reset-QueuePosition
+    $reset = (Get-SyncTask $id).QueuePosition
     Remove-SyncTask $id -Force
-    $back.SyncTask.TaskID -eq $t.TaskID -and $id -notin (Get-SyncTask -TaskIDsOnly)
+    $got -and $set -eq 7 -and $reset -eq 0 -and $id -notin (Get-SyncTask -TaskIDsOnly)
+}
+
+Test 'tracking: a store of the engine''s types read, exported and imported back' {
+    $id = '1f2e3d4c=5b6a7988'
+    $dir = New-Item -ItemType Directory -Force ([IO.Path]::Combine((Get-SyncServiceSettings).TaskQueuePath, 'SyncTasks'))
+    Set-Content -LiteralPath "$dir/$id.!props.txt" "SourceStoreType = Mailbox`nSourceStoreName = a`nTargetStoreType = Mailbox`nTargetStoreName = b"
+    $store = [System.Data.NoSQL.ObjectStore.ObjectStore]::new("$id.tracking", $dir.FullName, $null)
+    $null = $store.CreateTable[FolderTrackingItem]('Folders', [FolderTrackingItem]::Descriptor).AddOrUpdate([FolderTrackingItem]@{ FolderPath = 'Inbox' })
+    $null = $store.CreateTable[MessageTrackingItem]('Messages', [MessageTrackingItem]::Descriptor).AddOrUpdate([MessageTrackingItem]@{ Subject = 'hello'; FolderPath = 'Inbox'; srcItem = [Mapi.NET.PR_SOURCE_KEY]::new([guid]::NewGuid(), 1) })
+    $store.Dispose()
+    $found = (Get-TrackingInfo -SyncTrackingID $id).TrackingInfo -eq '[Mailbox]a == [Mailbox]b' -and (Get-ItemTrackingDetail $id).Subject -eq 'hello'
+    # Export-TrackingTable asks (ShouldContinue, no -Force): Yes to All comes on the input of a pwsh of its own.
+    'A' | & "$PSHOME/pwsh" -NoProfile -Command "$behind; Export-TrackingTable '$id' '$tmp'" | Out-Null
+    $gone = -not (Get-TrackingInfo -SyncTrackingID $id)
+    $null = Import-TrackingTable (Get-ChildItem $tmp -Filter *.tracking.export).FullName
+    $found -and $gone -and (Get-ItemTrackingDetail $id).Subject -eq 'hello'
+}
+
+Test 'logs: a log written by the project''s EventLogger listed and read' {
+    $logger = [XmlEventLogger.EventLogger[EventSources]]::new(1MB, [IO.Path]::Combine((Get-SyncServiceSettings).SyncLoggingPath, 'TestLog'), $null)
+    $logger.Log('Warning', 'Main', 'logged entry')
+    $file = Get-LogFiles TestLog
+    $file.Type -eq 'ServiceLog' -and (Get-LogEntries $file.LogFile -All).Message -eq 'logged entry'
 }
 
 Remove-Item -Recurse $tmp

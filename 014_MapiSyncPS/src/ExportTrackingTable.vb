@@ -25,7 +25,7 @@ Public Class ExportTrackingTable
     Protected Overrides Sub BeginProcessing()
         MyBase.BeginProcessing()
 
-        _storePath = $"{Settings.TaskQueuePath}\SyncTasks"
+        _storePath = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
 
         ' ExportTo is created before the prompt, so it exists even if the user declines.
         If Not ExportTo.Exists Then ExportTo.Create()
@@ -51,7 +51,7 @@ Public Class ExportTrackingTable
                     Dim _trackTableProps As New TrackingTablePropsConverter(File.ReadAllText(propFilePath))
                     ' This is checked before any task is exported, so a name clash stops the run
                     ' before anything is written or removed.
-                    Dim exportFn As String = $"{ExportTo.FullName}\{_trackTableProps.ToString}.tracking.export"
+                    Dim exportFn As String = Path.Combine(ExportTo.FullName, $"{_trackTableProps.ToString}.tracking.export")
                     If File.Exists(exportFn) Then
                         If Not OverwriteExisting.ToBool Then Throw New IOException("An export file already exists with the same name, and the -OverwriteExisting switch was not provided.")
                     End If
@@ -63,9 +63,11 @@ Public Class ExportTrackingTable
                     Dim localTaskCount As Integer
 
                     Dim _tskQueueTable As New List(Of Guid) 'used to batch-remove sync tasks from queue database.
-                    Dim svpause As New ServiceController With {.ServiceName = "SuperExMerge"}
-                    ' The export goes on whether or not the service could be paused.
+                    Dim svpause As ServiceController = Nothing
+                    ' The export goes on whether or not the service could be paused, or has a
+                    ' service control manager at all.
                     Try
+                        svpause = New ServiceController With {.ServiceName = "SuperExMerge"}
                         svpause.Pause()
                     Catch ex As Exception
 
@@ -202,7 +204,7 @@ Public Class ExportTrackingTable
                     End If
                     Finally
                         Try
-                            svpause.Continue()
+                            svpause?.Continue()
                         Catch ex As Exception
 
                         End Try

@@ -20,7 +20,7 @@ Public Class GetFolderTrackingDetail
 #End Region
 
   Protected Overrides Sub ProcessRecord()
-    Dim SyncTasksPath = $"{Settings.TaskQueuePath}\SyncTasks"
+    Dim SyncTasksPath = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
     ' SyncTrackingID is used as a file-name pattern, so a wildcard can match several stores, but
     ' only the first match is opened.
     Dim files = Directory.GetFiles(SyncTasksPath, $"{SyncTrackingID}.tracking.obs")

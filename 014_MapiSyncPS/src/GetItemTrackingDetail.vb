@@ -35,7 +35,7 @@ Public Class GetItemTrackingDetail
     End Sub
 
     Protected Overrides Sub ProcessRecord()
-        Dim SyncTasksPath As String = String.Format("{0}\SyncTasks", Settings.TaskQueuePath)
+        Dim SyncTasksPath As String = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
         ' ProcessRecord runs once per piped input, so a stop from an earlier record must not
         ' cancel this one.
         _stopped = False

@@ -18,7 +18,7 @@ Public Class GetTrackingInfo
 #End Region
 
   Protected Overrides Sub ProcessRecord()
-    Dim SyncTasksPath = $"{Settings.TaskQueuePath}\SyncTasks"
+    Dim SyncTasksPath = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
     If ParameterSetName = "name" Then
       If String.IsNullOrEmpty(Me.TrackingInfoName) Then
         ' Props files that cannot be read or parsed are skipped silently.

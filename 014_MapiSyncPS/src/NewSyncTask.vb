@@ -320,7 +320,7 @@ Public Class NewSyncTask : Inherits PSCmdlet : Implements IDynamicParameters
 
     ret.Source = CType(ConnectionInfo.Properties("Source").Value, StoreDescriptor)
     ret.Target = CType(ConnectionInfo.Properties("Target").Value, StoreDescriptor)
-    ret.FolderSpecificRights = Me.FolderSpecificAllowedActions
+    If Me.FolderSpecificAllowedActions IsNot Nothing Then ret.FolderSpecificRights = Me.FolderSpecificAllowedActions
     ' When this parameter is omitted, the value is Date.MinValue.
     ret.SyncOptions.StartSyncOnOrAfter = Me.StartOnOrAfter
 

@@ -79,7 +79,7 @@ Public Class ImportTrackingTable
     Protected Overrides Sub BeginProcessing()
         MyBase.BeginProcessing()
 
-        _storePath = String.Format("{0}\SyncTasks", Settings.TaskQueuePath)
+        _storePath = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
         If Not Directory.Exists(_storePath) Then Throw New PSInvalidOperationException("Cannot import the tracking table.  The installation of SuperExMerge is corrupted.")
 
     End Sub

@@ -47,6 +47,7 @@ Namespace Profiles
         Public Shared ReadOnly Property ProfileNames As String()
             Get
                 Dim admin As COM.IProfAdmin = Nothing
+                Utils.Utils.Initialize()
                 Try
                     _profileLocker.WaitOne()
                 Catch ex As AbandonedMutexException
@@ -64,6 +65,7 @@ Namespace Profiles
                     End Using
                 Finally
                     _profileLocker.ReleaseMutex()
+                    Utils.Utils.Uninitialize(False)
                 End Try
             End Get
         End Property

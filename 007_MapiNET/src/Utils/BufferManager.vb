@@ -63,7 +63,7 @@ Friend Class MapiInterfaceManager
         compactor.Name = "Mapi Buffer Compactor"
         ' A background thread does not keep the process alive on exit.
         compactor.IsBackground = True
-        compactor.SetApartmentState(Threading.ApartmentState.MTA)
+        compactor.TrySetApartmentState(Threading.ApartmentState.MTA)
         compactor.Start()
         compactor = Nothing
     End Sub
@@ -201,7 +201,7 @@ Friend Class BufferManager
             End Sub)
         compactor.Name = "Mapi Buffer Compactor"
         compactor.IsBackground = True
-        compactor.SetApartmentState(Threading.ApartmentState.MTA)
+        compactor.TrySetApartmentState(Threading.ApartmentState.MTA)
         compactor.Start()
         compactor = Nothing
     End Sub
