@@ -63,7 +63,7 @@ Friend Class MapiInterfaceManager
         compactor.Name = "Mapi Buffer Compactor"
         ' A background thread does not keep the process alive on exit.
         compactor.IsBackground = True
-        compactor.TrySetApartmentState(Threading.ApartmentState.MTA)
+        compactor.SetApartmentState(Threading.ApartmentState.MTA)
         compactor.Start()
         compactor = Nothing
     End Sub
