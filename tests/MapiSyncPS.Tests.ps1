@@ -1,5 +1,5 @@
 # The module's (014) tests in pwsh, one per job. .ci/run runs it inside `unshare -m` with the
-# common application data folder's MapiSync and licence folders bind-mounted over by its own.
+# common application data folder (/usr/share) overlaid by a folder of its own.
 $ErrorActionPreference = 'Stop'
 $m = "$PSScriptRoot/../out/Modules/MapiSyncPS"
 $env:PSModulePath = "$m/.." + [IO.Path]::PathSeparator + $env:PSModulePath  # Resolve-DnsName's stand-in (README, Start)
