@@ -36,4 +36,10 @@ Public Class JsonParserTests
         Assert.Equal("say \""hi\"" now", Parser(json).FindValue("a"))
         Assert.Equal("1", Parser(json).FindValue("b"))
     End Sub
+
+    <Fact>
+    Public Sub FindsValueFarIntoTheText()
+        Dim json = "{""pad"":""" & New String("x"c, 3000) & """,""v"":""found""}"
+        Assert.Equal("found", Parser(json).FindValue("v"))
+    End Sub
 End Class

@@ -96,7 +96,7 @@ Public Class SeekingTextReader
                 Else
                     While numToSeek <> 0
                         Dim buff() As Char = Nothing
-                        Dim readCount = Me.Read(buff, 0, readSize)
+                        Dim readCount = Me.Read(buff, 0, Math.Min(readSize, numToSeek))
                         numToSeek -= readCount
                     End While
                 End If
