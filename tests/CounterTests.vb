@@ -15,4 +15,15 @@ Public Class CounterTests
         Dim reader = mgr.GetCounter(Of TestCounters)(False)
         Assert.Equal(12, reader.CounterOf(Of Integer)(TestCounters.Second))
     End Sub
+
+    <Fact>
+    Public Sub MessengerInitialisesAndCarriesAMessageToAnotherInstance()
+        Dim mgr As New CounterAndMessengerManager()
+        Dim writer = mgr.GetMessenger(Of TestCounters)(False)
+        writer.InitializeMessages()
+        writer.SetMessage(TestCounters.Second, "hello")
+        Dim reader = mgr.GetMessenger(Of TestCounters)(False)
+        Assert.Equal("hello", reader(TestCounters.Second).Text)
+        Assert.Equal(0, reader(TestCounters.First).Length)
+    End Sub
 End Class

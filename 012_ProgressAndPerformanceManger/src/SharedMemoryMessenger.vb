@@ -83,7 +83,7 @@ Public Class SharedMemoryMessenger(Of TMessageNameEnum As {Structure, IConvertib
     _mmf = MemoryMappedFile.CreateOrOpen(_mmfName, StructSize, MemoryMappedFileAccess.ReadWrite, MemoryMappedFileOptions.None, CounterAndMessengerManager.MmfSec, IO.HandleInheritability.Inheritable)
     _acc = _mmf.CreateViewAccessor()
     ReDim _messages(_messageCount - 1)
-    ReDim _emptyValue(_messageSize + 1)
+    _emptyValue = {}
     _messageNameValues = CType([Enum].GetValues(GetType(TMessageNameEnum)), TMessageNameEnum())
     ' Code within a "Constrained Execution Region"
     ' Prevents leaks of _acc.SafeMemoryMappedViewHandle and _mx
@@ -114,7 +114,7 @@ Public Class SharedMemoryMessenger(Of TMessageNameEnum As {Structure, IConvertib
 
   Public Sub InitializeMessages()
     For Each MessageName In _messageNameValues
-      ' Every slot is overwritten with zero bytes from _emptyValue.
+      ' Every slot is set to _emptyValue, a message of no data.
       SetMessage(MessageName, _emptyValue)
     Next
   End Sub
