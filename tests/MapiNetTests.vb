@@ -198,6 +198,18 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub QueryParserTakesOneCharValuesJoinedGroupsAndTestsAfterAGroup()
+        Dim row1 = Row((Tags.PR_IMPORTANCE, 2), (Tags.PR_SUBJECT, "b"), (Tags.PR_MESSAGE_SIZE, 5))
+        Assert.True(QueryParser.Parser.Parse("PR_IMPORTANCE -eq 2").Test(Nothing, row1))
+        Dim grouped = QueryParser.Parser.Parse("(PR_SUBJECT -eq a -or PR_SUBJECT -eq b) -and PR_MESSAGE_SIZE -gt 10")
+        Assert.False(grouped.Test(Nothing, row1))
+        Assert.True(grouped.Test(Nothing, Row((Tags.PR_SUBJECT, "b"), (Tags.PR_MESSAGE_SIZE, 50))))
+        Assert.Equal("(PR_SUBJECT -eq x -And RECIP(PR_DISPLAY_NAME -eq Bob))", QueryParser.Parser.Parse("PR_SUBJECT -eq x -and recip(PR_DISPLAY_NAME -eq Bob)").ToString)
+        Assert.Equal("(PR_SUBJECT -eq x -And ATTACH(PR_ATTACH_SIZE -gt 10))", QueryParser.Parser.Parse("PR_SUBJECT -eq x -and attach:any(PR_ATTACH_SIZE -gt 10)").ToString)
+        Assert.Equal("((PR_SUBJECT -eq a -Or PR_SUBJECT -eq b) -And RECIP(PR_DISPLAY_NAME -eq Bob))", QueryParser.Parser.Parse("(PR_SUBJECT -eq a -or PR_SUBJECT -eq b) -and recip(PR_DISPLAY_NAME -eq Bob)").ToString)
+    End Sub
+
+    <Fact>
     Public Sub LogonWithoutProfileFailsWithMapiException()
         Dim ex = Assert.Throws(Of MapiException)(Function() New Session("NoSuchProfile"))
         Assert.Equal(Enums.Mapi_Error.LogonFailed, ex.Error)

@@ -9,18 +9,17 @@ Namespace QueryParser
 		''' ")" or before a " -and " / " -or " connector, so a connector inside quotes does not
 		''' split a test.
 		''' </summary>
-		Private Shared rxTest As New Regex("(?<prop>[a-z0-9_]+)\s+-(?<op>n?has|c?eq|c?neq?|(?:is)?null?|nn|notnull|lte?|le|gte?|ge|sw|ew|btw|match|band|bor|bxor)\s+(?<crit>""[^""]+""|(?:.(?!(?<!\\)\)|\s+-(?:and|or)\s+))+.)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+		Private Shared rxTest As New Regex("(?<prop>[a-z0-9_]+)\s+-(?<op>n?has|c?eq|c?neq?|(?:is)?null?|nn|notnull|lte?|le|gte?|ge|sw|ew|btw|match|band|bor|bxor)\s+(?<crit>""[^""]+""|(?:.(?!(?<!\\)\)|\s+-(?:and|or)\s+))*.)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
 		Private Sub New()
 			MyBase.New(Nothing)
 		End Sub
 
 		Public Shared Function Parse(queryString As String) As Parser
-			' Wrapping makes the first character an opening paren, so the root Parser is always
-			' created on the first pass of the loop.
-			If queryString(0) <> "("c Then
-				queryString = $"({queryString})"
-			End If
+			' Wrapping makes the first character an opening paren that holds the whole query, so the
+			' root Parser is always created on the first pass of the loop and text after a leading
+			' group stays in it.
+			queryString = $"({queryString})"
 			Dim rxCacheStack = New Regex("^\s+-(?<comp>or|and)\s+(?<crit>.*)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
 			Dim wrkGroup As Parser = Nothing
@@ -268,7 +267,7 @@ Namespace QueryParser
 					If ix + 1 < arrItems.Count Then
 						comp = arrItems(ix + 1).ToLower
 					End If
-					If Not String.IsNullOrEmpty(arrItems(ix)) AndAlso Not arrItems(ix).Equals("not", StringComparison.OrdinalIgnoreCase) AndAlso Not arrItems(ix).Equals("case", StringComparison.OrdinalIgnoreCase) AndAlso Not arrItems(ix).Equals("defnull", StringComparison.OrdinalIgnoreCase) Then
+					If Not String.IsNullOrEmpty(arrItems(ix)) AndAlso Not arrItems(ix).Equals("not", StringComparison.OrdinalIgnoreCase) AndAlso Not arrItems(ix).Equals("case", StringComparison.OrdinalIgnoreCase) AndAlso Not arrItems(ix).Equals("defnull", StringComparison.OrdinalIgnoreCase) AndAlso rxGrp.Success Then
 						Dim intVal = Integer.Parse(rxGrp.Value, Globalization.NumberStyles.HexNumber)
 						Dim itm = items(intVal)
 						' The connector after an item is stored on that item and joins it to the
