@@ -42,6 +42,14 @@ Public Class EngineTests
     End Function
 
     <Fact>
+    Public Sub WorkerFileVersionHasTheCompanyTheEngineExpects()
+        ' The vendor of the engine's licence engine and its sync records' class prefix.
+        Dim ver = Diagnostics.FileVersionInfo.GetVersionInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MapiDataSync64.exe"))
+        Assert.Equal("Ellerix", ver.CompanyName)
+        Assert.Equal("1.0.0.0", ver.FileVersion)
+    End Sub
+
+    <Fact>
     Public Sub LanesRunOnSeveralLanesAndBothEngineHandlersActOnLaneExceptions()
         ' An engine with only its logger, so that its lane handlers can run; marked exiting so
         ' that the item lanes' AllLanesClosed handler does not stop it.

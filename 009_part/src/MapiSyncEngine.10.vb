@@ -176,7 +176,7 @@ Partial Public Class MapiSyncEngine
                 ' PrepareDBs requires the company name.
                 msg = store.WellKnownFolder(Store.WellKnownFolderTypes.StoreRoot, Flags.StoreOpenEntryFlags.MAPI_MODIFY).NewItem(
                     Flags.CreateMessageFlags.AssociatedItem, 0,
-                    $"{Process.GetCurrentProcess.MainModule.FileVersionInfo.CompanyName}.{NameOf(MailboxSyncInfo)}.v1",
+                    $"{FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetEntryAssembly.Location).CompanyName}.{NameOf(MailboxSyncInfo)}.v1",
                     $"{store.Prop(Tags.PR_RECORD_KEY).AsGuid}::{mailboxId}")
             Else
                 msg = store.ItemFromID(finder.SyncInfoEntryId, Flags.StoreOpenEntryFlags.MAPI_MODIFY)

@@ -49,8 +49,7 @@ Partial Public Class MapiSyncEngine
 #End Region
 
     Private Sub PrepareDBs()
-        Dim currentProcess = System.Diagnostics.Process.GetCurrentProcess
-        Dim fileVer = currentProcess.MainModule.FileVersionInfo
+        Dim fileVer = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetEntryAssembly.Location)
         ' Preparation stops here when the file version info has no company name.
         If String.IsNullOrEmpty(fileVer.CompanyName) Then
             Throw New ApplicationException("The current process does not have a Company name defined in the file version info.")
