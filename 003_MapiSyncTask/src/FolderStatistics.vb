@@ -23,6 +23,15 @@ Public Class FolderStatistics
         Return _stats.GetOrAdd(If(folderPath, ""), Function(__) New FolderStat)
     End Function
 
+    ''' <summary>
+    ''' The folder paths that have statistics.
+    ''' </summary>
+    Public ReadOnly Property FolderPaths As ICollection(Of String)
+        Get
+            Return _stats.Keys
+        End Get
+    End Property
+
     Public Class FolderStat
         Public ReadOnly Property ItemCounters As New Counters
     End Class

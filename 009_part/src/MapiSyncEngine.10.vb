@@ -33,6 +33,11 @@ Partial Public Class MapiSyncEngine
         _floatCounters.SetCounter(MapiSyncFloatCounters.StartupProgress, 0.25)
         _targetStore = _targetMapiConnection.Connect()
         _floatCounters.SetCounter(MapiSyncFloatCounters.StartupProgress, 0.5)
+        ' Each server's clock against this machine's; a drift moves one side's times onto the other's clock.
+        _timeDriftSelfToSrc = _sourceStore.ServerTimeUTC.Subtract(Date.UtcNow)
+        _timeDriftSelfToDst = _targetStore.ServerTimeUTC.Subtract(Date.UtcNow)
+        _timeDriftSrc = _timeDriftSelfToDst.Subtract(_timeDriftSelfToSrc)
+        _timeDriftDst = _timeDriftSelfToSrc.Subtract(_timeDriftSelfToDst)
 
         _folderCacheSource = _sourceStore.CreateFolderCacheInstance(Settings.MaxFolderThreadLanes + Settings.MaxItemThreadLanes * 2)
         _folderCacheTarget = _targetStore.CreateFolderCacheInstance(Settings.MaxFolderThreadLanes + Settings.MaxItemThreadLanes * 2)
@@ -42,6 +47,9 @@ Partial Public Class MapiSyncEngine
         PrepareDBs()
         _floatCounters.SetCounter(MapiSyncFloatCounters.StartupProgress, 0.75)
 
+        _netMon = New MapiEtwNetworkMonitor(_sourceStore.ConnectedServerName, _targetStore.ConnectedServerName)
+        _netMon.Start()
+        StartThread(AddressOf LogNetworkCounters, "MapiSyncEngine.LogNetworkCounters")
         StartThread(AddressOf ThreadLaneMonitor, "MapiSyncEngine.ThreadLaneMonitor")
         _thCalendarFix = StartThread(AddressOf CalendarFixProcessor, "MapiSyncEngine.CalendarFixProcessor")
 
@@ -324,7 +332,7 @@ Partial Public Class MapiSyncEngine
                 Case Dispositions.Modified
                     If dst Is Nothing Then
                         action = If(rights.AllowTargetCreate, MessageTrackingItem.ItemActions.CopySourceToTarget, MessageTrackingItem.ItemActions.TargetCreateDeniedBySettings)
-                    ElseIf dst.Disposition = Dispositions.Modified AndAlso dst.Modified.Add(_timeDriftDst) > src.Modified.Add(_timeDriftSrc) Then
+                    ElseIf dst.Disposition = Dispositions.Modified AndAlso dst.Modified.Add(_timeDriftDst) > src.Modified Then
                         action = If(rights.AllowSourceModify, MessageTrackingItem.ItemActions.UpdateSourceItem, MessageTrackingItem.ItemActions.SourceUpdateDeniedBySettings)
                     Else
                         action = If(rights.AllowTargetModify, MessageTrackingItem.ItemActions.UpdateTargetItem, MessageTrackingItem.ItemActions.TargetUpdateDeniedBySettings)
@@ -346,7 +354,7 @@ Partial Public Class MapiSyncEngine
                         action = MessageTrackingItem.ItemActions.NoChanges
                     End If
             End Select
-            queued += QueueItem(cItem, src, dst, action)
+            queued += QueueItem(cItem, src, dst, action, closure.ObjectIdByKey)
             _numCounters.IncrementCounter(MapiSyncInt32Counters.SourceItemsAnalyzed)
         Next
         For Each dst In dstState.ItemsById.Values.Where(Function(__) Not linkedDst.Contains(__.ItemID.GlobalCounter))
@@ -361,7 +369,7 @@ Partial Public Class MapiSyncEngine
                     ' Deleted in the target with no source item left, or unchanged.
                     action = If(dst.Disposition = Dispositions.Deleted, MessageTrackingItem.ItemActions.SourceAndTargetBothDeleted, MessageTrackingItem.ItemActions.NoChanges)
             End Select
-            queued += QueueItem(cItem, Nothing, dst, action)
+            queued += QueueItem(cItem, Nothing, dst, action, closure.ObjectIdByKey)
             _numCounters.IncrementCounter(MapiSyncInt32Counters.TargetItemsAnalyzed)
         Next
         If queued > 0 Then
@@ -373,13 +381,16 @@ Partial Public Class MapiSyncEngine
 
     ''' <summary>
     ''' Builds the tracking record of one item pair. Actions with work go to MessageQueue (returns
-    ''' 1); the others are recorded as completed at once (returns 0).
+    ''' 1); the others are recorded as completed at once (returns 0). A deleted item keeps the key
+    ''' of its previous tracking record (objIDs), by which its finished delete removes that record.
     ''' </summary>
-    Private Function QueueItem(cItem As ContentsProcessingItem, src As ItemInfo, dst As ItemInfo, action As MessageTrackingItem.ItemActions) As Integer
+    Private Function QueueItem(cItem As ContentsProcessingItem, src As ItemInfo, dst As ItemInfo, action As MessageTrackingItem.ItemActions, objIDs As Dictionary(Of PR_SOURCE_KEY, Guid)) As Integer
         Dim item As New MessageTrackingItem With {.Action = action, .FolderPath = cItem.Path,
             .srcParent = cItem.srcFolder, .dstParent = cItem.dstFolder}
+        Dim objID As Guid
         For Each info In {src, dst}
             If info Is Nothing Then Continue For
+            If info.Disposition = Dispositions.Deleted Then objIDs.TryGetValue(info.ItemID, objID)
             item.Subject = info.Subject
             item.MsgClass = info.MsgClass
         Next
@@ -396,7 +407,7 @@ Partial Public Class MapiSyncEngine
                  MessageTrackingItem.ItemActions.UpdateSourceItem, MessageTrackingItem.ItemActions.UpdateTargetItem,
                  MessageTrackingItem.ItemActions.DeleteSourceItem, MessageTrackingItem.ItemActions.DeleteTargetItem
                 item.State = MessageTrackingItem.WorkStates.Unstarted
-                _ostProcessingTableMessages.AddOrUpdate(item)
+                _ostProcessingTableMessages.AddOrUpdate(item, objID, False)
                 Interlocked.Increment(_itemProcessQueueCount)
                 _numCounters.IncrementCounter(MapiSyncInt32Counters.TotalItemsToProcess)
                 Return 1
@@ -404,7 +415,7 @@ Partial Public Class MapiSyncEngine
                 Return 0
             Case Else
                 item.State = MessageTrackingItem.WorkStates.Completed
-                _ostTrackingTableMessages.AddOrUpdate(item)
+                _ostTrackingTableMessages.AddOrUpdate(item, objID, False)
                 If action = MessageTrackingItem.ItemActions.NoChanges Then
                     _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsNoChanges)
                 Else
@@ -530,6 +541,11 @@ Partial Public Class MapiSyncEngine
             Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync run ended {endTime:s} after {endTime.Subtract(_startTime)}: {CounterSummary()}.", -1, False)
         End If
         Logger.Log(TraceEventType.Information, EventSources.Main, $"  {pair.SourceFolderPath} -> {pair.TargetFolderPath}", -1, False)
+        For Each path In pair.Stats.FolderPaths
+            Dim c = pair.Stats.Stat(path).ItemCounters
+            Logger.Log(TraceEventType.Information, EventSources.Main, $"    {path}: source items {c.Counter(FolderStatistics.ItemStats.ItemsSourceFolder)}, target items {c.Counter(FolderStatistics.ItemStats.ItemsTargetFolder)}, " &
+                       $"in progress {c.Counter(FolderStatistics.ItemStats.ItemsInProgress)}, errors or no retry {c.Counter(FolderStatistics.ItemStats.ItemsErrorOrNoRetry)}", -1, False)
+        Next
     End Sub
 
 #End Region
