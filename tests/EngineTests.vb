@@ -7,7 +7,7 @@ Imports ServiceSettings
 
 ''' <summary>
 ''' The sync engine (009): its thread lanes and lane handlers, its tracking records in a tracking
-''' store, and a run of the engine on a queued task, which here stops at the MAPI logon.
+''' store, and a run of the engine on a queued task, which here stops at the MAPI profile step.
 ''' </summary>
 Public Class EngineTests
 
@@ -141,7 +141,7 @@ Public Class EngineTests
     End Function
 
     <Fact>
-    Public Sub EngineOnAQueuedTaskRunsToLogonAndLeavesTheTaskFailed()
+    Public Sub EngineOnAQueuedTaskRunsToTheProfileStepAndLeavesTheTaskFailed()
         Dim settings As New SyncServiceSettings()
         Dim names = {"TaskQueuePath", "SyncLoggingPath", "RpcPort"}
         Dim saved = names.Select(Function(n) settings.Value(n)).ToArray()
@@ -206,9 +206,10 @@ Public Class EngineTests
                 Assert.Equal(ServiceTaskItem.WorkStatus.Failed, ended.State)
                 Assert.Equal(taskID, ended.SyncTask.TaskID)
             End Using
-            ' The task's log says why: the logon's MAPI error.
+            ' The task's log says why: MAPI refuses the profile administration that builds the
+            ' source's profile.
             Dim logs = Directory.GetFiles(settings.SyncLoggingPath, "*", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f))
-            Assert.Contains(logs, Function(l) l.Contains("MapiException"))
+            Assert.Contains(logs, Function(l) l.Contains("MapiException: LogonFailed [0x80040111]: MAPIAdminProfiles failed"))
         Finally
             System.Environment.SetEnvironmentVariable("AuthID", savedAuthID)
             For i = 0 To names.Length - 1

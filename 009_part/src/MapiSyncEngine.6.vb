@@ -159,6 +159,10 @@ Partial Public Class MapiSyncEngine
         _ostProcessingTableContents = _ostProcessing.CreateTable(Of ContentsProcessingItem)("ContentsQueue", ContentsProcessingItem.Descriptor)
 
         Dim syncMBX = Me.SyncState(_sourceStore, _targetStore.Prop(Tags.PR_RECORD_KEY).AsGuid)
+        ' The pair's previous run ended when its record has an end time after its start.
+        _sourceMapiConnection.PreviousSyncStatus = If(syncMBX Is Nothing, MapiConnection.SyncStates.Unknown,
+            If(syncMBX.LastSyncEndUTC >= syncMBX.LastSyncStartUTC, MapiConnection.SyncStates.Complete, MapiConnection.SyncStates.Incomplete))
+        _targetMapiConnection.PreviousSyncStatus = _sourceMapiConnection.PreviousSyncStatus
 
         ' A reset marker always replaces the stored sync record, even when one exists.
         If syncMBX Is Nothing OrElse forceNewSet Then
