@@ -112,7 +112,8 @@ Partial Public Class MapiSyncEngine
     End Sub
 
     ''' <summary>
-    ''' Stops the threads, lanes, connections, stores and the RPC server, then sets EngineStopEvent.
+    ''' Stops the threads, lanes, network monitor, connections, stores and the RPC server, then sets
+    ''' EngineStopEvent.
     ''' A run that EndSync has not ended is ended through it first, with the state the monitor
     ''' gives a stop: a temporary error on a reconnect, else cancelled.
     ''' </summary>
@@ -127,6 +128,7 @@ Partial Public Class MapiSyncEngine
         _itemProcessorEvent.Set()
         _calendarProcessorEvent.Set()
         _serviceRPC?.Dispose()
+        _netMon?.Dispose()
         ' The lanes are stopped off this thread: Stop may be called from a lane itself.
         For Each lanes In {_threadLanesFolderProcessor, _threadLanesItemProcessor}
             If lanes IsNot Nothing Then StartThread(AddressOf lanes.Stop, "MapiSyncEngine.StopLanes")
