@@ -210,6 +210,13 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub QueryParserGroupKeepsItsPrefixBeforeANestedGroup()
+        Dim negated = QueryParser.Parser.Parse("not(size -gt 10 -and recip(pr_email_address -ew @contoso.test))")
+        Assert.Equal("(NOT(size -gt 10 -And RECIP(pr_email_address -ew @contoso.test)))", negated.ToString)
+        Assert.Equal("(CASE(PR_SUBJECT -eq x -And RECIP(PR_DISPLAY_NAME -eq Bob)))", QueryParser.Parser.Parse("case(PR_SUBJECT -eq x -and recip(PR_DISPLAY_NAME -eq Bob))").ToString)
+    End Sub
+
+    <Fact>
     Public Sub LogonWithoutProfileFailsWithMapiException()
         Dim ex = Assert.Throws(Of MapiException)(Function() New Session("NoSuchProfile"))
         Assert.Equal(Enums.Mapi_Error.LogonFailed, ex.Error)

@@ -34,8 +34,8 @@ Test 'licence: free-use licence shown; a start not behind the date check stops a
 Test 'build a task: connection info, task saved and imported back; a same-mailbox task refused' {
     $conn = { param($to) New-ConnectionInfo Mailbox Mailbox -SourceSmtp a@localhost -SourceServer localhost -SourceCreds 'NoEncryption:a@localhost:p' -TargetSmtp $to -TargetServer localhost -TargetCreds "NoEncryption:${to}:p" }
     $built = New-SyncTask (& $conn b@localhost)
-    Save-SyncTask $built -FileName "$tmp/t.task"
-    $script:task = Import-SyncTask "$tmp/t.task"
+    Save-SyncTask $built -FolderPath "$tmp/tasks"
+    $script:task = Import-SyncTask (Get-ChildItem "$tmp/tasks").FullName
     $refused = try { New-SyncTask (& $conn a@localhost); $false } catch { $true }
     [Convert]::ToBase64String($task.ToStream().ToArray()) -eq [Convert]::ToBase64String($built.ToStream().ToArray()) -and $refused
 }

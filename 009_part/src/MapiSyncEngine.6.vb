@@ -59,7 +59,7 @@ Partial Public Class MapiSyncEngine
             System.IO.Path.GetFileNameWithoutExtension(fileVer.FileName)
         End If
 
-        Dim tasksFolder = $"{Settings.TaskQueuePath}\SyncTasks"
+        Dim tasksFolder = Path.Combine(Settings.TaskQueuePath, "SyncTasks")
 
         If Not System.IO.Directory.Exists(tasksFolder) Then
             System.IO.Directory.CreateDirectory(tasksFolder)

@@ -41,7 +41,7 @@ Public Class SaveSyncTask
         If Me.ParameterSetName = "FolderName" Then
             ' Builds a name like "[Src] a.log to [Tgt] b.log - <TaskID>.task". The task ID keeps
             ' two tasks with the same source and target from sharing a file.
-            Me.FileName = New FileInfo($"{FolderPath.FullName}\[{Me.Task.SourceStoreType.ToString}] {Me.Task.Source.LogFileName} to [{Me.Task.TargetStoreType.ToString}] {Me.Task.Target.LogFileName} - {Me.Task.TaskID.ToString}.task")
+            Me.FileName = New FileInfo(Path.Combine(FolderPath.FullName, $"[{Me.Task.SourceStoreType.ToString}] {Me.Task.Source.LogFileName} to [{Me.Task.TargetStoreType.ToString}] {Me.Task.Target.LogFileName} - {Me.Task.TaskID.ToString}.task"))
         End If
 
         If Me.FileName.Exists Then

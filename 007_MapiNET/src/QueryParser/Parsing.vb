@@ -123,10 +123,6 @@ Namespace QueryParser
 							' group is merged.
 							If tempGroupInner IsNot tempGroupOuter Then
 								tempGroupOuter.AddRange(tempGroupInner)
-								tempGroupOuter.StringCaseSensitive = tempGroupInner.StringCaseSensitive
-								tempGroupOuter.Negative = tempGroupInner.Negative
-								tempGroupOuter.CompareOp = tempGroupInner.CompareOp
-								tempGroupOuter.DefaultNull = tempGroupInner.DefaultNull
 							End If
 						End If
 					End If
