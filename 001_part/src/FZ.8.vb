@@ -441,6 +441,7 @@ Partial Public Class FZ
                                 fi.SetValue(fObj, v)
                             End If
                         Catch ex As Exception
+                            Throw
                         End Try
                     Case Markers.FieldIsTypeArray
                         Dim cnt As Integer = data.ReadInt32
