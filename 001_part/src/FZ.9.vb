@@ -474,6 +474,7 @@ Partial Public Class FZ
                             m.ReleaseMutex()
                         Catch
                         End Try
+                        m.Close()
                     End If
                 End If
             End If
