@@ -37,8 +37,8 @@ Public Class MailboxDescriptor
     MyBase.ToStream(stm)
 
     Dim writer As New BinaryWriter(stm)
-    writer.Write(MailboxAddress)
-    writer.Write(AutoDiscoverHost)
+    writer.Write(If(MailboxAddress, ""))
+    writer.Write(If(AutoDiscoverHost, ""))
     'STREAM ID for MailboxDescriptor version info
     writer.Write(CInt(269488144))
     ' BinaryWriter.Write(String) rejects Nothing, so a missing template is written as "" and loads
