@@ -128,11 +128,14 @@ Public Class ServiceTaskItem
             If vars.ContainsKey("HttpRPCPort") Then
                 ' UShort.Parse throws on a non-numeric value or one above 65535.
                 Dim rpcClient As New RPC(UShort.Parse(vars.Item("HttpRPCPort")))
-                If rpcClient.Connect("RPC-CONNECT-KEY-PLACEHOLDER", False) Then
-                    rpcClient.CancelRunningTask()
-                End If
-                ' Disconnect runs whether or not Connect succeeded.
-                rpcClient.Disconnect()
+                Try
+                    If rpcClient.Connect("RPC-CONNECT-KEY-PLACEHOLDER", False) Then
+                        rpcClient.CancelRunningTask()
+                    End If
+                Finally
+                    ' Disconnect runs whether or not Connect succeeded.
+                    rpcClient.Disconnect()
+                End Try
             End If
         End If
 
