@@ -135,6 +135,15 @@ Public Class TaskModelTests
     End Sub
 
     <Fact>
+    Public Sub RuleAddedWithoutRightsIsSavedAndLoaded()
+        Dim rights As New AllowedActionsCollection
+        rights.AddPathPattern("^Calendar")
+        Dim back As New AllowedActionsCollection
+        back.LoadFromStream(New MemoryStream(rights.ToStream().ToArray()))
+        Assert.True(back.ContainsMatchingPath("Calendar\X"))
+    End Sub
+
+    <Fact>
     Public Sub WorkStatesAreOrderedAsTheCallersCompareThem()
         Assert.True(ServiceTaskItem.WorkStatus.NotStarted <= ServiceTaskItem.WorkStatus.Created AndAlso ServiceTaskItem.WorkStatus.Reset <= ServiceTaskItem.WorkStatus.Created AndAlso ServiceTaskItem.WorkStatus.Queued <= ServiceTaskItem.WorkStatus.Created)
         Assert.True(ServiceTaskItem.WorkStatus.Created < ServiceTaskItem.WorkStatus.Starting AndAlso ServiceTaskItem.WorkStatus.InProcess < ServiceTaskItem.WorkStatus.Paused)

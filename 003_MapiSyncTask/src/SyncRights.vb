@@ -154,9 +154,9 @@ Public Class AllowedActionsCollection
                 writer.Write(item.FolderPathDelimiter)
             End If
             ' Write the folder rights.
-            writer.Write(item.Folders.ToBitMask)
+            writer.Write(If(item.Folders, New AllowedFolderActions).ToBitMask)
             ' Write the item rights.
-            writer.Write(item.Items.ToBitMask)
+            writer.Write(If(item.Items, New AllowedItemActions).ToBitMask)
         Next
     End Function
 
@@ -282,7 +282,7 @@ Public Class AllowedActionsCollection
     Public Overrides Function ToString() As String
         Dim sb As New Text.StringBuilder
         For Each item In _folders
-            sb.AppendLine(item.Key & "; FolderRights = " & item.Value.Folders.ToString & "; ItemRights = " & item.Value.Items.ToString)
+            sb.AppendLine(item.Key & "; FolderRights = " & If(item.Value.Folders, New AllowedFolderActions).ToString & "; ItemRights = " & If(item.Value.Items, New AllowedItemActions).ToString)
         Next
         Return sb.ToString
     End Function
