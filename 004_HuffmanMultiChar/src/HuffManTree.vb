@@ -135,7 +135,7 @@ Public Class HuffmanTree
                 End If
             Next
 
-            For c = 0 To inputData.Length - 3
+            For c = 0 To buff.Length - 3
                 Dim key = Chr(buff(c)) & Chr(buff(c + 1)) & Chr(buff(c + 2))
                 If stats.ContainsKey(key) Then
                     stats(key) += 3
@@ -146,7 +146,7 @@ Public Class HuffmanTree
                 End If
             Next
 
-            For c = 0 To inputData.Length - 4
+            For c = 0 To buff.Length - 4
                 Dim key = Chr(buff(c)) & Chr(buff(c + 1)) & Chr(buff(c + 2)) & Chr(buff(c + 3))
                 If stats.ContainsKey(key) Then
                     stats(key) += 4
@@ -173,7 +173,7 @@ Public Class HuffmanTree
             d(kvp.Key) = kvp.Value / total
             ' The fixed frequencies are percentages, while d holds fractions of the total, so a
             ' listed character usually ends up with its fixed value.
-            If engFreq.ContainsKey(kvp.Key) Then
+            If kvp.Key.Length = 1 AndAlso engFreq.ContainsKey(kvp.Key) Then
                 If usingDefault Then
                     d(kvp.Key) = engFreq(kvp.Key)
                 Else
@@ -242,6 +242,7 @@ Public Class HuffmanTree
         Public Overrides Function Compare(x As HuffmanNode, y As HuffmanNode) As Integer
             Dim result = x.ID.CompareTo(y.ID)
             If result = 0 Then
+                If String.IsNullOrEmpty(x.Value) AndAlso String.IsNullOrEmpty(y.Value) Then Return 0
                 If String.IsNullOrEmpty(x.Value) Then Return 1
                 If String.IsNullOrEmpty(y.Value) Then Return -1
                 result = x.Value.Length.CompareTo(y.Value.Length) * -1
