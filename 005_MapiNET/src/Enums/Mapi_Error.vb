@@ -106,7 +106,7 @@ Namespace Enums
         Reconnected = &H80040125UI
         SessionLimit = &H80040112UI
         StgAccessDenied = &H80030005UI
-        StgCannotConsolidate = &H80030006UI
+        StgCannotConsolidate = &H30206
         StgCantSave = &H80030103UI
         StgConsolidationFailed = &H30205
         StgConverted = &H30200
@@ -115,6 +115,7 @@ Namespace Enums
         StgInsufficientMemory = &H80030008UI
         StgInvalidFlag = &H800300FFUI
         StgInvalidFunction = &H80030001UI
+        StgInvalidHandle = &H80030006UI
         StgInvalidName = &H800300FCUI
         StgInvalidParameter = &H80030057UI
         StgInvalidPointer = &H80030009UI
