@@ -622,7 +622,7 @@ Namespace Flags
         Public Const EMS_AB_ADDRESS_LOOKUP As Integer = &H1
 
         'Reserved message classe prefixes
-        Public Const ReplyTemplateMsgClassPrefix As String = "IPM.Note.Rules.ReplyTemplat."
+        Public Const ReplyTemplateMsgClassPrefix As String = "IPM.Note.Rules.ReplyTemplate."
         ''' <summary>
         ''' Each prefix ends in a dot, so a StartsWith test matches only class names that extend it,
         ''' not a name that merely shares its leading text.
