@@ -462,12 +462,12 @@ Namespace Flags
 
         CommonOpen = HomeLogon Or TakeOwnership Or NoMail
         ''' <summary>
-        ''' Both public-folder members equal 1027, which is Public (2) Or NoMail (1024) Or
-        ''' UseAdminPrivilege (1), so they cannot be told apart by value or by ToString.
+        ''' CommonAdminPublicFolder is 1027, which is Public (2) Or NoMail (1024) Or
+        ''' UseAdminPrivilege (1). CommonPublicFolder is the same set without UseAdminPrivilege, giving 1026.
         ''' </summary>
         CommonAdminPublicFolder = [Public] Or 1025
 
-        CommonPublicFolder = 1027
+        CommonPublicFolder = [Public] Or NoMail
         ' Names the callers use for the members above (aliases).
         OPENSTORE_PUBLIC = [Public]
         OPENSTORE_TAKE_OWNERSHIP = TakeOwnership
