@@ -227,8 +227,8 @@ Public Enum Binaries As UInteger
     ServiceExtraUids = 1024262402
     Services = 1024327938
     ServiceUid = 1024196866
-    ShortTermEntryIdFromObject = 1718681858
-    ShortTermParentEntryIdFromObject = 1718747394
+    ShortTermEntryIdFromObject = 1718747394
+    ShortTermParentEntryIdFromObject = 1718681858
     SoftDeletes = 1075904770
     SourceKey = 1709179138
     SpokenName = 2361524482
