@@ -259,7 +259,7 @@ Public Enum MV_Ansi As UInteger
     ''' </summary>
     ReportDispositionToEmailAddresses = &H84_101EUI
     ReportDispositionToNames = &H83_101EUI
-    ScheduleInfoDelegateNames = &H6845_101EUI
+    ScheduleInfoDelegateNames = &H6844_101EUI
     ServiceDeleteFiles = &H3D10_101EUI
     ServiceSupportFiles = &H3D0F_101EUI
     ''' <summary>
@@ -468,7 +468,7 @@ Public Enum MV_Uni As UInteger
     ''' and ChildrensNames are aliases of one tag.
     ''' </summary>
     PR_CHILDRENS_NAMES_W = &H3A58101FUI
-    PR_CONTAB_DISPLAY_NAMES_W = &H6629101FUI    'Tag: PR_CONTAB_DISPLAY_NAMES Type: MVUnicode
+    PR_CONTAB_DISPLAY_NAMES_W = &H6624101FUI    'Tag: PR_CONTAB_DISPLAY_NAMES Type: MVUnicode
     PR_CONTACT_ADDRTYPES_W = &H3A54101FUI       'Tag: PR_CONTACT_ADDRTYPES Type: MVUnicode
     PR_CONTACT_EMAIL_ADDRESSES_W = &H3A56101FUI 'Tag: PR_CONTACT_EMAIL_ADDRESSES Type: MVUnicode
 
