@@ -262,14 +262,17 @@ Public Class Attachment
                     hr = storage.Commit(StatStg.STGC.Default)
                     If hr.Success Then
                         ' The returned stream takes ownership of olebuf, which is why olebuf is
-                        ' released only in the Catch block and not in Finally.
+                        ' released only when no stream is returned and not in Finally.
                         Return New MapiILockBytesStream(olebuf, True)
+                    Else
+                        Marshal.ReleaseComObject(olebuf)
                     End If
 
                 Catch ex As Exception
                     If olebuf IsNot Nothing Then
                         Marshal.ReleaseComObject(olebuf)
                     End If
+                    Throw
                 Finally
                     ' Each release has its own Try so that one failure cannot skip the releases
                     ' after it.
