@@ -40,7 +40,7 @@ Public Class Attachments
         If hr.Success Then
             Return New Attachment(att, _msg)
         Else
-
+            Throw hr(Nothing, "")
         End If
     End Function
     ''' <summary>
@@ -98,6 +98,7 @@ Public Class Attachments
                     Return table(PR_ATTACH_NUM).Count
                 End Using
             Else
+                Throw hr(Nothing, "")
             End If
         End Get
     End Property
@@ -161,6 +162,7 @@ Public Class Attachments
             If hr.Success Then
                 Return New Attachment(att, _msg)
             Else
+                Throw hr(Nothing, "")
             End If
         End Get
     End Property
@@ -179,7 +181,6 @@ Public Class Attachments
         Private _nums As List(Of Integer)
         Public ReadOnly Property Current As Attachment Implements IEnumerator(Of Attachment).Current
             Get
-                _index += 1
                 ' Each read opens a new Attachment that holds its own IAttach, and the caller is
                 ' responsible for disposing it.
                 Return New Attachment(_nums(_index), _attachments._msg)
@@ -218,7 +219,7 @@ Public Class Attachments
         Private _index = -1
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
             If _index >= _nums.Count - 1 Then Return False
-
+            _index += 1
             Return True
         End Function
 
