@@ -38,7 +38,7 @@ Public Class IMsgStore
     Public Shared Widening Operator CType(ByVal var As MarshalByRefObject) As IMsgStore
         ' Only a runtime-callable COM wrapper is converted. Any other managed object yields
         ' Nothing rather than an exception.
-        If var.GetType().Name.Equals("__ComObject", StringComparison.OrdinalIgnoreCase) Then
+        If var IsNot Nothing AndAlso var.GetType().Name.Equals("__ComObject", StringComparison.OrdinalIgnoreCase) Then
             ' The wrapper is built on the object's IUnknown pointer, so it talks to the same
             ' native store as the managed object.
             Dim f = New IMsgStore(Marshal.GetIUnknownForObject(var))
@@ -282,6 +282,9 @@ Public Class IPropData
                 ' example, the third tag (i = 2) is read from ptr + 8.
                 access(i) = CType(CType(Marshal.ReadInt32(ptr + (i * 4)), UInteger), ObjectAndPropertyState)
             Next
+            ' The store allocated it, so it is recorded first: MapiFreeBuffer throws on unknown pointers.
+            Utils.Utils.MapiBuffers.Add(ptr)
+            __.MapiFreeBuffer(ptr)
         End If
         Return res
     End Function
