@@ -13,7 +13,7 @@ Public Class IEnumSTATSTG
 	Inherits IUnknown
 
 	Private Delegate Function D_Clone(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal [this] As IEnumSTATSTG, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByRef retEnum As IEnumSTATSTG) As HResult
-	Private Delegate Function D_Next(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal [this] As IEnumSTATSTG, ByVal countRequested As UInteger, ByRef Stats As IntPtr, ByRef countReceived As UInteger) As HResult
+	Private Delegate Function D_Next(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal [this] As IEnumSTATSTG, ByVal countRequested As UInteger, ByVal Stats As IntPtr, ByRef countReceived As UInteger) As HResult
 	Private Delegate Function D_Reset(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal [this] As IEnumSTATSTG) As HResult
 	Private Delegate Function D_Skip(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal [this] As IEnumSTATSTG, ByVal skipCount As UInteger) As HResult
 
@@ -51,10 +51,10 @@ Public Class IEnumSTATSTG
 	End Sub
 
 	Public Function [Next](ByVal countRequested As UInteger, ByRef stats As StatStg()) As HResult
-		Dim ptr As IntPtr
+		Dim ptr As IntPtr = Marshal.AllocCoTaskMem(CInt(countRequested) * StatStg.SizeOf)
 		Dim num As UInteger
 		Dim result As HResult = __Next(Me, countRequested, ptr, num)
-		' stats is left untouched when the call fails or returns no buffer, so callers must check
+		' stats is left untouched when the call fails, so callers must check
 		' the result before reading it.
 		If result.Success AndAlso ptr <> IntPtr.Zero Then
 			Dim list As New List(Of StatStg)()
@@ -65,6 +65,7 @@ Public Class IEnumSTATSTG
 			Next
 			stats = list.ToArray()
 		End If
+		Marshal.FreeCoTaskMem(ptr)
 		Return result
 	End Function
 
