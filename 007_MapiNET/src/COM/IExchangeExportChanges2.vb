@@ -109,7 +109,7 @@ Namespace COM
 
 
         <UnmanagedFunctionPointer(CallingConvention.StdCall)>
-        Private Delegate Function D_ConfigForConversionStream(ByVal stream As IStream, ByVal flags As UInt32, ByVal import As IUnknown, ByVal restriction As LPSRestriction, ByVal conversionCount As UInt32, ByVal conversionProps As LPSpropValue, ByVal bufSize As UInt32) As HResult
+        Private Delegate Function D_ConfigForConversionStream(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown, ByVal stream As IStream, ByVal flags As UInt32, ByVal import As IUnknown, ByVal restriction As LPSRestriction, ByVal conversionCount As UInt32, ByVal conversionProps As LPSpropValue, ByVal bufSize As UInt32) As HResult
     End Class
 
     ''' <summary>
