@@ -13,6 +13,7 @@ Namespace COM
 <Guid("F75ABFA0-D0E0-11CD-80FC-00AA004BBA0B")>
 <InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
 Public Interface IExchangeImportContentsChanges
+    <PreserveSig()>
     Function GetLastError(hResult As HResult, ulFlags As Int32, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Wrappers.MapiError)), MarshalCookie:="ANSI")> ByRef er As Wrappers.MapiError) As HResult
     ''' <summary>
     ''' With PreserveSig, failure codes come back as the return value without throwing, so callers
@@ -34,10 +35,10 @@ Public Interface IExchangeImportContentsChanges
     ''' </summary>
     <PreserveSig()>
     Function ImportMessageMove(
-    ByVal srcFolderSkLen As UInt32, ByVal srcFolderSK() As Byte,
-    ByVal srcMsgSkLen As UInt32, ByVal srcMsgSk() As Byte,
-    ByVal pclMessageLen As UInt32, ByVal pclMessage() As Byte,
-    ByVal dstMsgSkLen As UInt32, ByVal dstMsgSk() As Byte,
-    ByVal dstChangeNumLen As UInt32, ByVal dstChangeNum() As Byte) As HResult
+    ByVal srcFolderSkLen As UInt32, <MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=0)> ByVal srcFolderSK() As Byte,
+    ByVal srcMsgSkLen As UInt32, <MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=2)> ByVal srcMsgSk() As Byte,
+    ByVal pclMessageLen As UInt32, <MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=4)> ByVal pclMessage() As Byte,
+    ByVal dstMsgSkLen As UInt32, <MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=6)> ByVal dstMsgSk() As Byte,
+    ByVal dstChangeNumLen As UInt32, <MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=8)> ByVal dstChangeNum() As Byte) As HResult
 End Interface
 End Namespace
