@@ -376,38 +376,38 @@ Public Class IMalloc
 
 
     Public Function Alloc(cb As UInteger) As IntPtr
-        Return Me.__Alloc(cb)
+        Return Me.__Alloc(Me, cb)
     End Function
 
     Public Function Realloc(memPtr As IntPtr, newSize As UInteger) As IntPtr
-        Return Me.__Realloc(memPtr, newSize)
+        Return Me.__Realloc(Me, memPtr, newSize)
     End Function
 
     Public Sub Free(memPtr As IntPtr)
-        Me.__Free(memPtr)
+        Me.__Free(Me, memPtr)
     End Sub
 
 
     Public Function GetSize(memPtr As IntPtr) As UInteger
-        Return Me.__GetSize(memPtr)
+        Return Me.__GetSize(Me, memPtr)
     End Function
 
 
     Public Function DidAlloc(memPtr As IntPtr) As Integer
-        Return Me.__DidAlloc(memPtr)
+        Return Me.__DidAlloc(Me, memPtr)
     End Function
 
 
     Public Sub HeapMinimize()
-        Me.__HeapMinimize()
+        Me.__HeapMinimize(Me)
     End Sub
 
-    Private Delegate Function D_Alloc(cb As UInteger) As IntPtr
-    Private Delegate Function D_DidAlloc(memPtr As IntPtr) As Integer
-    Private Delegate Sub D_Free(memPtr As IntPtr)
-    Private Delegate Function D_GetSize(memPtr As IntPtr) As UInteger
-    Private Delegate Sub D_HeapMinimize()
-    Private Delegate Function D_Realloc(memPtr As IntPtr, newSize As UInteger) As IntPtr
+    Private Delegate Function D_Alloc(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown, cb As UInteger) As IntPtr
+    Private Delegate Function D_DidAlloc(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown, memPtr As IntPtr) As Integer
+    Private Delegate Sub D_Free(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown, memPtr As IntPtr)
+    Private Delegate Function D_GetSize(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown, memPtr As IntPtr) As UInteger
+    Private Delegate Sub D_HeapMinimize(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown)
+    Private Delegate Function D_Realloc(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> this As IUnknown, memPtr As IntPtr, newSize As UInteger) As IntPtr
 
 End Class
 
