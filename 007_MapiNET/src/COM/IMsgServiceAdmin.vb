@@ -106,7 +106,7 @@ Public Class IMsgServiceAdmin
 
 
     Private __DeleteMsgService As D_DeleteMsgService
-    Private Delegate Function D_DeleteMsgService(<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Guid)))> [this] As IUnknown, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Guid)))> UID As MarshalledGuid) As HResult
+    Private Delegate Function D_DeleteMsgService(<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> [this] As IUnknown, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Guid)))> UID As MarshalledGuid) As HResult
     Public Function DeleteMsgService(UID As Guid) As HResult
         Return __DeleteMsgService.Invoke(Me, CType(UID, MarshalledGuid))
     End Function
@@ -169,7 +169,7 @@ Public Class IMsgServiceAdmin
     ''' array so the two cannot disagree.
     ''' </summary>
     Public Function MsgServiceTransportOrder(UIDList() As Guid) As HResult
-        Return __MsgServiceTransportOrder.Invoke(Me, UIDList.Length, UIDList.Cast(Of MarshalledGuid).ToArray(), 0)
+        Return __MsgServiceTransportOrder.Invoke(Me, UIDList.Length, UIDList.Select(Function(g) CType(g, MarshalledGuid)).ToArray(), 0)
     End Function
 
 
