@@ -111,9 +111,9 @@ Namespace COM
             Dim snbExclude_packed As IntPtr = Marshal.AllocCoTaskMem(StorageNamesExcluded.Length * IntPtr.Size + IntPtr.Size)
 
             For i As Integer = 0 To StorageNamesExcluded.Length - 1
-                ' Each name is copied as an ANSI string. Its pointer is stored at slot i of the
+                ' Each name is copied as a wide string. Its pointer is stored at slot i of the
                 ' block.
-                Marshal.WriteIntPtr(snbExclude_packed, i * IntPtr.Size, Marshal.StringToCoTaskMemAnsi(StorageNamesExcluded(i)))
+                Marshal.WriteIntPtr(snbExclude_packed, i * IntPtr.Size, Marshal.StringToCoTaskMemUni(StorageNamesExcluded(i)))
             Next
             ' The trailing zero pointer ends the list. The native side has no separate count for
             ' these names.
