@@ -251,8 +251,7 @@ Namespace COM
                         Interlocked.Decrement(IUnknown.ReleaseCount)
                         ' If another thread removed the entry meanwhile, AddOrUpdate re-adds it as
                         ' 0 instead of failing.
-                        IUnknown.refCounts.AddOrUpdate(MyBase.handle, 0, Function(k, v) (v - 1))
-                        If IUnknown.refCounts(MyBase.handle) <= 0 Then
+                        If IUnknown.refCounts.AddOrUpdate(MyBase.handle, 0, Function(k, v) (v - 1)) <= 0 Then
                             cC_d = -1
                         End If
                     Next
@@ -299,6 +298,8 @@ Namespace COM
 
                     Dim hr As HResult = QueryInterface(IID, ppvObject)
                     If hr.Success Then
+                        ofs = 0
+                        InitializeInternal(ppvObject, False)
                         Return
                     End If
 
@@ -365,8 +366,9 @@ Namespace COM
         ''' <returns>A new GuidIUnknown "Clone" of the instance's interface, with both increments and decrements to the reference counter as independent as possible to the current one.</returns>
         ''' <remarks></remarks>
         Friend Function Clone() As IUnknown
-            ' ToPointer(True) adds one native and one managed reference for the clone to own.
-            Dim unk = DirectCast(Activator.CreateInstance(Me.GetType(), New Object() {Me.ToPointer(True)}), IUnknown)
+            ' A native AddRef gives the clone its own reference; the clone's constructor counts it.
+            dAR.Invoke(Me)
+            Dim unk = DirectCast(Activator.CreateInstance(Me.GetType(), BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.OptionalParamBinding, Nothing, New Object() {Me.ToPointer(False)}, Nothing), IUnknown)
             Return unk
         End Function
 
@@ -455,10 +457,10 @@ Namespace COM
                     [handle] = IntPtr.Zero
                     GC.SuppressFinalize(Me)
                 Else
-                    [handle] = IntPtr.Zero
                     If count = 0 Then
                         refCounts.TryRemove(handle, 0)
                     End If
+                    [handle] = IntPtr.Zero
                 End If
             End Try
 
