@@ -34,9 +34,11 @@ Namespace ComponentModel
         ''' </summary>
         Public Sub New()
             Dim b As Byte()
-            If IO.File.Exists(_cacheLocation) Then
-                b = IO.File.ReadAllBytes(_cacheLocation)
-            End If
+            Using m As New MutexThis("Ellerix.ModernAuth.TokenCache")
+                If IO.File.Exists(_cacheLocation) Then
+                    b = IO.File.ReadAllBytes(_cacheLocation)
+                End If
+            End Using
 
 
             If b IsNot Nothing Then
@@ -212,11 +214,12 @@ Namespace ComponentModel
             ' Merges the file into this list. Entries on disk overwrite the tokens and expiry of
             ' the same UPN, new UPNs are added, and entries held only in memory stay. Unlike the
             ' constructor, this does not save.
-            Dim tc = Nothing
             Dim b As Byte() = Nothing
-            If IO.File.Exists(_cacheLocation) Then
-                b = IO.File.ReadAllBytes(_cacheLocation)
-            End If
+            Using m As New MutexThis("Ellerix.ModernAuth.TokenCache")
+                If IO.File.Exists(_cacheLocation) Then
+                    b = IO.File.ReadAllBytes(_cacheLocation)
+                End If
+            End Using
 
 
             If b IsNot Nothing Then
@@ -253,7 +256,7 @@ Namespace ComponentModel
 
             End If
 
-            Return tc
+            Return Me
         End Function
 
 
@@ -273,6 +276,7 @@ Namespace ComponentModel
                             ' ReleaseMutex throws if this thread does not own the mutex; that
                             ' exception is ignored.
                             Try : m.ReleaseMutex : Catch : End Try
+                            m.Dispose()
 
                         End If
                     End If
