@@ -111,6 +111,14 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub MailboxStoreEntryIDKeepsAShortDNBesideALongServerName()
+        Dim made As New MailboxStoreEntryID("/o=Org/cn=bob", "mailbox01.corp.contoso.com")
+        Dim store = Assert.IsType(Of MailboxStoreEntryID)(EntryID.FromBytes(made.ToArray))
+        Assert.Equal("mailbox01.corp.contoso.com", store.ServerShortName)
+        Assert.Equal("/o=Org/cn=bob", store.MailboxX500)
+    End Sub
+
+    <Fact>
     Public Sub FolderAndMessageEntryIDsParseAndRoundTrip()
         Dim bytes = FolderIdBytes(&H1234567890L)
         Dim folder = Assert.IsType(Of ExchangeFolderEntryID)(EntryID.FromBytes(bytes))

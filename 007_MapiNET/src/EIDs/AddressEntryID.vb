@@ -553,7 +553,7 @@ Namespace EIDs
             Set(value As EntryID)
                 ' ContactObjectEntryIDLength is not written here. Set it to the new ID's length as
                 ' well, or the getter keeps reading the old size.
-                Dim buffer1(ContactObjectEIDOffset) As Byte
+                Dim buffer1(ContactObjectEIDOffset - 1) As Byte
                 Buffer.BlockCopy(Bytes, 0, buffer1, 0, buffer1.Length)
                 ReDim Bytes(buffer1.Length + value.Length - 1)
                 Buffer.BlockCopy(buffer1, 0, Bytes, 0, buffer1.Length)
@@ -589,9 +589,9 @@ Namespace EIDs
                 Dim beginning(ServerShortNameOffset - 1) As Byte
                 Buffer.BlockCopy(Bytes, 0, beginning, 0, beginning.Length)
                 Dim serverShortName1 As Byte() = System.Text.Encoding.Default.GetBytes(value & ControlChars.NullChar)
-                ' When header plus new name exceed the current array, the array is rebuilt from
-                ' header and name only, and anything after the old name is dropped.
-                If beginning.Length + serverShortName1.Length > Bytes.Length Then
+                ' When the current array ends at the header, the array is rebuilt from header and
+                ' name only; otherwise anything after the old name is kept.
+                If beginning.Length >= Bytes.Length Then
                     'Expand bytes
                     Bytes = Array.CreateInstance(GetType(Byte), beginning.Length + serverShortName1.Length)
                     Buffer.BlockCopy(beginning, 0, Bytes, 0, beginning.Length)
