@@ -137,8 +137,8 @@ Public Class PublicStoreEntryIDv2
 			Buffer.BlockCopy(header, 0, Bytes, 0, header.Length)
 			Buffer.BlockCopy(dnBytes, 0, Bytes, header.Length, dnBytes.Length)
 			Buffer.BlockCopy(fqdnBytes, 0, Bytes, header.Length + dnBytes.Length, fqdnBytes.Length)
-			' V2Size is set to the full new length of Bytes, which includes V2Offset.
-			V2Size = header.Length + dnBytes.Length + fqdnBytes.Length
+			' V2Size counts the V2 block only: the 20-byte V2 header plus the two strings.
+			V2Size = 20 + dnBytes.Length + fqdnBytes.Length
 			ServerDNOffset = 20
 			ServerFQDNOffset = 20 + dnBytes.Length
 		End Set
@@ -169,7 +169,7 @@ Public Class PublicStoreEntryIDv2
 			Buffer.BlockCopy(header, 0, Bytes, 0, header.Length)
 			Buffer.BlockCopy(dnBytes, 0, Bytes, header.Length, dnBytes.Length)
 			Buffer.BlockCopy(fqdnBytes, 0, Bytes, header.Length + dnBytes.Length, fqdnBytes.Length)
-			V2Size = header.Length + dnBytes.Length + fqdnBytes.Length
+			V2Size = 20 + dnBytes.Length + fqdnBytes.Length
 			ServerDNOffset = 20
 			ServerFQDNOffset = 20 + dnBytes.Length
 		End Set
