@@ -94,7 +94,7 @@ Public Class StoreEntryID
 			Dim padded(13) As Byte
 			Dim nameBytes As Byte() = Encoding.Default.GetBytes(value)
 			Buffer.BlockCopy(nameBytes, 0, padded, 0, nameBytes.Length)
-			Buffer.BlockCopy(nameBytes, 0, Bytes, DLLFileNameOffset, nameBytes.Length)
+			Buffer.BlockCopy(padded, 0, Bytes, DLLFileNameOffset, padded.Length)
 		End Set
 	End Property
 
