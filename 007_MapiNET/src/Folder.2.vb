@@ -285,6 +285,7 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
             ' Sources are matched in order, each against the notification's old ID, so NewEntryIDs
             ' has the same order as ItemIDs.
             Do Until SourceIDs.Count = 0
+                Dim Matched As Boolean = False
                 For NotificationIndex As Integer = LastComparedIndex To objNotificationSink.Notifications.Count - 1
                     Dim objNotificationID As NOTIFICATION_OBJECT = CType(objNotificationSink.Notifications(NotificationIndex), NOTIFICATION_OBJECT)
                     Dim ob As Boolean
@@ -293,10 +294,15 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                     If ob Then
                         ResultantEntryIDs.Add(objNotificationID.EntryID)
                         SourceIDs.RemoveAt(0)
+                        Matched = True
 
                         Exit For
                     End If
                 Next
+                If Not Matched Then
+                    ResultantEntryIDs.Add(Nothing)
+                    SourceIDs.RemoveAt(0)
+                End If
             Loop
 
 
@@ -352,10 +358,10 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
         'I attempted to open both my Release and Backup folders with StoreOpenEntryFlags.Modify, however the error still kept being thrown because the backup folder was likely opened by the backup session and not with exclusive flags. 
         Dim CopyItemsRetryDelay As Integer = Settings.CopyItemsRetryDelayMS
         Dim TotalWaitTime As Integer = 0
+        Dim dtCopyStart As Date = Now
         Do
             Try
 
-                Dim dtCopyStart As Date = Now
 
                 ' Without a window handle or progress sink, the copy runs synchronously.
                 Dim hr As HResult = _folder.CopyMessages(ItemIDs, Nothing, Destination.IMapiFolder, parentWindowHandle, Progress, Flags)
@@ -370,7 +376,7 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                         ' 400, giving a total of 600 after 300 ms of sleep.
                         CopyItemsRetryDelay = CopyItemsRetryDelay * Settings.CopyItemsRetryDelayIncreaseFactor
                         TotalWaitTime += CopyItemsRetryDelay
-                        If Now.Subtract(dtCopyStart).TotalSeconds >= Settings.CopyItemsTotalDelayMsBeforeFail Then TotalWaitTime = Settings.CopyItemsTotalDelayMsBeforeFail
+                        If Now.Subtract(dtCopyStart).TotalMilliseconds >= Settings.CopyItemsTotalDelayMsBeforeFail Then TotalWaitTime = Settings.CopyItemsTotalDelayMsBeforeFail
                         Continue Do
                     Else
                         Throw hr(AddressOf _folder.GETLASTERROR, "")
