@@ -48,7 +48,7 @@ Partial Public Class Folder
                     If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
                     If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
                     If Not propsToGet.Contains(CType(&HE090102UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&HE090102UI, Tags)})
-                    tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                    If st.Success Then tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
 
                     ' A failed status yields no rows at all.
                     If st.Success Then
@@ -78,7 +78,7 @@ Partial Public Class Folder
                 If Not propsToGet.Contains(CType(&H3001001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H3001001FUI, Tags)})
                 If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
                 If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
-                tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                If st.Success Then tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
                 If st.Success Then
 
                     For Each row In tab.AsMapiFolderTable(RowRequestCount)
