@@ -48,7 +48,7 @@ Public Class FolderPathToken : Implements ICloneable
         If IsWellKnown Then
             Return TokenName.ToLower.GetHashCode()
         Else
-            Return DisplayName.ToLower.GetHashCode()
+            Return If(DisplayName, "").ToLower.GetHashCode()
         End If
 
     End Function
@@ -60,13 +60,14 @@ Public Class FolderPathToken : Implements ICloneable
                 If IsWellKnown Then
                     Equals = Me.TokenName.Equals(pathToTest.TokenName, StringComparison.OrdinalIgnoreCase)
                 Else
-                    ' A plain name equals a well-known token when it matches either that token's
-                    ' name or its display name.
-                    Equals = Me.DisplayName.Equals(pathToTest.TokenName, StringComparison.OrdinalIgnoreCase) OrElse Me.DisplayName.Equals(pathToTest.DisplayName, StringComparison.OrdinalIgnoreCase)
+                    ' A plain name equals a well-known token when it matches that token's name.
+                    Equals = String.Equals(Me.DisplayName, pathToTest.TokenName, StringComparison.OrdinalIgnoreCase)
                 End If
 
+            ElseIf IsWellKnown Then
+                Equals = String.Equals(Me.TokenName, pathToTest.DisplayName, StringComparison.OrdinalIgnoreCase)
             Else
-                Equals = Me.DisplayName.Equals(pathToTest.DisplayName, StringComparison.OrdinalIgnoreCase)
+                Equals = String.Equals(Me.DisplayName, pathToTest.DisplayName, StringComparison.OrdinalIgnoreCase)
             End If
         Else
 
@@ -75,10 +76,12 @@ Public Class FolderPathToken : Implements ICloneable
     End Function
 
     Public Shared Operator =(ByVal a As FolderPathToken, ByVal b As FolderPathToken) As Boolean
+        If a Is Nothing Then Return b Is Nothing
         Return a.Equals(b)
     End Operator
 
     Public Shared Operator <>(ByVal a As FolderPathToken, ByVal b As FolderPathToken) As Boolean
+        If a Is Nothing Then Return b IsNot Nothing
         Return Not a.Equals(b)
     End Operator
 
