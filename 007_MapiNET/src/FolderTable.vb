@@ -118,7 +118,7 @@ Public Class FolderTable(Of RowType As Mapi.NET.Wrappers.ITableRow)
             r = _table.SeekRowApprox(Position + count, Me.Count)
             If Not r.Success Then Throw r.GetException(AddressOf _table.GETLASTERROR, "")
             If targetRowPosition = Position Then Return Enums.Mapi_Error.SUCCESS
-            r = _table.SeekRow(Enums.Bookmarks.Current, targetRowPosition, pcRowsSought)
+            r = _table.SeekRow(Enums.Bookmarks.Current, CInt(targetRowPosition - Position), pcRowsSought)
             If Not r.Success Then Throw r.GetException(AddressOf _table.GETLASTERROR, "")
         Else
             r = _table.SeekRow(Enums.Bookmarks.Current, count, pcRowsSought)
@@ -157,6 +157,7 @@ Public Class FolderTable(Of RowType As Mapi.NET.Wrappers.ITableRow)
         _folder.UpdateLastUseOfInterface()
         Dim r As Structs.HResult
         Dim conectionid As Integer
+        If adviseSink IsNot Nothing Then StopNotifications()
         adviseSink = New Mapi.NET.Wrappers.AdviseSink()
         r = _table.Advise(Flags.AdviseFlags.MAPI_ERRORS_RETURNED, adviseSink, conectionid)
         If r.Success Then
