@@ -82,12 +82,14 @@ Start_Modify:
                                 ' is sent in its own ModifyTable call. A failing row is logged and
                                 ' does not stop the rows after it.
                                 If _alreadyTriedOnceToJoinAnExistingThreadForPermissionsModification Then
+                                    Dim _firstRowFailure As HResult = 0UI
                                     For _ste As Int32 = 0 To _modTable.Count - 1
                                         Dim _singleRowModTbl As New RowListForModifyTable
                                         Dim _currRowToModify As RowListForModifyTable.RowListItem = _modTable.Skip(_ste).First
                                         _singleRowModTbl.Add(_currRowToModify.Operation, _currRowToModify.Properties)
                                         _res = _modTbl.ModifyTable(ModifyTableFlags.None, _singleRowModTbl)
                                         If Not _res.Success Then
+                                            If _firstRowFailure.Success Then _firstRowFailure = _res
                                             ' The log is appended beside the executable and the
                                             ' file is created if absent. Each entry holds a
                                             ' sortable timestamp, the process name, the error and
@@ -101,6 +103,8 @@ Start_Modify:
                                                                        , vbNewLine & vbNewLine & vbNewLine))
                                         End If
                                     Next
+                                    If _firstRowFailure.Success Then Exit Sub
+                                    _res = _firstRowFailure
                                     GoTo Throw_Error
                                 Else
                                     ' The flag is set before jumping back, so a second busy error
