@@ -59,14 +59,19 @@ Public Class MapiThreadPool
     Public Function WaitForQueueIdle(Optional timeoutMS As UInt32 = 0) As Boolean
         Dim useTimeOut = timeoutMS <> 0
         Dim timeLeft As Int64 = timeoutMS
+        Dim timer = Stopwatch.StartNew()
         Do
-            _idleEvent.Wait()
+            If useTimeOut Then
+                If Not _idleEvent.Wait(CInt(Math.Min(timeLeft, Integer.MaxValue))) Then Return False
+            Else
+                _idleEvent.Wait()
+            End If
             Thread.CurrentThread.Join(250)
             If useTimeOut Then
-                ' Only the 250 ms pauses count toward the timeout; time spent blocked in Wait does
-                ' not. For example, 600 ms returns False on the third pass, when the remaining
-                ' time drops to -150.
-                timeLeft -= 250
+                ' Both the 250 ms pauses and the time spent blocked in Wait count toward the
+                ' timeout. For example, 600 ms returns False on the third pass, when the remaining
+                ' time drops to about -150.
+                timeLeft = timeoutMS - timer.ElapsedMilliseconds
                 If timeLeft < 0 Then Return False
             End If
         Loop Until _workQueue.IsEmpty
@@ -112,7 +117,7 @@ Public Class MapiThreadPool
         If Not _workQueue.IsEmpty Then Return False
         ' Idle workers are in WaitSleepJoin, so only a worker that is actually running an item
         ' makes this fail.
-        If _threads.Any(Function(__) __.ThreadState = ThreadState.Running) Then Return False
+        If _threads.Any(Function(__) (__.ThreadState And Not ThreadState.Background) = ThreadState.Running) Then Return False
         _blocker.Set()
         _idleEvent.Set()
         Return True
@@ -138,12 +143,15 @@ Public Class MapiThreadPool
         If Not BlockWhenQueueAtOrOver = Nothing Then
             If _workQueue.Count >= BlockWhenQueueAtOrOver Then
                 _blocker.Reset()
+                SyncLock _workLocker
+                    Monitor.PulseAll(_workLocker)
+                End SyncLock
                 ' This wait ignores the token, and the item is already queued by this point.
                 _blocker.Wait()
             End If
         End If
 
-        ' If cancelled here, the item stays queued but no worker is woken for it.
+        ' If cancelled here, the item stays queued and no further pulse is sent for it.
         If Not cancel = Nothing AndAlso cancel.IsCancellationRequested Then Exit Sub
         SyncLock _workLocker
             Monitor.PulseAll(_workLocker)
@@ -179,6 +187,9 @@ Public Class MapiThreadPool
         If Not BlockWhenQueueAtOrOver = Nothing Then
             If _workQueue.Count >= BlockWhenQueueAtOrOver Then
                 _blocker.Reset()
+                SyncLock _workLocker
+                    Monitor.PulseAll(_workLocker)
+                End SyncLock
                 _blocker.Wait()
             End If
         End If
@@ -246,8 +257,8 @@ Public Class MapiThreadPool
 #End Region
 
     ''' <summary>
-    ''' These are Async Subs, so the caller gets no Task to await and cannot observe completion or
-    ''' exceptions.
+    ''' The caller gets no Task to await and cannot observe completion or exceptions, except that
+    ''' the Delegate overload throws an argument-count mismatch to the caller.
     ''' </summary>
     Public Async Sub WaitForQueueIdleAsync(Optional cancel As CancellationToken = Nothing)
         Await Task.Run(Sub() WaitForQueueIdle(cancel))
@@ -256,12 +267,17 @@ Public Class MapiThreadPool
         ' The token only stops Task.Run from starting; QueueWork itself receives no token.
         Await Task.Run(Sub() QueueWork(work), cancel)
     End Sub
-    Public Async Sub QueueWorkAsync(work As [Delegate], ParamArray args() As Object)
+    Public Sub QueueWorkAsync(work As [Delegate], ParamArray args() As Object)
+        Dim cancel As CancellationToken = Nothing
         If args IsNot Nothing AndAlso args.Length AndAlso TypeOf args(0) Is CancellationToken Then
-            Await Task.Run(Sub() QueueWork(work, CType(args(0), CancellationToken), args.Skip(1).ToArray))
-        Else
-            Await Task.Run(Sub() QueueWork(work, Nothing, args))
+            cancel = CType(args(0), CancellationToken)
+            args = args.Skip(1).ToArray
         End If
+        ' The count is checked on the caller's thread, so a mismatch is thrown to the caller.
+        If Not args.Length = work.Method.GetParameters.Length Then
+            Throw New ArgumentOutOfRangeException("The count of Args does not match the number of method parameters for the delegated method.")
+        End If
+        Task.Run(Sub() QueueWork(work, cancel, args))
     End Sub
 
 End Class
