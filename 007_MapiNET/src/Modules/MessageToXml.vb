@@ -41,7 +41,7 @@ Namespace Modules
 
 				For Each propval In recip
 					If propval.IsError AndAlso propval.MapiError = Enums.Mapi_Error.NotEnoughMemory Then
-						Dim value As Byte()
+						Dim value As Object
 						Dim tag As Structs.PropTag
 						If recip.TryGetValue(propval.PropTag, value, MapiProps.CoercionOptions.None, tag) Then
 							xrecipNode.Add(PropToXml(PropValue.Factory(tag, value), msg))
@@ -165,7 +165,10 @@ Namespace Modules
 				' forbidden character was found.
 				If i = 32 Then
 					Try
-						xnodes.Add(<value length=<%= value.ToString.Length %>><%= New XCData(value.ToString) %></value>)
+						Dim scd = New XCData(value.ToString)
+						' Writing the text out throws on a character that XML cannot hold.
+						scd.ToString()
+						xnodes.Add(<value length=<%= value.ToString.Length %>><%= scd %></value>)
 					Catch ex As Exception
 						xnodes.Add(New XComment("NOTE:  Text was converted to a binary stream due to character issues with XML"))
 						xnodes.Add(<value length=<%= value.ToString.Length %> encoding="text/base64"><%= Convert.ToBase64String(Encoding.Default.GetBytes(value.ToString)) %></value>)
@@ -175,7 +178,14 @@ Namespace Modules
 			ElseIf TypeOf value Is String() Then
 				Dim xelements As New List(Of XNode)
 				For Each sval In DirectCast(value, String())
-					xelements.Add(<element length=<%= sval.Length %>><%= New XCData(sval) %></element>)
+					Try
+						Dim ecd = New XCData(sval)
+						' Writing the text out throws on a character that XML cannot hold.
+						ecd.ToString()
+						xelements.Add(<element length=<%= sval.Length %>><%= ecd %></element>)
+					Catch ex As Exception
+						xelements.Add(<element length=<%= sval.Length %> encoding="text/base64"><%= Convert.ToBase64String(Encoding.Default.GetBytes(sval)) %></element>)
+					End Try
 				Next
 				xnodes.Add(<array count=<%= CType(value, String()).Length %>><%= xelements.ToArray %></array>)
 
