@@ -4,7 +4,7 @@ Imports Mapi.NET.Enums
 Imports Mapi.NET.Structs
 
 ''' <summary>
-''' _e is not written to SerializationInfo, so after deserialization Error holds the default
+''' _e is written to SerializationInfo, so after deserialization Error holds the original
 ''' value.
 ''' </summary>
 <Serializable()>
@@ -32,6 +32,12 @@ Public Class MapiException
 
     Protected Sub New(info As SerializationInfo, context As StreamingContext)
         MyBase.New(info, context)
+        _e = CType(info.GetValue("MapiError", GetType(Mapi_Error)), Mapi_Error)
+    End Sub
+
+    Public Overrides Sub GetObjectData(info As SerializationInfo, context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("MapiError", _e, GetType(Mapi_Error))
     End Sub
 
     Public ReadOnly Property [Error] As Mapi_Error
