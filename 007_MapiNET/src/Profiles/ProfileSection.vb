@@ -149,6 +149,8 @@ Namespace Profiles
                             End If
                         Finally
                             pProfSect?.Dispose()
+                            pMsgSrvAdmin?.Dispose()
+                            pMsgSrvAdmin = Nothing
                         End Try
                     Else
                         Throw hr.GetException()
@@ -179,6 +181,10 @@ Namespace Profiles
                                 End If
                             Finally
                                 pProfSect?.Dispose()
+                                pMsgSrvAdmin?.Dispose()
+                                pMsgSrvAdmin = Nothing
+                                pProfAdmin?.Dispose()
+                                pProfAdmin = Nothing
                             End Try
                         End If
                         pMsgSrvAdmin?.Dispose()
@@ -222,9 +228,13 @@ Namespace Profiles
                                 ' Mutex is re-entrant for its owning thread, so this does not
                                 ' deadlock, and the nested release leaves the outer hold in place.
                                 If RefreshCache Then RefreshProps()
+                            Else
+                                Throw hr.GetException(AddressOf pMsgSrvAdmin.GETLASTERROR)
                             End If
                         Finally
                             pProfSect?.Dispose()
+                            pMsgSrvAdmin?.Dispose()
+                            pMsgSrvAdmin = Nothing
                         End Try
                     Else
                         Throw hr.GetException()
