@@ -29,6 +29,13 @@ Public Class MapiNetTests
         Assert.Equal(0US, PropTag.FromPropName("PR_NO_SUCH_TAG").ID)
     End Sub
 
+    <Fact>
+    Public Sub RegistryPropIDOfNamedPropertyGivesItsRegistryName()
+        Dim named = CType(&H8001001FUI, Profiles.RegistryProfile.PropID)
+        Assert.Equal("001F8001", named.ToRegistryName)
+        Assert.Equal(&H8001001FUI, CType(CType("S001F8001", Profiles.RegistryProfile.PropID), UInteger))
+    End Sub
+
     Public Shared Iterator Function NativeValues() As IEnumerable(Of Object())
         Yield {&H66000002UI, CShort(-12)}
         Yield {&H66010003UI, 123456789}

@@ -24,12 +24,12 @@ Public Class PropID
     End Property
     Public Property ID As Short
         Get
-            Return CShort(_prop >> 16)
+            Return BitConverter.ToInt16(BitConverter.GetBytes(CUShort(_prop >> 16)), 0)
         End Get
         Set(value As Short)
             ' Only the upper 16 bits change and the type word is kept. For example, &H0037001F
             ' with ID &H3001 becomes &H3001001F.
-            _prop = CUInt((CUInt(value) << 16) Or (_prop And &HFFFFL))
+            _prop = CUInt((CUInt(value And &HFFFF) << 16) Or (_prop And &HFFFFL))
         End Set
     End Property
     Public Property CoreType As PropType
@@ -130,7 +130,7 @@ Public Class PropID
                 ' &H3001001F. The lookup masks with &HFFF, so a multivalued type such as "101F"
                 ' still matches, and the full &H101F is kept in the value.
                 If secureProp Then
-                    Return New PropID(CUInt((CInt(TrailingNumeric) << 16) Or LeadingNumeric), True)
+                    Return New PropID(BitConverter.ToUInt32(BitConverter.GetBytes((CInt(TrailingNumeric) << 16) Or LeadingNumeric), 0), True)
                 Else
                     ' Without the prefix, the value still goes through the Integer operator. That
                     ' operator marks the one secure tag as secure, so "S" is optional for that
@@ -139,7 +139,7 @@ Public Class PropID
                 End If
             ElseIf PropTypes.ContainsKey(CType(TrailingNumeric And &HFFF, PropType)) Then
                 If secureProp Then
-                    Return New PropID(CUInt((CInt(LeadingNumeric) << 16) Or TrailingNumeric), True)
+                    Return New PropID(BitConverter.ToUInt32(BitConverter.GetBytes((CInt(LeadingNumeric) << 16) Or TrailingNumeric), 0), True)
                 Else
                     Return CType((CInt(LeadingNumeric) << 16) Or TrailingNumeric, PropID)
                 End If
@@ -275,6 +275,7 @@ Public Class Utility
             x = New Exception("Failed to create a new test key in the root of the profile.  This may indicate Group Policy or other security software interference.  This profile cannot be updated.", ex)
             Return ProfileTestResults.FailCreateKey
         End Try
+        k.Close()
         'Delete the new key again
         Try
             profile.ProfileKey.DeleteSubKeyTree("--ELLERIX TEST KEY--")
@@ -527,7 +528,7 @@ Public Class Utility
         For Each vName In srcKey.GetValueNames
             ' Each value keeps its registry kind. Only values of this key are copied here; subkeys
             ' are handled by CopySubTree.
-            dstKey.SetValue(vName, srcKey.GetValue(vName), srcKey.GetValueKind(vName))
+            dstKey.SetValue(vName, srcKey.GetValue(vName, Nothing, Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames), srcKey.GetValueKind(vName))
         Next
         Return dstKey
     End Function
