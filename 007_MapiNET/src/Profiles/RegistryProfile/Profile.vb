@@ -339,12 +339,19 @@ Public Class Profile
         End Get
     End Property
     Public Function AddPST(ByVal PstFile As String) As ProfileService
-        ' The service section is created before the file is checked.
+        ' The file is checked before the service section is created.
+        Dim pstExists As Boolean
+        Dim pstUnicode As Boolean
+        Try
+            pstUnicode = IsPSTUnicode(PstFile, pstExists)
+            If Not pstExists Then Throw New FileNotFoundException("The requested PST file was not found or not accessible", PstFile)
+        Catch ex As Exception
+            Throw New FileNotFoundException("The requested PST file was not found or not accessible", PstFile, ex)
+        End Try
         Dim service As ProfileService = Services.AddNew
         service.PR_SERVICE_ENTRY_NAME = "PSTServiceEntry"
-        Dim pstExists As Boolean
         Try
-            If IsPSTUnicode(PstFile, pstExists) Then
+            If pstUnicode Then
                 service.PR_SERVICE_NAME = "MSUPST MS"
             ElseIf pstExists Then
                 service.PR_SERVICE_NAME = "MSPST MS"
