@@ -121,9 +121,8 @@ Public Class ProfilePropManager
             If DateTime.Now.Subtract(lastCheckNames).TotalMilliseconds > 500 Then
                 propNames.Clear()
                 propNames.AddRange(_rk.GetValueNames)
+                lastCheckNames = DateTime.Now
             End If
-
-            lastCheckNames = DateTime.Now
 
             For Each regValueName In propNames
                 ' A leading S or s is dropped. If two names then match, SortedList.Add throws
@@ -158,8 +157,8 @@ Public Class ProfilePropManager
             If DateTime.Now.Subtract(lastCheckNames).TotalMilliseconds > 500 Then
                 propNames.Clear()
                 propNames.AddRange(_rk.GetValueNames)
+                lastCheckNames = DateTime.Now
             End If
-            lastCheckNames = DateTime.Now
 
             For Each regValueName In propNames
                 If regValueName.StartsWith("S") OrElse regValueName.StartsWith("s") Then regValueName = regValueName.Substring(1)
