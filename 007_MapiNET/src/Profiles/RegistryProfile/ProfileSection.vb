@@ -323,11 +323,6 @@ Namespace Profiles.RegistryProfile
                             Profile.ManifestSection.PR_SERVICE_EXTRA_UIDS = lm.ToArray
                         End If
                         lm.Clear()
-                        ' This runs after the manifest edits above, and those edits stay in place
-                        ' when it returns False.
-                        If Not Profile.Services.ServiceExists(_name) Then
-                            Return False
-                        End If
 
                         Dim profSvc As ProfileService = Nothing, espSect As ProfileExchangeGlobalSection = Nothing
                         For Each serviceNode In Profile.Services
