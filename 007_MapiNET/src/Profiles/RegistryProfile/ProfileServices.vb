@@ -23,9 +23,9 @@ Namespace Profiles.RegistryProfile
         End Function
         Public Function GetDefaultExchangeService() As ProfileService
 
-            ' Takes the first service of any type whose lowest resource-flag bit is set, and
+            ' Takes the first MSEMS service whose lowest resource-flag bit is set, and
             ' otherwise falls back to the first MSEMS service.
-            Dim exchange = Me.FirstOrDefault(Function(__) (__.PR_RESOURCE_FLAGS And 1) = 1)
+            Dim exchange = Me.FirstOrDefault(Function(__) __.PR_SERVICE_NAME.Equals("msems", StringComparison.OrdinalIgnoreCase) AndAlso (__.PR_RESOURCE_FLAGS And 1) = 1)
 
             If exchange Is Nothing Then exchange = GetFirstExchangeService()
             Return exchange
