@@ -113,13 +113,15 @@ Namespace Profiles.RegistryProfile
 
                 ' This opens read-only. A missing key or missing PickLogonProfile value gives
                 ' False.
-                Dim RegExchangeClientOptions As RegistryKey = _profilesRoot.OpenSubKey("Software\Microsoft\Exchange\Client\Options", False)
+                Using RegExchangeClientOptions As RegistryKey = _profilesRoot.OpenSubKey("Software\Microsoft\Exchange\Client\Options", False)
 
-                If RegExchangeClientOptions IsNot Nothing Then
-                    Return RegExchangeClientOptions.GetValue("PickLogonProfile", False)
-                Else
-                    Return False
-                End If
+                    If RegExchangeClientOptions IsNot Nothing Then
+                        Return RegExchangeClientOptions.GetValue("PickLogonProfile", False)
+                    Else
+                        Return False
+                    End If
+
+                End Using
 
             End Get
         End Property
@@ -354,7 +356,7 @@ Namespace Profiles.RegistryProfile
             Next
 
             ' Exists compares against decoded names, case-insensitively.
-            If Exists(name) Then
+            If Exists(Profile.DecodeProfileName(name)) Then
                 Throw New ArgumentException($"A profile with the name {name} already exists.")
             Else
                 ' The key is created writable and closed at once. The returned Profile is built
