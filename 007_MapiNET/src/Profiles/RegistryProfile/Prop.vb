@@ -25,14 +25,13 @@ Public Class Prop
     Dim lastCheckNames As DateTime
     Public ReadOnly Property Exists() As Boolean
         Get
-            ' The list of value names is cached per instance for 500 ms. The timestamp is reset on
-            ' every call, so the list is read again only when more than 500 ms pass between two
-            ' calls. The first call always reads because the field starts at DateTime.MinValue.
+            ' The list of value names is cached per instance for 500 ms from the last read. The
+            ' first call always reads because the field starts at DateTime.MinValue.
             If (DateTime.Now.Subtract(lastCheckNames).TotalMilliseconds > 500) Then
                 propNames.Clear()
                 propNames.AddRange(_rk.GetValueNames)
+                lastCheckNames = DateTime.Now
             End If
-            lastCheckNames = DateTime.Now
             For Each s As String In propNames
                 ' This is a substring match that ignores case, so any value name that contains the
                 ' registry name counts, not only an exact one.
@@ -511,7 +510,7 @@ Public Class Prop
                             val = BitConverter.GetBytes(CUInt(val))
                         ElseIf TypeOf val Is Int64 Then
                             If val <= UInt32.MaxValue AndAlso val >= Int32.MinValue Then
-                                val = BitConverter.GetBytes(CUInt(val))
+                                val = BitConverter.GetBytes(CUInt(CLng(val) And &HFFFFFFFFL))
                             End If
                         ElseIf TypeOf val Is Int16 OrElse TypeOf val Is UInt16 OrElse TypeOf val Is Boolean OrElse TypeOf val Is Byte Then
                             ' Narrower values are widened and stored as four bytes.
@@ -543,7 +542,7 @@ Public Class Prop
                     If IsNumeric(val) Then
                         If TypeOf val Is Int32 Then
                             If val <= UInt16.MaxValue AndAlso val >= Int16.MinValue Then
-                                val = BitConverter.GetBytes(CUShort(val))
+                                val = BitConverter.GetBytes(CUShort(CInt(val) And &HFFFF))
                             End If
                         ElseIf TypeOf val Is UInt32 Then
                             If val <= UInt16.MaxValue AndAlso val >= Int16.MinValue Then
@@ -551,10 +550,10 @@ Public Class Prop
                             End If
                         ElseIf TypeOf val Is Int64 Then
                             If val <= UInt16.MaxValue AndAlso val >= Int16.MinValue Then
-                                val = BitConverter.GetBytes(CUShort(val))
+                                val = BitConverter.GetBytes(CUShort(CLng(val) And &HFFFF))
                             End If
                         ElseIf TypeOf val Is Int16 OrElse TypeOf val Is UInt16 OrElse TypeOf val Is Boolean OrElse TypeOf val Is Byte Then
-                            val = BitConverter.GetBytes(CUShort(val))
+                            val = BitConverter.GetBytes(CUShort(CInt(val) And &HFFFF))
                         ElseIf TypeOf val Is String Then
                             If Short.TryParse(CStr(val), val) Then
                                 val = BitConverter.GetBytes(CShort(val))
@@ -711,8 +710,10 @@ Public Class Prop
                                 Dim bw As New IO.BinaryWriter(New IO.MemoryStream)
                                 bw.Write(v.Length)
                                 Dim off As Integer = v.Length * 8 + 4
-                                bw.Write(v(0).Length)
-                                bw.Write(off)
+                                If v.Length > 0 Then
+                                    bw.Write(v(0).Length)
+                                    bw.Write(off)
+                                End If
                                 For i As Integer = 1 To v.Length - 1
                                     off += v(i - 1).Length
                                     bw.Write(v(i).Length)
@@ -734,6 +735,7 @@ Public Class Prop
             ElseIf TypeOf val Is Byte() Then
                 _rk.SetValue(_propID.ToRegistryName, val, RegistryValueKind.Binary)
             End If
+            lastCheckNames = DateTime.MinValue
         End Set
     End Property
 
