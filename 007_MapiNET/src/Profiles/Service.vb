@@ -169,7 +169,7 @@ Namespace Profiles
         _isModernAuth = False
         ' Outlook major version 14 or lower is always treated as not using modern sign-in.
         If AutoDiscoverUtils.OutlookExe.Item2.Major <= 14 Then Return _isModernAuth.Value
-        If Not ServiceName.Equals("MSEMS", StringComparison.OrdinalIgnoreCase) Then Return _isModernAuth.Value
+        If Not String.Equals(ServiceName, "MSEMS", StringComparison.OrdinalIgnoreCase) Then Return _isModernAuth.Value
 
         Dim svcGlobal = OpenServiceGlobalSection()
         Dim MSEMS_MO_SVC_ONLINE_ROOTSITE = svcGlobal.AnsiProp(CType(&H3D1D001F, TagTypes.Strings))
@@ -283,7 +283,7 @@ Namespace Profiles
 
 #Region "MapiProps"
     Public Overrides Sub RefreshProps()
-      MyBase.RefreshProps(Nothing)
+      RefreshProps(Nothing)
     End Sub
 
     Public Overrides Sub RefreshProps(TagsToGet As IEnumerable(Of Tags))
@@ -484,7 +484,8 @@ Namespace Profiles
                 retVal = MsgServiceAdmin.OpenProfileSection(_serviceUID, Nothing, Flags.OpenProfileSectionFlags.fModify Or Flags.OpenProfileSectionFlags.fMapPublic, ProfSect)
                 If retVal.Success Then
                   Using ProfSect
-                    DeletePropsInternal(New Tags() {})
+                    SetIMapiPropInterface(ProfSect)
+                    DeletePropsInternal(PropsToRemove)
                   End Using
                 End If
               End If
