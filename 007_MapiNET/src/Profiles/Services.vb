@@ -245,7 +245,7 @@ Namespace Profiles
                                 Dim ec = profA.AdminServices(_profile.Name, Nothing, Nothing, 0, svcs)
                                 If ec.Success Then
                                     Dim svcUID As Guid
-                                    ec = svcs.CreateMsgServiceEx(serviceName, "", Nothing, 0, svcUID)
+                                    ec = svcs.CreateMsgServiceEx(serviceName, displayName, Nothing, 0, svcUID)
                                     If ec.Success Then
                                         Dim prosec As COM.IProfSect = Nothing
                                         Try
@@ -281,7 +281,7 @@ Namespace Profiles
                         Dim ec = _session.IMapiSession.AdminServices(0, svcs)
                         If ec.Success Then
                             Dim svcUID As Guid
-                            ec = svcs.CreateMsgServiceEx(serviceName, "", Nothing, 0, svcUID)
+                            ec = svcs.CreateMsgServiceEx(serviceName, displayName, Nothing, 0, svcUID)
                             If ec.Success Then
                                 Dim prosec As COM.IProfSect = Nothing
                                 Try
