@@ -232,6 +232,13 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub QueryParserNotNegatesTheWholeGroup()
+        Dim query = QueryParser.Parser.Parse("not(PR_SUBJECT -eq a -and PR_MESSAGE_SIZE -gt 10)")
+        Assert.False(query.Test(Nothing, Row((Tags.PR_SUBJECT, "a"), (Tags.PR_MESSAGE_SIZE, 50))))
+        Assert.True(query.Test(Nothing, Row((Tags.PR_SUBJECT, "b"), (Tags.PR_MESSAGE_SIZE, 50))))
+    End Sub
+
+    <Fact>
     Public Sub LogonWithoutProfileFailsWithMapiException()
         Dim ex = Assert.Throws(Of MapiException)(Function() New Session("NoSuchProfile"))
         Assert.Equal(Enums.Mapi_Error.LogonFailed, ex.Error)

@@ -98,19 +98,10 @@ Namespace QueryParser
 				If previousOp = ComparisonOperators.None Then
 					result = lastResult
 				ElseIf previousOp = ComparisonOperators.And Then
-					' Negative is applied at every combining step, so three items joined by And
-					' give Not(Not(A And B) And C).
-					If Negative Then
-						result = Not (result And lastResult)
-					Else
-						result = result And lastResult
-					End If
+					' Negative is not applied here; the parent group inverts this group's result.
+					result = result And lastResult
 				ElseIf previousOp = ComparisonOperators.Or Then
-					If Negative Then
-						result = Not (result Or lastResult)
-					Else
-						result = result Or lastResult
-					End If
+					result = result Or lastResult
 				End If
 
 				' The operator stored on an item joins it to the next item, so items fold strictly
@@ -139,17 +130,9 @@ Namespace QueryParser
 				If previousOp = ComparisonOperators.None Then
 					result = lastResult
 				ElseIf previousOp = ComparisonOperators.And Then
-					If Negative Then
-						result = Not (result And lastResult)
-					Else
-						result = result And lastResult
-					End If
+					result = result And lastResult
 				ElseIf previousOp = ComparisonOperators.Or Then
-					If Negative Then
-						result = Not (result Or lastResult)
-					Else
-						result = result Or lastResult
-					End If
+					result = result Or lastResult
 				End If
 
 				previousOp = Item.CompareOp
@@ -322,17 +305,9 @@ Namespace QueryParser
 					If previousOp = ComparisonOperators.None Then
 						result = lastResult
 					ElseIf previousOp = ComparisonOperators.And Then
-						If Negative Then
-							result = Not (result And lastResult)
-						Else
-							result = result And lastResult
-						End If
+						result = result And lastResult
 					ElseIf previousOp = ComparisonOperators.Or Then
-						If Negative Then
-							result = Not (result Or lastResult)
-						Else
-							result = result Or lastResult
-						End If
+						result = result Or lastResult
 					End If
 
 					previousOp = testable.CompareOp
