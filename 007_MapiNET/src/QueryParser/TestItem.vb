@@ -37,9 +37,9 @@ Namespace QueryParser
 		End Function
 
 		Private Function GetBinary(CritVal As String) As Byte()
-			' An odd length returns Nothing before any other check. Any even-length run of hex
-			' digits is read as hex before the Base64 prefixes are tried.
-			If Not CritVal.Length Mod 2 = 0 Then Return Nothing
+			' An odd length returns Nothing before any other check, except with the base64: prefix.
+			' Any even-length run of hex digits is read as hex before the Base64 prefixes are tried.
+			If Not CritVal.Length Mod 2 = 0 AndAlso Not CritVal.StartsWith("base64:", StringComparison.OrdinalIgnoreCase) Then Return Nothing
 			If Regex.IsMatch(CritVal, "^[0-9a-f]+$", RegexOptions.IgnoreCase) Then
 				Dim bytes As New List(Of Byte)
 				For p As Integer = 0 To CritVal.Length - 1 Step 2
@@ -73,7 +73,7 @@ Namespace QueryParser
 				Dim CritLong As Long = GetLong(Me.Criteria)
 				Select Case Me.Operator
 					Case Operators.Between
-						Dim CritLong2 As ULong = GetLong(Me.Criteria2)
+						Dim CritLong2 As Long = GetLong(Me.Criteria2)
 						' Both ends are exclusive and the bounds may come in either order.
 						' Criteria 10 and Criteria2 5 match 6 to 9 only.
 						If CritLong > CritLong2 Then
@@ -85,21 +85,21 @@ Namespace QueryParser
 						' With Criteria2 the masked result must equal it exactly, so target 6,
 						' mask 4 and Criteria2 4 match. Without it, any nonzero result matches.
 						If Me.Criteria2 IsNot Nothing Then
-							Dim CritLong2 As ULong = GetLong(Me.Criteria2)
+							Dim CritLong2 As Long = GetLong(Me.Criteria2)
 							Return (TargetLong And CritLong) = CritLong2
 						Else
 							Return (TargetLong And CritLong) <> 0
 						End If
 					Case Operators.BitOr
 						If Me.Criteria2 IsNot Nothing Then
-							Dim CritLong2 As ULong = GetLong(Me.Criteria2)
+							Dim CritLong2 As Long = GetLong(Me.Criteria2)
 							Return (TargetLong Or CritLong) = CritLong2
 						Else
 							Return (TargetLong Or CritLong) <> 0
 						End If
 					Case Operators.BitXor
 						If Me.Criteria2 IsNot Nothing Then
-							Dim CritLong2 As ULong = GetLong(Me.Criteria2)
+							Dim CritLong2 As Long = GetLong(Me.Criteria2)
 							Return (TargetLong Xor CritLong) = CritLong2
 						Else
 							Return (TargetLong Xor CritLong) <> 0
@@ -136,7 +136,7 @@ Namespace QueryParser
 					If TypeOf (TargetVal) Is Byte() Then
 						Dim targetBytes As Byte() = GetBinary(Me.Criteria)
 						' Comparing Base64 text compares the two byte arrays by content.
-						Return Convert.ToBase64String(targetBytes) = Convert.ToBase64String(CType(TargetVal, Byte()))
+						Return targetBytes IsNot Nothing AndAlso Convert.ToBase64String(targetBytes) = Convert.ToBase64String(CType(TargetVal, Byte()))
 					ElseIf TypeOf (TargetVal) Is Date Then
 						If IsDate(Me.Criteria) Then
 							Return CDate(TargetVal) = CDate(Me.Criteria)
@@ -153,13 +153,15 @@ Namespace QueryParser
 				ElseIf Me.Operator = Operators.NotEqual Then
 					If TypeOf (TargetVal) Is Byte() Then
 						Dim targetBytes As Byte() = GetBinary(Me.Criteria)
-						Return Convert.ToBase64String(targetBytes) <> Convert.ToBase64String(CType(TargetVal, Byte()))
+						Return targetBytes Is Nothing OrElse Convert.ToBase64String(targetBytes) <> Convert.ToBase64String(CType(TargetVal, Byte()))
 					ElseIf TypeOf (TargetVal) Is Date Then
 						If IsDate(Me.Criteria) Then
 							Return CDate(TargetVal) <> CDate(Me.Criteria)
 						Else
 							Return TargetVal <> Me.Criteria
 						End If
+					ElseIf TypeOf (TargetVal) Is String Then
+						Return String.Compare(CStr(TargetVal), Me.Criteria, True) <> 0
 					Else
 						Return TargetVal <> Me.Criteria
 					End If
@@ -196,6 +198,8 @@ Namespace QueryParser
 					TargetString = ""
 				Else
 					If propVal Is Nothing Then Return False
+					TargetString = propVal.ToString
+					Crit = Me.Criteria
 				End If
 				Select Case Me.Operator
 					Case Operators.Contains
