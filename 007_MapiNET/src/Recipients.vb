@@ -124,7 +124,14 @@ Public Class Recipients
     ''' <remarks>If you are calling this, you are probably going to want to call <see cref="Clear()"/> instead, with default parameters.
     ''' Have you considered <seealso cref="Recipients.Add(Recipient)"/> ? </remarks>
     Public Sub SetAll(ByVal recips As IEnumerable(Of Recipient))
-        Dim bool = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, CType(recips.ToArray, LPADRList))
+        Dim adr = CType(recips.ToArray, LPADRList)
+        Dim bool = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, adr)
+        __.FreeAddrListPTR(adr)
+        If bool.Success Then
+            _msg.SaveChanges(False)
+        Else
+            Throw bool.ToMapiExceptionNoParams(New Delegates.D_GETLASTERROR(AddressOf _msg.IMessage.GETLASTERROR))
+        End If
     End Sub
     Public Sub Clear() Implements IList(Of Recipient).Clear
         Clear(True)
@@ -133,7 +140,9 @@ Public Class Recipients
         ' Each entry carries only the row ID, which is what removal matches on; the IDs come
         ' from the current recipient table.
         Dim toRemove = (From r In Me Select ADREntry.FromPropValArray({(Tags.Recipient_RowID, CObj(r.RowID))})).ToArray
-        Dim HR = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_REMOVE, CType(toRemove, LPADRList))
+        Dim removeAdr = CType(toRemove, LPADRList)
+        Dim HR = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_REMOVE, removeAdr)
+        __.FreeAddrListPTR(removeAdr)
         If Not HR.Success Then
             Throw HR.ToMapiExceptionNoParams
         End If
@@ -185,6 +194,7 @@ Public Class Recipients
     Public Function Remove(ByVal item As Recipient) As Boolean Implements IList(Of Recipient).Remove
         Dim Adr = CType({item}, LPADRList)
         Dim res = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_REMOVE, Adr)
+        __.FreeAddrListPTR(Adr)
         If res.Success Then
             _msg.SaveChanges(False)
             Return True
@@ -213,6 +223,7 @@ Public Class Recipients
             End If
             Dim adr = CType({value}, LPADRList)
             Dim fb = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, adr)
+            __.FreeAddrListPTR(adr)
             If fb.Success Then
                 _msg.SaveChanges(False)
             Else
@@ -235,6 +246,7 @@ Public Class Recipients
         End If
         Dim adr = CType(recips.ToArray, LPADRList)
         Dim fb = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, adr)
+        __.FreeAddrListPTR(adr)
         If fb.Success Then
             _msg.SaveChanges(False)
         Else
