@@ -50,10 +50,10 @@ Partial Public Class Store
         ' This read runs before the write below, so a value already stored in settings applies
         ' to this process.
         __networkErrorRetryCount = UserSettings.GetValue(Of Integer)("NetworkErrorRetryCount", 5)
-        UserSettings.SetValue("NetworkErrorRetryCount", 5)
+        UserSettings.SetValue("NetworkErrorRetryCount", __networkErrorRetryCount)
 
         __networkErrorRetryDelayMS = UserSettings.GetValue(Of Integer)("NetworkErrorRetryDelayMS", 500)
-        UserSettings.SetValue("NetworkErrorRetryDelayMS", 500)
+        UserSettings.SetValue("NetworkErrorRetryDelayMS", __networkErrorRetryDelayMS)
     End Sub
 
     Public ReadOnly Property ConnectedServerName As String
@@ -1019,7 +1019,7 @@ Partial Public Class Store
                     Throw hr(AddressOf _store.GETLASTERROR, $"Failing folder ID is: {folderID.ToString}")
                 End If
             Finally
-                Session.EnableServerBindingHook = False
+                If UseServerBindingHook Then Session.EnableServerBindingHook = False
             End Try
         Finally
             If UseServerBindingHook Then Monitor.Exit(Session.ServerBindingHookLocker)
@@ -1142,7 +1142,7 @@ Partial Public Class Store
                                 ' taken as separators.
                                 Dim currentPath As String = cachedFolder.Pathname(ChrW(&HFFFE))
                                 Dim pathDelimiter As String = ChrW(&HFFFE)
-                                Dim normalizedPath As TokenizedFolderPath = TokenizedFolderPath.FromString(NormalizePath(currentPath, pathDelimiter))
+                                Dim normalizedPath As TokenizedFolderPath = TokenizedFolderPath.FromString(NormalizePath(currentPath, pathDelimiter), pathDelimiter)
                                 If pathToCheck = normalizedPath Then
                                     'Update the pathCache...
                                     folderPathCache(pathToCheck) = (cacheEntry.Item1, cacheEntry.Item2, cacheEntry.Item3, Date.Now)
@@ -3027,7 +3027,7 @@ CreateTimeMessage:
         NON_IPMSubtree = &H2
         IPMSubtree = &H3
         PublicFolders = &HF
-        VisibleRoot = &H10
+        VisibleRoot = &H1C
     End Enum
 
 End Class
