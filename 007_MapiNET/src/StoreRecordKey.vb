@@ -100,6 +100,8 @@ Public Class StoreRecordKey
                 Return Me.ToString
             Case "X"c, "x"c
                 Return BitConverter.ToString(key).Replace("-", "")
+            Case Else
+                Throw New FormatException("The format character is not supported.")
         End Select
     End Function
     Public Function GetHash64() As Long
