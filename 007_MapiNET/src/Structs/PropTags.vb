@@ -75,7 +75,9 @@ Namespace Structs
         ''' restriction, not the memory the structure was read from.
         ''' </summary>
         Shared Narrowing Operator CType(var As SRestriction) As IntPtr
-            Return CType(var, Wrappers.Restrictions.RestrictionBuilder).ToMapiRestriction(Nothing)
+            Dim rb As Wrappers.Restrictions.RestrictionBuilder = var
+            If rb Is Nothing Then Return IntPtr.Zero
+            Return rb.ToMapiRestriction(Nothing)
         End Operator
         ''' <summary>
         ''' Case numbers are the RestrictionTypes values: 0 AND, 1 OR, 2 NOT, 3 content, 4 property,
@@ -161,7 +163,7 @@ Namespace Structs
             Get
                 Dim res(0 To Count - 1) As SRestriction
                 For i As Integer = 0 To Count - 1
-                    res(i) = CType(Marshal.PtrToStructure(_restrictions + (i * System.Runtime.InteropServices.Marshal.SizeOf(GetType(SRestriction))), GetType(SRestriction)), SRestriction)
+                    res(i) = CType(_restrictions + (i * SRestriction.SizeOf), SRestriction)
                 Next
                 Return res
             End Get
@@ -439,6 +441,7 @@ Namespace Structs
         Public ReadOnly Property AlternateNames() As IEnumerable(Of String)
             Get
                 ' Only tags whose value has more than one enum name have an entry in _sharedIDs.
+                If Not _sharedIDs.ContainsKey(Me.Prop) Then Return New String() {Me.ToString}
                 Return _sharedIDs(Me.Prop)
             End Get
         End Property
