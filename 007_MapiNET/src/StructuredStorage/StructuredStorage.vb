@@ -58,16 +58,14 @@ Namespace StructuredStorage
         PRSPEC_INVALID = &HFFFFFFFF
     End Enum
 
-    <StructLayout(LayoutKind.Explicit, Size:=8, CharSet:=CharSet.Unicode)> _
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> _
   Public Structure PROPSPEC
         ''' <summary>
         ''' ulKind decides whether Name_Or_ID is read as a string pointer or a property id.
         ''' </summary>
-        <FieldOffset(0)> _
         Public ulKind As PRPSPEC
         'Beware - This union contains two elements, but they are the same size
         ' so we can ignore it for our purposes.
-        <FieldOffset(4)> _
         Public Name_Or_ID As IntPtr
     End Structure
 
