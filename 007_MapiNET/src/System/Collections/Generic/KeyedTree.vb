@@ -154,6 +154,7 @@ Public Class KeyedTreeNode(Of TKey, TValue)
             delg(k.ID, k, Cancel)
             If Cancel Then Exit Sub
             NodeEnumerator(k, delg, Cancel)
+            If Cancel Then Exit Sub
         Next
     End Sub
 
@@ -164,7 +165,7 @@ Public Class KeyedTreeNode(Of TKey, TValue)
     End Property
 
     Public Function AddNode(ByVal key As TKey, ByVal value As TValue) As KeyedTreeNode(Of TKey, TValue)
-        Dim newNode As New KeyedTreeNode(Of TKey, TValue)(key, value)
+        Dim newNode As New KeyedTreeNode(Of TKey, TValue)(key, value, Me._children.Comparer)
         newNode._parent = Me
         ' Assigning through the indexer replaces a child with the same key instead of throwing.
         Me._children.Item(key) = newNode

@@ -289,6 +289,7 @@ Namespace Global.System.Collections.Generic
           Exit Sub
         End If
         NodeEnumerator(n, delg, Cancel)
+        If Cancel Then Exit Sub
       Next
 
     End Sub
