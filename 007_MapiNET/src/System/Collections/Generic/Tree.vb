@@ -9,7 +9,7 @@ Namespace Global.System.Collections.Generic
     Private _rootNodes As Dictionary(Of Guid, TreeNode(Of TValue))
 
     Public Sub New(Optional KeyComparer As IEqualityComparer(Of Guid) = Nothing)
-      _rootNodes = New Dictionary(Of Guid, TreeNode(Of TValue))
+      _rootNodes = New Dictionary(Of Guid, TreeNode(Of TValue))(KeyComparer)
     End Sub
     Public Function AddRootNode(value As TValue) As TreeNode(Of TValue)
       Dim NewNode As New TreeNode(Of TValue)(value)
