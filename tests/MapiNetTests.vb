@@ -187,6 +187,14 @@ Public Class MapiNetTests
         Assert.Contains(CType(CType(b.Clone, Byte()), PR_SOURCE_KEY), seen)
     End Sub
 
+    <Fact>
+    Public Sub SplitPathKeepsABacktickEscapedDelimiterInTheName()
+        ' Run on its own task so that a split that never ends fails the test instead of hanging it.
+        Dim split = Threading.Tasks.Task.Run(Function() TokenizedFolderPath.SplitPath("\Sales`\EMEA\Reports"))
+        Assert.True(split.Wait(5000))
+        Assert.Equal({"Sales\EMEA", "Reports"}, split.Result)
+    End Sub
+
     Private Shared Function Row(ParamArray values As (Tags, Object)()) As TableRow
         Dim r = CType(Activator.CreateInstance(GetType(TableRow), True), TableRow)
         For Each v In values

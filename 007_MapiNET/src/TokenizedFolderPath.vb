@@ -483,7 +483,7 @@ Public Class TokenizedFolderPath
         End If
 
         Dim CountDelimiters As Integer = 0
-        While path.Substring(0, delimiter.Length) = delimiter
+        While path.Length >= delimiter.Length AndAlso path.Substring(0, delimiter.Length) = delimiter
             CountDelimiters += 1
             path = path.Substring(delimiter.Length)
         End While
@@ -496,7 +496,7 @@ Public Class TokenizedFolderPath
         Dim index As Integer
         Dim returnIndex As Func(Of String, Integer, Integer) =
             Function(s As String, start As Integer) As Integer
-                For tindex = 0 To (s.Length - 1 - delimiter.Length)
+                For tindex = start To (s.Length - delimiter.Length)
                     If s(tindex) = delimiter.Chars(0) Then
                         If s.Substring(tindex, delimiter.Length) = delimiter Then
                             Return tindex
@@ -518,7 +518,7 @@ Public Class TokenizedFolderPath
                     Length = 1
                     Continue Do
                 End If
-                If path.Substring(index + delimiter.Length, delimiter.Length) = delimiter Then
+                If index + delimiter.Length * 2 <= path.Length AndAlso path.Substring(index + delimiter.Length, delimiter.Length) = delimiter Then
                     index = returnIndex(path, index + delimiter.Length + delimiter.Length)
                     Continue Do
                 End If
