@@ -28,7 +28,7 @@ Namespace Unmanaged.WIN64
         '
         ' Creates a dataplay based property
         ' 
-        <DllImport("mapi32", EntryPoint:="CreateIProp@24", CharSet:=CharSet.Ansi, setLastError:=True, exactSpelling:=True)>
+        <DllImport("mapi32", EntryPoint:="CreateIProp", CharSet:=CharSet.Ansi, setLastError:=True, exactSpelling:=True)>
         Friend Function CreateIProp(<MarshalAs(UnmanagedType.LPStruct)> IID As Guid, Alloc As IntPtr, More As IntPtr, Free As IntPtr, zero As Integer, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IPropData]")> ByRef PropData As COM.IPropData) As HResult
         End Function
 
@@ -114,8 +114,8 @@ Namespace Unmanaged.WIN64
         End Function
 
         <DllImport("mapi32", CharSet:=CharSet.Ansi, setLastError:=True, exactSpelling:=True)>
-        Friend Function CloseIMsgSession(msgSess As IntPtr)
-        End Function
+        Friend Sub CloseIMsgSession(msgSess As IntPtr)
+        End Sub
 
         <DllImport("mapi32", CharSet:=CharSet.Ansi, setLastError:=True, exactSpelling:=True)>
         Friend Function MAPIGetDefaultMalloc() As IntPtr
@@ -160,7 +160,7 @@ Namespace Unmanaged.WIN64
         ''' The first argument has to be 1, or COM rejects the call.
         ''' </summary>
         <DllImport("ole32", CharSet:=CharSet.Ansi, setLastError:=True, exactSpelling:=True)>
-        Friend Function CoGetMalloc(mustBeOne As Integer, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> malloc As COM.IMalloc) As HResult
+        Friend Function CoGetMalloc(mustBeOne As Integer, ByRef malloc As IntPtr) As HResult
         End Function
 
         Declare Function GetShortPathName Lib "kernel32" Alias "GetShortPathNameA" (ByVal lpszLongPath As String, ByVal lpszShortPath As String, ByVal cchBuffer As Integer) As Integer
