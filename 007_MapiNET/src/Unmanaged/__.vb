@@ -108,7 +108,7 @@ Public Module __
         If rtn = Mapi_Error.Success Then
             Return ptr
         Else
-            ' By this point MapiAllocateMore has already shown a message box for the same result.
+            ' By this point MapiAllocateMore has already written a trace line for the same result.
             Throw New MapiException(rtn, $"Error:  {rtn.ToString} [0x{rtn.ToString("X")}] Failed to change the size of the buffer. @Member: {System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName}->{System.Reflection.MethodBase.GetCurrentMethod().Name}")
         End If
 
@@ -119,14 +119,14 @@ Public Module __
     Public Function OpenIMsgOnIStg(msgSess As IntPtr, bufferAllocator As IntPtr, moreAllocator As IntPtr, freeBuffer As IntPtr, malloc As IMalloc, mapiSupport As IntPtr, stg As IStorage, callReleaser As IntPtr, callerData As Integer, flags As UInteger, ByRef msg As IMessage) As HResult
         Try
             ' IntPtr.Size is 8 in a 64-bit process and 4 in a 32-bit one, which selects the
-            ' matching native declarations. Any exception is swallowed, and the default HResult is
-            ' returned.
+            ' matching native declarations. Any exception is passed on to the caller.
             If IntPtr.Size = 8 Then
                 Return Mapi.NET.Unmanaged.WIN64.Functions.OpenIMsgOnIStg(msgSess, bufferAllocator, moreAllocator, freeBuffer, malloc, mapiSupport, stg, callReleaser, callerData, flags, msg)
             Else
                 Return Mapi.NET.Unmanaged.WIN32.Functions.OpenIMsgOnIStg(msgSess, bufferAllocator, moreAllocator, freeBuffer, malloc, mapiSupport, stg, callReleaser, callerData, flags, msg)
             End If
         Catch ex As Exception
+            Throw
 
         End Try
 
@@ -135,14 +135,14 @@ Public Module __
 
     Public Function HrGetOneProp(mapiProp As IMAPIProp, propTag As Tags, ByRef propValue As Mapi.NET.Wrappers.PropValue) As HResult
         Try
-            ' Same bitness dispatch as OpenIMsgOnIStg. An exception leaves propValue as it was and
-            ' returns the default HResult.
+            ' Same bitness dispatch as OpenIMsgOnIStg. An exception is passed on to the caller.
             If IntPtr.Size = 8 Then
                 Return Mapi.NET.Unmanaged.WIN64.Functions.HrGetOneProp(mapiProp, propTag, propValue)
             Else
                 Return Mapi.NET.Unmanaged.WIN32.Functions.HrGetOneProp(mapiProp, propTag, propValue)
             End If
         Catch ex As Exception
+            Throw
 
         End Try
     End Function
@@ -157,13 +157,14 @@ Public Module __
 
     Public Function MapiGetDefaultMalloc() As IMalloc
         Try
-            ' An exception returns Nothing instead of an IMalloc.
+            ' An exception is passed on to the caller.
             If IntPtr.Size = 8 Then
                 Return New IMalloc(Mapi.NET.Unmanaged.WIN64.Functions.MAPIGetDefaultMalloc())
             Else
                 Return New IMalloc(Mapi.NET.Unmanaged.WIN32.Functions.MAPIGetDefaultMalloc())
             End If
         Catch ex As Exception
+            Throw
 
         End Try
 
@@ -177,6 +178,7 @@ Public Module __
                 Return Mapi.NET.Unmanaged.WIN32.Functions.GetShortName(longName)
             End If
         Catch ex As Exception
+            Throw
 
         End Try
     End Function
@@ -221,11 +223,14 @@ Public Module __
             Dim fGetComponentPath As D_FGetComponentPath = Marshal.GetDelegateForFunctionPointer(Of D_FGetComponentPath)(func)
             ' False only looks the component up and never starts an install.
             Dim found As Boolean = fGetComponentPath(componentIdBuff, LCIDbuff, pathBuff, pathBuffLen, False)
+            Marshal.FreeHGlobal(componentIdBuff)
+            Marshal.FreeHGlobal(LCIDbuff)
             If found Then
                 Dim pstpath As String = Marshal.PtrToStringAnsi(pathBuff).TrimEnd(Chr(0))
                 Marshal.FreeHGlobal(pathBuff)
                 Return pstpath
             Else
+                Marshal.FreeHGlobal(pathBuff)
                 ' An empty string means the component path was not found.
                 Return ""
             End If
@@ -290,10 +295,9 @@ Public Module __
                 rtn = Mapi.NET.Unmanaged.WIN32.Functions.MAPIAllocateMore(size, buffer, ptr)
             End If
         Finally
-            ' A non-success result opens a modal message box, which blocks the calling thread
-            ' until it is dismissed.
+            ' A non-success result is written to the trace output.
             If rtn <> Mapi_Error.Success Then
-                MsgBox($"A call to MapiAllocatMore returned a non-success result: {rtn.ToString()}", MsgBoxStyle.OkOnly, "MapiAllocateMore:  Non-success")
+                System.Diagnostics.Trace.WriteLine($"A call to MapiAllocatMore returned a non-success result: {rtn.ToString()}", "MapiAllocateMore:  Non-success")
             End If
         End Try
         Return rtn
