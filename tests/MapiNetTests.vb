@@ -174,6 +174,16 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub RowListForModifyTableFreesItsRows()
+        Dim rows As New RowListForModifyTable()
+        rows.Add(Enums.RowEntryFlags.Add, PropValue.Factory(Tags.PR_SUBJECT, "first"))
+        rows.Add(Enums.RowEntryFlags.Add, PropValue.Factory(Tags.PR_SUBJECT, "second"))
+        Dim ptr = rows.ToLPRowList()
+        Assert.Equal(2, Marshal.ReadInt32(ptr))
+        rows.FreeMapiBuffer()
+    End Sub
+
+    <Fact>
     Public Sub SourceKeyFrom22BytesAndBack()
         Dim b(21) As Byte
         Buffer.BlockCopy(DbGuid.ToByteArray, 0, b, 0, 16)

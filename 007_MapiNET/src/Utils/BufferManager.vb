@@ -222,12 +222,11 @@ Friend Class BufferManager
     Public Sub Add(ptr As IntPtr, info As BufferInfo)
         Threading.Interlocked.Exchange(_compactTimer, 1000)
         SyncLock BufferLocker
-            ' Dictionary.Add also throws when a released entry for this pointer has not yet been
-            ' compacted away.
+            ' A released entry for this pointer that has not yet been compacted away is replaced.
             If ContainsKey(CLng(ptr)) AndAlso Not Me(CLng(ptr)).Released Then
                 Throw New MapiBufferException("A previous pointer exists but was not released")
             End If
-            MyBase.Add(CLng(ptr), info)
+            Me(CLng(ptr)) = info
         End SyncLock
     End Sub
 
@@ -289,12 +288,10 @@ Friend Class BufferManager
                     Release(ptr, ReleaseType.FreeBuffer)
                 Case ReleaseType.FreeRowList
                     Dim RowList = CType(ptr, LPRowList)
-                    For i = 0 To RowList.RowList.EntryCount
-                        If IntPtr.Size = 4 Then
-                            WIN32.Functions.MAPIFreeBuffer(DirectCast(RowList.RowList.FirstEntryPtr, IntPtr) + Marshal.SizeOf(GetType(RowEntry)) * i)
-                        Else
-                            WIN64.Functions.MAPIFreeBuffer(DirectCast(RowList.RowList.FirstEntryPtr, IntPtr) + Marshal.SizeOf(GetType(RowEntry)) * i)
-                        End If
+                    For i = 0 To RowList.RowList.EntryCount - 1
+                        ' Each entry's own property array (its pointer sits 8 bytes into the entry) is a
+                        ' separate buffer; the entries themselves live inside the list block.
+                        Release(Marshal.ReadIntPtr(RowList.RowList.FirstEntryPtr, Marshal.SizeOf(GetType(RowEntry)) * i + 8), ReleaseType.FreeBuffer, False)
                     Next
                     Release(ptr, ReleaseType.FreeBuffer)
                 Case ReleaseType.FreeSRows
