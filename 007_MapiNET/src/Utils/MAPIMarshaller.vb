@@ -147,7 +147,7 @@ Friend Class MapiMarshaller(Of T)
                 'MarshalAs(UnmanagedType.BStr)
                 If __.MapiAllocateBuffer((s.Length * 2) - 2, ret) = Enums.Mapi_Error.Success Then
                     Marshal.Copy(System.Text.Encoding.Unicode.GetBytes(s.ToCharArray(), 2, s.Length - 2), 0, ret, (s.Length * 2) - 4)
-                    Marshal.WriteInt16(ret, (s.Length * 2) - 2, 0)
+                    Marshal.WriteInt16(ret, (s.Length * 2) - 4, 0)
                 End If
             ElseIf Cookie = "Unicode" Then
                 ' Example: "abc" takes 8 bytes, 6 for the UTF-16 text and 2 for the terminator.
@@ -159,9 +159,10 @@ Friend Class MapiMarshaller(Of T)
             Else
                 ' Every other cookie uses the system ANSI code page with a one-byte terminator, so
                 ' "abc" takes 4 bytes.
-                If __.MapiAllocateBuffer(s.Length + 1, ret) = Enums.Mapi_Error.Success Then
-                    Marshal.Copy(System.Text.Encoding.Default.GetBytes(s), 0, ret, s.Length)
-                    Marshal.WriteByte(ret, s.Length, 0)
+                Dim ansiBytes = System.Text.Encoding.Default.GetBytes(s)
+                If __.MapiAllocateBuffer(ansiBytes.Length + 1, ret) = Enums.Mapi_Error.Success Then
+                    Marshal.Copy(ansiBytes, 0, ret, ansiBytes.Length)
+                    Marshal.WriteByte(ret, ansiBytes.Length, 0)
                 End If
             End If
         ElseIf type Is GetType(Guid) Then
