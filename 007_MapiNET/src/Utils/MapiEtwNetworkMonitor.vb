@@ -61,11 +61,15 @@ Namespace Utils
         Private Shared __startupMutex As New Threading.Mutex(False, "Ellerix-KernelEtwTrace-Mutex")
 
         Public Sub AddProcess(PID As Integer)
-            _additionalPIDs.Add(PID)
+            SyncLock _additionalPIDs
+                _additionalPIDs.Add(PID)
+            End SyncLock
         End Sub
 
         Public Sub RemoveProcess(PID As Integer)
-            _additionalPIDs.Remove(PID)
+            SyncLock _additionalPIDs
+                _additionalPIDs.Remove(PID)
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -101,8 +105,16 @@ Namespace Utils
                                                                    ' second. Addresses that DNS returns later are
                                                                    ' picked up, so traffic to them is counted.
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           ' A failed lookup adds nothing this round.
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _srcExchServerAddr
+                                                                           ' The refresh ends once the name has been removed.
+                                                                           If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                ' The refresh adds IPv4 addresses only. The first
                                                                                ' address list above is added whatever its family.
@@ -145,8 +157,14 @@ Namespace Utils
                         Dim serverName As String = ServerInfo.Server.HostName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _dstExchServerAddr
+                                                                           If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                If ip.AddressFamily = AddressFamily.InterNetwork Then
                                                                                    _dstExchServerNames(serverName).Add(ip)
@@ -195,8 +213,14 @@ Namespace Utils
                         Dim serverName As String = SourceExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _srcExchServerAddr
+                                                                           If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                If ip.AddressFamily = AddressFamily.InterNetwork Then
                                                                                    _srcExchServerNames(serverName).Add(ip)
@@ -242,8 +266,14 @@ Namespace Utils
                         Dim serverName As String = TargetExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _dstExchServerAddr
+                                                                           If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                If ip.AddressFamily = AddressFamily.InterNetwork Then
                                                                                    _dstExchServerNames(TargetExchangeServerName).Add(ip)
@@ -325,8 +355,14 @@ Namespace Utils
                         Dim serverName As String = SourceExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _srcExchServerAddr
+                                                                           If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                If ip.AddressFamily = AddressFamily.InterNetwork Then
                                                                                    _srcExchServerNames(serverName).Add(ip)
@@ -367,8 +403,14 @@ Namespace Utils
                         Dim serverName As String = TargetExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress() = Dns.GetHostAddresses(serverName)
+                                                                       Dim addrList As IPAddress()
+                                                                       Try
+                                                                           addrList = Dns.GetHostAddresses(serverName)
+                                                                       Catch ex As System.Exception
+                                                                           addrList = New IPAddress() {}
+                                                                       End Try
                                                                        SyncLock _dstExchServerAddr
+                                                                           If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
                                                                                If ip.AddressFamily = AddressFamily.InterNetwork Then
                                                                                    _dstExchServerNames(TargetExchangeServerName).Add(ip)
@@ -622,7 +664,7 @@ Namespace Utils
                     ' treated as stale.
                     Integer.TryParse(name.Split(New Char() {"."c})(5), pid)
                     If pid <> 0 Then
-                        Dim proc As Process
+                        Dim proc As Process = Nothing
                         Try
                             ' GetProcessById throws when no process has that ID. proc then stays
                             ' Nothing and the session falls through to removal.
@@ -656,16 +698,21 @@ Namespace Utils
                     sess.EnableKernelProvider(KernelTraceEventParser.Keywords.NetworkTCPIP)
                 Catch ex As System.Exception
                     IO.File.AppendAllText($"{My.Application.Info.DirectoryPath}\UnhandledExceptions.txt", $"{Now:s}:: {Process.GetCurrentProcess.ProcessName} - Current Method: MapiEtwNetworkMonitor.StartEtwSession{vbCrLf}{vbTab}{ex.ToString}{vbCrLf}{vbCrLf}{vbCrLf}")
+                    __startupMutex.ReleaseMutex()
                     Exit Sub
                 End Try
                 AddHandler sess.Source.Kernel.TcpIpRecv, AddressOf kernelTcpIpRecv
                 AddHandler sess.Source.Kernel.TcpIpSend, AddressOf kernelTcpIpSend
 
+                _prevTs = DateTime.Now
+                _sess = sess
+                _sessStarted = True
+
                 Dim bpsThread As New Threading.Thread(Sub()
 
                                                           Dim offset As Integer = 0
 
-                                                          Do While _sessStarted
+                                                          Do While Threading.Volatile.Read(_sessStarted)
 
                                                               ' The counters are read before the sleep and again
                                                               ' after it. The difference is the traffic in that
@@ -723,10 +770,6 @@ Namespace Utils
                     .Start()
                 End With
 
-                _prevTs = DateTime.Now
-                _sess = sess
-                _sessStarted = True
-
                 ' The mutex is released once the session exists and its handlers are attached, and
                 ' before the blocking Process call. Otherwise other processes would wait for this
                 ' whole session to finish.
@@ -746,16 +789,16 @@ Namespace Utils
         ''' event's daddr must be in the source or target address set.
         ''' </summary>
         Private Sub kernelTcpIpRecv(data As TcpIpTraceData)
-            If data.ProcessID <> _procID AndAlso Not _additionalPIDs.Contains(data.ProcessID) Then Exit Sub
-            If Not _srcExchServerAddr.Contains(data.daddr) AndAlso Not _dstExchServerAddr.Contains(data.daddr) Then Exit Sub
+            If data.ProcessID <> _procID AndAlso Not IsAdditionalPID(data.ProcessID) Then Exit Sub
+            If Not AddrSetContains(_srcExchServerAddr, data.daddr) AndAlso Not AddrSetContains(_dstExchServerAddr, data.daddr) Then Exit Sub
 
             ' The source set is checked first, so an address present in both sets counts only as
             ' source traffic.
-            If _srcExchServerAddr.Contains(data.daddr) Then
+            If AddrSetContains(_srcExchServerAddr, data.daddr) Then
                 ' Interlocked because these counters are added to on the event thread and read by
                 ' the rate thread.
                 Threading.Interlocked.Add(_srcBytesRecv, data.size)
-            ElseIf _dstExchServerAddr.Contains(data.daddr) Then
+            ElseIf AddrSetContains(_dstExchServerAddr, data.daddr) Then
                 Threading.Interlocked.Add(_dstBytesRecv, data.size)
             End If
 
@@ -766,16 +809,28 @@ Namespace Utils
         ''' checked before target.
         ''' </summary>
         Private Sub kernelTcpIpSend(data As TcpIpSendTraceData)
-            If data.ProcessID <> _procID AndAlso Not _additionalPIDs.Contains(data.ProcessID) Then Exit Sub
-            If Not _srcExchServerAddr.Contains(data.daddr) AndAlso Not _dstExchServerAddr.Contains(data.daddr) Then Exit Sub
+            If data.ProcessID <> _procID AndAlso Not IsAdditionalPID(data.ProcessID) Then Exit Sub
+            If Not AddrSetContains(_srcExchServerAddr, data.daddr) AndAlso Not AddrSetContains(_dstExchServerAddr, data.daddr) Then Exit Sub
 
-            If _srcExchServerAddr.Contains(data.daddr) Then
+            If AddrSetContains(_srcExchServerAddr, data.daddr) Then
                 Threading.Interlocked.Add(_srcBytesSent, data.size)
-            ElseIf _dstExchServerAddr.Contains(data.daddr) Then
+            ElseIf AddrSetContains(_dstExchServerAddr, data.daddr) Then
                 Threading.Interlocked.Add(_dstBytesSent, data.size)
             End If
 
         End Sub
+
+        Private Function IsAdditionalPID(pid As Integer) As Boolean
+            SyncLock _additionalPIDs
+                Return _additionalPIDs.Contains(pid)
+            End SyncLock
+        End Function
+
+        Private Function AddrSetContains(addrSet As HashSet(Of IPAddress), addr As IPAddress) As Boolean
+            SyncLock addrSet
+                Return addrSet.Contains(addr)
+            End SyncLock
+        End Function
 
 #Region "IDisposable Support"
         Private disposedValue As Boolean ' To detect redundant calls
@@ -808,21 +863,25 @@ Namespace Utils
         ''' </summary>
         Private Sub _bindingHook_ServerConnect(info As ServerBindingInfo) Handles _bindingHook.ServerConnect
             If info.Server.AddressList IsNot Nothing Then
-                If _srcExchServerNames.ContainsKey(info.Server.HostName) Then
-                    For Each ip In info.Server.AddressList
-                        _srcExchServerNames(info.Server.HostName).Add(ip)
-                        If _srcExchServerAddr.Add(ip) Then
-                            Debug.WriteLine($"Added new source IP: {ip}")
+                SyncLock _srcExchServerAddr
+                    SyncLock _dstExchServerAddr
+                        If _srcExchServerNames.ContainsKey(info.Server.HostName) Then
+                            For Each ip In info.Server.AddressList
+                                _srcExchServerNames(info.Server.HostName).Add(ip)
+                                If _srcExchServerAddr.Add(ip) Then
+                                    Debug.WriteLine($"Added new source IP: {ip}")
+                                End If
+                            Next
+                        ElseIf _dstExchServerNames.ContainsKey(info.Server.HostName) Then
+                            For Each ip In info.Server.AddressList
+                                _dstExchServerNames(info.Server.HostName).Add(ip)
+                                If _dstExchServerAddr.Add(ip) Then
+                                    Debug.WriteLine($"Added new target IP: {ip}")
+                                End If
+                            Next
                         End If
-                    Next
-                ElseIf _dstExchServerNames.ContainsKey(info.Server.HostName) Then
-                    For Each ip In info.Server.AddressList
-                        _dstExchServerNames(info.Server.HostName).Add(ip)
-                        If _dstExchServerAddr.Add(ip) Then
-                            Debug.WriteLine($"Added new target IP: {ip}")
-                        End If
-                    Next
-                End If
+                    End SyncLock
+                End SyncLock
             End If
         End Sub
 
