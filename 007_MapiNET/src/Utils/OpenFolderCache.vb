@@ -47,7 +47,8 @@ Namespace Utils
                 Do While Not oneToDispose.Value Is Nothing
                     ' A folder is closed only if its in-use lock is taken within 100 ms, so a
                     ' folder busy on another thread is not disposed under it.
-                    If Threading.Monitor.TryEnter(oneToDispose.Value.Folder.IMapiFolder.InUseSyncObject, 100) Then
+                    Dim inUseLock As Object = oneToDispose.Value.Folder.IMapiFolder.InUseSyncObject
+                    If Threading.Monitor.TryEnter(inUseLock, 100) Then
                         ' Notifications are stopped before disposing so the ContentsChanged
                         ' handler is detached. SyncLock is reentrant, so the nested lock in
                         ' StopChangeNotification does not block.
@@ -56,9 +57,11 @@ Namespace Utils
                         _cache.TryRemove(oneToDispose.Key, Nothing)
                         oneToDispose = _cache.FirstOrDefault(Function(kv) kv.Value?.Folder IsNot Nothing AndAlso kv.Value.Folder.InCall = False AndAlso Now.Subtract(kv.Value.Folder.LastUseOfInterface).TotalSeconds > ageInSeconds)
                         Try
-                            Threading.Monitor.Exit(oneToDispose.Value.Folder.IMapiFolder.InUseSyncObject)
+                            Threading.Monitor.Exit(inUseLock)
                         Catch ex As Exception
                         End Try
+                    Else
+                        Exit Do
                     End If
                 Loop
             End SyncLock
@@ -171,7 +174,9 @@ Namespace Utils
                         ' Evicts until there is room, so adding one folder keeps the count at the
                         ' maximum.
                         Do While _cache.Count >= Me.MaximumFolderCount
+                            Dim countBefore As Integer = _cache.Count
                             RemoveOldest()
+                            If _cache.Count >= countBefore Then Exit Do
                         Loop
                         _cache(folderKey) = New FolderCacheObject
                         _cache(folderKey).Folder = _store.FolderFromID(folderKey, Flags.StoreOpenEntryFlags.OpenWhereFolderIsProcessed + Flags.StoreOpenEntryFlags.BestAccess)
