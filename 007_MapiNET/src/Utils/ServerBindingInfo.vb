@@ -15,7 +15,7 @@ Namespace Utils
         Public ReadOnly Property ConnectionType As MapiServerBindingHook.ConnectionType
         Public Overrides Function GetHashCode() As Integer
             ' The hash uses only the host name.
-            Return Server.HostName.GetHashCode
+            Return StringComparer.OrdinalIgnoreCase.GetHashCode(Server.HostName)
         End Function
         ''' <summary>
         ''' Equal when host names match ignoring case and either both address lists are Nothing, or
