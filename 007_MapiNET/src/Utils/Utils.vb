@@ -25,9 +25,9 @@ Public Class MarshalledString
       If s Is Nothing Then
          Return New MarshalledString
       ElseIf s.StartsWith("ÿþ") Then
-         Return New MarshalledString With {.IsUnicode = True, ._string = System.Text.Encoding.Unicode.GetBytes(s.Substring(2))}
+         Return New MarshalledString With {.IsUnicode = True, ._string = System.Text.Encoding.Unicode.GetBytes(s.Substring(2)), ._isNotNull = True}
       Else
-         Return New MarshalledString With {._string = System.Text.Encoding.Default.GetBytes(s)}
+         Return New MarshalledString With {._string = System.Text.Encoding.Default.GetBytes(s), ._isNotNull = True}
       End If
    End Operator
 
@@ -37,7 +37,7 @@ Public Class MarshalledString
       If p = IntPtr.Zero Then
          Return New MarshalledString
       End If
-      Dim ms As New MarshalledString
+      Dim ms As New MarshalledString With {._isNotNull = True}
       ' ANSI is tried first, so text is read as wide only when its first byte is zero. Both caches
       ' get the same text, so either accessor returns it.
       If Functions.lstrlenA(p) > 0 Then
@@ -56,6 +56,7 @@ Public Class MarshalledString
          If Not String.IsNullOrEmpty(_unicode) Then
             Return _unicode
          End If
+         If _string Is Nothing Then Return If(_isNotNull, String.Empty, Nothing)
          Return System.Text.Encoding.Unicode.GetString(_string)
       End Get
    End Property
@@ -65,6 +66,7 @@ Public Class MarshalledString
          If Not String.IsNullOrEmpty(_ansi) Then
             Return _ansi
          End If
+         If _string Is Nothing Then Return If(_isNotNull, String.Empty, Nothing)
          Return System.Text.Encoding.Default.GetString(_string)
       End Get
    End Property
