@@ -248,8 +248,11 @@ Module RecipientView
         ' The thumbnail is decoded and re-saved as PNG so that it matches the image/png type in
         ' the data URI.
         If recipient.HasProp(Tags.PR_EMS_AB_THUMBNAIL_PHOTO, False) Then
-            Dim senderPic = Drawing.Image.FromStream(recipient.PropStream(Tags.PR_EMS_AB_THUMBNAIL_PHOTO, True))
-            senderPic.Save(Pic, System.Drawing.Imaging.ImageFormat.Png)
+            Using picStream = recipient.PropStream(Tags.PR_EMS_AB_THUMBNAIL_PHOTO, True)
+                Using senderPic = Drawing.Image.FromStream(picStream)
+                    senderPic.Save(Pic, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
+            End Using
             PicBlock = <img src=<%= "data:image/png;base64," & Convert.ToBase64String(Pic.ToArray) %>/>
         End If
         Dim RecipAddress As String = ""
