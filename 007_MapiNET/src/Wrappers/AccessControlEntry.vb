@@ -231,7 +231,7 @@ Namespace Wrappers
                 'Entry ID, Rights
                 ace.Rights = value(1)
             End If
-            If value.Length = 3 Then
+            If value.Length >= 3 Then
                 'Entry ID, Rights, Member name
                 ace.MemberName = value(2)
             End If
