@@ -309,8 +309,6 @@ Namespace Flags
         [MAPI_SESSION] = &HB
 
         [MAPI_FORMINFO] = &HC
-        ' Names the callers use (AddressBookRecipient.ObjectType's default: DT_ROOM).
-        AB_ROOM = 7
     End Enum
 
     ''' <summary>

@@ -162,15 +162,16 @@ Namespace Wrappers
                 Try
                     RefreshProps()
                 Catch ex As Exception
-                    ' Releases the COM object when the first read fails, because a constructor
-                    ' that throws leaves nothing for callers to dispose.
+                    ' Releases the COM object and unregisters when the first read fails, because
+                    ' a constructor that throws leaves nothing for callers to dispose.
+                    sess._connectedRecipients.Remove(Me)
                     obj.Dispose()
                     Throw
                 End Try
 
             Else
 
-                Throw hr(AddressOf _mapiProp.GETLASTERROR, "")
+                Throw hr(AddressOf abnk.GETLASTERROR, "")
 
             End If
         End Sub
@@ -264,8 +265,8 @@ Namespace Wrappers
                 If _props.ContainsKey(Tags.PR_OBJECT_TYPE) Then
                     Return Me.Int32Prop(TagTypes.Ints.PR_OBJECT_TYPE)
                 End If
-                ' When PR_OBJECT_TYPE is absent, this reads as AB_ROOM rather than zero.
-                Return Flags.PR_OBJECT_TYPE.AB_ROOM
+                ' When PR_OBJECT_TYPE is absent, this reads as zero.
+                Return 0
             End Get
         End Property
 
