@@ -184,6 +184,18 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub AddressListThroughMapiBufferKeepsEveryRow()
+        Dim list As New AddressList
+        list.Add(PropValue.Factory(Tags.PR_DISPLAY_NAME, "First"), PropValue.Factory(Tags.PR_RECIPIENT_TYPE, 1))
+        list.Add(PropValue.Factory(Tags.PR_DISPLAY_NAME, "Second"), PropValue.Factory(Tags.PR_RECIPIENT_TYPE, 2))
+        Dim back = AddressList.FromMapiBuffer(list.ToLPAdrList)
+        Assert.Equal(2, back.Count)
+        Assert.Equal("First", back(0)(0).String)
+        Assert.Equal("Second", back(1)(0).String)
+        Assert.Equal(2, back(1)(1).Integer)
+    End Sub
+
+    <Fact>
     Public Sub SourceKeyFrom22BytesAndBack()
         Dim b(21) As Byte
         Buffer.BlockCopy(DbGuid.ToByteArray, 0, b, 0, 16)

@@ -43,13 +43,15 @@ Namespace Wrappers
 
                 result.Add(row)
 
+                offset += ADREntry.SizeOf
+
             Next
 
             Return result
         End Function
 
         Public Function ToLPAdrList() As IntPtr
-            Dim totalSize As Integer = 4 + (Marshal.SizeOf(GetType(Structs.RowEntry)) * Me.Count)
+            Dim totalSize As Integer = IntPtr.Size + (Marshal.SizeOf(GetType(Structs.RowEntry)) * Me.Count)
             Debug.WriteLine("AddressList.ToLPRowList...")
 
             MapiAllocateBuffer(totalSize, _ptr)
