@@ -17,8 +17,8 @@ Public Class AdviseSink
     End Sub
 
     ''' <summary>
-    ''' Only this overload creates the list, so Notifications stays Nothing unless True is passed
-    ''' here.
+    ''' Creates the list when True is passed; otherwise Notifications stays Nothing until
+    ''' UseNotificationList is set to True.
     ''' </summary>
     Public Sub New(ByVal useNotificationList As Boolean)
         If useNotificationList Then
@@ -42,6 +42,9 @@ Public Class AdviseSink
         End Get
         Set(ByVal value As Boolean)
             _useNotificationList = value
+            If value AndAlso _notifications Is Nothing Then
+                _notifications = New List(Of NOTIFICATION)
+            End If
         End Set
     End Property
 
