@@ -46,7 +46,7 @@ Namespace Wrappers
         Protected Friend _props As ConcurrentDictionary(Of PropTag, PropValue)
         ''' <summary>
         ''' Tags known to exist on the object. It is guarded by _propTagsLocker in most places but
-        ''' not in the Prop setters or TryGetValue.
+        ''' not in PropExplicit or TryGetValue.
         ''' </summary>
         Protected _propTags As HashSet(Of Tags)
         ''' <summary>
@@ -78,9 +78,9 @@ Namespace Wrappers
         Shared Sub New()
             MapiPropsSettings = Utils.Utils.Settings.ChildSettings("MapiProps")
             __networkErrorRetryCount = MapiPropsSettings.GetValue(Of Integer)("NetworkErrorRetryCount", 5)
-            MapiPropsSettings.SetValue(Of Integer)("NetworkErrorRetryCount", 5)
+            MapiPropsSettings.SetValue(Of Integer)("NetworkErrorRetryCount", __networkErrorRetryCount)
             __networkErrorRetryDelayMS = MapiPropsSettings.GetValue(Of Integer)("NetworkErrorRetryDelayMS", 500)
-            MapiPropsSettings.SetValue(Of Integer)("NetworkErrorRetryDelayMS", 500)
+            MapiPropsSettings.SetValue(Of Integer)("NetworkErrorRetryDelayMS", __networkErrorRetryDelayMS)
         End Sub
 
         ''' <summary>
@@ -742,20 +742,24 @@ Namespace Wrappers
                             ' Resetting goes through the Prop setter, which marks the tag dirty.
                             ' Failures here are swallowed so the loop finishes.
                             Try
+                                Dim resetProp = Prop(prob.Tag)
                                 Select Case CType(prob.Tag, PropTag).Type
                                     Case PROP_TYPE.PT_STRING8, PROP_TYPE.PT_UNICODE
-                                        Prop(prob.Tag).String = ""
+                                        resetProp.String = ""
                                     Case PROP_TYPE.PT_LONG
-                                        Prop(prob.Tag).Integer = 0
+                                        resetProp.Integer = 0
                                     Case PROP_TYPE.PT_I8
-                                        Prop(prob.Tag).Long = 0L
+                                        resetProp.Long = 0L
                                     Case PROP_TYPE.PT_SHORT
-                                        Prop(prob.Tag).Short = CShort(0)
+                                        resetProp.Short = CShort(0)
                                     Case PROP_TYPE.PT_SYSTIME
-                                        Prop(prob.Tag).Date = DateTime.FromFileTimeUtc(0L)
+                                        resetProp.Date = DateTime.FromFileTimeUtc(0L)
                                     Case PROP_TYPE.PT_BOOLEAN
-                                        Prop(prob.Tag).Boolean = False
+                                        resetProp.Boolean = False
+                                    Case Else
+                                        Continue For
                                 End Select
+                                Prop(prob.Tag) = resetProp
 
                             Catch ex As Exception
 
@@ -954,7 +958,6 @@ Namespace Wrappers
         ''' <param name="props">The properties to retrieve</param>
         Public Function GetMultipleProps(props As IEnumerable(Of Tags)) As List(Of PropValue)
             _mapiProp?.UpdateLastUseOfInterface()
-            _mapiProp.UpdateLastUseOfInterface()
             Dim ret As New List(Of PropValue)
             If props Is Nothing Then Return ret
             ' Everything requested is refreshed first, which also drops unsaved edits to those
@@ -1026,6 +1029,8 @@ Namespace Wrappers
                         End Using
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
+                    Else
+                        Throw hr(Nothing)
                     End If
                 Else
                     ' throw
@@ -1289,10 +1294,10 @@ ReturnValue:
             If cachedProp Is Nothing Then
                 If propTag.Type = PROP_TYPE.PT_STRING8 Then
                     propTag.ChangeType(PROP_TYPE.PT_UNICODE)
-                    cachedProp = _props(propTag)
+                    _props.TryGetValue(propTag, cachedProp)
                 ElseIf propTag.Type = PROP_TYPE.PT_UNICODE Then
                     propTag.ChangeType(PROP_TYPE.PT_STRING8)
-                    cachedProp = _props(propTag)
+                    _props.TryGetValue(propTag, cachedProp)
                 End If
                 If cachedProp Is Nothing Then
                     value = Nothing
@@ -1411,7 +1416,9 @@ NotLoaded:
                 ' value must not be Nothing, because its tag is read before anything is stored.
                 ' Every set outside a refresh marks the tag dirty, even when the value did not
                 ' change.
-                _propTags.Add(value.PropTag.Prop)
+                SyncLock _propTagsLocker
+                    _propTags.Add(value.PropTag.Prop)
+                End SyncLock
                 _props(propTag) = value
                 If Initializing = False Then
                     SyncLock _dirtyPropsLocker
@@ -1438,7 +1445,9 @@ NotLoaded:
             End Get
             Set(value As PropValue)
                 _mapiProp?.UpdateLastUseOfInterface()
-                _propTags.Add(value.PropTag.Prop)
+                SyncLock _propTagsLocker
+                    _propTags.Add(value.PropTag.Prop)
+                End SyncLock
                 _props(propTag) = value
                 If Initializing = False Then
                     SyncLock _dirtyPropsLocker
@@ -1799,7 +1808,7 @@ NotLoaded:
             End Get
             Set(value As ULong)
                 _mapiProp?.UpdateLastUseOfInterface()
-                If _props.ContainsKey(int64Tag) = False OrElse _props(int64Tag) Is Nothing OrElse Not _props(int64Tag).Long = value Then
+                If _props.ContainsKey(int64Tag) = False OrElse _props(int64Tag) Is Nothing OrElse Not _props(int64Tag).ULong = value Then
                     If Initializing = False Then
                         SyncLock _dirtyPropsLocker
                             _dirtyProps.Add(int64Tag)
