@@ -47,6 +47,7 @@ Namespace Wrappers
             End If
             If RetrieveTheseProps IsNot Nothing AndAlso RetrieveTheseProps.Count Then
                 Dim res As HResult = _table.SetColumns(RetrieveTheseProps.ToArray, SetColumnsFlags.None)
+                If Not res.Success Then Throw res(AddressOf _table.GETLASTERROR, "")
             End If
             ' Rewinds the cursor so processing always starts at the first row, whatever earlier
             ' reads left.
@@ -174,14 +175,14 @@ Namespace Wrappers
         ''' <summary>
         ''' VB runs the field initializers below before this body, so the configured values read
         ''' here replace the 5 and 500 defaults in the fields. The settings store itself is then
-        ''' written with 5 and 500.
+        ''' written with the values read.
         ''' </summary>
         Shared Sub New()
             MapiTableSettings = Utils.Settings.ChildSettings("MapiTable")
             __networkErrorRetryCount = MapiTableSettings.GetValue("NetworkErrorRetryCount", 5)
-            MapiTableSettings.SetValue("NetworkErrorRetryCount", 5)
+            MapiTableSettings.SetValue("NetworkErrorRetryCount", __networkErrorRetryCount)
             __networkErrorRetryDelayMS = MapiTableSettings.GetValue("NetworkErrorRetryDelayMS", 500)
-            MapiTableSettings.SetValue("NetworkErrorRetryDelayMS", 500)
+            MapiTableSettings.SetValue("NetworkErrorRetryDelayMS", __networkErrorRetryDelayMS)
         End Sub
 
         Friend Shared __networkErrorRetryCount As Integer = 5
@@ -244,6 +245,7 @@ Namespace Wrappers
             If propsToGet IsNot Nothing AndAlso Not propsToGet.Contains(Tags.PR_DISPLAY_NAME_W) AndAlso Not propsToGet.Contains(Tags.PR_ENTRYID) Then propsToGet.Add(Tags.PR_DISPLAY_NAME_W)
             If propsToGet IsNot Nothing Then
                 Dim res As HResult = table.SetColumns(propsToGet.ToArray, SetColumnsFlags.None)
+                If Not res.Success Then Throw res(AddressOf table.GETLASTERROR, "")
             End If
             Dim result As HResult = table.SeekRow(Bookmarks.BEGINNING, 0, Nothing)
 
