@@ -48,7 +48,10 @@ Partial Public Class Folder
                     If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
                     If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
                     If Not propsToGet.Contains(CType(&HE090102UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&HE090102UI, Tags)})
-                    If st.Success Then tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                    If st.Success Then
+                        Dim sc = tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                        If Not sc.Success Then Throw sc.GetException(AddressOf tab.GETLASTERROR, "")
+                    End If
 
                     ' A failed status yields no rows at all.
                     If st.Success Then
@@ -78,7 +81,10 @@ Partial Public Class Folder
                 If Not propsToGet.Contains(CType(&H3001001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H3001001FUI, Tags)})
                 If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
                 If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
-                If st.Success Then tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                If st.Success Then
+                    Dim sc = tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                    If Not sc.Success Then Throw sc.GetException(AddressOf tab.GETLASTERROR, "")
+                End If
                 If st.Success Then
 
                     For Each row In tab.AsMapiFolderTable(RowRequestCount)

@@ -362,6 +362,7 @@ Public Class FolderTable(Of RowType As Mapi.NET.Wrappers.ITableRow)
             ' SetColumns replaces the table's column set. Later reads, including IterateRows, see
             ' these columns.
             r = _table.SetColumns(PropsToGet, Flags.SetColumnsFlags.False)
+            If Not r.Success Then Throw r.GetException(AddressOf _table.GETLASTERROR, "")
             If Sort IsNot Nothing Then
                 ' The sort stays in effect on the table after Find returns.
                 r = _table.SortTable(Sort, Flags.SortTableFlags.None)

@@ -18,6 +18,7 @@ Public Module MapiTableIterator
 
         If IsNothing(PropsToGet) = False AndAlso PropsToGet.Length > 0 Then
             Dim setCols As HResult = table.SetColumns(PropsToGet, 0)
+            If Not setCols.Success Then Throw setCols(AddressOf table.GETLASTERROR, "")
         End If
 
         ' Starts from the first row wherever the table was left.
