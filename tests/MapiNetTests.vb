@@ -196,6 +196,13 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub LocalTimeZoneHeaderLengthReachesTheFirstRule()
+        ' The header length counts every byte after it up to the first 68-byte rule.
+        Dim bytes = TimeZoneRules.CreateLocal.ToBytes
+        Assert.Equal(bytes.Length - 4 - 68, CInt(BitConverter.ToInt16(bytes, 2)))
+    End Sub
+
+    <Fact>
     Public Sub SourceKeyFrom22BytesAndBack()
         Dim b(21) As Byte
         Buffer.BlockCopy(DbGuid.ToByteArray, 0, b, 0, 16)

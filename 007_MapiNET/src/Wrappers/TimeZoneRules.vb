@@ -23,8 +23,8 @@ Namespace Wrappers
             ret.KeyName = TimeZoneInfo.Local.DisplayName
             ' The key name length counts UTF-16 characters, not bytes.
             ret.KeyNameLength = ret.KeyName.Length
-            ' Four bytes plus two per character. For example, a 30-character name gives 64.
-            ret.HeaderLength = 4 + ret.KeyName.Length * 2
+            ' Six bytes plus two per character. For example, a 30-character name gives 66.
+            ret.HeaderLength = 6 + ret.KeyName.Length * 2
 
             ret.RuleCount = 1
             ret.Rules.Add(TimeZoneRule.CreateLocal)
