@@ -11,8 +11,8 @@ Imports Mapi.NET.DB
 Public Class frmModernAuth
 
     ''' <summary>
-    ''' Holds the URL requested before the browser core exists; onCoreWebViewReady applies it once
-    ''' initialization succeeds.
+    ''' Holds the requested URL; onCoreWebViewReady applies it once initialization succeeds, and
+    ''' only pages of its origin receive the password.
     ''' </summary>
     Private initUrl As Uri
     Private WithEvents webCore As CoreWebView2
@@ -59,6 +59,7 @@ Public Class frmModernAuth
 
     Public Sub NavigateTo(ByVal url As String)
         If webCore IsNot Nothing Then
+            initUrl = New Uri(url)
             Me.web.Source = New Uri(url)
         Else
             initUrl = New Uri(url)
@@ -75,7 +76,7 @@ Public Class frmModernAuth
             webCore = web.CoreWebView2
             onCoreWebViewReady()
         Else
-            MsgBox($"This application requires a compatible installation of Microsoft Edge browser.{vbCrLf}{If(e.InitializationException?.Message, "")}", MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.SystemModal, "Edge Browser Required")
+            MsgBox($"This application requires a compatible installation of Microsoft Edge browser.{vbCrLf}{If(e.InitializationException?.Message, "")}", MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, "Edge Browser Required")
             Me.Close()
         End If
     End Sub
@@ -196,6 +197,10 @@ Public Class frmModernAuth
                     ' default 100 ms interval.
                     Me.timerState = 1
                 Case 1
+                    If initUrl Is Nothing OrElse Me.web.Source Is Nothing OrElse
+                       Me.web.Source.GetLeftPart(UriPartial.Authority) <> initUrl.GetLeftPart(UriPartial.Authority) Then
+                        Exit Sub  ' not the requested sign-in origin
+                    End If
                     Dim html As String = Await Me.web.ExecuteScriptAsync("document.documentElement.outerHTML;")
 
                     ' JavaScriptStringEncode keeps quotes in the password from ending the
