@@ -25,6 +25,7 @@ Public Class ConsoleDialogController
     Private tDialogFocuser As Thread
     Private _dialogTitle As String
     Private doit As Boolean = True
+    Private ReadOnly doitLock As New Object()
 
     <DllImport("user32.dll", EntryPoint:="FindWindow", CharSet:=CharSet.Auto, SetLastError:=True)>
     Private Shared Function FindWindow(
@@ -81,7 +82,7 @@ Public Class ConsoleDialogController
                 GetWindowThreadProcessId(hWnd, d)
                 ' Polls every 100 ms. The loop ends once a window with the title is found or
                 ' Dispose clears doit, and otherwise never ends.
-                Do While doit AndAlso hWnd = 0 AndAlso d <> Process.GetCurrentProcess.Id
+                Do While Volatile.Read(doit) AndAlso hWnd = 0 AndAlso d <> Process.GetCurrentProcess.Id
                     hWnd = FindWindow(Nothing, DialogTitle)
                     If hWnd <> 0 Then
                         GetWindowThreadProcessId(hWnd, d)
@@ -90,12 +91,14 @@ Public Class ConsoleDialogController
                     Thread.Sleep(100)
                 Loop
                 Thread.Sleep(100)
-                If hWnd <> IntPtr.Zero Then
-                    SetForegroundWindow(hWnd)
-                    ' A disabled console window ignores mouse and keyboard input until Dispose
-                    ' enables it again.
-                    EnableWindow(GetConsoleWindow, False)
-                End If
+                SyncLock doitLock
+                    If doit AndAlso hWnd <> IntPtr.Zero Then
+                        SetForegroundWindow(hWnd)
+                        ' A disabled console window ignores mouse and keyboard input until Dispose
+                        ' enables it again.
+                        EnableWindow(GetConsoleWindow, False)
+                    End If
+                End SyncLock
             End Sub) With {
                 .IsBackground = True
             }
@@ -124,9 +127,11 @@ CharSet.Ansi, SetLastError:=True)>
         ' Runs only once. It re-enables and refocuses the console and stops the polling thread if
         ' that thread is still searching.
         If Not Me.disposedValue Then
-            EnableWindow(GetConsoleWindow, True)
-            SetForegroundWindow(GetConsoleWindow)
-            doit = False
+            SyncLock doitLock
+                doit = False
+                EnableWindow(GetConsoleWindow, True)
+                SetForegroundWindow(GetConsoleWindow)
+            End SyncLock
         End If
         Me.disposedValue = True
     End Sub
