@@ -108,14 +108,14 @@ Public Class MailboxSyncInfo
         ' Nothing.
         Return New MailboxSyncInfo With {
             .SyncHost = array(0),
-            .LastSyncStartUTC = DateTime.Parse(array(1)),
-            .LastSyncEndUTC = DateTime.Parse(array(2)),
+            .LastSyncStartUTC = DateTime.Parse(array(1), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
+            .LastSyncEndUTC = DateTime.Parse(array(2), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
             .TrackingDBName = array(3),
             .SourceMailboxID = New Guid(array(4)),
             .LastSourceMailboxName = array(5),
             .DestinationMailboxID = New Guid(array(6)),
             .LastDestinationMailboxName = array(7),
-            .SyncRecordCreationDateUTC = DateTime.Parse(array(8)),
+            .SyncRecordCreationDateUTC = DateTime.Parse(array(8), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
             .DBIdentityHash = UInt64.Parse(array(9), Globalization.NumberStyles.HexNumber)
         }
     End Function
