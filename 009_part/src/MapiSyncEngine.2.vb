@@ -35,7 +35,7 @@ NoItems:
                         Uninitialize()
                         Return
                     End If
-                    GoTo NoItems
+                    If _ostProcessingTableMessages.Count = 0 Then GoTo NoItems
                 End If
                 If _exiting Then
                     Uninitialize()
@@ -45,6 +45,7 @@ NoItems:
                 ' Takes one item whose State is 5 from the processing table. Each taken item is
                 ' written back below, either to the tracking table or to the processing table, so
                 ' it is not dropped.
+                Dim retryItems As New List(Of MessageTrackingItem)
                 Dim pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(5)))
 
                 While pair.HasValue AndAlso Not _exiting
@@ -172,19 +173,23 @@ NoItems:
 
                         _ostTrackingTableMessages.AddOrUpdate(trackingItem)
                     Else
-                        _ostProcessingTableMessages.AddOrUpdate(trackingItem)
+                        retryItems.Add(trackingItem)
                     End If
                     pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(5)))
                 End While
 
                 ' Reset only after the table has no more items matching the filter, so the next
-                ' Wait blocks until new work is signalled.
+                ' Wait blocks until new work is signalled or the timeout finds waiting items.
                 _itemCompletionEvent.Reset()
+                For Each retryItem In retryItems
+                    _ostProcessingTableMessages.AddOrUpdate(retryItem)
+                Next
 
             End While
 
         Catch err As Mapi.NET.MapiException
             If _stopRequested OrElse _exiting Then
+                Uninitialize()
                 Return
             End If
             Logger.Log(TraceEventType.Error, EventSources.Mapi, err.ToString)
@@ -192,6 +197,7 @@ NoItems:
             _mapiReconnect = True
         Catch err As Exception
             If _stopRequested OrElse _exiting Then
+                Uninitialize()
                 Return
             End If
             Logger.Log(TraceEventType.Error, EventSources.Mapi, err.ToString)
@@ -293,6 +299,8 @@ NoItems:
                         err.Error = Mapi.NET.Enums.Mapi_Error.UNKNOWN_DEVICE OrElse
                         err.Error = Mapi.NET.Enums.Mapi_Error.CONNECTION_TERMINATED
 
+                    _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
+                    Interlocked.Decrement(_itemProcessorBusyState)
                     _mapiReconnect = True
                     Logger.Log(TraceEventType.Information, EventSources.Main, err.Message)
 
@@ -350,14 +358,15 @@ NoItems:
                 si()
 
                 Try
+                    Dim retryItems As New List(Of MessageTrackingItem)
                     entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(11), CByte(12)))
                     While entryID.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
                         Dim item = entryID.Value.Item2
 
 
                         ' The fix runs only when both the source and the target item have a
-                        ' nonzero GlobalCounter. Otherwise the item is stored back unchanged and
-                        ' retried on a later signal.
+                        ' nonzero GlobalCounter. Otherwise the item is stored back unchanged after
+                        ' this pass and retried on a later signal.
                         If item.srcItem.GlobalCounter <> 0 AndAlso item.dstItem.GlobalCounter <> 0 Then
                             FixCalendarItem(item)
                         End If
@@ -371,7 +380,7 @@ NoItems:
                             item.State = MessageTrackingItem.WorkStates.Completed
                             _ostTrackingTableMessages.AddOrUpdate(item)
                         Else
-                            _ostProcessingTableCalendarResets.AddOrUpdate(item)
+                            retryItems.Add(item)
                         End If
 
                         si()
@@ -380,10 +389,15 @@ NoItems:
                     _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
                     Interlocked.Decrement(_calendarProcessorBusyState)
                     _calendarProcessorEvent.Reset()
+                    For Each retryItem In retryItems
+                        _ostProcessingTableCalendarResets.AddOrUpdate(retryItem)
+                    Next
                 Catch err As Mapi.NET.MapiException When err.Error = Mapi.NET.Enums.Mapi_Error.OBJECT_UNREGISTERED OrElse
                         err.Error = Mapi.NET.Enums.Mapi_Error.UNKNOWN_DEVICE OrElse
                         err.Error = Mapi.NET.Enums.Mapi_Error.CONNECTION_TERMINATED
 
+                    _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
+                    Interlocked.Decrement(_calendarProcessorBusyState)
                     _mapiReconnect = True
                     Logger.Log(TraceEventType.Information, EventSources.Main, err.Message, 2, False)
 
@@ -392,12 +406,14 @@ NoItems:
             End While
         Catch err As Mapi.NET.MapiException
             If _stopRequested OrElse _exiting Then
+                Uninitialize()
                 Return
             End If
             Logger.Log(TraceEventType.Error, EventSources.Mapi, err.ToString)
             _mapiReconnect = True
         Catch err As Exception
             If _stopRequested OrElse _exiting Then
+                Uninitialize()
                 Return
             End If
             Logger.Log(TraceEventType.Error, EventSources.Mapi, err.ToString)
