@@ -91,7 +91,7 @@ Partial Public Class MapiSyncEngine
                         qItem.State = MessageTrackingItem.WorkStates.CalendarFixCompleted
                     End If
                 Catch ex As Exception
-
+                    Logger.Log(TraceEventType.Error, EventSources.Mapi, ex.ToString)
                 End Try
             End Using
 
@@ -111,7 +111,7 @@ Partial Public Class MapiSyncEngine
                         Next
                         m.SaveChanges(False)
                     ElseIf f.Store.Session.CompareIDs(_targetStore.MailboxOwnerEntryID, m.EntryIDProp(Tags.PR_SENT_REPRESENTING_ENTRYID)) _
-                        OrElse f.Store.Session.CompareIDs(_sourceStore.MailboxOwnerEntryID, m.EntryIDProp(Tags.PR_SENDER_ENTRYID)) Then
+                        OrElse f.Store.Session.CompareIDs(_targetStore.MailboxOwnerEntryID, m.EntryIDProp(Tags.PR_SENDER_ENTRYID)) Then
                         Dim recips As Recipients = m.GetRecipients
                         Dim reciOW As Recipient = recips.FirstOrDefault(Function(r) r.EntryID = _targetStore.MailboxOwnerEntryID)
                         If reciOW IsNot Nothing Then
@@ -132,7 +132,7 @@ Partial Public Class MapiSyncEngine
                         qItem.State = MessageTrackingItem.WorkStates.CalendarFixCompleted
                     End If
                 Catch ex As Exception
-
+                    Logger.Log(TraceEventType.Error, EventSources.Mapi, ex.ToString)
                 End Try
             End Using
         End If
