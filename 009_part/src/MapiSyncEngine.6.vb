@@ -257,7 +257,7 @@ Partial Public Class MapiSyncEngine
         Do Until _exiting OrElse _stopRequested
             lastActions(actionBufferLoc) =
                 CLng((_numCounters.Counter(ProgressAndPerformanceManger.MapiSyncInt32Counters.MapiItemActions) - lastCount) / 2)
-            Dim avgActions = lastActions.Average / 2
+            Dim avgActions = lastActions.Average
             lastCount = _numCounters.Counter(ProgressAndPerformanceManger.MapiSyncInt32Counters.MapiItemActions)
 
             ' A lane is added at most once per 60 seconds, and only if a lane is free, MapiActive
