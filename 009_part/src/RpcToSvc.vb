@@ -85,6 +85,8 @@ Public Class RpcToSvc
 				Continue While
 			Catch nfError As RpcAuthTokenNotFoundException
 				Continue While
+			Catch odError As ObjectDisposedException When Me.disposedValue
+				Exit While
 			Catch thisError As Exception
 				System.IO.File.AppendAllText($"{My.Application.Info.DirectoryPath}\UnhandledExceptions.txt", $"{(Now.ToString("s") & ":: " & Process.GetCurrentProcess().ProcessName)} - Current Method: RpcToSvc.IncrementDataProcessed{vbCrLf & vbTab & thisError.ToString() & vbCrLf & vbCrLf & vbCrLf}")
 			End Try
@@ -103,6 +105,7 @@ Public Class RpcToSvc
 				Catch ex As Exception
 
 				End Try
+				Me.disposedValue = True
 				Me._dataThrottleEvent.Dispose()
 			End If
 		End If
