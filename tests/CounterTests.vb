@@ -6,6 +6,12 @@ Public Class CounterTests
         Second
     End Enum
 
+    Public Enum SignedCounters
+        Below = -1
+        Zero
+        Above
+    End Enum
+
     <Fact>
     Public Sub ValueSetThroughOneInstanceIsReadThroughAnother()
         Dim mgr As New CounterAndMessengerManager()
@@ -14,6 +20,14 @@ Public Class CounterTests
         writer.IncrementCounter(TestCounters.Second, 5)
         Dim reader = mgr.GetCounter(Of TestCounters)(False)
         Assert.Equal(12, reader.CounterOf(Of Integer)(TestCounters.Second))
+    End Sub
+
+    <Fact>
+    Public Sub CounterNamedByANegativeEnumValueKeepsItsValue()
+        Dim counters = New CounterAndMessengerManager().GetCounter(Of SignedCounters)(False)
+        counters.SetCounter(SignedCounters.Below, 3)
+        counters.IncrementCounter(SignedCounters.Below, 4)
+        Assert.Equal(7, counters.CounterOf(Of Integer)(SignedCounters.Below))
     End Sub
 
     <Fact>

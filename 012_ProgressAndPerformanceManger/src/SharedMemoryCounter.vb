@@ -90,7 +90,7 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
         If attributes IsNot Nothing AndAlso attributes.Count <> 0 Then
             _valueType = attributes.OfType(Of ValueSerializerAttribute).First.ValueSerializerType
             ' Only primitive types are accepted as the declared value type.
-            If Not _valueType.IsPrimitive Then Throw New TypeLoadException("The 'ValueSerializer' attribute applied to the Enum type of this generic class does not describe primitive (numeric) type.")
+            If Not _valueType.IsPrimitive OrElse _valueType Is GetType(Char) Then Throw New TypeLoadException("The 'ValueSerializer' attribute applied to the Enum type of this generic class does not describe primitive (numeric) type.")
             _valueTypeCode = Type.GetTypeCode(_valueType)
         Else
             ' Without the attribute, counters hold Int32 values in 4-byte slots.
@@ -232,8 +232,8 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
             Select Case _valueTypeCode
                 Case TypeCode.Boolean
                     ' The sum is written back through ToBoolean, so any nonzero total is
-                    ' stored as True.
-                    SetValue(counterName, Me.GetValue(counterName) + Amount.ToInt32(CultureInfo.CurrentCulture))
+                    ' stored as True. A current value of True counts as 1.
+                    SetValue(counterName, If(CBool(Me.GetValue(counterName)), 1, 0) + Amount.ToInt32(CultureInfo.CurrentCulture))
 
                 Case TypeCode.Byte
                     SetValue(counterName, Me.GetValue(counterName) + Amount.ToByte(CultureInfo.CurrentCulture))
@@ -288,8 +288,12 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
         SyncLock k
 
             ' Integer 1 is added to the boxed value. SetValue converts the result back to the
-            ' counter's value type.
-            SetValue(counterName, Me.GetValue(counterName) + 1)
+            ' counter's value type. A current value of True counts as 1.
+            If _valueTypeCode = TypeCode.Boolean Then
+                SetValue(counterName, If(CBool(Me.GetValue(counterName)), 1, 0) + 1)
+            Else
+                SetValue(counterName, Me.GetValue(counterName) + 1)
+            End If
 
         End SyncLock
     End Sub
@@ -370,47 +374,47 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
         Select Case _valueTypeCode
 
             Case TypeCode.Boolean
-                ' A counter's slot starts at its enum value times the value size. For example,
-                ' enum value 3 with Int32 values starts at byte 12. Every process mapping this
-                ' name must use the same enum and value type to agree on this layout, which is
-                ' why the constructor checks the name.
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToBoolean(CultureInfo.CurrentCulture))
+                ' A counter's slot starts at its enum value plus the offset, times the value
+                ' size. For example, enum value 3 with Int32 values and an offset of 0 starts at
+                ' byte 12. Every process mapping this name must use the same enum and value type
+                ' to agree on this layout, which is why the constructor checks the name.
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToBoolean(CultureInfo.CurrentCulture))
 
             Case TypeCode.Byte
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToByte(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToByte(CultureInfo.CurrentCulture))
 
             Case TypeCode.DateTime
-                _acc.Write(Of Date)((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToDateTime(CultureInfo.CurrentCulture))
+                _acc.Write(Of Date)(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToDateTime(CultureInfo.CurrentCulture))
 
             Case TypeCode.Decimal
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToDecimal(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToDecimal(CultureInfo.CurrentCulture))
 
             Case TypeCode.SByte
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToSByte(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToSByte(CultureInfo.CurrentCulture))
 
             Case TypeCode.Int16
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToInt16(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToInt16(CultureInfo.CurrentCulture))
 
             Case TypeCode.UInt16
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToUInt16(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToUInt16(CultureInfo.CurrentCulture))
 
             Case TypeCode.Int32
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToInt32(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToInt32(CultureInfo.CurrentCulture))
 
             Case TypeCode.UInt32
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToUInt32(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToUInt32(CultureInfo.CurrentCulture))
 
             Case TypeCode.Int64
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToInt64(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToInt64(CultureInfo.CurrentCulture))
 
             Case TypeCode.UInt64
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToUInt64(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToUInt64(CultureInfo.CurrentCulture))
 
             Case TypeCode.Single
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToSingle(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToSingle(CultureInfo.CurrentCulture))
 
             Case TypeCode.Double
-                _acc.Write((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize), value.ToDouble(CultureInfo.CurrentCulture))
+                _acc.Write(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize), value.ToDouble(CultureInfo.CurrentCulture))
 
         End Select
 
@@ -437,43 +441,43 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
                 Select Case _valueTypeCode
 
                     Case TypeCode.Boolean
-                        Return _acc.ReadBoolean((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadBoolean(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Byte
-                        Return _acc.ReadByte((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadByte(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Char
-                        Return _acc.ReadChar((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadChar(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.SByte
-                        Return _acc.ReadSByte((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadSByte(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Int16
-                        Return _acc.ReadInt16((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadInt16(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.UInt16
-                        Return _acc.ReadUInt16((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadUInt16(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Int32
-                        Return _acc.ReadInt32((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadInt32(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.UInt32
-                        Return _acc.ReadUInt32((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadUInt32(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Int64
-                        Return _acc.ReadInt64((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadInt64(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.UInt64
-                        Return _acc.ReadUInt64((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadUInt64(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Single
-                        Return _acc.ReadSingle((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadSingle(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Double
-                        Return _acc.ReadDouble((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadDouble(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case TypeCode.Decimal
-                        Return _acc.ReadDecimal((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                        Return _acc.ReadDecimal(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                     Case Else
                 End Select
@@ -493,43 +497,43 @@ Public Class SharedMemoryCounter(Of TCounterNameEnum As {Structure, IConvertible
             Select Case _valueTypeCode
 
                 Case TypeCode.Boolean
-                    Return _acc.ReadBoolean((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadBoolean(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Byte
-                    Return _acc.ReadByte((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadByte(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Char
-                    Return _acc.ReadChar((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadChar(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.SByte
-                    Return _acc.ReadSByte((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadSByte(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Int16
-                    Return _acc.ReadInt16((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadInt16(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.UInt16
-                    Return _acc.ReadUInt16((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadUInt16(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Int32
-                    Return _acc.ReadInt32((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadInt32(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.UInt32
-                    Return _acc.ReadUInt32((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadUInt32(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Int64
-                    Return _acc.ReadInt64((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadInt64(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.UInt64
-                    Return _acc.ReadUInt64((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadUInt64(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Single
-                    Return _acc.ReadSingle((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadSingle(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Double
-                    Return _acc.ReadDouble((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadDouble(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case TypeCode.Decimal
-                    Return _acc.ReadDecimal((counterName.ToInt64(CultureInfo.CurrentCulture) * _valueSize))
+                    Return _acc.ReadDecimal(((counterName.ToInt64(CultureInfo.CurrentCulture) + _counterCountOffset) * _valueSize))
 
                 Case Else
 
