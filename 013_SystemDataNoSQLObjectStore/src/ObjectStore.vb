@@ -95,11 +95,11 @@ Public Class ObjectStore
       Dim hash As ULong
       Using cmd = CN.CreateCommand
         cmd.CommandText = "PRAGMA user_version;"
-        hash = CULng(cmd.ExecuteScalar())
+        hash = CULng(CLng(cmd.ExecuteScalar()) And &HFFFFFFFFL)
         hash <<= 32
         cmd.CommandText = "PRAGMA application_id;"
-        Dim appId As Long = CLng(cmd.ExecuteScalar())
-        hash = CULng(CLng(hash) Or appId)
+        Dim appId As Long = CLng(cmd.ExecuteScalar()) And &HFFFFFFFFL
+        hash = hash Or CULng(appId)
       End Using
       Return hash
     End Get
@@ -223,7 +223,7 @@ Public Class ObjectStore
 #Region "Table Manipulation Methods"
   'returns a linq queryable object for a table stored in the store. if the table cannot be found, it is created
   Public Function CreateTable(Of T)(name As String, descriptor As ObjectDescriptor(Of T)) As ObjectTable(Of T)
-    If GetType(T).Name.StartsWith("temp_", StringComparison.OrdinalIgnoreCase) Then Throw New FormatException("Table names cannot start with 'TEMP_'")
+    If name.StartsWith("temp_", StringComparison.OrdinalIgnoreCase) Then Throw New FormatException("Table names cannot start with 'TEMP_'")
     ' The name must be one or more ASCII letters, digits or underscores, so an empty name is
     ' rejected.
     If Not Regex.IsMatch(name, "^[a-z0-9_]+$", RegexOptions.IgnoreCase) Then Throw New NotSupportedException("Table names must only contain letters [a-z], numbers [0-9], or the underscore [_] character.")
