@@ -423,9 +423,10 @@ CheckList:
                 parameters.Add((_member.Name, v))
             End If
         Next
+        ' With no conditions every row matches, so the result is whether the table has any rows.
+        If whereCommand.Length = 0 Then Return GetItemIDs.Count > 0
         ' This removes the last four characters of the trailing " and ". For example,
-        ' "Name=@Name and " becomes "Name=@Name ". If every member was skipped, the length
-        ' would go negative and StringBuilder throws ArgumentOutOfRangeException.
+        ' "Name=@Name and " becomes "Name=@Name ".
         whereCommand.Length -= 4
         Return Contains(whereCommand.ToString, parameters.ToArray)
     End Function

@@ -43,6 +43,8 @@ Partial Public Class ObjectTable(Of T)
             End If
         Next
 
+        ' With no conditions every row matches, so the result is whether the table has any rows.
+        If SQL.Length = 0 Then Return GetItemIDs.Count > 0
         ' Removes the trailing "and " (four characters) after the last condition. For example,
         ' "Name=@Name and Age=@Age and " becomes "Name=@Name and Age=@Age ".
         SQL.Length -= 4
@@ -79,9 +81,9 @@ Partial Public Class ObjectTable(Of T)
     Public Function Contains(WhereClause As String, ParamArray ParameterValues() As (ParameterName As String, ParameterValue As Object)) As Boolean
         Dim ParameterNamesMustBeConverted As Boolean = True
         For Each MI As MemberInfo In Descriptor.IndexedMembers
-            ' This is a case-insensitive substring test. A member named "Id" is also found inside
-            ' "Width", and then the row ID name is not rewritten.
-            If WhereClause.IndexOf(MI.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
+            ' This is a case-insensitive whole-word test, so a member named "Id" is not found
+            ' inside "Width".
+            If Regex.IsMatch(WhereClause, $"\b{MI.Name}\b", RegexOptions.IgnoreCase) Then
                 ParameterNamesMustBeConverted = False
                 Exit For
             End If
@@ -90,11 +92,14 @@ Partial Public Class ObjectTable(Of T)
             If Descriptor._rowIDMember IsNot Nothing Then
                 If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                 ' The row ID member has no column of its own. Its value lives in ObjID, so
-                ' whole-word occurrences of its name are rewritten to ObjID.
-                WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
+                ' whole-word occurrences of its name outside a parameter placeholder are
+                ' rewritten to ObjID.
+                WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
             Else
                 Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
             End If
+        ElseIf Descriptor._rowIDMember IsNot Nothing Then
+            WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
         End If
         ' A bare condition such as "Name=@n" becomes "WHERE Name=@n".
         If Not WhereClause.StartsWith("where", StringComparison.OrdinalIgnoreCase) Then WhereClause = $"WHERE {WhereClause}"
@@ -115,8 +120,8 @@ Partial Public Class ObjectTable(Of T)
                         If Descriptor.MemberConverterExists(ParameterMatch.Value) Then
                             containsCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetMemberConverter(ParameterMatch.Value).ConvertToDatabaseType(PV.ParameterValue))
 
-                        ElseIf Descriptor.TypeConverterExists(ParameterValues(i).Item2.GetType) Then
-                            containsCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetTypeConverter(ParameterValues(i).Item2.GetType).ConvertToDatabaseType(PV.ParameterValue))
+                        ElseIf PV.ParameterValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(PV.ParameterValue.GetType) Then
+                            containsCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetTypeConverter(PV.ParameterValue.GetType).ConvertToDatabaseType(PV.ParameterValue))
 
                         Else
                             containsCMD.Parameters.AddWithValue(ParameterMatch.Value, PV.ParameterValue)
@@ -258,10 +263,10 @@ Partial Public Class ObjectTable(Of T)
                 ' Sort precedence is the current sort column, then the default sort column, then
                 ' rowid when the table has one. With none of these there is no ORDER BY.
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    ' A sort string containing asc, desc or a comma is taken as complete and used
-                    ' verbatim. This is a substring test, so a column named "Description" also
-                    ' skips the appended direction.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    ' A sort string containing the word asc or desc, or a comma, is taken as
+                    ' complete and used verbatim. Whole words are matched, so a column named
+                    ' "Description" still gets the appended direction.
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         orderStr = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         orderStr = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -299,7 +304,7 @@ Partial Public Class ObjectTable(Of T)
                 sqCMD.Transaction = sqTRN
                 Dim orderStr As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         orderStr = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         orderStr = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -377,10 +382,12 @@ Partial Public Class ObjectTable(Of T)
             If ParameterNamesMustBeConverted Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
-                    WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
+                    WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
                 Else
                     Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                 End If
+            ElseIf Descriptor._rowIDMember IsNot Nothing Then
+                WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -389,7 +396,7 @@ Partial Public Class ObjectTable(Of T)
                 sqCMD.Transaction = sqTRN
                 Dim orderStr As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         orderStr = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         orderStr = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -406,7 +413,7 @@ Partial Public Class ObjectTable(Of T)
                 ' The WHERE clause must come before ORDER BY in the SQL.
                 sqCMD.CommandText = $"select ObjID, ObjBlob from OBJTBL_{_tableName} {WhereClause} {orderStr}"
 
-                Dim ParameterMatches As MatchCollection = Regex.Matches(WhereClause, "(?<=@)[a-z0-9_]+", RegexOptions.IgnoreCase)
+                Dim ParameterMatches As MatchCollection = Regex.Matches(If(WhereClause, ""), "(?<=@)[a-z0-9_]+", RegexOptions.IgnoreCase)
                 Dim i As Integer = 0
                 For Each ParameterMatch As Match In ParameterMatches
                     Dim PV As (ParameterName As String, ParameterValue As Object) = ParameterValues.FirstOrDefault(Function(ByVal tpl As (PN As String, PV As Object)) tpl.PN = ParameterMatch.Value)
@@ -415,8 +422,8 @@ Partial Public Class ObjectTable(Of T)
                         If Descriptor.MemberConverterExists(ParameterMatch.Value) Then
                             sqCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetMemberConverter(ParameterMatch.Value).ConvertToDatabaseType(PV.ParameterValue))
 
-                        ElseIf Descriptor.TypeConverterExists(ParameterValues(i).Item2.GetType) Then
-                            sqCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetTypeConverter(ParameterValues(i).Item2.GetType).ConvertToDatabaseType(PV.ParameterValue))
+                        ElseIf PV.ParameterValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(PV.ParameterValue.GetType) Then
+                            sqCMD.Parameters.AddWithValue(ParameterMatch.Value, Descriptor.GetTypeConverter(PV.ParameterValue.GetType).ConvertToDatabaseType(PV.ParameterValue))
 
                         Else
                             sqCMD.Parameters.AddWithValue(ParameterMatch.Value, PV.ParameterValue)

@@ -39,11 +39,10 @@ Partial Public Class ObjectTable(Of T)
                 ' defined.
                 Dim CurrentSortDescriptor As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    ' A sort text containing asc, desc or a comma is treated as a complete
-                    ' ordering and used verbatim. Otherwise a direction is appended, for example
-                    ' "Name" with Descending gives "order by Name DESC". This is a substring test,
-                    ' so a column whose name contains "desc" gets no direction appended.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    ' A sort text containing the word asc or desc, or a comma, is treated as a
+                    ' complete ordering and used verbatim. Otherwise a direction is appended, for
+                    ' example "Name" with Descending gives "order by Name DESC".
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         CurrentSortDescriptor = String.Format("order by {0}", Descriptor.CurrentSortColumn)
                     Else
                         CurrentSortDescriptor = String.Format("order by {0} {1}", Descriptor.CurrentSortColumn, If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC"))
@@ -152,7 +151,7 @@ Partial Public Class ObjectTable(Of T)
 
                 Dim CurrentSortDescriptor As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         CurrentSortDescriptor = String.Format("order by {0}", Descriptor.CurrentSortColumn)
                     Else
                         CurrentSortDescriptor = String.Format("order by {0} {1}", Descriptor.CurrentSortColumn, If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC"))
@@ -536,7 +535,7 @@ Partial Public Class ObjectTable(Of T)
         ' and the descriptor supplies any sort, they are replaced entirely by that sort.
         If String.IsNullOrEmpty(AdditionalClauses) OrElse Not Regex.IsMatch(AdditionalClauses, "order\s+by\s+", RegexOptions.IgnoreCase) Then
             If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                     AdditionalClauses = String.Format("order by {0}", Descriptor.CurrentSortColumn)
                 Else
                     AdditionalClauses = String.Format("order by {0} {1}", Descriptor.CurrentSortColumn, If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC"))
