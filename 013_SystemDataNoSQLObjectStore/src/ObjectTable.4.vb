@@ -28,18 +28,21 @@ Partial Public Class ObjectTable(Of T)
             End If
 
             ' With no indexed member named, the clause must name the row ID member as a whole
-            ' word. Every mention of that member is renamed to the ObjID column. Otherwise a
-            ' FormatException is thrown.
+            ' word. Otherwise a FormatException is thrown. Every mention of that member outside a
+            ' parameter placeholder is renamed to the ObjID column, whether or not indexed members
+            ' are named.
             If OK Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then
                         Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                     Else
-                        WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
+                        WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
                     End If
                 Else
                     Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                 End If
+            ElseIf Descriptor._rowIDMember IsNot Nothing Then
+                WhereClause = Regex.Replace(WhereClause, $"(?<!@)\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -49,9 +52,9 @@ Partial Public Class ObjectTable(Of T)
 
                 Dim sSort As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    ' A current sort column containing asc, desc or a comma is taken as a complete
-                    ' ordering and used verbatim. Otherwise the stored direction is appended.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    ' A current sort column containing the word asc or desc, or a comma, is taken as a
+                    ' complete ordering and used verbatim. Otherwise the stored direction is appended.
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         sSort = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         sSort = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -156,9 +159,8 @@ Partial Public Class ObjectTable(Of T)
         Next
 
         ' This removes the trailing "and " and leaves a trailing space. If no indexed member has a
-        ' value, the builder is empty and setting a negative length throws
-        ' ArgumentOutOfRangeException.
-        sb.Length = sb.Length - 4
+        ' value, the builder stays empty and the first row is returned.
+        If sb.Length Then sb.Length = sb.Length - 4
 
         Return GetOneItem(sb.ToString(), params.ToArray)
     End Function
@@ -172,7 +174,7 @@ Partial Public Class ObjectTable(Of T)
         Dim sb As New Text.StringBuilder()
         Dim params As New List(Of (ColumnValue As String, Value As Object))
 
-        For Each mbr In Descriptor.IndexedMembers.Where(Function(m) PropNamesOfItemToSearch.Any(Function(l) l = m.Name))
+        For Each mbr In Descriptor.IndexedMembers.Where(Function(m) PropNamesOfItemToSearch.Any(Function(l) l.Equals(m.Name, StringComparison.OrdinalIgnoreCase)))
             If mbr.MemberType = MemberTypes.Property Then
                 Dim x As Object = CType(mbr, PropertyInfo).GetValue(item)
                 If x Is Nothing OrElse (TypeOf x Is String AndAlso x = "") Then Continue For
@@ -186,7 +188,7 @@ Partial Public Class ObjectTable(Of T)
             End If
         Next
 
-        sb.Length = sb.Length - 4
+        If sb.Length Then sb.Length = sb.Length - 4
 
         ' Skip -1 with count 1 yields "LIMIT 1", so only the first row in sort order is returned.
         Dim objs = GetItems(sb.ToString, -1, 1, params.ToArray)
