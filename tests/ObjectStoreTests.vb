@@ -56,6 +56,16 @@ Public Class ObjectStoreTests
     End Sub
   End Class
 
+  Public Class JobWithoutPriorityDescriptor
+    Inherits ObjectDescriptor(Of Job)
+    Public Sub New()
+      MyBase.New({"Name", "State"}, False)
+      ColumnAlterations.Add(New ColumnAlteration("Priority", Nothing))
+      AddMemberConverter(New StateConverter)
+      Serializer = New JobSerializer
+    End Sub
+  End Class
+
   Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "ostest_" & Guid.NewGuid.ToString("N"))
 
   Private Function NewJob(name As String, priority As Integer, Optional state As JobState = JobState.Waiting, Optional key As Byte() = Nothing) As Job
@@ -117,6 +127,23 @@ Public Class ObjectStoreTests
         tbl.AddOrUpdate(NewJob("k2 again", 7, key:={2, 9, 9}))
         Assert.Equal(3L, tbl.Count)
         Assert.Equal("k2 again", tbl.GetItems("Key = @k", ("k", New Byte() {2, 9, 9})).Single.Value.Name)
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub RemovedColumnLeavesTheOtherColumns()
+    Using store As New ObjectStore("alter", _dir, Nothing)
+      Using tbl = store.CreateTable(Of Job)("Jobs", New JobDescriptor(False))
+        tbl.AddOrUpdate(NewJob("a", 1, JobState.Running))
+        tbl.AddOrUpdate(NewJob("b", 2))
+      End Using
+    End Using
+    Using store As New ObjectStore("alter", _dir, Nothing)
+      Using tbl = store.CreateTable(Of Job)("Jobs", New JobWithoutPriorityDescriptor)
+        Assert.Equal(2L, tbl.Count)
+        Assert.Equal("a", tbl.GetItems("State = @State", ("State", JobState.Running)).Single.Value.Name)
+        Assert.Equal("b", tbl.GetItems("Name = @n", ("n", "b")).Single.Value.Name)
       End Using
     End Using
   End Sub

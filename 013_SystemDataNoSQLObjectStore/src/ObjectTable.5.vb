@@ -77,23 +77,23 @@ Partial Public Class ObjectTable(Of T)
                                         ' Commas inside parentheses, as in a type like
                                         ' decimal(10,2), are meant to stay within their column
                                         ' piece.
-                                        Dim sqlTextColumns = Regex.Split(outerSQL, "(?<!\([^,]*),(?![^,]*\)(?=\s*,))|(?=\)[^),]+)|(?<=^[^(]+\()")
+                                        Dim sqlTextColumns = Regex.Split(outerSQL, "(?<!\((?<!^[^(]*\()[^,)]*),(?![^,]*\)(?=\s*,))|(?=\)[^),]*$)|(?<=^[^(]+\()")
                                         Dim newTableCreator As New StringBuilder
                                         Dim columnsToCopy As New StringBuilder
                                         For Each col As String In sqlTextColumns
-                                            If Not col.TrimStart.StartsWith(alt.OldName, StringComparison.OrdinalIgnoreCase) Then
+                                            If Not Regex.IsMatch(col, $"^\s*{Regex.Escape(alt.OldName)}\b", RegexOptions.IgnoreCase) Then
                                                 If col.TrimEnd.EndsWith("(") Then
                                                     ' Only the header piece holds the table name. It is
                                                     ' matched ignoring case because sqlite_master keeps
                                                     ' the name as it was written.
                                                     col = Regex.Replace(col, $"objtbl_{_tableName}", $"OBJTBL_{_tableName}_COPY", RegexOptions.IgnoreCase)
                                                 End If
+                                                If Not col.TrimEnd.EndsWith("(") AndAlso Not col.TrimStart.StartsWith(")") AndAlso columnsToCopy.Length > 0 Then newTableCreator.Append(",")
                                                 newTableCreator.Append(col)
                                                 ' The header and closing pieces are not columns, so
                                                 ' they add no comma and are not copied.
                                                 If Not col.TrimEnd.EndsWith("(") AndAlso Not col.TrimStart.StartsWith(")") Then
                                                     columnsToCopy.Append(Regex.Match(col, "(?<=^\s*)\S+").Value).Append(",")
-                                                    newTableCreator.Append(",")
                                                 End If
                                             End If
                                         Next
@@ -112,13 +112,16 @@ Partial Public Class ObjectTable(Of T)
 
                                         ' Get the indexes before the drop and save them in a variable
                                         cmd.CommandText = $"select group_concat(sql, '; ') from sqlite_master where name like 'ix_{_tableName}%' and name not like 'ix_{_tableName}_{alt.OldName}' collate nocase;"
-                                        Dim allIndexes As String = cmd.ExecuteScalar
+                                        Dim allIndexes As String = TryCast(cmd.ExecuteScalar, String)
 
                                         ' This returns the drop statements as text, and the
                                         ' result becomes the next command to run.
                                         cmd.CommandText = $"select group_concat('drop index if exists ' || name || ';', x'0a') from sqlite_master where name like 'ix_{_tableName}%' collate nocase;"
-                                        cmd.CommandText = cmd.ExecuteScalar
-                                        cmd.ExecuteNonQuery()
+                                        Dim dropIndexes As String = TryCast(cmd.ExecuteScalar, String)
+                                        If Not String.IsNullOrEmpty(dropIndexes) Then
+                                            cmd.CommandText = dropIndexes
+                                            cmd.ExecuteNonQuery()
+                                        End If
 
                                         'then drop the old table, rename the copy table and create its associated indexes.
                                         cmd.CommandText = $"drop table objtbl_{_tableName}"
@@ -130,8 +133,10 @@ Partial Public Class ObjectTable(Of T)
                                         ' Indexes are recreated only after the rename, so the
                                         ' table name in their saved SQL refers to a table that
                                         ' exists again.
-                                        cmd.CommandText = allIndexes
-                                        cmd.ExecuteNonQuery()
+                                        If Not String.IsNullOrEmpty(allIndexes) Then
+                                            cmd.CommandText = allIndexes
+                                            cmd.ExecuteNonQuery()
+                                        End If
                                     End If
                             End Select
                         Next
@@ -197,18 +202,18 @@ Partial Public Class ObjectTable(Of T)
             ' updated. A NULL parameter keeps the stored value in that column.
             _cmdAddUpdate.CommandText = $"
 insert or ignore into OBJTBL_{_tableName} 
-  (ObjID, ObjBlob, {String.Join(", ", Descriptor.UniqueIndexMembers.Select(Function(__) __.Name))}) 
+  (ObjID, ObjBlob, {String.Join(", ", Descriptor.IndexedMembers.Select(Function(__) __.Name))}) 
 values 
-  (@ObjID, @ObjBlob, {String.Join(", ", Descriptor.UniqueIndexMembers.Select(Function(__) $"@{__.Name}"))});
-SELECT CASE changes()
-  WHEN 0 THEN (UPDATE OBJTBL_{_tableName} SET 
-  ObjID = CASE WHEN @ObjID IS NULL OR @ObjID = X'00000000000000000000000000000000' THEN ObjID ELSE @ObjID END{If(Descriptor.UniqueIndexMembers.Count, ", ", "")}
-  {String.Join(String.Format(",{0}", vbCrLf), Descriptor.UniqueIndexMembers.Select(Function(__) $"{__.Name}= CASE WHEN @{__.Name} IS NULL THEN {__.Name} ELSE @{__.Name} END"))}
-  WHERE ObjID = @ObjID{If(Descriptor.UniqueIndexMembers.Count, " OR ", "")}{String.Join(" OR ", Descriptor.UniqueIndexMembers.Select(Function(__) $"{__.Name} = @{__.Name}"))})"
+  (@ObjID, @ObjBlob, {String.Join(", ", Descriptor.IndexedMembers.Select(Function(__) $"@{__.Name}"))});
+UPDATE OBJTBL_{_tableName} SET 
+  ObjID = CASE WHEN @ObjID IS NULL OR @ObjID = X'00000000000000000000000000000000' THEN ObjID ELSE @ObjID END,
+  ObjBlob = @ObjBlob{If(Descriptor.IndexedMembers.Count, ", ", "")}
+  {String.Join(String.Format(",{0}", vbCrLf), Descriptor.IndexedMembers.Select(Function(__) $"{__.Name}= CASE WHEN @{__.Name} IS NULL THEN {__.Name} ELSE @{__.Name} END"))}
+  WHERE changes() = 0 AND (ObjID = @ObjID{If(Descriptor.UniqueIndexMembers.Count, " OR ", "")}{String.Join(" OR ", Descriptor.UniqueIndexMembers.Select(Function(__) $"{__.Name} = @{__.Name}"))})"
         Else
             ' An ON CONFLICT(ObjID) target only works if ObjID carries a unique or primary key
             ' constraint in the table.
-            _cmdAddUpdate.CommandText = $"insert into OBJTBL_{_tableName} (ObjID, ObjBlob) values (@ObjID, @ObjBlob) ON CONFLICT(ObjID) DO UPDATE SET ObjID = CASE WHEN excluded.ObjID IS NULL OR excluded.ObjID = X'00000000000000000000000000000000' THEN ObjID ELSE excluded.ObjID END"
+            _cmdAddUpdate.CommandText = $"insert into OBJTBL_{_tableName} (ObjID, ObjBlob{String.Concat(Descriptor.IndexedMembers.Select(Function(__) $", {__.Name}"))}) values (@ObjID, @ObjBlob{String.Concat(Descriptor.IndexedMembers.Select(Function(__) $", @{__.Name}"))}) ON CONFLICT(ObjID) DO UPDATE SET ObjID = CASE WHEN excluded.ObjID IS NULL OR excluded.ObjID = X'00000000000000000000000000000000' THEN ObjID ELSE excluded.ObjID END, ObjBlob = excluded.ObjBlob{String.Concat(Descriptor.IndexedMembers.Select(Function(__) $", {__.Name} = excluded.{__.Name}"))}"
         End If
         If Descriptor.StoreObjIDAsText Then
             _cmdAddUpdate.Parameters.Add("ObjID", DbType.String)
@@ -404,14 +409,15 @@ SELECT CASE changes()
             If rowidFlag Then
                 ' this catches if they typed in the name of the RowID member.
                 If Descriptor._rowIDMember IsNot Nothing Then
-                    ' The RowID member name is replaced as a whole word only. For example,
-                    ' with a RowID member "Key", "Key = @k" becomes "WHERE ObjID = @k".
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then _
                         Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object or the related table, or the value identifed by 'RowIDMemberName' of '{GetType(T).Name}'")
-                    WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
                 Else : Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object or the related table, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                 End If
             End If
+            ' The RowID member name is replaced as a whole word only, outside placeholders and
+            ' qualified names. For example, with a RowID member "Key", "Key = @Key" becomes
+            ' "WHERE OBJTBL_<table>.ObjID = @Key".
+            If Descriptor._rowIDMember IsNot Nothing Then WhereClause = Regex.Replace(WhereClause, $"(?<![@.])\b{Descriptor._rowIDMember.Name}\b", $"OBJTBL_{_tableName}.ObjID", RegexOptions.IgnoreCase)
         End If
 
         Using trxn = _store.CN.BeginTransaction
@@ -424,7 +430,7 @@ SELECT CASE changes()
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
                     ' A sort text that already contains a direction or a comma is used as it
                     ' is. Otherwise a direction is appended.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         OrderClause = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         OrderClause = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -433,12 +439,12 @@ SELECT CASE changes()
                     OrderClause = $"order by {Descriptor.DefaultSortColumn} {If(Descriptor.DefaultSortColumnDirection = SortOrder.Descending, "DESC", "ASC")}"
                 ElseIf Descriptor.UseRowID Then
                     If Descriptor.DefaultSortColumnDirection = SortOrder.Descending Then
-                        OrderClause = "order by rowid desc"
+                        OrderClause = $"order by OBJTBL_{_tableName}.rowid desc"
                     Else
-                        OrderClause = "order by rowid asc"
+                        OrderClause = $"order by OBJTBL_{_tableName}.rowid asc"
                     End If
                 End If
-                cmd.CommandText = $"select count(OBJTBL_{_tableName}.ObjID) from OBJTBL_{_tableName} join OBJTBL_{RelatedTable.TableName} ON OBJTBL_{RelatedTable.TableName}.{RelatedTableJoiningProperty}=OBJTBL_{_tableName}.{ThisTableJoiningProperty} {WhereClause} {OrderClause}"
+                cmd.CommandText = $"select OBJTBL_{_tableName}.ObjID AS ObjID from OBJTBL_{_tableName} join OBJTBL_{RelatedTable.TableName} ON OBJTBL_{RelatedTable.TableName}.{RelatedTableJoiningProperty}=OBJTBL_{_tableName}.{ThisTableJoiningProperty} {WhereClause} {OrderClause}"
                 If SkipCount >= 0 AndAlso ReturnCount >= 0 Then
                     cmd.CommandText += $" LIMIT {ReturnCount} OFFSET {SkipCount}"
                 ElseIf SkipCount >= 0 Then
@@ -447,6 +453,7 @@ SELECT CASE changes()
                 ElseIf ReturnCount >= 0 Then
                     cmd.CommandText += $" LIMIT {ReturnCount}"
                 End If
+                cmd.CommandText = $"select count(ObjID) from ({cmd.CommandText})"
 
                 ' Parameters are bound by position, not by key. The nth "@name" in the where
                 ' clause takes Parameters(n) and the Key values are never read. For example,
