@@ -124,8 +124,9 @@ Partial Public Class ObjectTable(Of T)
                 WhereClause = "WHERE " & WhereClause
             End If
             ' With no indexed member named, the RowIDMemberName member must appear as a whole
-            ' word. It is rewritten to the ObjID column, for example "Key = @k" becomes "WHERE
-            ' ObjID = @k".
+            ' word. Outside a parameter placeholder it is rewritten to the ObjID column, whether
+            ' or not indexed members are named, for example "Key = @Key" becomes "WHERE ObjID =
+            ' @Key".
             If ReplaceRowID Then
                 'And, if we have a rowidMemberName (specified in the descriptor, see above)
                 If Descriptor._rowIDMember IsNot Nothing Then
@@ -133,14 +134,13 @@ Partial Public Class ObjectTable(Of T)
                         ' This throws before any transaction is opened, so nothing needs undoing.
                         Throw New FormatException(String.Format("The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{0}'", GetType(T).Name))
                     Else
-                        ' The member name is also replaced where it follows @, so a parameter
-                        ' written as @Key becomes @ObjID and must then be passed with ParamName
-                        ' "ObjID".
-                        WhereClause = Regex.Replace(WhereClause, String.Format("\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
+                        WhereClause = Regex.Replace(WhereClause, String.Format("(?<!@)\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
                     End If
                 Else
                     Throw New FormatException(String.Format("The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{0}'", GetType(T).Name))
                 End If
+            ElseIf Descriptor._rowIDMember IsNot Nothing Then
+                WhereClause = Regex.Replace(WhereClause, String.Format("(?<!@)\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -428,9 +428,10 @@ Partial Public Class ObjectTable(Of T)
                                         result = (readerOBI.GetGuid(0), userObject)
                                     End If
                                 Catch ex As Exception
-                                    ' A read failure is logged and not rethrown. The result then
-                                    ' keeps its default value with an empty key.
+                                    ' A read failure is logged and passed on to the caller, and the
+                                    ' row is not deleted.
                                     IO.File.AppendAllText(String.Format("{0}UnhandledExceptions.txt", AppDomain.CurrentDomain.BaseDirectory), String.Format("{0} - Current Method: ObjectTable.TakeOneItem{1}", DateAndTime.Now.ToString("s") & ":: " & System.Diagnostics.Process.GetCurrentProcess.ProcessName, vbCrLf & vbTab & ex.Message & vbCrLf & vbCrLf & vbCrLf))
+                                    Throw
                                 End Try
                             End While
                         End If
@@ -528,6 +529,8 @@ Partial Public Class ObjectTable(Of T)
                 Else
                     Throw New FormatException(String.Format("The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{0}'", GetType(T).Name))
                 End If
+            ElseIf Descriptor._rowIDMember IsNot Nothing Then
+                WhereClause = Regex.Replace(WhereClause, String.Format("\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -576,6 +579,7 @@ Partial Public Class ObjectTable(Of T)
                                     result = (readerOBI.GetGuid(0), userObject)
                                 Catch ex As Exception
                                     IO.File.AppendAllText(String.Format("{0}UnhandledExceptions.txt", AppDomain.CurrentDomain.BaseDirectory), String.Format("{0} - Current Method: ObjectTable.TakeOneItem{1}", DateAndTime.Now.ToString("s") & ":: " & System.Diagnostics.Process.GetCurrentProcess.ProcessName, vbCrLf & vbTab & ex.Message & vbCrLf & vbCrLf & vbCrLf))
+                                    Throw
                                 End Try
                             End While
                         End If

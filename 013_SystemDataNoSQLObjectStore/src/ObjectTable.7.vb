@@ -18,11 +18,11 @@ Partial Public Class ObjectTable(Of T)
         ' Whether the where clause needs to reference the stored table columns or the object IDs, depends on whether the where clause refers to an indexed column or not
         Dim rowidCriteria As Boolean = True
 
-        ' This is a plain substring test, not a whole-word one. An indexed member "Name" also
-        ' matches "FirstName" in the clause.
+        ' This is a whole-word test. An indexed member "Name" does not match "FirstName" in the
+        ' clause.
         For Each propinfo In Descriptor.IndexedMembers
             ' As soon as we have an indexed column in the WHERE clause, we can't use the 'ObjID' notation in the WHERE clause
-            If WhereClause.IndexOf(propinfo.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
+            If Regex.IsMatch(WhereClause, String.Format("\b{0}\b", Regex.Escape(propinfo.Name)), RegexOptions.IgnoreCase) Then
                 rowidCriteria = False
                 Exit For
             End If
@@ -47,17 +47,17 @@ Partial Public Class ObjectTable(Of T)
                 If Not Regex.IsMatch(WhereClause, String.Format("\b{0}\b", Descriptor._rowIDMember.Name), RegexOptions.IgnoreCase) Then
                     Throw New FormatException(String.Format("The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{0}'", GetType(T).Name))
                 Else
-                    ' The replacement is whole-word and ignores case, so the parameter is
-                    ' renamed too. With a row-ID member "Key", "WHERE Key = @Key" becomes
-                    ' "WHERE ObjID = @ObjID", and the caller's tuple must then be named
-                    ' "ObjID".
-                    WhereClause = Regex.Replace(WhereClause, String.Format("\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
+                    ' The replacement is whole-word and ignores case, and skips parameters. With a
+                    ' row-ID member "Key", "WHERE Key = @Key" becomes "WHERE ObjID = @Key".
+                    WhereClause = Regex.Replace(WhereClause, String.Format("(?<!@)\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
                 End If
             Else
                 ' This looks like an Indexed column name, but we don't actually have an ObjID member in our class,
                 '   therefore if we try to make the sqlitecommand, it'll throw an exception
                 Throw New FormatException(String.Format("The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{0}'", GetType(T).Name))
             End If
+        ElseIf Descriptor._rowIDMember IsNot Nothing Then
+            WhereClause = Regex.Replace(WhereClause, String.Format("(?<!@)\b{0}\b", Descriptor._rowIDMember.Name), "ObjID", RegexOptions.IgnoreCase)
         End If
 
         Using tmpTrans As SQLiteTransaction = _store.CN.BeginTransaction()
@@ -67,8 +67,8 @@ Partial Public Class ObjectTable(Of T)
 
                     Dim orderBy As String = ""
                     If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                        ' if 'asc','desc' or a comma appears in the value, then assume an order by clause was specified
-                        If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                        ' if the word 'asc' or 'desc', or a comma, appears in the value, then assume an order by clause was specified
+                        If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                             orderBy = String.Format("order by {0}", Descriptor.CurrentSortColumn)
                         Else
                             orderBy = String.Format("order by {0} {1}", Descriptor.CurrentSortColumn, If(Descriptor.CurrentSortColumnSort = Data.SqlClient.SortOrder.Descending, "DESC", "ASC"))
@@ -130,10 +130,10 @@ Partial Public Class ObjectTable(Of T)
 
                                     result = (rdr.GetGuid(0), res)
                                 Catch ex As Exception
-                                    ' A row that fails to deserialize is only logged here. It
-                                    ' is not returned, and result keeps whatever it held
-                                    ' before.
+                                    ' A row that fails to deserialize is logged here and the
+                                    ' error is passed on to the caller.
                                     IO.File.AppendAllText($"{AppDomain.CurrentDomain.BaseDirectory}UnhandledExceptions.txt", $"{Now.ToString("s")}:: {Process.GetCurrentProcess.ProcessName} - Current Method: ObjectTable.TakeOneItem{vbCrLf & vbTab}{ex.Message}{vbCrLf & vbCrLf & vbCrLf}")
+                                    Throw
                                 End Try
                             End While
                         End If
