@@ -166,6 +166,17 @@ Public Class ObjectStoreTests
   End Sub
 
   <Fact>
+  Public Sub IndexedValuesAreFilledFromTheirColumns()
+    Using store As New ObjectStore("values", _dir, Nothing)
+      Using tbl = store.CreateTable(Of Job)("Jobs", New JobDescriptor(False))
+        tbl.AddOrUpdate(NewJob("a", 1))
+        tbl.AddOrUpdate(NewJob("b", 5))
+        Assert.Equal({1, 5}, tbl.IterateIndexedValues({"Priority"}).Select(Function(j) j.Priority).OrderBy(Function(p) p).ToArray)
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub ThreadsShareOneStore()
     Using store As New ObjectStore("threads", _dir, Nothing)
       Using tbl = store.CreateTable(Of Job)("Jobs", New JobDescriptor(False))

@@ -62,6 +62,8 @@ Partial Public Class ObjectTable(Of T)
                 Else
                     Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
                 End If
+            ElseIf Descriptor._rowIDMember IsNot Nothing Then
+                WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -72,9 +74,9 @@ Partial Public Class ObjectTable(Of T)
                 CMD.Transaction = TX
                 Dim orderBy As String = ""
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
-                    ' A sort column containing asc, desc or a comma, in any case, is used
-                    ' verbatim. Otherwise the stored direction is appended.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    ' A sort column containing the word asc or desc, or a comma, in any case, is
+                    ' used verbatim. Otherwise the stored direction is appended.
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         orderBy = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         orderBy = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SqlClient.SortOrder.Descending, "DESC", "ASC")}"
@@ -88,7 +90,7 @@ Partial Public Class ObjectTable(Of T)
                         orderBy = "order by rowid asc"
                     End If
                 End If
-                CMD.CommandText = $"select ObjID, ObjBlob from OBJTBL_{_tableName} {WhereClause} {orderBy}"
+                CMD.CommandText = $"select ObjID, ObjBlob{String.Concat(Descriptor.IndexedMembers.Select(Function(__) $", {__.Name}"))} from OBJTBL_{_tableName} {WhereClause} {orderBy}"
                 ' A negative count means no bound. SQLite accepts OFFSET only after LIMIT,
                 ' hence LIMIT -1 when only skipping. Skip 20 and Return 10 give "LIMIT 10
                 ' OFFSET 20".
@@ -134,11 +136,11 @@ Partial Public Class ObjectTable(Of T)
 
                                 ' Each requested member is read from the column of the same
                                 ' name. Members not requested keep their constructor defaults.
-                                For Each Member In From __ In Descriptor.IndexedMembers Where PropertyNamesToRetrieve.Contains(__.Name)
+                                For Each Member In From __ In Descriptor.IndexedMembers Where PropertyNamesToRetrieve.Contains(__.Name, StringComparer.OrdinalIgnoreCase)
                                     If Member.MemberType = MemberTypes.Property Then
-                                        CType(Member, PropertyInfo).SetValue(vTuple, RDR(Member.Name))
+                                        CType(Member, PropertyInfo).SetValue(vTuple, ConvertColumnValue(RDR(Member.Name), CType(Member, PropertyInfo).PropertyType))
                                     ElseIf Member.MemberType = MemberTypes.Field Then
-                                        CType(Member, FieldInfo).SetValue(vTuple, RDR(Member.Name))
+                                        CType(Member, FieldInfo).SetValue(vTuple, ConvertColumnValue(RDR(Member.Name), CType(Member, FieldInfo).FieldType))
                                     End If
                                 Next
                                 ' The row id member is filled whenever it exists, whether or
@@ -160,6 +162,19 @@ Partial Public Class ObjectTable(Of T)
                 End Using
             End Using
         End Using
+    End Function
+
+    Private Shared Function ConvertColumnValue(Value As Object, TargetType As Type) As Object
+        If Value Is Nothing OrElse TypeOf Value Is DBNull Then
+            Return If(TargetType.IsValueType, Activator.CreateInstance(TargetType), Nothing)
+        End If
+        Dim UnderlyingType = If(Nullable.GetUnderlyingType(TargetType), TargetType)
+        If UnderlyingType.IsInstanceOfType(Value) Then Return Value
+        If UnderlyingType.IsEnum Then Return [Enum].ToObject(UnderlyingType, Value)
+        If TypeOf Value Is IConvertible AndAlso GetType(IConvertible).IsAssignableFrom(UnderlyingType) Then
+            Return Convert.ChangeType(Value, UnderlyingType, System.Globalization.CultureInfo.InvariantCulture)
+        End If
+        Return Value
     End Function
 
     ''' <summary>
