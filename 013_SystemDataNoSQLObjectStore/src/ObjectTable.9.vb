@@ -101,12 +101,14 @@ Partial Public Class ObjectTable(Of T)
             If TargetIndexIsActive Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object or the related table, or the value identifed by 'RowIDMemberName' of '{GetType(T).Name}'")
-                    ' The RowID member exists only as the ObjID column, so its name is
-                    ' rewritten whole-word, e.g. "where Key=@k" becomes "where ObjID=@k".
-                    WhereClause = Regex.Replace(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", "ObjID", RegexOptions.IgnoreCase)
                 Else
                     Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object or the related table, or the value identifed by 'RowIDMemberName' of '{GetType(T).Name}'")
                 End If
+            End If
+            If Descriptor._rowIDMember IsNot Nothing Then
+                ' The RowID member exists only as the ObjID column, so its name is
+                ' rewritten whole-word, e.g. "where Key=@k" becomes "where OBJTBL_<table>.ObjID=@k".
+                WhereClause = Regex.Replace(WhereClause, $"(?<![@.])\b{Descriptor._rowIDMember.Name}\b", $"OBJTBL_{_tableName}.ObjID", RegexOptions.IgnoreCase)
             End If
         End If
 
@@ -120,7 +122,7 @@ Partial Public Class ObjectTable(Of T)
                 If Not String.IsNullOrEmpty(Descriptor.CurrentSortColumn) Then
                     ' A sort column that already holds a direction or a column list is used
                     ' verbatim, so no second direction is appended.
-                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "asc|desc|,", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(Descriptor.CurrentSortColumn, "\b(asc|desc)\b|,", RegexOptions.IgnoreCase) Then
                         SortClause = $"order by {Descriptor.CurrentSortColumn}"
                     Else
                         SortClause = $"order by {Descriptor.CurrentSortColumn} {If(Descriptor.CurrentSortColumnSort = SortOrder.Descending, "DESC", "ASC")}"
@@ -129,9 +131,9 @@ Partial Public Class ObjectTable(Of T)
                     SortClause = $"order by {Descriptor.DefaultSortColumn} {If(Descriptor.DefaultSortColumnDirection = SortOrder.Descending, "DESC", "ASC")}"
                 ElseIf Descriptor.UseRowID Then
                     If Descriptor.DefaultSortColumnDirection = SortOrder.Descending Then
-                        SortClause = "order by rowid desc"
+                        SortClause = $"order by OBJTBL_{_tableName}.rowid desc"
                     Else
-                        SortClause = "order by rowid asc"
+                        SortClause = $"order by OBJTBL_{_tableName}.rowid asc"
                     End If
                 End If
 
