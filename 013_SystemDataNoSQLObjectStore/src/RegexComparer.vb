@@ -51,15 +51,17 @@ Friend Class RegexComparer
   End Sub
 
   Public Overrides Function Invoke(args() As Object) As Object
+    Dim rx As Regex
     SyncLock _rxLocker
       If Not _rxCache.ContainsKey(args(1)) Then
         _rxCache(args(1)) = New _cache(New Regex(args(1), RegexOptions.Compiled), Now)
       Else
         _rxCache(args(1)).TS = Now
       End If
+      rx = _rxCache(args(1)).RX
     End SyncLock
 
     ' Convert.ToString turns Nothing into "", so missing text is matched as an empty string.
-    Return _rxCache(args(1)).RX.IsMatch(Convert.ToString(args(0)))
+    Return rx.IsMatch(Convert.ToString(args(0)))
   End Function
 End Class
