@@ -36,12 +36,13 @@ Partial Public Class AddSyncTask
             ' y.log".
             If String.IsNullOrEmpty(TaskName) Then
                 If stti.SyncTask.Source.LogFileName.Equals(stti.SyncTask.Target.LogFileName, StringComparison.OrdinalIgnoreCase) Then
-                    TaskName = String.Format("[{0}-to-{1}] {2}", stti.SyncTask.SourceStoreTypeAbbreviated, stti.SyncTask.TargetStoreTypeAbbreviated, stti.SyncTask.Source.LogFileName)
+                    stti.TaskName = String.Format("[{0}-to-{1}] {2}", stti.SyncTask.SourceStoreTypeAbbreviated, stti.SyncTask.TargetStoreTypeAbbreviated, stti.SyncTask.Source.LogFileName)
                 Else
-                    TaskName = String.Format("[{0}-to-{1}] {2} to {3}", stti.SyncTask.SourceStoreTypeAbbreviated, stti.SyncTask.TargetStoreTypeAbbreviated, stti.SyncTask.Source.LogFileName, stti.SyncTask.Target.LogFileName)
+                    stti.TaskName = String.Format("[{0}-to-{1}] {2} to {3}", stti.SyncTask.SourceStoreTypeAbbreviated, stti.SyncTask.TargetStoreTypeAbbreviated, stti.SyncTask.Source.LogFileName, stti.SyncTask.Target.LogFileName)
                 End If
+            Else
+                stti.TaskName = TaskName
             End If
-            stti.TaskName = TaskName
             ' An empty licence ID is the free-use licence. These warnings never stop the task from
             ' being queued.
             If Loader.CurrentLicense.LicenseID = Guid.Empty Then
@@ -86,9 +87,9 @@ Partial Public Class AddSyncTask
                         Return pso.Properties("task").Value
                     ElseIf TypeOf pso.Properties("Task").Value Is ServiceTaskItem Then
                         Return pso.Properties("task").Value
-                    ElseIf TypeOf pso.Properties("SyncTask").Value Is SyncTask Then
+                    ElseIf pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is SyncTask Then
                         Return pso.Properties("SyncTask").Value
-                    ElseIf TypeOf pso.Properties("SyncTask").Value Is ServiceTaskItem Then
+                    ElseIf pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is ServiceTaskItem Then
                         Return pso.Properties("SyncTask").Value
                     End If
                 End If
