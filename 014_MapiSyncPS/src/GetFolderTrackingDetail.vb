@@ -76,9 +76,9 @@ Public Class GetFolderTrackingDetail
           Return
         End If
 
-        ' A list of IDs runs one query per ID. A single Byte() is not IEnumerable(Of Byte()), so
-        ' it falls through to the single-ID query below.
-        If TypeOf Me.FolderID Is IEnumerable(Of Byte()) Then
+        ' A list of IDs runs one query per ID, each ID turned into bytes as a single one is. A
+        ' single Byte() is excluded here, so it falls through to the single-ID query below.
+        If TypeOf Me.FolderID Is IEnumerable AndAlso Not TypeOf Me.FolderID Is Byte() Then
           For Each fid In CType(Me.FolderID, IEnumerable)
             ostTrackingTableFolders.ProcessItems(
               Sub(objID, item, tag, ByRef cancel)
@@ -96,7 +96,7 @@ Public Class GetFolderTrackingDetail
                 ritem.Properties.Add(New PSNoteProperty("SyncInfoID", Me.SyncTrackingID))
                 SetDefaultDisplayProps(ritem, {"Path", "LastAction", "LastState"})
                 Me.WriteObject(ritem)
-              End Sub, "srcFolderID=@fid or dstFolderID=@fid", {("fid", fid)})
+              End Sub, "srcFolderID=@fid or dstFolderID=@fid", {("fid", New _folderIDtransformer().Transform(Nothing, fid))})
           Next
 
           Return
@@ -171,7 +171,7 @@ Public Class GetFolderTrackingDetail
           Dim val = CType(inputData, String)
           ' 44 hex characters decode to 22 bytes.
           If val.Length <> 44 Then Throw New ValidationMetadataException("The FolderID property is not a parseable hex string value.")
-          If Not Text.RegularExpressions.Regex.IsMatch(val, "[0-9a-f]+") Then Throw New ValidationMetadataException("The FolderID property contains text that is not valid for a hex string value.")
+          If Not Text.RegularExpressions.Regex.IsMatch(val, "^[0-9a-fA-F]+$") Then Throw New ValidationMetadataException("The FolderID property contains text that is not valid for a hex string value.")
           Return FromHex(val)
 
         ElseIf TypeOf inputData Is Byte() Then
