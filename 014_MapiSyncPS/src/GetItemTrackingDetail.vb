@@ -119,9 +119,9 @@ Public Class GetItemTrackingDetail
 
                                                        End Sub)
                         Else
-                            ' A list of IDs arrives here. A single ID is a Byte(), which is not an
-                            ' IEnumerable(Of Byte()), so it goes to the single-ID query below.
-                            If TypeOf FolderID Is IEnumerable(Of Byte()) Then
+                            ' A list of IDs arrives here. A single ID is a Byte(), which is excluded
+                            ' from this branch, so it goes to the single-ID query below.
+                            If TypeOf FolderID Is IEnumerable AndAlso Not TypeOf FolderID Is Byte() Then
                                 ' One callback is shared by every per-ID query, so counter and
                                 ' progress keep accumulating across IDs.
                                 Dim processor As ObjectTable(Of MessageTrackingItem).D_ItemProcessor
@@ -162,7 +162,7 @@ Public Class GetItemTrackingDetail
                                     ' Matching either parent lets the ID be a source or a target
                                     ' folder, matching the SourceFolderID and TargetFolderID
                                     ' aliases.
-                                    itemstracking.ProcessItems(processor, "srcParent=@fid or dstParent=@fid", ("fid", fid))
+                                    itemstracking.ProcessItems(processor, "srcParent=@fid or dstParent=@fid", ("fid", New _folderIDtransformer().Transform(Nothing, fid)))
                                 Next
                                 ' Returning here stops the single-ID query below from also
                                 ' running.
@@ -257,7 +257,7 @@ Public Class GetItemTrackingDetail
                     If val.Length <> (22 * 2) Then
                         Throw New ValidationMetadataException("The FolderID property is not a parseable hex string value.")
                     End If
-                    If Regex.IsMatch(val, "[0-9a-f]+") = False Then
+                    If Regex.IsMatch(val, "\A[0-9a-fA-F]+\z") = False Then
                         Throw New ValidationMetadataException("The FolderID property contains text that is not valid for a hex string value.")
                     End If
 
