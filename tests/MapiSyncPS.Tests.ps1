@@ -67,6 +67,14 @@ Test 'tracking: a store of the engine''s types read, exported and imported back'
     $found -and $gone -and (Get-ItemTrackingDetail $id).Subject -eq 'hello'
 }
 
+Test 'logs: a log file named alone read whole, text in UTF-8 included, though a newer log exists' {
+    $path = (Get-SyncServiceSettings).SyncLoggingPath
+    $older = [XmlEventLogger.EventLogger[EventSources]]::new(1MB, [IO.Path]::Combine($path, 'OlderLog'), $null)
+    $older.Log('Warning', 'Main', 'Mailbox Müller copied'); $older.Log('Warning', 'Main', 'second entry')
+    [XmlEventLogger.EventLogger[EventSources]]::new(1MB, [IO.Path]::Combine($path, 'NewerLog'), $null).Log('Warning', 'Main', 'newer entry')
+    ((Get-LogEntries (Get-LogFiles OlderLog).LogFile).Message -join '|') -eq 'second entry|Mailbox Müller copied'
+}
+
 Test 'logs: a log written by the project''s EventLogger listed and read' {
     $logger = [XmlEventLogger.EventLogger[EventSources]]::new(1MB, [IO.Path]::Combine((Get-SyncServiceSettings).SyncLoggingPath, 'TestLog'), $null)
     $logger.Log('Warning', 'Main', 'logged entry')

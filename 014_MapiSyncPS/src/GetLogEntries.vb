@@ -37,7 +37,7 @@ Public Class GetLogEntries
         If Count = 0 Then Count = Integer.MaxValue
         If All.ToBool Then Count = Integer.MaxValue
 
-        If ParameterSetName = "Recent" Then
+        If ParameterSetName = "Recent" AndAlso LogFile Is Nothing Then
             'get most recent logs and start displaying those.
             'look for any logfiles under any sync task folders, choose the latest one.
             'otherwise, look for most recent error log.
@@ -60,10 +60,10 @@ Public Class GetLogEntries
 
                 ' The first window stops 16 bytes short of the end, so the file's final end tag is
                 ' not taken as a boundary. Each entry runs from the end tag before it up to eof.
-                lstream.Position = eof - endTagLen - 32
+                lstream.Position = Math.Max(0, eof - endTagLen - 32)
                 While lstream.Position > 0
                     'check block for our end tag
-                    Dim s_add = New String(readr.ReadChars(32))
+                    Dim s_add = Encoding.ASCII.GetString(readr.ReadBytes(32))
                     Dim added = s_add.IndexOf(endTag, StringComparison.OrdinalIgnoreCase)
                     If added >= 0 Then
                         ' Moves to the byte just after the found tag, which is the start of the
@@ -104,7 +104,7 @@ Public Class GetLogEntries
     Private Sub WriteEntry(s As FileStream, rdr As BinaryReader, eof As Long)
         ' Everything from just after the previous end tag up to eof must parse as a single XML
         ' element.
-        Dim entryDocument = XElement.Parse(New String(rdr.ReadChars(eof - s.Position)))
+        Dim entryDocument = XElement.Parse(Encoding.UTF8.GetString(rdr.ReadBytes(CInt(eof - s.Position))))
 
         Dim output As New PSObject
         ' "<SyncLoggingPath>\TaskA\Logging\run.svclog" shows as "TaskA\Logging\run".
