@@ -21,6 +21,7 @@ Public Class ImportSyncTask
         ' Backticks, the PowerShell escape character, are removed from the path before it is
         ' checked or read.
         FileName = FileName.Replace("`", "")
+        FileName = MyBase.SessionState.Path.GetUnresolvedProviderPathFromPSPath(FileName)
 
         ' A missing file or a zero-length file writes nothing and raises no error. Only a
         ' parse failure is reported.
