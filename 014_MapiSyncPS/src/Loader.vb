@@ -107,9 +107,9 @@ Public Class Loader
 
                     Dim objects = ps.Invoke()
                     If objects IsNot Nothing AndAlso objects.Count Then
-                        ' This reads Version.ini next to the assembly. Start reads it from two
-                        ' directories higher.
-                        Dim VerTxtFullName As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\Version.ini"
+                        ' This reads Version.ini two directories above the assembly, as Start
+                        ' does.
+                        Dim VerTxtFullName As String = Path.Combine(New FileInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).Directory.Parent.Parent.FullName, "Version.ini")
                         If File.Exists(VerTxtFullName) Then
                             Dim verMatch As Match = Regex.Match(File.ReadAllText(VerTxtFullName), "[0-9]{1,5}\.[0-9]{1,5}\.[0-9]{1,5}\.[0-9]{1,5}")
                             If verMatch.Success Then
@@ -295,9 +295,9 @@ Public Class Loader
     ''' Both tables are disposed before the store that created them.
     ''' </summary>
     Protected Overrides Sub [Stop]()
-        _ostTaskWorkingTable.Dispose()
-        _ostTaskQueueTable.Dispose()
-        _ostTaskQueue.Dispose()
+        _ostTaskWorkingTable?.Dispose()
+        _ostTaskQueueTable?.Dispose()
+        _ostTaskQueue?.Dispose()
         MyBase.Stop()
     End Sub
 
