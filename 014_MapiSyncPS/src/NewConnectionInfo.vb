@@ -247,12 +247,13 @@ Public Class [NewConnectionInfo]
                         Throw New PSArgumentNullException("The PST file parameter cannot be null Or empty.")
                     End If
                     ' A PST file that does not exist yet is accepted as long as its folder is
-                    ' writable. Writing and then deleting a sibling "<path>.txt" file proves
-                    ' that the location is writable.
+                    ' writable. Writing and then deleting a uniquely named sibling
+                    ' "<path>.<guid>.txt" file proves that the location is writable.
                     If Not IO.File.Exists(tmpSrcObj.PSTFile.FullName) Then
                         Try
-                            IO.File.WriteAllText($"{tmpSrcObj.PSTFile.FullName}.txt", "FileCheck")
-                            IO.File.Delete($"{tmpSrcObj.PSTFile.FullName}.txt")
+                            Dim probePath As String = $"{tmpSrcObj.PSTFile.FullName}.{Guid.NewGuid():N}.txt"
+                            IO.File.WriteAllText(probePath, "FileCheck")
+                            IO.File.Delete(probePath)
                         Catch ex As Exception
                             Throw New PSArgumentException($"The PST file does Not exist And an attempt to write to the location failed.  Check file system permissions.  Error:  {ex.Message}")
                         End Try
@@ -347,8 +348,9 @@ Public Class [NewConnectionInfo]
                     ' Same write probe as for the source PST.
                     If Not IO.File.Exists(tmpTgtObj.PSTFile.FullName) Then
                         Try
-                            IO.File.WriteAllText($"{tmpTgtObj.PSTFile.FullName}.txt", "FileCheck")
-                            IO.File.Delete($"{tmpTgtObj.PSTFile.FullName}.txt")
+                            Dim probePath As String = $"{tmpTgtObj.PSTFile.FullName}.{Guid.NewGuid():N}.txt"
+                            IO.File.WriteAllText(probePath, "FileCheck")
+                            IO.File.Delete(probePath)
                         Catch ex As Exception
                             Throw New PSArgumentException($"The PST file does Not exist And an attempt to write to the location failed.  Check file system permissions.  Error: {ex.Message}")
                         End Try
