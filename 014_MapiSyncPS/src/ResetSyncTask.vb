@@ -103,6 +103,7 @@ Public Class ResetSyncTask
                 Loader._ostTaskWorkingTable.RemoveItem(TaskID)
                 If found = False Then
                     t.State = ServiceTaskItem.WorkStatus.Reset
+                    t.ResetCount = 0
                     Loader._ostTaskQueueTable.AddOrUpdate(TaskID, t)
                     _resetCount += 1
 
