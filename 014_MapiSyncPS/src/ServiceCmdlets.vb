@@ -230,6 +230,7 @@ Public Class ResetQueuePosition
                         updated += 1
                     End If
                 Catch ex As Exception
+                    WriteWarning(String.Format("The task {0} could not be updated: {1}", ids(i).ToString, ex.Message))
 
                 End Try
             Next
