@@ -38,7 +38,7 @@ Public Class ShowSuperExMergeInfo
 
     ' Sums the file lengths under the queue folder and all its subfolders, ignoring directory
     ' entries, e.g. files of 100 and 250 bytes give 350.
-    psObj.AddNote("Task Queue Size (bytes)", dir.EnumerateFileSystemInfos("*.*", SearchOption.AllDirectories).OfType(Of FileInfo).Sum(Function(fi) fi.Length))
+    psObj.AddNote("Task Queue Size (bytes)", If(dir.Exists, dir.EnumerateFileSystemInfos("*.*", SearchOption.AllDirectories).OfType(Of FileInfo).Sum(Function(fi) fi.Length), 0L))
 
     psObj.AddNote("Outlook Version", AutoDiscoverUtils.OutlookExe.Item2)
     psObj.AddNote("Outlook Platform", AutoDiscoverUtils.OutlookExeBitness)
