@@ -55,7 +55,10 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
                             ' have differing width. The M has the largest width, so we
                             ' use that for computing our window size in columns
 
-                            Dim size As Drawing.SizeF = g.MeasureString("M", New Drawing.Font(FontName, FontSize), System.Drawing.PointF.Empty, System.Drawing.StringFormat.GenericTypographic)
+                            Dim size As Drawing.SizeF
+                            Using measureFont As New Drawing.Font(FontName, FontSize)
+                                size = g.MeasureString("M", measureFont, System.Drawing.PointF.Empty, System.Drawing.StringFormat.GenericTypographic)
+                            End Using
 
                             ' Columns are the viewport width divided by the width of "M", less
                             ' the same 40 columns as the console path. Example: 1000 / 10 =
@@ -63,6 +66,9 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
                             Dim newcols As Double = ViewportWidth / size.Width
                             newcols -= 40
                             charWidth = Math.Floor(newcols)
+                            If charWidth < 0 Then
+                                charWidth = 20
+                            End If
                         End Using
                     End If
                 Catch ex As Exception
