@@ -1,6 +1,7 @@
 Imports System.Management.Automation
 Imports System.Data.NoSQL.ObjectStore
 Imports MapiSyncTask
+Imports System.Collections.Concurrent
 
 
 <Cmdlet(VerbsCommon.Show, "SyncTaskStats", DefaultParameterSetName:="Default", SupportsPaging:=True)>
@@ -9,9 +10,10 @@ Public Class ShowSyncTaskStats
     Inherits BaseCmdlet
 
     ''' <summary>
-    ''' These are shared, so the rate baseline lasts across calls in the same process. It is the
-    ''' last reading taken for any task, not per task.
+    ''' These are shared, so the rate baseline lasts across calls in the same process. Each task
+    ''' keeps its own last reading in _baselines.
     ''' </summary>
+    Private Shared _baselines As New ConcurrentDictionary(Of Guid, Tuple(Of DateTime, Int32, Object))
     Private Shared _lastCheck As DateTime
     Private Shared _lastCountProcessed As Int32
     Private Shared _lastCountCompleted As Object
@@ -163,6 +165,14 @@ Public Class ShowSyncTaskStats
                 PS.AddNote(loopEntry.Key.ToString, loopEntry.Value)
             Next
 
+            Dim baseline As Tuple(Of DateTime, Int32, Object) = Nothing
+            If _baselines.TryGetValue(TaskID, baseline) Then
+                _lastCheck = baseline.Item1
+                _lastCountProcessed = baseline.Item2
+                _lastCountCompleted = baseline.Item3
+            Else
+                _lastCheck = Date.MinValue
+            End If
             If _lastCheck > Date.MinValue Then
                 ' The change since the last reading is divided by the seconds elapsed. For
                 ' example, (300 - 240) / 30 s = 2.0.
@@ -179,6 +189,7 @@ Public Class ShowSyncTaskStats
             _lastCheck = Now
             _lastCountProcessed = C2.Counter(MapiSyncInt32Counters.TaskProcessed)
             _lastCountCompleted = C2.Counter(MapiSyncInt32Counters.TaskCompleted)
+            _baselines(TaskID) = Tuple.Create(_lastCheck, _lastCountProcessed, _lastCountCompleted)
 
             ' Each value is divided by 1024 and formatted as a string with two decimals in the
             ' current culture. For example, 2048 becomes "2.00".
