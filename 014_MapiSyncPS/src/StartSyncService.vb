@@ -27,6 +27,7 @@ Public Class StartSyncService : Inherits BaseCmdlet
         Do Until _completedEvent.Wait(2000)
             WriteVerbose("Waiting for service to start...")
         Loop
+        instance.Join()
 
         ' Item1, Item2 and Item3 are Success, Message and Exception.
         If startOutcome.Item1 Then
@@ -47,28 +48,32 @@ Public Class StartSyncService : Inherits BaseCmdlet
 
     Private Function StartService() As (Success As Boolean, Message As String, Exception As Exception)
         Try
-            Dim service As New ServiceController() With {.ServiceName = "SuperExMerge"}
-            If service.Status = ServiceControllerStatus.Running Then
-                Return (True, "The SuperExMerge service is already running", Nothing)
-            End If
+            Using service As New ServiceController("SuperExMerge")
+                If service.Status = ServiceControllerStatus.Running Then
+                    Return (True, "The SuperExMerge service is already running", Nothing)
+                End If
 
-            ' Any status other than Running, including pending or paused states, gets a stop
-            ' attempt first, and a failure there is ignored.
-            Try
-                service.[Stop]()
-            Catch ex As Exception
-                'This is ok...probably not running, especially if second run
-            End Try
+                ' Any status other than Running, including pending or paused states, gets a stop
+                ' attempt first, and a failure there is ignored.
+                Try
+                    service.[Stop]()
+                    service.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 1, 0))
+                Catch ex As Exception
+                    'This is ok...probably not running, especially if second run
+                End Try
 
-            Try
-                service.Start()
-                ' A start that does not reach Running within one minute throws and becomes a
-                ' failed outcome.
-                service.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
-                Return (True, "The SuperExMerge service has started", Nothing)
-            Catch ex As Exception
-                Return (False, Nothing, ex)
-            End Try
+                Try
+                    service.Start()
+                    ' A start that does not reach Running within one minute throws and becomes a
+                    ' failed outcome.
+                    service.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
+                    Return (True, "The SuperExMerge service has started", Nothing)
+                Catch ex As Exception
+                    Return (False, Nothing, ex)
+                End Try
+            End Using
+        Catch ex As Exception
+            Return (False, Nothing, ex)
         Finally
             ' Set in Finally so the wait loop in ProcessRecord ends on every exit path of the
             ' worker.
