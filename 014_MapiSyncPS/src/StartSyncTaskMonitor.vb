@@ -26,11 +26,12 @@ Imports Mapi.Net
 
     ''' <summary>
     ''' StopProcessing runs on a different thread from the form, so BeginInvoke moves Close and
-    ''' Dispose onto the form's own thread. Setting _stopped first ends the polling loop.
+    ''' Dispose onto the form's own thread. Setting _stopped first ends the polling loop. A form
+    ''' not shown yet has no handle to invoke on, so its Shown handler closes it instead.
     ''' </summary>
     Protected Overrides Sub StopProcessing()
         _stopped = True
-        If _monitor IsNot Nothing Then
+        If _monitorShown Then
             _monitor.BeginInvoke(
            New Action(Sub()
                           _monitor.Close()
@@ -52,10 +53,11 @@ Imports Mapi.Net
                 _monitor = New frmTaskMonitor()
                 _monitor.ShowDialog()
                 _stopped = True
+                _monitor.Dispose()
             End Sub)
-        ' The loop exits as soon as the form object is assigned, so ProcessRecord can read
+        ' The loop exits once the form has been shown, so ProcessRecord can read
         ' _monitor.TaskIDs. It checks every 100 ms.
-        While _monitor Is Nothing AndAlso _monitorShown = False
+        While _monitorShown = False AndAlso _stopped = False
             System.Threading.Thread.Sleep(100)
         End While
         MyBase.BeginProcessing()
@@ -247,6 +249,7 @@ Imports Mapi.Net
 
     Private Sub _monitor_Shown(sender As Object, e As EventArgs) Handles _monitor.Shown
         _monitorShown = True
+        If _stopped Then _monitor.Close()
     End Sub
 
     ''' <summary>
