@@ -67,11 +67,12 @@ Public MustInherit Class BaseCmdlet
             'Check to see if we're running under a debugger/manual on the console...
             If Process.GetProcessesByName("UserModeSyncEngine").Any() Then Exit Sub
 
-            Dim sc As New ServiceController("SuperExMerge")
-            If sc.Status <> ServiceControllerStatus.Running Then
-                WriteWarning("The SuperExMerge service is not currently running.  Tasks added to the task queue will not be processed until the service is started.")
-                WriteWarning("Use Start-SyncService to start the SuperExMerge service")
-            End If
+            Using sc As New ServiceController("SuperExMerge")
+                If sc.Status <> ServiceControllerStatus.Running Then
+                    WriteWarning("The SuperExMerge service is not currently running.  Tasks added to the task queue will not be processed until the service is started.")
+                    WriteWarning("Use Start-SyncService to start the SuperExMerge service")
+                End If
+            End Using
 
         Catch ex As Exception
             WriteWarning("The SuperExMerge service could not be found or has issues.  A re-install may be necessary.  Tasks added to the task queue will not start unless the service is installed and running.")

@@ -208,6 +208,7 @@ Public Class ExportTrackingTable
                         Catch ex As Exception
 
                         End Try
+                        svpause?.Dispose()
                     End Try
                 Else
                     Throw New ApplicationException($"Could not find the tracking table description file.  There is an issue with the tracking table for the SyncTrackingID provided.  Please contact support.")
