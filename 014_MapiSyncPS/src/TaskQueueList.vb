@@ -168,13 +168,15 @@ Friend Class TaskQueueList
 		' count.
 		Dim mark = _origPos + 4
 		ResetPos()
+		Dim found = False
 		_includePurged = True
 		Try
 			For Each itm In Me
-				If itm.TaskID = taskID Then
+				If itm.TaskID = taskID AndAlso Not itm.IsPurged Then
 					_listStream.Position = mark
 					' Flag byte 1 marks the slot purged and reusable.
 					_listStream.WriteByte(1)
+					found = True
 					Exit For
 				End If
 				' Reading Current already moved past this item and its trailing bytes, so this is
@@ -185,7 +187,7 @@ Friend Class TaskQueueList
 		Finally
 			_includePurged = False
 		End Try
-		DecrementCount()
+		If found Then DecrementCount()
 	End Sub
 
 	Public Sub PurgeItems()
@@ -206,7 +208,7 @@ Friend Class TaskQueueList
 					If Almevan.Utils.GetValidatedCurrentDate() >= itm.PurgeDate Then
 						_listStream.Position = itm.startPos
 						_listStream.WriteByte(1)
-						_listStream.Position = itm.endPos
+						_listStream.Position = itm.endPos + itm.trailingBytes
 
 					Else
 						_c += 1
@@ -272,6 +274,7 @@ Friend Class TaskQueueList
 							Me.m.ReleaseMutex()
 						Catch
 						End Try
+						Me.m.Close()
 
 					End If
 				End If
