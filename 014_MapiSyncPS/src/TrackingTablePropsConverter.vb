@@ -117,7 +117,7 @@ Friend Class TrackingTablePropsConverter
             Dim fields() As System.Reflection.FieldInfo = Me.GetType.GetFields()
 
             For Each f As Reflection.FieldInfo In fields
-                sb.Append(f.Name).Append(": ").AppendLine(CStr(f.GetValue(Me)))
+                sb.Append(f.Name).Append(": ").AppendLine(Convert.ToString(f.GetValue(Me)))
             Next
 
             Return sb.ToString
