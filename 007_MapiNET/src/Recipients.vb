@@ -244,14 +244,7 @@ Public Class Recipients
         If recips.Any(Function(__) __.RowID < 0) Then
             Return False
         End If
-        Dim adr = CType(recips.ToArray, LPADRList)
-        Dim fb = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, adr)
-        __.FreeAddrListPTR(adr)
-        If fb.Success Then
-            _msg.SaveChanges(False)
-        Else
-            Throw fb.ToMapiExceptionNoParams(New Delegates.D_GETLASTERROR(AddressOf _msg.IMessage.GETLASTERROR))
-        End If
+        SetAll(recips)
         Return True
     End Function
 

@@ -11,12 +11,9 @@ Public Class ShowSyncTaskStats
 
     ''' <summary>
     ''' These are shared, so the rate baseline lasts across calls in the same process. Each task
-    ''' keeps its own last reading in _baselines.
+    ''' keeps its own last reading (time, processed count, completed count) in _baselines.
     ''' </summary>
     Private Shared _baselines As New ConcurrentDictionary(Of Guid, Tuple(Of DateTime, Int32, Object))
-    Private Shared _lastCheck As DateTime
-    Private Shared _lastCountProcessed As Int32
-    Private Shared _lastCountCompleted As Object
 
 #Region "Parameters"
     <Parameter(ValueFromPipelineByPropertyName:=True, ValueFromPipeline:=True, Mandatory:=False, Position:=0, ParameterSetName:="Default")>
@@ -167,17 +164,10 @@ Public Class ShowSyncTaskStats
 
             Dim baseline As Tuple(Of DateTime, Int32, Object) = Nothing
             If _baselines.TryGetValue(TaskID, baseline) Then
-                _lastCheck = baseline.Item1
-                _lastCountProcessed = baseline.Item2
-                _lastCountCompleted = baseline.Item3
-            Else
-                _lastCheck = Date.MinValue
-            End If
-            If _lastCheck > Date.MinValue Then
                 ' The change since the last reading is divided by the seconds elapsed. For
                 ' example, (300 - 240) / 30 s = 2.0.
-                PS.AddNote("MsgsPerSecond-Processed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskProcessed) - _lastCountProcessed) / Now.Subtract(_lastCheck).TotalSeconds, 2))
-                PS.AddNote("MsgsPerSecond-Completed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskCompleted) - _lastCountCompleted) / Now.Subtract(_lastCheck).TotalSeconds, 2))
+                PS.AddNote("MsgsPerSecond-Processed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskProcessed) - baseline.Item2) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
+                PS.AddNote("MsgsPerSecond-Completed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskCompleted) - baseline.Item3) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
 
             Else
                 ' With no earlier reading in this process, both rates start at 0.
@@ -186,10 +176,7 @@ Public Class ShowSyncTaskStats
 
             End If
             ' The baseline is updated only after both rates use the old values.
-            _lastCheck = Now
-            _lastCountProcessed = C2.Counter(MapiSyncInt32Counters.TaskProcessed)
-            _lastCountCompleted = C2.Counter(MapiSyncInt32Counters.TaskCompleted)
-            _baselines(TaskID) = Tuple.Create(_lastCheck, _lastCountProcessed, _lastCountCompleted)
+            _baselines(TaskID) = New Tuple(Of DateTime, Int32, Object)(Now, C2.Counter(MapiSyncInt32Counters.TaskProcessed), C2.Counter(MapiSyncInt32Counters.TaskCompleted))
 
             ' Each value is divided by 1024 and formatted as a string with two decimals in the
             ' current culture. For example, 2048 becomes "2.00".

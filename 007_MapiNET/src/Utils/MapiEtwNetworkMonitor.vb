@@ -105,13 +105,7 @@ Namespace Utils
                                                                    ' second. Addresses that DNS returns later are
                                                                    ' picked up, so traffic to them is counted.
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           ' A failed lookup adds nothing this round.
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _srcExchServerAddr
                                                                            ' The refresh ends once the name has been removed.
                                                                            If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
@@ -157,12 +151,7 @@ Namespace Utils
                         Dim serverName As String = ServerInfo.Server.HostName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _dstExchServerAddr
                                                                            If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
@@ -213,12 +202,7 @@ Namespace Utils
                         Dim serverName As String = SourceExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _srcExchServerAddr
                                                                            If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
@@ -266,12 +250,7 @@ Namespace Utils
                         Dim serverName As String = TargetExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _dstExchServerAddr
                                                                            If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
@@ -355,12 +334,7 @@ Namespace Utils
                         Dim serverName As String = SourceExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _srcExchServerAddr
                                                                            If Not _srcExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
@@ -403,12 +377,7 @@ Namespace Utils
                         Dim serverName As String = TargetExchangeServerName
                         Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                    For updCntr As Integer = 30 To 1 Step -1
-                                                                       Dim addrList As IPAddress()
-                                                                       Try
-                                                                           addrList = Dns.GetHostAddresses(serverName)
-                                                                       Catch ex As System.Exception
-                                                                           addrList = New IPAddress() {}
-                                                                       End Try
+                                                                       Dim addrList As IPAddress() = LookUpForRefresh(serverName)
                                                                        SyncLock _dstExchServerAddr
                                                                            If Not _dstExchServerNames.ContainsKey(serverName) Then Exit For
                                                                            For Each ip In addrList
@@ -819,6 +788,17 @@ Namespace Utils
             End If
 
         End Sub
+
+        ''' <summary>
+        ''' A failed lookup during a background refresh adds nothing that round.
+        ''' </summary>
+        Private Shared Function LookUpForRefresh(serverName As String) As IPAddress()
+            Try
+                Return Dns.GetHostAddresses(serverName)
+            Catch ex As System.Exception
+                Return New IPAddress() {}
+            End Try
+        End Function
 
         Private Function IsAdditionalPID(pid As Integer) As Boolean
             SyncLock _additionalPIDs
