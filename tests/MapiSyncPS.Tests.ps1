@@ -51,6 +51,15 @@ Test 'queue: the task added, got, changed, positions reset, removed' {
     $got -and $set -eq 7 -and $reset -eq 0 -and $id -notin (Get-SyncTask -TaskIDsOnly)
 }
 
+Test 'queue: a task picked out by its SyncTask property updated and added' {
+    $id = ($task | Add-SyncTask).TaskID
+    $picked = Get-SyncTask $id | Select-Object SyncTask
+    $updated = (Update-SyncTask $picked -TaskID $id).TaskID
+    $added = (Add-SyncTask $picked).TaskID
+    $null = Remove-SyncTask $id, $added -Force
+    $updated -eq $id -and $added -is [guid]
+}
+
 Test 'tracking: a store of the engine''s types read, exported and imported back' {
     $id = '1f2e3d4c=5b6a7988'
     $dir = New-Item -ItemType Directory -Force ([IO.Path]::Combine((Get-SyncServiceSettings).TaskQueuePath, 'SyncTasks'))

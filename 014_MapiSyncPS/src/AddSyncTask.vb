@@ -87,11 +87,12 @@ Partial Public Class AddSyncTask
                         Return pso.Properties("task").Value
                     ElseIf TypeOf pso.Properties("Task").Value Is ServiceTaskItem Then
                         Return pso.Properties("task").Value
-                    ElseIf pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is SyncTask Then
-                        Return pso.Properties("SyncTask").Value
-                    ElseIf pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is ServiceTaskItem Then
-                        Return pso.Properties("SyncTask").Value
                     End If
+                End If
+                If pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is SyncTask Then
+                    Return pso.Properties("SyncTask").Value
+                ElseIf pso.Properties.Match("SyncTask").Count > 0 AndAlso TypeOf pso.Properties("SyncTask").Value Is ServiceTaskItem Then
+                    Return pso.Properties("SyncTask").Value
                 End If
             End If
             Return inputData

@@ -89,7 +89,10 @@ Public Class UpdateSyncTask
                         Return p.Properties.Item("task").Value
                     ElseIf (TypeOf p.Properties.Item("Task").Value Is ServiceTaskItem) Then
                         Return p.Properties.Item("task").Value
-                    ElseIf (TypeOf p.Properties.Item("SyncTask").Value Is SyncTask) Then
+                    End If
+                End If
+                If (p.Properties.Match("SyncTask").Count) Then
+                    If (TypeOf p.Properties.Item("SyncTask").Value Is SyncTask) Then
                         Return p.Properties.Item("SyncTask").Value
                     ElseIf (TypeOf p.Properties.Item("SyncTask").Value Is ServiceTaskItem) Then
                         Return p.Properties.Item("SyncTask").Value
