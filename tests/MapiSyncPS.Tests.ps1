@@ -60,6 +60,10 @@ Test 'queue: a task picked out by its SyncTask property updated and added' {
     $updated -eq $id -and $added -is [guid]
 }
 
+Test 'tracking: an export of a partial ID with a wildcard refused before it asks' {
+    try { Export-TrackingTable '1f2e3d4c=5b6a*' $tmp; $false } catch { $_.FullyQualifiedErrorId -like 'ParameterArgumentValidationError*' }
+}
+
 Test 'tracking: a store of the engine''s types read, exported and imported back' {
     $id = '1f2e3d4c=5b6a7988'
     $dir = New-Item -ItemType Directory -Force ([IO.Path]::Combine((Get-SyncServiceSettings).TaskQueuePath, 'SyncTasks'))

@@ -27,9 +27,9 @@ Friend Class ValidateSyncTrackingIDAttribute
                                 "SyncTrackingID is null or empty.")
             End If
 
-            ' The pattern is not anchored, so it only needs to appear somewhere in the text. For
-            ' example, "x1a=2by" passes.
-            If Not Regex.IsMatch(arguments.ToString, "[a-fA-F0-9]+=[a-fA-F0-9]+") Then
+            ' The pattern is anchored, so the whole text must match it. For
+            ' example, "x1a=2by" fails.
+            If Not Regex.IsMatch(arguments.ToString, "^[a-fA-F0-9]+=[a-fA-F0-9]+\z") Then
                 Throw New System.Management.Automation.ValidationMetadataException(
                     "SyncTrackingID is not in the correct format.")
             End If
