@@ -130,8 +130,8 @@ Friend Class ctlActiveTask
             If targetTotalItems <> 0 Then progTargetItemsEnumeration.Value = targetItemsEnumerated / targetTotalItems * 100
             If sourceItemsToAnalyze <> 0 Then progSourceItemAnalysis.Value = sourceItemsAnalyzed / sourceItemsToAnalyze * 100
             If targetItemsToAnalyze <> 0 Then progTargetItemAnalysis.Value = targetItemsAnalyzed / targetItemsToAnalyze * 100
-            If targetTotalItemsToProcess <> 0 Then progItemsProcessing.Value = targetItemsProcessed / targetTotalItemsToProcess * 100
-            If targetTotalItemsToProcess <> 0 Then progItemsCompleted.Value = itemsCompleted / targetTotalItemsToProcess * 100
+            If targetTotalItemsToProcess > 0 Then progItemsProcessing.Value = targetItemsProcessed / targetTotalItemsToProcess * 100
+            If targetTotalItemsToProcess > 0 Then progItemsCompleted.Value = itemsCompleted / targetTotalItemsToProcess * 100
         Catch
         End Try
         _updating = False
