@@ -30,7 +30,6 @@ ps.Properties.Add(New PSNoteProperty(PropName, value))
         Catch ex As Exception
         End Try
 
-    pso.Members.Add(defPropSet)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
