@@ -156,12 +156,11 @@ Public Class HuffmanTree
                 End If
             Next
         End If
-        ' A run survives only if its total is more than twice its length. That means three or more
-        ' occurrences: a pair seen twice has 4, which is not above 4, and one seen three times has
-        ' 6.
+        ' A run survives only if its total is at least twice its length, that is if it occurs twice
+        ' or more: a pair seen twice has 4.
         For Each x In stats.ToArray
             If x.Key.Length > 1 Then
-                If x.Value <= x.Key.Length * 2 Then
+                If x.Value < x.Key.Length * 2 Then
                     stats.Remove(x.Key)
                 End If
             End If
@@ -170,9 +169,9 @@ Public Class HuffmanTree
         Dim d As New Dictionary(Of String, Double)
         Dim total = stats.Sum(Function(c) c.Value)
         For Each kvp In stats
-            d(kvp.Key) = kvp.Value / total
-            ' The fixed frequencies are percentages, while d holds fractions of the total, so a
-            ' listed character usually ends up with its fixed value.
+            ' In percent as the fixed frequencies. The default tree keeps the plain share, as the
+            ' text coded with it must still decode.
+            d(kvp.Key) = kvp.Value / total * If(usingDefault, 1, 100)
             If kvp.Key.Length = 1 AndAlso engFreq.ContainsKey(kvp.Key) Then
                 If usingDefault Then
                     d(kvp.Key) = engFreq(kvp.Key)

@@ -164,7 +164,7 @@ Public Class Tree
 
         For Each pair In charFreq.ToArray
             'Mindestens 2 fach vorkommend
-            If pair.Key.Length > 1 AndAlso pair.Value <= pair.Key.Length * 2 Then
+            If pair.Key.Length > 1 AndAlso pair.Value < pair.Key.Length * 2 Then
                 charFreq.Remove(pair.Key)
             End If
         Next
@@ -174,11 +174,12 @@ Public Class Tree
         Dim total As Decimal = charFreq.Sum(Function(freq) freq.Value)
 
         For Each entry In charFreq
-            ' Share of the total weight, between 0 and 1.
-            charProp(entry.Key) = entry.Value / total
+            ' Share of the total weight, in percent as the English table. The default tree keeps
+            ' the plain share, as the text coded with it must still decode.
+            charProp(entry.Key) = entry.Value / total * If(usingDefault, 1, 100)
 
             ' The English percentages replace the share when larger, and in default mode always.
-            If engFreq.ContainsKey(entry.Key) Then
+            If entry.Key.Length = 1 AndAlso engFreq.ContainsKey(entry.Key) Then
                 If usingDefault Then
                     charProp(entry.Key) = engFreq(entry.Key)
                 ElseIf charProp(entry.Key) < engFreq(entry.Key) Then
@@ -260,7 +261,9 @@ Public Class Tree
 
             If res = 0 Then
                 ' Merged nodes have no Value; on equal weight they sort after leaves.
-                If String.IsNullOrEmpty(x.Value) Then
+                If String.IsNullOrEmpty(x.Value) AndAlso String.IsNullOrEmpty(y.Value) Then
+                    Return 0
+                ElseIf String.IsNullOrEmpty(x.Value) Then
                     Return 1
                 ElseIf String.IsNullOrEmpty(y.Value) Then
                     Return -1
