@@ -221,14 +221,7 @@ Public Class Recipients
             If value.RowID < 0 Then
                 value.RowID = RecipientNum
             End If
-            Dim adr = CType({value}, LPADRList)
-            Dim fb = _msg.IMessage.ModifyRecipients(ModifyRecipientsFlags.MODRECIP_MODIFY, adr)
-            __.FreeAddrListPTR(adr)
-            If fb.Success Then
-                _msg.SaveChanges(False)
-            Else
-                Throw fb.ToMapiExceptionNoParams(New Delegates.D_GETLASTERROR(AddressOf _msg.IMessage.GETLASTERROR))
-            End If
+            SetAll({value})
         End Set
     End Property
 
