@@ -1,5 +1,4 @@
 Imports EnEx.CustomExceptions.NonPublic
-Imports EnEx.Shared.NonPublic
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters
 Imports EnEx.Serialization.Interfaces

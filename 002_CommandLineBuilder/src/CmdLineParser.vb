@@ -1,5 +1,3 @@
-Imports FormattedCredential
-
 Public Class CmdLineParser(Of RequiredParams, OptionalParams)
   Inherits CmdLineParser(Of RequiredParams)
 
