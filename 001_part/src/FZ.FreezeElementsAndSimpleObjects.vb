@@ -119,8 +119,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = e.GetType
-
         bw.Write(GetMarker(Markers.ElementIsTypeArray))
         bw.Write(e.Length)
         For Each elem As Type In e
@@ -152,8 +150,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = e.GetType
-
         bw.Write(GetMarker(Markers.ElementIsUInt16Array))
         bw.Write(e.Length)
 
@@ -182,8 +178,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = e.GetType
-
         bw.Write(GetMarker(Markers.ElementIsUInt32Array))
         bw.Write(e.Length)
 
@@ -210,8 +204,6 @@ Partial Public Class FZ
             bw.Write(GetMarker(Markers.ElementEnd))
             Return bw.BaseStream.Position - start
         End If
-
-        Dim t As Type = e.GetType
 
         bw.Write(GetMarker(Markers.ElementIsUInt64Array))
         bw.Write(e.Length)
@@ -355,7 +347,6 @@ Partial Public Class FZ
         bw.Write(CByte(0))
 
         For Each f As FieldInfo In members
-            Dim fn As String = f.Name
             FreezeField(e, f, OBJ_T, oref, sref, bw, IgnoreUnsupportedTypes)
         Next
 
@@ -396,7 +387,6 @@ Partial Public Class FZ
                 End If
 
                 For Each pf In privateMembers
-                    Dim fn As String = pf.Name
                     FreezeField(e, pf, tmp, oref, sref, bw, IgnoreUnsupportedTypes)
                 Next
             End If
@@ -448,7 +438,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = obj.GetType
         bw.Write(GetMarker(Markers.ObjectIsByteArray))
         bw.Write(obj.Length)
         ' Write(Byte()) emits the raw bytes only. The length written just above is the reader's
@@ -541,8 +530,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = obj.GetType
-
         bw.Write(GetMarker(Markers.ObjectIsDateArray))
         bw.Write(obj.Length)
         For Each v As Date In obj
@@ -569,8 +556,6 @@ Partial Public Class FZ
             Return bw.BaseStream.Position - start
         End If
 
-        Dim t As Type = obj.GetType
-
         bw.Write(GetMarker(Markers.ObjectIsDecimalArray))
         bw.Write(obj.Length)
         For Each v As Decimal In obj
@@ -596,8 +581,6 @@ Partial Public Class FZ
             bw.Write(GetMarker(Markers.ObjectEnd))
             Return bw.BaseStream.Position - start
         End If
-
-        Dim t As Type = obj.GetType
 
         bw.Write(GetMarker(Markers.ObjectIsDoubleArray))
         bw.Write(obj.Length)

@@ -5,8 +5,6 @@ Partial Public Class FZ
 #Region "Freeze Fields"
     Private Shared Function FreezeField(ByVal parentObj As Object, ByVal f As Reflection.FieldInfo, ot As Type, oref As objRefs, sref As strRefs, bw As BinaryWriter, IgnoreUnsupportedTypes As Boolean) As Integer
 
-        Dim fName As String = f.Name
-
         'Check for ignore attribute:
         If 1 = f.GetCustomAttributes(GetType(IgnoreAttribute), False).Count Then
             bw.Write(GetMarker(Markers.FieldIsEmpty))

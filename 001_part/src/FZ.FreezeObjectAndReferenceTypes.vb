@@ -258,7 +258,6 @@ GotConstructor:
 
         Dim fis As Reflection.FieldInfo() = t.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
         For Each fi As Reflection.FieldInfo In fis
-            Dim name As String = fi.Name
             If IgnoredFieldNames.Contains(fi.Name) Then
             ElseIf IgnoredFieldNamePatterns.Any(Function(pattern) pattern.IsMatch(fi.Name)) Then
             Else
@@ -311,7 +310,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsSByteArray))) : bw.Write(obj.Length)
         For Each val As SByte In obj
             bw.Write(val)
@@ -356,7 +354,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsSingleArray))) : bw.Write(obj.Length)
         For Each val As Single In obj
             bw.Write(val)
@@ -370,7 +367,6 @@ GotConstructor:
         If strRefIndex = -1 Then sref.Add(obj)
         Dim refIndex As Integer = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(obj)
-        Dim t As Type = obj.GetType
         Dim startPos As Integer = CInt(bw.BaseStream.Position)
         If refIndex = -1 Then
             If Not strRefIndex = -1 Then
@@ -425,7 +421,6 @@ GotConstructor:
         Dim refIndex As Integer = GetRefIndex(obj, oref)
         If refIndex = -1 Then oref.Add(sobj)
 
-        Dim t As Type = sobj.GetType
         Dim startPos As Integer = CInt(bw.BaseStream.Position)
         If refIndex = -1 Then
             If Not strRefIndex = -1 Then
@@ -471,7 +466,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsTypeArray))) : bw.Write(obj.Length)
         For Each f As Type In obj
             If f Is Nothing Then
@@ -498,7 +492,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt16Array))) : bw.Write(obj.Length)
         For Each val As UInt16 In obj
             bw.Write(val)
@@ -517,7 +510,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt32Array))) : bw.Write(obj.Length)
         For Each val As UInt32 In obj
             bw.Write(val)
@@ -536,7 +528,6 @@ GotConstructor:
             bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
-        Dim t As Type = obj.GetType
         bw.Write(CUShort(GetMarker(Markers.ObjectIsUInt64Array))) : bw.Write(obj.Length)
         For Each val As UInt64 In obj
             bw.Write(val)

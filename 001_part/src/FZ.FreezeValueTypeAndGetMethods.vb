@@ -129,7 +129,6 @@ Partial Public Class FZ
             End If
             bw.Write(System.Convert.ToByte(0))
             For Each fld As FieldInfo In fields
-                Dim fn = fld.Name
                 FreezeField(obj, fld, ots, oref, sref, bw, IgnoreUnsupportedTypes)
             Next
             Dim bt = ots.BaseType
@@ -154,7 +153,6 @@ Partial Public Class FZ
                         bw.Write(idx)
                     End If
                     For Each fld As FieldInfo In pf
-                        Dim fn = fld.Name
                         FreezeField(obj, fld, bt, oref, sref, bw, IgnoreUnsupportedTypes)
                     Next
                 End If

@@ -305,7 +305,7 @@ Partial Public Class FZ
 				Else
 					bw.Write(GetMarker(markers.ElementIsArray))
 
-					Dim fres As Integer = FreezeArray(e, oref, sref, bw, IgnoreUnsupportedTypes)
+					FreezeArray(e, oref, sref, bw, IgnoreUnsupportedTypes)
 					bw.Write(GetMarker(markers.ElementEnd))
 				End If
 			Else
@@ -335,8 +335,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsBooleanArray))
 			bw.Write(e.Length)
@@ -393,8 +391,6 @@ Partial Public Class FZ
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
 
-			Dim baseType As Type = e.GetType()
-
 			bw.Write(GetMarker(markers.ElementIsCharArray))
 			bw.Write(New String(e))
 			bw.Write(GetMarker(markers.ElementEnd))
@@ -425,7 +421,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsDateArray))
 			bw.Write(e.Length)
@@ -453,7 +448,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsDecimalArray))
 			bw.Write(e.Length)
@@ -481,7 +475,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsDoubleArray))
 			bw.Write(e.Length)
@@ -518,7 +511,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsGuidArray))
 			bw.Write(e.Length)
@@ -546,7 +538,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsInt16Array))
 			bw.Write(e.Length)
@@ -574,7 +565,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsInt32Array))
 			bw.Write(e.Length)
@@ -602,7 +592,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsInt64Array))
 			bw.Write(e.Length)
@@ -630,7 +619,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsSByteArray))
 			bw.Write(e.Length)
@@ -693,7 +681,6 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementEnd))
 			Return CInt((bw.BaseStream.Position - strtPosition))
 		Else
-			Dim baseType As Type = e.GetType()
 
 			bw.Write(GetMarker(markers.ElementIsSingleArray))
 			bw.Write(e.Length)

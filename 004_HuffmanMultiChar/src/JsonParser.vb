@@ -88,7 +88,6 @@ Public Class JsonParser
     Private Function MoveToKeyValueDelimiter() As Boolean
         Dim curChar As Char
         Do While Not EOF()
-            Dim prevChar = curChar
             curChar = json.ReadChar()
 
             If curChar = ":"c Then
@@ -104,7 +103,6 @@ Public Class JsonParser
     Private Function MoveToKeyStart() As Boolean
         Dim curChar As Char
         Do While Not EOF()
-            Dim prevChar = curChar
             curChar = json.ReadChar()
 
             If curChar = ControlChars.Quote Then
@@ -120,7 +118,6 @@ Public Class JsonParser
     Private Function MoveToArrayStart() As Boolean
         Dim curChar As Char
         Do While Not EOF()
-            Dim prevChar = curChar
             curChar = json.ReadChar()
 
             If curChar = "["c Then
@@ -172,7 +169,6 @@ Public Class JsonParser
     Private Function MoveToValueTerminator(ByRef terminatorType As Terminators) As Boolean
         Dim curChar As Char
         Do While Not EOF()
-            Dim prevChar = curChar
             curChar = json.ReadChar()
             If curChar = ","c Then
                 terminatorType = Terminators.NextValue
@@ -386,7 +382,6 @@ Public Class JsonParser
     ''' </summary>
     Private Function MoveToValueStart(ByRef valueType As ValueTypes) As Boolean
         Dim curChar As Char
-        Dim curPos = json.CharPosition
         Try
             Do While EOF() = False
                 Dim prevChar = curChar
@@ -629,7 +624,6 @@ Public Class JsonParser
                 Case ObjTypes.Obj
 
             End Select
-            Dim prevObjType = objType
         End While
     End Function
     ''' <summary>

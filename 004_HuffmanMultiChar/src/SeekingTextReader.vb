@@ -170,7 +170,6 @@ Public Class SeekingTextReader
         Dim charOut(3) As Char
         Dim charCount = _decoder.GetChars(bytes, 0, size, charOut, 0, True)
         If charCount Then
-            Dim chCount As Integer = AscW(charOut(0))
             ' Re-encoding the single char gives its byte width. For a two-byte character followed
             ' by ASCII, four bytes are read and the stream steps back two.
             Dim byteCount = _encoder.GetByteCount(charOut, 0, 1, True)
