@@ -154,7 +154,7 @@ Partial Public Class FZ
         bw.Write(e.Length)
 
         For Each elem As UInt16 In e
-            bw.Write(CUShort(elem))
+            bw.Write(elem)
         Next
 
         bw.Write(GetMarker(Markers.ElementEnd))
@@ -182,7 +182,7 @@ Partial Public Class FZ
         bw.Write(e.Length)
 
         For Each elem As UInteger In e
-            bw.Write(CUInt(elem))
+            bw.Write(elem)
         Next
 
         bw.Write(GetMarker(Markers.ElementEnd))
@@ -209,7 +209,7 @@ Partial Public Class FZ
         bw.Write(e.Length)
 
         For Each elem As ULong In e
-            bw.Write(CULng(elem))
+            bw.Write(elem)
         Next
 
         bw.Write(GetMarker(Markers.ElementEnd))
@@ -559,7 +559,7 @@ Partial Public Class FZ
         bw.Write(GetMarker(Markers.ObjectIsDecimalArray))
         bw.Write(obj.Length)
         For Each v As Decimal In obj
-            bw.Write(CDec(v))
+            bw.Write(v)
         Next
 
         bw.Write(GetMarker(Markers.ObjectEnd))
@@ -586,7 +586,7 @@ Partial Public Class FZ
         bw.Write(obj.Length)
 
         For Each v As Double In obj
-            bw.Write(CDbl(v))
+            bw.Write(v)
         Next
 
         bw.Write(GetMarker(Markers.ObjectEnd))

@@ -178,7 +178,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, ss)
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, ss)
         End If
@@ -197,7 +197,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, ba)
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, ba)
         End If
@@ -211,7 +211,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, tmp)
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, tmp)
         End If
@@ -224,7 +224,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, oref(length))
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, oref(length))
         End If
@@ -237,7 +237,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, String.Copy(sref(length)))
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, String.Copy(sref(length)))
         End If
@@ -253,7 +253,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, tmp)
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, tmp)
         End If
@@ -268,7 +268,7 @@ Partial Public Class FZ
         If ot.IsValueType Then
             Dim x = CType(obj, ValueType)
             myfi.SetValue(x, tmp)
-            obj = CType(x, Object)
+            obj = x
         Else
             myfi.SetValue(obj, tmp)
         End If

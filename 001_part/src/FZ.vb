@@ -156,7 +156,7 @@ Partial Public Class FZ
 			sref.Add(etn)
 		Else
 			bw.Write(GetMarker(markers.ObjectTypeNameRef))
-			bw.Write(CInt(etnIdx))
+			bw.Write(etnIdx)
 		End If
 		bw.Write(obj.Length)
 		For Each e As Object In obj
@@ -479,7 +479,7 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementIsDoubleArray))
 			bw.Write(e.Length)
 			For Each v As Double In e
-				bw.Write(CDbl(v))
+				bw.Write(v)
 			Next
 
 			bw.Write(GetMarker(markers.ElementEnd))
@@ -685,7 +685,7 @@ Partial Public Class FZ
 			bw.Write(GetMarker(markers.ElementIsSingleArray))
 			bw.Write(e.Length)
 			For Each v As Single In e
-				bw.Write(CSng(v))
+				bw.Write(v)
 			Next
 
 			bw.Write(GetMarker(markers.ElementEnd))
