@@ -88,59 +88,59 @@ Public Module Extensions
 
         For bytesInIndex = 0 To bytesIn.Length - 1 Step 1
             'Super inefficient for multiple compares
-            'Quints
-            Dim currQuint As String = Nothing
+            'Quads and triples
+            Dim currQuad As String = Nothing
             ' Window guards are measured against the terminator index T = bytesIn.Length - 1. No
             ' group ever takes in the terminator, so the final Else always codes it alone. For
             ' "Hello", T is 5: the four-byte window exists only at index 0 (0 + 4 < 5), three-byte
             ' windows at 0 and 1, and two-byte windows at 0 to 2.
             If bytesInIndex + 4 < bytesIn.Length - 1 Then
-                currQuint = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
+                currQuad = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
             End If
-            Dim currQuintTrip As String = Nothing
+            Dim currTrip0 As String = Nothing
             If bytesInIndex + 3 < bytesIn.Length - 1 Then
-                currQuintTrip = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2))
+                currTrip0 = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2))
             End If
-            Dim currQuadTrip As String = Nothing
+            Dim currTrip1 As String = Nothing
             If bytesInIndex + 4 < bytesIn.Length - 1 Then
-                currQuadTrip = Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
+                currTrip1 = Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
             End If
             'Doubles
-            Dim currQuadDbl As String = Nothing
+            Dim currDbl0 As String = Nothing
             If bytesInIndex + 2 < bytesIn.Length - 1 Then
-                currQuadDbl = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1))
+                currDbl0 = Chr(bytesIn(bytesInIndex)) & Chr(bytesIn(bytesInIndex + 1))
             End If
-            Dim currTripDbl As String = Nothing
+            Dim currDbl1 As String = Nothing
             If bytesInIndex + 3 < bytesIn.Length - 1 Then
-                currTripDbl = Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2))
+                currDbl1 = Chr(bytesIn(bytesInIndex + 1)) & Chr(bytesIn(bytesInIndex + 2))
             End If
-            Dim currQuintDbl As String = Nothing
+            Dim currDbl2 As String = Nothing
             If bytesInIndex + 4 < bytesIn.Length - 1 Then
-                currQuintDbl = Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
+                currDbl2 = Chr(bytesIn(bytesInIndex + 2)) & Chr(bytesIn(bytesInIndex + 3))
             End If
             'Singles
-            Dim currQuadc As Char = Chr(bytesIn(bytesInIndex))
+            Dim currChar0 As Char = Chr(bytesIn(bytesInIndex))
             ' Singles left unset keep the Char default, Chr(0). Each branch below reads only
             ' windows whose guards follow from its own guard (i + 4 < T implies i + 2 < T). So no
             ' unset single and no Nothing window is ever looked up or passed to ContainsKey.
-            Dim currQuadtrip1 As Char
+            Dim currChar1 As Char
             If bytesInIndex + 2 < bytesIn.Length - 1 Then
-                currQuadtrip1 = Chr(bytesIn(bytesInIndex + 1))
+                currChar1 = Chr(bytesIn(bytesInIndex + 1))
             End If
-            Dim currQuadtrip2 As Char
+            Dim currChar2 As Char
             If bytesInIndex + 3 < bytesIn.Length - 1 Then
-                currQuadtrip2 = Chr(bytesIn(bytesInIndex + 2))
+                currChar2 = Chr(bytesIn(bytesInIndex + 2))
             End If
-            Dim currQuadtrip3 As Char
+            Dim currChar3 As Char
             If bytesInIndex + 4 < bytesIn.Length - 1 Then
-                currQuadtrip3 = Chr(bytesIn(bytesInIndex + 3))
+                currChar3 = Chr(bytesIn(bytesInIndex + 3))
             End If
 
             ' Only the longest window that exists whole in the index picks the branch. The best
             ' split is then searched within those bytes only, never across into the next window.
             ' Every split covers exactly the same bytes, which is why the index advance at the end
             ' of each branch is fixed.
-            If currQuint IsNot Nothing AndAlso charIndex.ContainsKey(currQuint) Then
+            If currQuad IsNot Nothing AndAlso charIndex.ContainsKey(currQuad) Then
                 'Select the best route
                 Dim tmpBinList As New List(Of UInteger) From {
                         UInteger.MaxValue,
@@ -157,49 +157,49 @@ Public Module Extensions
                 ' never picks them. Slot positions must match QuadWeightIndexes, because the
                 ' winning position is compared against those values. Slots 0 and 7 are always
                 ' filled.
-                tmpBinList(0) = charIndex(currQuint).Count
+                tmpBinList(0) = charIndex(currQuad).Count
 
-                If charIndex.ContainsKey(currQuintTrip) Then
-                    tmpBinList(1) = charIndex(currQuintTrip).Count
-                    tmpBinList(1) += charIndex(CStr(currQuadtrip3)).Count
+                If charIndex.ContainsKey(currTrip0) Then
+                    tmpBinList(1) = charIndex(currTrip0).Count
+                    tmpBinList(1) += charIndex(CStr(currChar3)).Count
                 End If
 
-                If charIndex.ContainsKey(currQuadTrip) Then
-                    tmpBinList(2) = charIndex(currQuadc).Count
-                    tmpBinList(2) += charIndex(currQuadTrip).Count
+                If charIndex.ContainsKey(currTrip1) Then
+                    tmpBinList(2) = charIndex(currChar0).Count
+                    tmpBinList(2) += charIndex(currTrip1).Count
                 End If
 
-                If charIndex.ContainsKey(currQuadDbl) AndAlso
-                    charIndex.ContainsKey(currQuintDbl) Then
-                    tmpBinList(3) = charIndex(currQuadDbl).Count
-                    tmpBinList(3) += charIndex(currQuintDbl).Count
+                If charIndex.ContainsKey(currDbl0) AndAlso
+                    charIndex.ContainsKey(currDbl2) Then
+                    tmpBinList(3) = charIndex(currDbl0).Count
+                    tmpBinList(3) += charIndex(currDbl2).Count
                 End If
 
-                If charIndex.ContainsKey(currQuadDbl) Then
-                    tmpBinList(4) = charIndex(currQuadDbl).Count
-                    tmpBinList(4) += charIndex(CStr(currQuadtrip2)).Count
-                    tmpBinList(4) += charIndex(CStr(currQuadtrip3)).Count
+                If charIndex.ContainsKey(currDbl0) Then
+                    tmpBinList(4) = charIndex(currDbl0).Count
+                    tmpBinList(4) += charIndex(CStr(currChar2)).Count
+                    tmpBinList(4) += charIndex(CStr(currChar3)).Count
                 End If
 
-                If charIndex.ContainsKey(currTripDbl) Then
-                    tmpBinList(5) = charIndex(currQuadc).Count
-                    tmpBinList(5) += charIndex(currTripDbl).Count
-                    tmpBinList(5) += charIndex(CStr(currQuadtrip3)).Count
+                If charIndex.ContainsKey(currDbl1) Then
+                    tmpBinList(5) = charIndex(currChar0).Count
+                    tmpBinList(5) += charIndex(currDbl1).Count
+                    tmpBinList(5) += charIndex(CStr(currChar3)).Count
                 End If
 
-                If charIndex.ContainsKey(currQuintDbl) Then
-                    tmpBinList(6) = charIndex(currQuadc).Count
-                    tmpBinList(6) += charIndex(CStr(currQuadtrip1)).Count
-                    tmpBinList(6) += charIndex(currQuintDbl).Count
+                If charIndex.ContainsKey(currDbl2) Then
+                    tmpBinList(6) = charIndex(currChar0).Count
+                    tmpBinList(6) += charIndex(CStr(currChar1)).Count
+                    tmpBinList(6) += charIndex(currDbl2).Count
                 End If
 
                 ' The all-singles split is always filled and is the fallback. Single characters
                 ' are looked up without ContainsKey, so the tree must hold a code for every
                 ' character that can occur, or KeyNotFoundException is raised.
-                tmpBinList(7) = charIndex(currQuadc).Count
-                tmpBinList(7) += charIndex(CStr(currQuadtrip1)).Count
-                tmpBinList(7) += charIndex(CStr(currQuadtrip2)).Count
-                tmpBinList(7) += charIndex(CStr(currQuadtrip3)).Count
+                tmpBinList(7) = charIndex(currChar0).Count
+                tmpBinList(7) += charIndex(CStr(currChar1)).Count
+                tmpBinList(7) += charIndex(CStr(currChar2)).Count
+                tmpBinList(7) += charIndex(CStr(currChar3)).Count
 
                 ' IndexOf returns the first position holding the minimum, so on a tie the split
                 ' listed earlier wins. If the whole group costs 9 bits and four singles cost 3 + 2
@@ -209,7 +209,7 @@ Public Module Extensions
                         ' OfType(Of Boolean) turns the non-generic BitArray into a typed sequence
                         ' in index order. Convert.ToByte gives 1 for True and 0 for False, ready
                         ' for the shift.
-                        For Each bitBool As Byte In tree.CharIndex(currQuint).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currQuad).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             ' Bits are packed least-significant first: stream bit k lands at bit k
                             ' And 7 of byte k \ 8, the order HuffmanDecompress reads them in.
                             ' BitArray index 0 is written first, so it must be the first branch
@@ -224,7 +224,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.DblDbl
-                        For Each bitBool As Byte In tree.CharIndex(currQuadDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -235,7 +235,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(currQuintDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl2).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -246,7 +246,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.DblOneOne
-                        For Each bitBool As Byte In tree.CharIndex(currQuadDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -257,7 +257,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -268,7 +268,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -279,7 +279,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.OneDblOne
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -290,7 +290,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(currTripDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl1).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -301,7 +301,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -312,7 +312,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.OneOneDbl
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -323,7 +323,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -334,7 +334,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(currQuintDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl2).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -345,7 +345,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.TripOne
-                        For Each bitBool As Byte In tree.CharIndex(currQuintTrip).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currTrip0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -356,7 +356,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -367,7 +367,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.OneTrip
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -378,7 +378,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(currQuadTrip).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currTrip1).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -389,7 +389,7 @@ Public Module Extensions
                             End If
                         Next
                     Case QuadWeightIndexes.FourChar
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -400,7 +400,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -411,7 +411,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -422,7 +422,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar3)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -436,8 +436,8 @@ Public Module Extensions
                 ' Together with the For loop's own Step 1, this moves past all four bytes of the
                 ' window. VB lets the body change the loop variable.
                 bytesInIndex += 3
-            ElseIf currQuintTrip IsNot Nothing AndAlso charIndex.ContainsKey(currQuintTrip) Then
-                'No quint, test quint trip
+            ElseIf currTrip0 IsNot Nothing AndAlso charIndex.ContainsKey(currTrip0) Then
+                'No quad, test the triple
                 Dim tmpBinList As New List(Of UInteger) From {
                         UInteger.MaxValue,
                         UInteger.MaxValue,
@@ -446,25 +446,25 @@ Public Module Extensions
                     }
                 ' Same scheme for three bytes. Slot positions must match TripWeightIndexes, and
                 ' slots 0 and 3 are always filled.
-                tmpBinList(0) = charIndex(currQuintTrip).Count
+                tmpBinList(0) = charIndex(currTrip0).Count
 
-                If charIndex.ContainsKey(currQuadDbl) Then
-                    tmpBinList(1) = charIndex(currQuadDbl).Count
-                    tmpBinList(1) += charIndex(CStr(currQuadtrip2)).Count
+                If charIndex.ContainsKey(currDbl0) Then
+                    tmpBinList(1) = charIndex(currDbl0).Count
+                    tmpBinList(1) += charIndex(CStr(currChar2)).Count
                 End If
 
-                If charIndex.ContainsKey(currTripDbl) Then
-                    tmpBinList(2) = charIndex(currQuadc).Count
-                    tmpBinList(2) += charIndex(currTripDbl).Count
+                If charIndex.ContainsKey(currDbl1) Then
+                    tmpBinList(2) = charIndex(currChar0).Count
+                    tmpBinList(2) += charIndex(currDbl1).Count
                 End If
 
-                tmpBinList(3) = charIndex(currQuadc).Count
-                tmpBinList(3) += charIndex(CStr(currQuadtrip1)).Count
-                tmpBinList(3) += charIndex(CStr(currQuadtrip2)).Count
+                tmpBinList(3) = charIndex(currChar0).Count
+                tmpBinList(3) += charIndex(CStr(currChar1)).Count
+                tmpBinList(3) += charIndex(CStr(currChar2)).Count
 
                 Select Case tmpBinList.IndexOf(tmpBinList.Min())
                     Case TripWeightIndexes.TripChar
-                        For Each bitBool As Byte In tree.CharIndex(currQuintTrip).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currTrip0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -475,7 +475,7 @@ Public Module Extensions
                             End If
                         Next
                     Case TripWeightIndexes.DblOne
-                        For Each bitBool As Byte In tree.CharIndex(currQuadDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -486,7 +486,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -498,7 +498,7 @@ Public Module Extensions
                         Next
 
                     Case TripWeightIndexes.OneDbl
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -509,7 +509,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(currTripDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl1).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -520,7 +520,7 @@ Public Module Extensions
                             End If
                         Next
                     Case TripWeightIndexes.ThreeChar
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -531,7 +531,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -542,7 +542,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar2)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -555,21 +555,21 @@ Public Module Extensions
                 End Select
                 ' Together with Step 1, this moves past all three bytes of the window.
                 bytesInIndex += 2
-            ElseIf currQuadDbl IsNot Nothing AndAlso charIndex.ContainsKey(currQuadDbl) Then
-                'No quint trip, test double
+            ElseIf currDbl0 IsNot Nothing AndAlso charIndex.ContainsKey(currDbl0) Then
+                'No triple, test the double
                 Dim tmpBinList As New List(Of UInteger) From {
                         UInteger.MaxValue,
                         UInteger.MaxValue
                     }
                 ' Two bytes: the pair as one group against two singles. Slot positions must match
                 ' DblWeightIndexes.
-                tmpBinList(0) = charIndex(currQuadDbl).Count
-                tmpBinList(1) = charIndex(CStr(currQuadc)).Count
-                tmpBinList(1) += charIndex(CStr(currQuadtrip1)).Count
+                tmpBinList(0) = charIndex(currDbl0).Count
+                tmpBinList(1) = charIndex(CStr(currChar0)).Count
+                tmpBinList(1) += charIndex(CStr(currChar1)).Count
 
                 Select Case tmpBinList.IndexOf(tmpBinList.Min())
                     Case DblWeightIndexes.Dbl
-                        For Each bitBool As Byte In tree.CharIndex(currQuadDbl).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(currDbl0).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -580,7 +580,7 @@ Public Module Extensions
                             End If
                         Next
                     Case DblWeightIndexes.TwoChar
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -591,7 +591,7 @@ Public Module Extensions
                             End If
                         Next
 
-                        For Each bitBool As Byte In tree.CharIndex(CStr(currQuadtrip1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                        For Each bitBool As Byte In tree.CharIndex(CStr(currChar1)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                             tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                             currByteCounter += 1
 
@@ -607,7 +607,7 @@ Public Module Extensions
             Else
                 ' No group applies, so one byte is coded alone. This is also the path that always
                 ' codes the Chr(0) terminator.
-                For Each bitBool As Byte In tree.CharIndex(CStr(currQuadc)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
+                For Each bitBool As Byte In tree.CharIndex(CStr(currChar0)).OfType(Of Boolean).Select(Function(__) Convert.ToByte(__))
                     tmpByteList(tmpByteList.Count - 1) = tmpByteList(tmpByteList.Count - 1) Or CByte(bitBool << (currByteCounter And 7))
                     currByteCounter += 1
 
