@@ -577,9 +577,9 @@ Partial Public Class FZ
         Runtime.InteropServices.Marshal.ZeroFreeBSTR(_BSTR)
 
         'encrypt string:
-        Dim HowTo As New EncryptionHelper.Data(f.Name)
+        Dim key As New EncryptionHelper.Data(f.Name)
         Dim Sym As New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
-        str = Sym.Encrypt(New EncryptionHelper.Data(str), HowTo).ToBase64
+        str = Sym.Encrypt(New EncryptionHelper.Data(str), key).ToBase64
 
         Dim objRefIndex As Integer = -1
 

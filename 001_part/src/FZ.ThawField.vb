@@ -330,8 +330,8 @@ Partial Public Class FZ
                     Case Markers.FieldIsSecureString
                         Dim v1 As String = data.ReadString
                         Dim rEnc As EncryptionHelper.Data = New EncryptionHelper.Data(fldName)
-                        Dim aes As EncryptionHelper.Symmetric = New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
-                        v1 = aes.Decrypt(New EncryptionHelper.Data(EncryptionHelper.Utils.FromBase64(v1)), rEnc).ToString
+                        Dim des As EncryptionHelper.Symmetric = New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
+                        v1 = des.Decrypt(New EncryptionHelper.Data(EncryptionHelper.Utils.FromBase64(v1)), rEnc).ToString
 
                         Dim sec As SecureString = New SecureString
                         For Each c In v1

@@ -302,9 +302,9 @@ Partial Public Class FZ
                 ElseIf (oCultureInfoMarker = Markers.ObjectTypeNameRef) Then
                     sCultureInfoName = sref(data.ReadInt32)
                 End If
-                Dim oCuluteInfo = New System.Globalization.CultureInfo(sCultureInfoName)
-                oref.Add(oCuluteInfo)
-                rslt = oCuluteInfo
+                Dim oCultureInfo = New System.Globalization.CultureInfo(sCultureInfoName)
+                oref.Add(oCultureInfo)
+                rslt = oCultureInfo
 
             Case Markers.ObjectStart
                 Dim oThawedObject As Object = Nothing

@@ -43,20 +43,20 @@ Partial Public Class FZ
 		Dim oref As New objRefs
 		Dim sref As New strRefs
 
-		Dim ms As New BinaryWriter(New MemoryStream())
+		Dim bw As New BinaryWriter(New MemoryStream())
 		_acceptedAssemblies = AcceptedAssembiles
 
-		FreezeObject(obj, oref, sref, ms, False)
+		FreezeObject(obj, oref, sref, bw, False)
 
 		Dim identifier As Guid = Guid.NewGuid()
-		ms.Write(identifier.ToByteArray())
-		ms.BaseStream.Position = 0
+		bw.Write(identifier.ToByteArray())
+		bw.BaseStream.Position = 0
 		Dim result As MemoryStream
 		If Compress Then
-			result = CType(SevenZipHelper.Compress(ms.BaseStream), MemoryStream)
+			result = CType(SevenZipHelper.Compress(bw.BaseStream), MemoryStream)
 		Else
-			Dim outBStream As Byte() = CType(Array.CreateInstance(GetType(Byte), ms.BaseStream.Length + 12), Byte())
-			Buffer.BlockCopy(CType(ms.BaseStream, MemoryStream).ToArray(), 0, outBStream, 12, CInt(ms.BaseStream.Length))
+			Dim outBStream As Byte() = CType(Array.CreateInstance(GetType(Byte), bw.BaseStream.Length + 12), Byte())
+			Buffer.BlockCopy(CType(bw.BaseStream, MemoryStream).ToArray(), 0, outBStream, 12, CInt(bw.BaseStream.Length))
 			Buffer.BlockCopy(Encoding.Default.GetBytes("UNCOMPRESSED"), 0, outBStream, 0, 12)
 			result = New MemoryStream(outBStream)
 		End If
