@@ -157,49 +157,49 @@ Public Module Extensions
                 ' never picks them. Slot positions must match QuadWeightIndexes, because the
                 ' winning position is compared against those values. Slots 0 and 7 are always
                 ' filled.
-                tmpBinList(0) = charIndex(currQuad).Count
+                tmpBinList(QuadWeightIndexes.QuadChar) = charIndex(currQuad).Count
 
                 If charIndex.ContainsKey(currTrip0) Then
-                    tmpBinList(1) = charIndex(currTrip0).Count
-                    tmpBinList(1) += charIndex(CStr(currChar3)).Count
+                    tmpBinList(QuadWeightIndexes.TripOne) = charIndex(currTrip0).Count
+                    tmpBinList(QuadWeightIndexes.TripOne) += charIndex(CStr(currChar3)).Count
                 End If
 
                 If charIndex.ContainsKey(currTrip1) Then
-                    tmpBinList(2) = charIndex(currChar0).Count
-                    tmpBinList(2) += charIndex(currTrip1).Count
+                    tmpBinList(QuadWeightIndexes.OneTrip) = charIndex(currChar0).Count
+                    tmpBinList(QuadWeightIndexes.OneTrip) += charIndex(currTrip1).Count
                 End If
 
                 If charIndex.ContainsKey(currDbl0) AndAlso
                     charIndex.ContainsKey(currDbl2) Then
-                    tmpBinList(3) = charIndex(currDbl0).Count
-                    tmpBinList(3) += charIndex(currDbl2).Count
+                    tmpBinList(QuadWeightIndexes.DblDbl) = charIndex(currDbl0).Count
+                    tmpBinList(QuadWeightIndexes.DblDbl) += charIndex(currDbl2).Count
                 End If
 
                 If charIndex.ContainsKey(currDbl0) Then
-                    tmpBinList(4) = charIndex(currDbl0).Count
-                    tmpBinList(4) += charIndex(CStr(currChar2)).Count
-                    tmpBinList(4) += charIndex(CStr(currChar3)).Count
+                    tmpBinList(QuadWeightIndexes.DblOneOne) = charIndex(currDbl0).Count
+                    tmpBinList(QuadWeightIndexes.DblOneOne) += charIndex(CStr(currChar2)).Count
+                    tmpBinList(QuadWeightIndexes.DblOneOne) += charIndex(CStr(currChar3)).Count
                 End If
 
                 If charIndex.ContainsKey(currDbl1) Then
-                    tmpBinList(5) = charIndex(currChar0).Count
-                    tmpBinList(5) += charIndex(currDbl1).Count
-                    tmpBinList(5) += charIndex(CStr(currChar3)).Count
+                    tmpBinList(QuadWeightIndexes.OneDblOne) = charIndex(currChar0).Count
+                    tmpBinList(QuadWeightIndexes.OneDblOne) += charIndex(currDbl1).Count
+                    tmpBinList(QuadWeightIndexes.OneDblOne) += charIndex(CStr(currChar3)).Count
                 End If
 
                 If charIndex.ContainsKey(currDbl2) Then
-                    tmpBinList(6) = charIndex(currChar0).Count
-                    tmpBinList(6) += charIndex(CStr(currChar1)).Count
-                    tmpBinList(6) += charIndex(currDbl2).Count
+                    tmpBinList(QuadWeightIndexes.OneOneDbl) = charIndex(currChar0).Count
+                    tmpBinList(QuadWeightIndexes.OneOneDbl) += charIndex(CStr(currChar1)).Count
+                    tmpBinList(QuadWeightIndexes.OneOneDbl) += charIndex(currDbl2).Count
                 End If
 
                 ' The all-singles split is always filled and is the fallback. Single characters
                 ' are looked up without ContainsKey, so the tree must hold a code for every
                 ' character that can occur, or KeyNotFoundException is raised.
-                tmpBinList(7) = charIndex(currChar0).Count
-                tmpBinList(7) += charIndex(CStr(currChar1)).Count
-                tmpBinList(7) += charIndex(CStr(currChar2)).Count
-                tmpBinList(7) += charIndex(CStr(currChar3)).Count
+                tmpBinList(QuadWeightIndexes.FourChar) = charIndex(currChar0).Count
+                tmpBinList(QuadWeightIndexes.FourChar) += charIndex(CStr(currChar1)).Count
+                tmpBinList(QuadWeightIndexes.FourChar) += charIndex(CStr(currChar2)).Count
+                tmpBinList(QuadWeightIndexes.FourChar) += charIndex(CStr(currChar3)).Count
 
                 ' IndexOf returns the first position holding the minimum, so on a tie the split
                 ' listed earlier wins. If the whole group costs 9 bits and four singles cost 3 + 2
@@ -446,21 +446,21 @@ Public Module Extensions
                     }
                 ' Same scheme for three bytes. Slot positions must match TripWeightIndexes, and
                 ' slots 0 and 3 are always filled.
-                tmpBinList(0) = charIndex(currTrip0).Count
+                tmpBinList(TripWeightIndexes.TripChar) = charIndex(currTrip0).Count
 
                 If charIndex.ContainsKey(currDbl0) Then
-                    tmpBinList(1) = charIndex(currDbl0).Count
-                    tmpBinList(1) += charIndex(CStr(currChar2)).Count
+                    tmpBinList(TripWeightIndexes.DblOne) = charIndex(currDbl0).Count
+                    tmpBinList(TripWeightIndexes.DblOne) += charIndex(CStr(currChar2)).Count
                 End If
 
                 If charIndex.ContainsKey(currDbl1) Then
-                    tmpBinList(2) = charIndex(currChar0).Count
-                    tmpBinList(2) += charIndex(currDbl1).Count
+                    tmpBinList(TripWeightIndexes.OneDbl) = charIndex(currChar0).Count
+                    tmpBinList(TripWeightIndexes.OneDbl) += charIndex(currDbl1).Count
                 End If
 
-                tmpBinList(3) = charIndex(currChar0).Count
-                tmpBinList(3) += charIndex(CStr(currChar1)).Count
-                tmpBinList(3) += charIndex(CStr(currChar2)).Count
+                tmpBinList(TripWeightIndexes.ThreeChar) = charIndex(currChar0).Count
+                tmpBinList(TripWeightIndexes.ThreeChar) += charIndex(CStr(currChar1)).Count
+                tmpBinList(TripWeightIndexes.ThreeChar) += charIndex(CStr(currChar2)).Count
 
                 Select Case tmpBinList.IndexOf(tmpBinList.Min())
                     Case TripWeightIndexes.TripChar
@@ -563,9 +563,9 @@ Public Module Extensions
                     }
                 ' Two bytes: the pair as one group against two singles. Slot positions must match
                 ' DblWeightIndexes.
-                tmpBinList(0) = charIndex(currDbl0).Count
-                tmpBinList(1) = charIndex(CStr(currChar0)).Count
-                tmpBinList(1) += charIndex(CStr(currChar1)).Count
+                tmpBinList(DblWeightIndexes.Dbl) = charIndex(currDbl0).Count
+                tmpBinList(DblWeightIndexes.TwoChar) = charIndex(CStr(currChar0)).Count
+                tmpBinList(DblWeightIndexes.TwoChar) += charIndex(CStr(currChar1)).Count
 
                 Select Case tmpBinList.IndexOf(tmpBinList.Min())
                     Case DblWeightIndexes.Dbl
