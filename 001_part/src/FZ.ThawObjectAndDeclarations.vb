@@ -325,8 +325,8 @@ Partial Public Class FZ
                         oThawedObject = FormatterServices.GetUninitializedObject(t)
                     Case ConstructorType.StaticField
                         Dim fieldName As String = data.ReadString
-                        Dim bfglag As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
-                        oThawedObject = t.GetField(fieldName, bfglag).GetValue(Nothing)
+                        Dim flags As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
+                        oThawedObject = t.GetField(fieldName, flags).GetValue(Nothing)
                     Case ConstructorType.SingleParameter
                         Dim constructors As ConstructorInfo() = t.GetConstructors(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
                         For Each ci As ConstructorInfo In constructors
