@@ -111,7 +111,7 @@ Partial Public Class FZ
 	Private Shared Function FreezeFieldValueType(ByVal fobj As System.ValueType, ByVal f As FieldInfo, ByVal oref As objRefs, ByVal sref As strRefs, ByVal bw As BinaryWriter, ByVal IgnoreUnsupportedTypes As Boolean) As Integer
 		' The position is narrowed to Integer, so CInt throws OverflowException once the stream is
 		' past Int32.MaxValue bytes.
-		Dim intialPos As Integer = CInt(bw.BaseStream.Position)
+		Dim initialPos As Integer = CInt(bw.BaseStream.Position)
 		Dim enumTypeCode As TypeCode = TypeCode.Empty
 		' An enum is written under the marker of its underlying integer type, so only its numeric
 		' value is stored and no enum type name goes into the stream.
@@ -128,7 +128,7 @@ Partial Public Class FZ
 			b = CType(fobj, Boolean)
 			bw.Write(b)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for Char types...
 		If TypeOf fobj Is Char Then
@@ -138,7 +138,7 @@ Partial Public Class FZ
 			' ArgumentException for a lone surrogate.
 			bw.Write(CType(fobj, Char))
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the byte type...
 		If TypeOf fobj Is System.Byte OrElse enumTypeCode = TypeCode.Byte Then
@@ -148,7 +148,7 @@ Partial Public Class FZ
 			byt = CType(fobj, Byte)
 			bw.Write(byt)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the int16 type...
 		If TypeOf fobj Is System.Int16 OrElse enumTypeCode = TypeCode.Int16 Then
@@ -158,7 +158,7 @@ Partial Public Class FZ
 			i16 = CType(fobj, Int16)
 			bw.Write(i16)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the int32 type...
 		If TypeOf fobj Is System.Int32 OrElse enumTypeCode = TypeCode.Int32 Then
@@ -168,7 +168,7 @@ Partial Public Class FZ
 			i32 = CType(fobj, Int32)
 			bw.Write(i32)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the long type...
 		If TypeOf fobj Is System.Int64 OrElse enumTypeCode = TypeCode.Int64 Then
@@ -178,7 +178,7 @@ Partial Public Class FZ
 			i64 = CType(fobj, Long)
 			bw.Write(i64)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the UInt16 type...
 		If TypeOf fobj Is System.UInt16 OrElse enumTypeCode = TypeCode.UInt16 Then
@@ -188,7 +188,7 @@ Partial Public Class FZ
 			u16 = CType(fobj, UInt16)
 			bw.Write(u16)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the UInt32 type...
 		If TypeOf fobj Is System.UInt32 OrElse enumTypeCode = TypeCode.UInt32 Then
@@ -198,7 +198,7 @@ Partial Public Class FZ
 			u32 = CType(fobj, UInt32)
 			bw.Write(u32)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the UInt64 type...
 		If TypeOf fobj Is System.UInt64 OrElse enumTypeCode = TypeCode.UInt64 Then
@@ -208,7 +208,7 @@ Partial Public Class FZ
 			u64 = CType(fobj, UInt64)
 			bw.Write(u64)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the Single type...
 		If TypeOf fobj Is System.Single Then
@@ -218,7 +218,7 @@ Partial Public Class FZ
 			s16 = CType(fobj, Single)
 			bw.Write(s16)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the double type...
 		If TypeOf fobj Is System.Double Then
@@ -228,7 +228,7 @@ Partial Public Class FZ
 			d = CType(fobj, Double)
 			bw.Write(d)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the Decimal type...
 		If TypeOf fobj Is System.Decimal Then
@@ -238,7 +238,7 @@ Partial Public Class FZ
 			dec = CType(fobj, Decimal)
 			bw.Write(dec)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the datetime type...
 		If TypeOf fobj Is System.DateTime Then
@@ -249,7 +249,7 @@ Partial Public Class FZ
 			' Only Ticks are stored, so the DateTime's Kind is not part of the record.
 			bw.Write(d.Ticks)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the sbyte type...
 		If TypeOf fobj Is System.SByte OrElse enumTypeCode = TypeCode.SByte Then
@@ -259,7 +259,7 @@ Partial Public Class FZ
 			sb = CType(fobj, SByte)
 			bw.Write(sb)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'entry for the system.guid type...
 		If TypeOf fobj Is System.Guid Then
@@ -269,7 +269,7 @@ Partial Public Class FZ
 			' prefix, so a reader must take exactly 16.
 			bw.Write(DirectCast(fobj, System.Guid).ToByteArray)
 			bw.Write(GetMarker(Markers.FieldEnd))
-			Return CInt(bw.BaseStream.Position - intialPos)
+			Return CInt(bw.BaseStream.Position - initialPos)
 		End If
 		'dont deal with references in value types!!!
 		'if this memeber is a structre, freeze each of its fields
@@ -368,7 +368,7 @@ Partial Public Class FZ
 			baseType = baseType.BaseType
 		End While
 		bw.Write(GetMarker(Markers.FieldObjectEnd))
-		Return CInt(bw.BaseStream.Position - intialPos)
+		Return CInt(bw.BaseStream.Position - initialPos)
 	End Function
 #End Region
 
