@@ -205,14 +205,14 @@ Partial Public Class FZ
             Case Markers.ObjectIsSecureString
                 Dim sSecureString As String = data.ReadString()
                 Dim key As New EncryptionHelper.Data("SecureString")
-                Dim secureKey As New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
-                sSecureString = secureKey.Decrypt(New EncryptionHelper.Data(EncryptionHelper.Utils.FromBase64(sSecureString)), key).ToString()
-                Dim str As New System.Security.SecureString()
+                Dim des As New EncryptionHelper.Symmetric(EncryptionHelper.Symmetric.Provider.DES, True)
+                sSecureString = des.Decrypt(New EncryptionHelper.Data(EncryptionHelper.Utils.FromBase64(sSecureString)), key).ToString()
+                Dim secStr As New System.Security.SecureString()
                 For Each c As Char In sSecureString
-                    str.AppendChar(c)
+                    secStr.AppendChar(c)
                 Next
-                oref.Add(str)
-                rslt = str
+                oref.Add(secStr)
+                rslt = secStr
             Case Markers.ObjectIsSerialized
                 Dim bf As New BinaryFormatter()
                 Dim o = bf.Deserialize(data.BaseStream)
