@@ -41,7 +41,7 @@ Partial Public Class MapiSyncEngine
                 Logger.Log(TraceEventType.Information, EventSources.Main, $"  Source starting folder has {_foldersSrc.Count} subfolders.", -1, False)
                 Logger.Log(TraceEventType.Information, EventSources.Main, $"  Destination starting folder has {_foldersDst.Count} subfolders.", -1, False)
             Else    'Selecting only the starting folder(s).  No subfolders.
-                Logger.Log(TraceEventType.Information, EventSources.Main, $"Subfolders not requested for this folder: {sourceFolder.FullPath("\", CType(1, FolderPathToken.TokenStyle), False)}", -1, False)
+                Logger.Log(TraceEventType.Information, EventSources.Main, $"Subfolders not requested for this folder: {sourceFolder.FullPath("\", FolderPathToken.TokenStyle.SafeDisplayName, False)}", -1, False)
                 ' Without subfolders, each dictionary is given only its starting folder, keyed by
                 ' the source key's GlobalCounter.
                 folders.EnumerateSourceFolder()
@@ -500,7 +500,7 @@ Partial Public Class MapiSyncEngine
                 If item.dstFolderID.IsEmpty _
                     AndAlso item.Action <> FolderTrackingItem.FolderActions.LogSourceFolderDeleted _
                     AndAlso item.Action <> FolderTrackingItem.FolderActions.LogTargetFolderDeleted _
-                    AndAlso item.Action <> 0 _
+                    AndAlso item.Action <> FolderTrackingItem.FolderActions.NoChanges _
                     AndAlso item.Action <> FolderTrackingItem.FolderActions.CreateTargetFolder Then
                     Debugger.Break()
                 End If

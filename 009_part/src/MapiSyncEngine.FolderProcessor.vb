@@ -27,11 +27,11 @@ Partial Public Class MapiSyncEngine
         Dim Merge As CopyCallback(Of Folder, Folder, WellKnownFolderTypes) = AddressOf SyncFolderProperties
         Dim G As ValueTuple(Of Guid, FolderTrackingItem)?
         ' Lane 1 may take any queued item. Every other lane filters out items whose Action column
-        ' is 1, so those items are only ever processed by lane 1.
+        ' is CreateTargetFolder, so those items are only ever processed by lane 1.
         If ThreadLanes.LaneNumber = 1 Then
             G = _ostProcessingTableFolders.TakeOneItem()
         Else
-            G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(1)))
+            G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
         End If
         Try
             Do While G.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
@@ -130,7 +130,7 @@ Partial Public Class MapiSyncEngine
                             Else
                                 ' Path segments are separated by ChrW(&HFFFE), the same separator
                                 ' FolderPath uses; the log lines replace it with "\" for display.
-                                fDst = _targetStore.CreateFolderPath(dstPath.ToString(CType(3, FolderPathToken.TokenStyle), ChrW(&HFFFE)), ChrW(&HFFFE), True)
+                                fDst = _targetStore.CreateFolderPath(dstPath.ToString(FolderPathToken.TokenStyle.TokenAndDisplayName, ChrW(&HFFFE)), ChrW(&HFFFE), True)
                             End If
 
                             If fDst IsNot Nothing Then
@@ -222,7 +222,7 @@ Partial Public Class MapiSyncEngine
                             If usesWellKnownFolders Then
                                 fSrcFold = _sourceStore.CreateWellKnownFolder(Item.WellKnownType)
                             Else
-                                fSrcFold = _sourceStore.CreateFolderPath(srcPath.ToString(CType(3, FolderPathToken.TokenStyle), ChrW(&HFFFE)), ChrW(&HFFFE), True)
+                                fSrcFold = _sourceStore.CreateFolderPath(srcPath.ToString(FolderPathToken.TokenStyle.TokenAndDisplayName, ChrW(&HFFFE)), ChrW(&HFFFE), True)
                             End If
                             _folderCacheSource.Folder(fSrcFold.EntryID.AsSourceKey) = fSrcFold
 
@@ -446,7 +446,7 @@ Partial Public Class MapiSyncEngine
                 If ThreadLanes.LaneNumber <= 1 Then
                     G = _ostProcessingTableFolders.TakeOneItem()
                 Else
-                    G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(1)))
+                    G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
                 End If
             Loop
         Catch ex As MapiException When ex.Error = Mapi_Error.Offline OrElse ex.Error = Mapi_Error.NetworkError OrElse ex.Error = Mapi_Error.LogonFailed

@@ -42,11 +42,11 @@ NoItems:
                     Return
                 End If
 
-                ' Takes one item whose State is 5 from the processing table. Each taken item is
+                ' Takes one item whose State is Completing from the processing table. Each taken item is
                 ' written back below, either to the tracking table or to the processing table, so
                 ' it is not dropped.
                 Dim retryItems As New List(Of MessageTrackingItem)
-                Dim pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(5)))
+                Dim pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.Completing)))
 
                 While pair.HasValue AndAlso Not _exiting
                     Dim trackingItem = pair.Value.Item2
@@ -175,7 +175,7 @@ NoItems:
                     Else
                         retryItems.Add(trackingItem)
                     End If
-                    pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(5)))
+                    pair = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} = {1}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.Completing)))
                 End While
 
                 ' Reset only after the table has no more items matching the filter, so the next
@@ -243,7 +243,7 @@ NoItems:
 
 
                 Try
-                    itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(5)))
+                    itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.Completing)))
                     While itemEntryId.HasValue AndAlso (Not _mapiReconnect AndAlso Not _exiting)
                         Dim item = itemEntryId.Value.Item2
                         ProcessItem(item)
@@ -290,7 +290,7 @@ NoItems:
                         End If
 
                         si()
-                        itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(5)))
+                        itemEntryId = _ostProcessingTableMessages.TakeOneItem(String.Format("{0} != {1}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.Completing)))
                     End While
                     _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
                     Interlocked.Decrement(_itemProcessorBusyState)
@@ -359,7 +359,7 @@ NoItems:
 
                 Try
                     Dim retryItems As New List(Of MessageTrackingItem)
-                    entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(11), CByte(12)))
+                    entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.CalendarFixSourceQueued), CByte(MessageTrackingItem.WorkStates.CalendarFixTargetQueued)))
                     While entryID.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
                         Dim item = entryID.Value.Item2
 
@@ -384,7 +384,7 @@ NoItems:
                         End If
 
                         si()
-                        entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(11), CByte(12)))
+                        entryID = _ostProcessingTableCalendarResets.TakeOneItem(String.Format("{0} = {1} OR {0} = {2}", NameOf(MessageTrackingItem.State), CByte(MessageTrackingItem.WorkStates.CalendarFixSourceQueued), CByte(MessageTrackingItem.WorkStates.CalendarFixTargetQueued)))
                     End While
                     _numCounters.SetCounter(MapiSyncInt32Counters.MapiActive, 0)
                     Interlocked.Decrement(_calendarProcessorBusyState)

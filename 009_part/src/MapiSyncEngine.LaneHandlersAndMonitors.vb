@@ -65,7 +65,7 @@ Partial Public Class MapiSyncEngine
             Dim fromProps As List(Of PropValue)
             Dim toProps As List(Of PropValue)
             ' Well-known folders compare a separate tag list.
-            If wk <> 0 Then
+            If wk <> Store.WellKnownFolderTypes.Unknown Then
                 fromProps = from.GetMultipleProps(_folderPropsForWellknownUpdates)
                 toProps = [to].GetMultipleProps(_folderPropsForWellknownUpdates)
             Else
@@ -102,14 +102,14 @@ Partial Public Class MapiSyncEngine
 
                     'the fix, then, is to force the target name to be updated to the version currently residing in source
 
-                    fromProps.Add(from.PropByID(CType(&H3001001E, Tags)))
+                    fromProps.Add(from.PropByID(Tags.PR_DISPLAY_NAME_A))
 
                 End If
 
                 [to].SetMultipleProps(fromProps)
                 [to].SaveChanges(False)
             End If
-        Catch ex As MapiException When ex.Error = &H80040115UI OrElse ex.Error = CType(23, Enums.Mapi_Error) OrElse ex.Error = &H80040125UI
+        Catch ex As MapiException When ex.Error = Enums.Mapi_Error.NetworkError OrElse ex.Error = Enums.Mapi_Error.NetworkFailure OrElse ex.Error = Enums.Mapi_Error.Reconnected
             Logger.Log(TraceEventType.Information, EventSources.Main, ex.Message, 2, False)
             _mapiReconnect = True
         End Try

@@ -299,7 +299,7 @@ Partial Public Class MapiSyncEngine
             .Context = New ItemEnumerationContext With {.FolderKey = folderKey, .Store = store, .Side = side, .Engine = Me}}
         If folderKey.IsEmpty Then Return state
         Dim folder = cache.Folder(folderKey)
-        cache.StartChangeNotification(folderKey, CType(0, Enums.TableChangedEvents), {Tags.PR_ENTRYID, Tags.PR_SEARCH_KEY, Tags.PR_LAST_MODIFICATION_TIME})
+        cache.StartChangeNotification(folderKey, Enums.TableChangedEvents.NONE, {Tags.PR_ENTRYID, Tags.PR_SEARCH_KEY, Tags.PR_LAST_MODIFICATION_TIME})
         Using tbl = folder.GetTable(Of TableRow)(FolderTableTypes.Contents, {Tags.PR_ENTRYID, Tags.PR_SUBJECT, Tags.PR_LAST_MODIFICATION_TIME, Tags.PR_MESSAGE_CLASS, Tags.PR_SEARCH_KEY, Tags.PR_MESSAGE_SIZE, Tags.PR_SENDER_EMAIL_ADDRESS, Tags.PR_SENT_REPRESENTING_EMAIL_ADDRESS})
             Dim cancel As Boolean
             For Each row In tbl.IterateRows()
@@ -471,7 +471,7 @@ Partial Public Class MapiSyncEngine
             Select Case item.Action
                 Case MessageTrackingItem.ItemActions.UpdateTargetItem, MessageTrackingItem.ItemActions.CopySourceToTarget
                     If item.Action = MessageTrackingItem.ItemActions.UpdateTargetItem Then
-                        dst.DeleteItem(item.dstItem, CType(0, Flags.DeleteMsgFlags))
+                        dst.DeleteItem(item.dstItem, Flags.DeleteMsgFlags.None)
                         _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsUpdatedSourceToTarget)
                         _floatCounters.IncrementCounter(MapiSyncFloatCounters.KBUpdatedSourceToTarget, item.srcItemSize / 1024)
                         item.Action = MessageTrackingItem.ItemActions.CopySourceToTarget
@@ -485,7 +485,7 @@ Partial Public Class MapiSyncEngine
                     item.State = MessageTrackingItem.WorkStates.Completing
                 Case MessageTrackingItem.ItemActions.UpdateSourceItem, MessageTrackingItem.ItemActions.CopyTargetToSource
                     If item.Action = MessageTrackingItem.ItemActions.UpdateSourceItem Then
-                        src.DeleteItem(item.srcItem, CType(0, Flags.DeleteMsgFlags))
+                        src.DeleteItem(item.srcItem, Flags.DeleteMsgFlags.None)
                         _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsUpdatedTargetToSource)
                         _floatCounters.IncrementCounter(MapiSyncFloatCounters.KBUpdatedTargetToSource, item.dstItemSize / 1024)
                         item.Action = MessageTrackingItem.ItemActions.CopyTargetToSource
@@ -498,12 +498,12 @@ Partial Public Class MapiSyncEngine
                     _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsCopied)
                     item.State = MessageTrackingItem.WorkStates.Completing
                 Case MessageTrackingItem.ItemActions.DeleteTargetItem
-                    dst.DeleteItem(item.dstItem, CType(0, Flags.DeleteMsgFlags))
+                    dst.DeleteItem(item.dstItem, Flags.DeleteMsgFlags.None)
                     _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsDeletedInTarget)
                     _floatCounters.IncrementCounter(MapiSyncFloatCounters.KBDeletedInTarget, item.dstItemSize / 1024)
                     item.State = MessageTrackingItem.WorkStates.Completed
                 Case MessageTrackingItem.ItemActions.DeleteSourceItem
-                    src.DeleteItem(item.srcItem, CType(0, Flags.DeleteMsgFlags))
+                    src.DeleteItem(item.srcItem, Flags.DeleteMsgFlags.None)
                     _numCounters.IncrementCounter(MapiSyncInt32Counters.ItemsDeletedInSource)
                     _floatCounters.IncrementCounter(MapiSyncFloatCounters.KBDeletedInSource, item.srcItemSize / 1024)
                     item.State = MessageTrackingItem.WorkStates.Completed
