@@ -74,7 +74,7 @@ Public Class FolderTrackingItem
     ''' <summary>
     ''' The folder's full path on one side: that side's root path followed by WKPath.
     ''' </summary>
-    Friend ReadOnly Property Item(side As Environment) As TokenizedFolderPath
+    Friend ReadOnly Property FullPath(side As Environment) As TokenizedFolderPath
         Get
             Dim root = If(side = Environment.Source, srcWKRootPath, dstWKRootPath)
             If root Is Nothing Then Return WKPath

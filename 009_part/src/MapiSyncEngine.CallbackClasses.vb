@@ -6,7 +6,7 @@ Partial Public Class MapiSyncEngine
 		Public SourceItems As Dictionary(Of Long, ItemInfo)
 		Public FolderPair As ContentsProcessingItem
 		Public TargetItems As Dictionary(Of Long, ItemInfo)
-		Public ItemCount As Integer
+		Public ModifiedToleranceMs As Integer
 		Public ObjectIdByKey As Dictionary(Of Mapi.NET.PR_SOURCE_KEY, Guid)
 
 		''' <summary>
@@ -21,9 +21,9 @@ Partial Public Class MapiSyncEngine
 					If (SourceItems.ContainsKey(prevItem.srcItem.GlobalCounter)) Then
 						Dim info = SourceItems(prevItem.srcItem.GlobalCounter)
 						Dim timeDiff = Math.Abs(CDbl(info.Modified.Subtract(prevItem.srcModified).TotalMilliseconds))
-						' The tolerance is ItemCount milliseconds. With ItemCount 1000, a 1500 ms
+						' The tolerance is ModifiedToleranceMs milliseconds. With 1000, a 1500 ms
 						' gap marks the item Modified and an 800 ms gap leaves it NoChanges.
-						Dim isModified As Boolean = (timeDiff > ItemCount)
+						Dim isModified As Boolean = (timeDiff > ModifiedToleranceMs)
 						If (isModified) Then
 							info.Disposition = Dispositions.Modified
 						Else
@@ -68,7 +68,7 @@ Partial Public Class MapiSyncEngine
 						Dim info = TargetItems(prevItem.dstItem.GlobalCounter)
 
 						Dim timeDiff = Math.Abs(CDbl(info.Modified.Subtract(prevItem.dstModified).TotalMilliseconds))
-						Dim isModified As Boolean = (timeDiff > ItemCount)
+						Dim isModified As Boolean = (timeDiff > ModifiedToleranceMs)
 						If isModified Then
 							info.Disposition = Dispositions.Modified
 						Else
@@ -107,12 +107,12 @@ Partial Public Class MapiSyncEngine
 	''' <summary>
 	''' The copy constructor copies the two folders only, so Engine must be set separately.
 	''' </summary>
-	Friend NotInheritable Class FolderSyncContext2
+	Friend NotInheritable Class FolderSyncContext
 		Public SourceFolder As Mapi.NET.Folder
 		Public TargetFolder As Mapi.NET.Folder
 		Public Engine As MapiSyncEngine
 
-		Public Sub New(other As FolderSyncContext2)
+		Public Sub New(other As FolderSyncContext)
 			If other IsNot Nothing Then
 				SourceFolder = other.SourceFolder
 				TargetFolder = other.TargetFolder

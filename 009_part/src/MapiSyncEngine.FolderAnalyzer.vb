@@ -20,7 +20,7 @@ Partial Public Class MapiSyncEngine
             ' after both worker items have called Signal.
             _folderEnumerationBarrier = New CountdownEvent(2)
             Dim targetFoldersToSkip As New HashSet(Of PR_SOURCE_KEY)
-            Dim folders As New FolderSyncContext2(Nothing) With {.SourceFolder = sourceFolder, .TargetFolder = targetFolder, .Engine = Me}
+            Dim folders As New FolderSyncContext(Nothing) With {.SourceFolder = sourceFolder, .TargetFolder = targetFolder, .Engine = Me}
             If IncludeSubfolders = True Then
                 Logger.Log(TraceEventType.Information, EventSources.Main, <gray>Requesting folder hierarchy from source and destination mailboxes...</gray>, -1, False)
                 'Get folder info from the source folder and destination folder

@@ -25,17 +25,17 @@ Partial Public Class MapiSyncEngine
         ' folder first and the newly created one second, so argument order sets which side is
         ' written.
         Dim Merge As CopyCallback(Of Folder, Folder, WellKnownFolderTypes) = AddressOf SyncFolderProperties
-        Dim G As ValueTuple(Of Guid, FolderTrackingItem)?
+        Dim queuedEntry As ValueTuple(Of Guid, FolderTrackingItem)?
         ' Lane 1 may take any queued item. Every other lane filters out items whose Action column
         ' is CreateTargetFolder, so those items are only ever processed by lane 1.
         If ThreadLanes.LaneNumber = 1 Then
-            G = _ostProcessingTableFolders.TakeOneItem()
+            queuedEntry = _ostProcessingTableFolders.TakeOneItem()
         Else
-            G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
+            queuedEntry = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
         End If
         Try
-            Do While G.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
-                Dim Item = G.Value.Item2
+            Do While queuedEntry.HasValue AndAlso Not _mapiReconnect AndAlso Not _exiting
+                Dim Item = queuedEntry.Value.Item2
                 ' Only items that reach Completed are written back, counted off the queue and
                 ' passed to the contents stage. An item left in Processing, for example when
                 ' operationOK stays False, gets none of that.
@@ -47,7 +47,7 @@ Partial Public Class MapiSyncEngine
                             Logger.Log(TraceEventType.Information, EventSources.Main, CStr(<gray>[<%= ThreadLanes.LaneNumber %>] Processing folder action (<cyan><%= Item.Action.ToString() %></cyan>) for: <cyan><%= Item.FolderPath.Replace(ChrW(&HFFFE), "\") %></cyan></gray>))
                         End If
 
-                        Dim dstPath = Item.Item(Environment.Target)
+                        Dim dstPath = Item.FullPath(Environment.Target)
                         Dim cameFromGreyFolderTrick As String = ""
                         Dim operationOK As Boolean = False
                         Dim usesWellKnownFolders = False
@@ -96,22 +96,22 @@ Partial Public Class MapiSyncEngine
                                 ' the new one. It is renamed with the lowest free " (n)" suffix.
                                 ' Example: if "Inbox\Reports" and "Inbox\Reports (1)" both exist,
                                 ' the old folder becomes "Reports (2)".
-                                Dim X =
+                                Dim existingFolder =
                                     (From folder In _foldersDst
                                      Where folder.Value.Path.EqualsIgnoreCase(dstPath.ToString(FolderPathToken.TokenStyle.SafeDisplayName, ChrW(&HFFFE)))).FirstOrDefault
-                                If X.Value IsNot Nothing Then
+                                If existingFolder.Value IsNot Nothing Then
                                     'Must rename destination folder since source folder is trying to overwrite it
                                     Dim c As Integer = 1
                                     Do While _foldersDst.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", dstPath.ToString(FolderPathToken.TokenStyle.SafeDisplayName, ChrW(&HFFFE)), c)))
                                         c += 1
                                     Loop
-                                    With _folderCacheTarget.Folder(X.Value.FolderID)
+                                    With _folderCacheTarget.Folder(existingFolder.Value.FolderID)
                                         .DisplayName &= String.Format(" ({0})", c)
                                         .SaveChanges(False)
                                     End With
                                     ' The cached path is updated too, so later lookups in this run
                                     ' match the renamed folder and not the new one.
-                                    X.Value.Path = String.Format("{0} ({1})", dstPath, c)
+                                    existingFolder.Value.Path = String.Format("{0} ({1})", dstPath, c)
                                 End If
                             End If
 
@@ -162,7 +162,7 @@ Partial Public Class MapiSyncEngine
                         If Settings.SyncTaskLoggingLevel > 1 Then
                             Logger.Log(TraceEventType.Information, EventSources.Main, CStr(<gray>[<%= ThreadLanes.LaneNumber %>] Processing folder action (<cyan><%= Item.Action.ToString() %></cyan>) for: <cyan><%= Item.FolderPath.Replace(ChrW(&HFFFE), "\") %></cyan></gray>))
                         End If
-                        Dim srcPath = Item.Item(Environment.Source)
+                        Dim srcPath = Item.FullPath(Environment.Source)
                         Dim cameFromTrick As String = ""
                         Dim operationOK As Boolean = False
                         Dim usesWellKnownFolders = False
@@ -198,20 +198,20 @@ Partial Public Class MapiSyncEngine
                         If operationOK Then
                             If Not usesWellKnownFolders Then
                                 ' The clash check here matches on WKPath, not on srcPath.
-                                Dim X =
+                                Dim existingFolder =
                                     (From folder In _foldersSrc
                                      Where folder.Value.Path.EqualsIgnoreCase(Item.WKPath)).FirstOrDefault
-                                If X.Value IsNot Nothing Then
+                                If existingFolder.Value IsNot Nothing Then
                                     'Must rename source folder since target folder is trying to overwrite it
                                     Dim c As Integer = 1
                                     Do While _foldersSrc.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", Item.WKPath, c)))
                                         c += 1
                                     Loop
-                                    With _folderCacheSource.Folder(X.Value.FolderID)
+                                    With _folderCacheSource.Folder(existingFolder.Value.FolderID)
                                         .DisplayName &= String.Format(" ({0})", c)
                                         .SaveChanges()
                                     End With
-                                    X.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
+                                    existingFolder.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
                                 End If
                             End If
 
@@ -310,21 +310,21 @@ Partial Public Class MapiSyncEngine
                             _folderCacheSource.Folder(fParentSrc.EntryID.AsSourceKey) = fParentSrc
                         Else
                             fParentSrc = _folderCacheSource.Folder(FoundParent.Value.FolderID)
-                            Dim blah = (From folder In _foldersSrc
+                            Dim folderAtParentPath = (From folder In _foldersSrc
                                         Where folder.Value.Path.EqualsIgnoreCase(ParentPath)
                                         Select folder).FirstOrDefault
-                            If blah.Value IsNot Nothing Then
+                            If folderAtParentPath.Value IsNot Nothing Then
                                 'Must rename the existing folder since the moved folder is trying to overwrite it
                                 Dim c As Integer = 1
                                 Do While _foldersSrc.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", ParentPath, c)))
                                     c += 1
                                 Loop
 
-                                With _folderCacheSource.Folder(blah.Value.FolderID)
+                                With _folderCacheSource.Folder(folderAtParentPath.Value.FolderID)
                                     .DisplayName &= String.Format(" ({0})", c)
                                     .SaveChanges()
                                 End With
-                                blah.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
+                                folderAtParentPath.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
                             End If
                         End If
                         ' After the move, the item keeps the new parent's source key, taken from
@@ -348,21 +348,21 @@ Partial Public Class MapiSyncEngine
                             _folderCacheTarget.Folder(fParentDst.EntryID.AsSourceKey) = fParentDst
                         Else
                             fParentDst = _folderCacheTarget.Folder(FoundParent.Value.FolderID)
-                            Dim blah = (From folder In _foldersDst
+                            Dim folderAtParentPath = (From folder In _foldersDst
                                         Where folder.Value.Path.EqualsIgnoreCase(ParentPath)
                                         Select folder).FirstOrDefault
-                            If blah.Value IsNot Nothing Then
+                            If folderAtParentPath.Value IsNot Nothing Then
                                 'Must rename the existing folder since the moved folder is trying to overwrite it
                                 Dim c As Integer = 1
                                 Do While _foldersDst.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", ParentPath, c)))
                                     c += 1
                                 Loop
 
-                                With _folderCacheTarget.Folder(blah.Value.FolderID)
+                                With _folderCacheTarget.Folder(folderAtParentPath.Value.FolderID)
                                     .DisplayName &= String.Format(" ({0})", c)
                                     .SaveChanges()
                                 End With
-                                blah.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
+                                folderAtParentPath.Value.Path = String.Format("{0} ({1})", Item.WKPath, c)
                             End If
                         End If
                         fMovedDst.MoveCopyTo(fParentDst, CopyFolderFlags.DoMove)
@@ -399,9 +399,9 @@ Partial Public Class MapiSyncEngine
                     ' taken with. Every other completed action is written back with its new IDs
                     ' and times.
                     If Item.Action = FolderTrackingItem.FolderActions.DeleteSourceFolder Then
-                        _ostTrackingTableFolders.RemoveItem(G.Value.Item1)
+                        _ostTrackingTableFolders.RemoveItem(queuedEntry.Value.Item1)
                     ElseIf Item.Action = FolderTrackingItem.FolderActions.DeleteTargetFolder Then
-                        _ostTrackingTableFolders.RemoveItem(G.Value.Item1)
+                        _ostTrackingTableFolders.RemoveItem(queuedEntry.Value.Item1)
                     Else
                         _ostTrackingTableFolders.AddOrUpdate(Item)
                     End If
@@ -444,9 +444,9 @@ Partial Public Class MapiSyncEngine
                 ' Same lane rule as at the start, except any lane number of 1 or below may take
                 ' any item here.
                 If ThreadLanes.LaneNumber <= 1 Then
-                    G = _ostProcessingTableFolders.TakeOneItem()
+                    queuedEntry = _ostProcessingTableFolders.TakeOneItem()
                 Else
-                    G = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
+                    queuedEntry = _ostProcessingTableFolders.TakeOneItem(String.Format("{0} != {1}", "Action", CByte(FolderTrackingItem.FolderActions.CreateTargetFolder)))
                 End If
             Loop
         Catch ex As MapiException When ex.Error = Mapi_Error.Offline OrElse ex.Error = Mapi_Error.NetworkError OrElse ex.Error = Mapi_Error.LogonFailed

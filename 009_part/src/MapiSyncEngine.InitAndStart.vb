@@ -206,9 +206,9 @@ Public Partial Class MapiSyncEngine
         Me._threadLanesItemProcessor = New ThreadLanes(2, 2, Me.Settings.MaxItemThreadLanes, AddressOf ContentsProcessor, True)
 
         ' Start the persistent threads
-        Dim t3 As Thread = New Thread(AddressOf ContentsCompletionProcessor) With {.Name = "MapiSyncEngine.MapiSyncEngine.ContentsCompletionProcessor", .IsBackground = True}
-        t3.SetApartmentState(ApartmentState.MTA)
-        t3.Start()
+        Dim completionThread As Thread = New Thread(AddressOf ContentsCompletionProcessor) With {.Name = "MapiSyncEngine.MapiSyncEngine.ContentsCompletionProcessor", .IsBackground = True}
+        completionThread.SetApartmentState(ApartmentState.MTA)
+        completionThread.Start()
 
         ' A store type not listed here leaves the connection as Nothing.
         Select Case task.SourceStoreType
@@ -263,10 +263,10 @@ Public Partial Class MapiSyncEngine
         End If
 
         ' Start the persistent thread that determines what may need to be synchronized
-        Dim t2 As Thread = New Thread(AddressOf ContentsAnalyzer) With
+        Dim analyzerThread As Thread = New Thread(AddressOf ContentsAnalyzer) With
                 {.Name = "MapiDataSync.modMailboxSync.ContentsAnalyzer", .IsBackground = True}
-        t2.SetApartmentState(ApartmentState.MTA)
-        t2.Start()
+        analyzerThread.SetApartmentState(ApartmentState.MTA)
+        analyzerThread.Start()
 
         ' Created unsignaled.
         Me._engineStopEvent = New ManualResetEventSlim(False)

@@ -147,7 +147,7 @@ Partial Public Class MapiSyncEngine
 
         ' The three snapshots start at zero, so if all counters are still zero at the first
         ' progress check, that check already counts as no progress and starts the stall clock.
-        Dim totToProc = 0I, toktemp As Integer, offtemp As Integer
+        Dim lastEnumerated = 0I, lastTotal As Integer, lastProcessed As Integer
         ' Exits only when folder, contents, item and calendar-fix queues are all empty.
         Do Until _folderProcessQueueCount + _contentsProcessQueueCount + _itemProcessQueueCount + _calendarFixQueueCount = 0
             'pseudo-barrier - setting the event will cause the calendar Q to be processed and decrement
@@ -181,10 +181,10 @@ Partial Public Class MapiSyncEngine
             End If
 
 
-            Dim x = Now.Subtract(_lastProgressLogWritten)
+            Dim elapsed = Now.Subtract(_lastProgressLogWritten)
             ' The loop wakes every 5 seconds, so the effective interval rounds up to the next
             ' 5-second tick, e.g. a 12-second setting fires after about 15 seconds.
-            If x.TotalSeconds >= Settings.ProgressLoggingIntervalSeconds Then
+            If elapsed.TotalSeconds >= Settings.ProgressLoggingIntervalSeconds Then
                 _lastProgressLogWritten = Now
                 LogPeriodicProgressionStats()
 
@@ -194,7 +194,7 @@ Partial Public Class MapiSyncEngine
 
                 ' A stall needs all three counters unchanged; movement in any one clears the stall
                 ' time.
-                If toktemp = curTotal AndAlso offtemp = curProcessed AndAlso totToProc = curEnumerated Then
+                If lastTotal = curTotal AndAlso lastProcessed = curProcessed AndAlso lastEnumerated = curEnumerated Then
                     'no overall progress since last time
 
                     If _processingStalledTime = #12:00:00 AM# Then
@@ -207,16 +207,16 @@ Partial Public Class MapiSyncEngine
                     _processingStalledTime = #12:00:00 AM#
                 End If
 
-                offtemp = curProcessed
-                toktemp = curTotal
-                totToProc = curEnumerated
+                lastProcessed = curProcessed
+                lastTotal = curTotal
+                lastEnumerated = curEnumerated
 
                 If _processingStalledTime <> #12:00:00 AM# Then
-                    x = Now.Subtract(_processingStalledTime)
+                    elapsed = Now.Subtract(_processingStalledTime)
                     ' The stall clock runs from the first unchanged check, e.g. with a 30-minute
                     ' setting the sync ends once 30 minutes pass without counter movement, seen at
                     ' the next logging interval.
-                    If x.TotalMinutes >= Settings.StalledProcessingRestartMinutes Then
+                    If elapsed.TotalMinutes >= Settings.StalledProcessingRestartMinutes Then
                         'no sync progress in a really long time, thus lost work stealing.
                         _stalledRequeue = True
                         EndSync(ServiceTaskItem.WorkStatus.CompletedHasUnscannedContent)

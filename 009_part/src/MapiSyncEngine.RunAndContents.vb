@@ -316,7 +316,7 @@ Partial Public Class MapiSyncEngine
         Dim dstState = EnumerateItems(_folderCacheTarget, cItem.dstFolder, _targetStore, Environment.Target)
         Dim closure As New ContentsEnumerationClosure With {
             .SourceItems = srcState.ItemsById, .TargetItems = dstState.ItemsById, .FolderPair = cItem,
-            .ItemCount = 1000, .ObjectIdByKey = New Dictionary(Of PR_SOURCE_KEY, Guid)}
+            .ModifiedToleranceMs = 1000, .ObjectIdByKey = New Dictionary(Of PR_SOURCE_KEY, Guid)}
         _ostTrackingTableMessages.ProcessItems(AddressOf closure.ReconcileItem)
 
         Dim rights = _task.SyncRights.Items
