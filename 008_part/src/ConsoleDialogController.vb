@@ -78,14 +78,14 @@ Public Class ConsoleDialogController
                 ' A null class name matches any window class. The title must equal the whole
                 ' window text.
                 Dim hWnd As IntPtr = FindWindow(Nothing, DialogTitle)
-                Dim d As Integer = 0
-                GetWindowThreadProcessId(hWnd, d)
+                Dim windowProcessId As Integer = 0
+                GetWindowThreadProcessId(hWnd, windowProcessId)
                 ' Polls every 100 ms. The loop ends once a window with the title is found or
                 ' Dispose clears doit, and otherwise never ends.
-                Do While Volatile.Read(doit) AndAlso hWnd = 0 AndAlso d <> Process.GetCurrentProcess.Id
+                Do While Volatile.Read(doit) AndAlso hWnd = 0 AndAlso windowProcessId <> Process.GetCurrentProcess.Id
                     hWnd = FindWindow(Nothing, DialogTitle)
                     If hWnd <> 0 Then
-                        GetWindowThreadProcessId(hWnd, d)
+                        GetWindowThreadProcessId(hWnd, windowProcessId)
                     End If
 
                     Thread.Sleep(100)

@@ -180,17 +180,17 @@ Module modMain
 						Return Nothing
 					End If
 
-					' Open existing MMF for write. 
+					' Open the existing MMF.
 					Using inboundParams As MemoryMappedFile = MemoryMappedFile.OpenExisting($"{sessionID.ToString()}-mmf")
 						' Create accessor for mmf 
-						Dim mmfaWriter As MemoryMappedViewAccessor = inboundParams.CreateViewAccessor()
+						Dim mmfAccessor As MemoryMappedViewAccessor = inboundParams.CreateViewAccessor()
 
 						' The shared memory holds an Int32 byte count at offset 0 and the
 						' serialized job from offset 4. A count of 0 means no job was written.
-						Dim jobLength = mmfaWriter.ReadInt32(0)
+						Dim jobLength = mmfAccessor.ReadInt32(0)
 						If jobLength <> 0 Then
 							Dim storageBuffer(0 To jobLength - 1) As Byte
-							mmfaWriter.ReadArray(Of Byte)(4, storageBuffer, 0, jobLength)
+							mmfAccessor.ReadArray(Of Byte)(4, storageBuffer, 0, jobLength)
 
 							Dim deserializedJob = ServiceTaskItem.Descriptor.Serializer.FromBytes(storageBuffer)
 							If deserializedJob IsNot Nothing Then
