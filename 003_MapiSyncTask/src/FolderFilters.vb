@@ -182,14 +182,14 @@ Public Class FolderFilters
     End If
     ' The trailing U+FFFE lets a filter saved with a trailing separator, such as "Inbox\", match
     ' the folder "Inbox" itself.
-    Dim tkfp As String = folderPath & PathnameDelimiter
+    Dim folderPathWithDelimiter As String = folderPath & PathnameDelimiter
 
     ' An exact filter on any ancestor also matches, e.g. filter "Inbox" accepts "Inbox\Sub\Deep".
     ' The prefix test ignores case, like the dictionary keys.
     If Me._filterStrings.ContainsKey(folderPath) AndAlso Not Me._filterStrings(folderPath) Then
       'Exact Match Filter
       Return True
-    ElseIf Me._filterStrings.Any(Function(item) Not item.Value AndAlso tkfp.StartsWith(item.Key, StringComparison.OrdinalIgnoreCase)) Then
+    ElseIf Me._filterStrings.Any(Function(item) Not item.Value AndAlso folderPathWithDelimiter.StartsWith(item.Key, StringComparison.OrdinalIgnoreCase)) Then
       'Found Child Folder Exact Match
       Return True
 
