@@ -40,7 +40,7 @@ Public Class MailboxDescriptor
     writer.Write(If(MailboxAddress, ""))
     writer.Write(If(AutoDiscoverHost, ""))
     'STREAM ID for MailboxDescriptor version info
-    writer.Write(CInt(269488144))
+    writer.Write(269488144)
     ' BinaryWriter.Write(String) rejects Nothing, so a missing template is written as "" and loads
     ' back as "", not Nothing.
     If String.IsNullOrEmpty(ProfileTemplate) Then

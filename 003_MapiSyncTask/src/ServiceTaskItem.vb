@@ -430,7 +430,7 @@ Public Class ServiceTaskItem
                 bw.Write(obj.StartOnOrAfter.Ticks)
                 bw.Write(obj.QueuePosition)
                 If obj.Process Is Nothing Then
-                    bw.Write(CInt(0))
+                    bw.Write(0)
                 Else
                     Try
                         ' Id and name are read into locals before anything is written. If either
@@ -442,7 +442,7 @@ Public Class ServiceTaskItem
                         bw.Write(id)
                         bw.Write(name)
                     Catch ex As Exception
-                        bw.Write(CInt(0))
+                        bw.Write(0)
                     End Try
                 End If
                 ' Always 16 bytes, matching the fixed ReadBytes(16) in FromBytes.

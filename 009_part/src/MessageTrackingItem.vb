@@ -62,8 +62,7 @@ Public Class MessageTrackingItem
 
 		' Deep copy by a round trip through Serializer, so a field left out of ToBytes and
 		' FromBytes is lost in the clone.
-		Dim theItem = Descriptor.Serializer.FromBytes(Descriptor.Serializer.ToBytes(Me))
-		Return theItem
+		Return Descriptor.Serializer.FromBytes(Descriptor.Serializer.ToBytes(Me))
 
 	End Function
 
@@ -322,7 +321,7 @@ Public Class MessageTrackingItem
 					Dim keyLength As Byte = reader.ReadByte()
 
 					If (keyLength <> 0) Then
-						mti.srcSearchKey = reader.ReadBytes(CType(keyLength, Integer))
+						mti.srcSearchKey = reader.ReadBytes(keyLength)
 					End If
 
 					mti.srcSearchKeyDuped = reader.ReadBoolean()
@@ -338,7 +337,7 @@ Public Class MessageTrackingItem
 					End If
 					keyLength = reader.ReadByte()
 					If keyLength <> 0 Then
-						mti.dstSearchKey = reader.ReadBytes(CType(keyLength, Integer))
+						mti.dstSearchKey = reader.ReadBytes(keyLength)
 					End If
 					mti.dstSearchKeyDuped = reader.ReadBoolean()
 					mti.dstItemSize = reader.ReadInt32()
