@@ -65,7 +65,7 @@ Partial Public Class MapiSyncEngine
             System.IO.Directory.CreateDirectory(tasksFolder)
         End If
 
-        'create queud/worm/cccj trackers 
+        ' Create the trackers and the queues:
         ' tracker = container of folders and messages that have been processed 
         ' queues = collections of folders and messages that are being processed 
         Dim legacyHashname = $"{_sourceStore.RecordKey.ToString("L"c)}={_targetStore.RecordKey.ToString("L"c)}"
