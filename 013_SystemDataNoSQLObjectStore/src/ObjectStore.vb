@@ -228,8 +228,7 @@ Public Class ObjectStore
     ' rejected.
     If Not Regex.IsMatch(name, "^[a-z0-9_]+$", RegexOptions.IgnoreCase) Then Throw New NotSupportedException("Table names must only contain letters [a-z], numbers [0-9], or the underscore [_] character.")
 
-    Dim tbl As New ObjectTable(Of T)(Me, name, descriptor)
-    Return tbl
+    Return New ObjectTable(Of T)(Me, name, descriptor)
   End Function
 
   'returns a linq queryable object for a table stored in the store. if the table cannot be found, it is created
@@ -237,8 +236,7 @@ Public Class ObjectStore
     If GetType(T).Name.StartsWith("temp_", StringComparison.OrdinalIgnoreCase) Then Throw New FormatException("Table names cannot start with 'TEMP_'")
     If Not Regex.IsMatch(GetType(T).Name, "^[a-z0-9_]+$", RegexOptions.IgnoreCase) Then Throw New NotSupportedException("Table names must only contain letters [a-z], numbers [0-9], or the underscore [_] character.")
 
-    Dim tbl As New ObjectTable(Of T)(Me, GetType(T).Name, descriptor)
-    Return tbl
+    Return New ObjectTable(Of T)(Me, GetType(T).Name, descriptor)
   End Function
 
   Public Function CreateTable(Of T As ITableClass)() As ObjectTable(Of T)
@@ -249,8 +247,7 @@ Public Class ObjectStore
     ' T needs a public parameterless constructor, or CreateInstance throws.
     Dim Typ = Activator.CreateInstance(GetType(T))
     ' Typ is typed as Object, so descriptor is resolved by late binding on the member name.
-    Dim tbl As New ObjectTable(Of T)(Me, GetType(T).Name, Typ.descriptor)
-    Return tbl
+    Return New ObjectTable(Of T)(Me, GetType(T).Name, Typ.descriptor)
   End Function
 
 #End Region

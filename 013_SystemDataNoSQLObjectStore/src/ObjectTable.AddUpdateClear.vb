@@ -319,7 +319,7 @@ CheckList:
     ''' an attribute is created to generate a column in the table and that column requires some form of processing that SQLite can not
     ''' do natively.  This function allows you to add your own .NET processing code to SQLite to run within a custom-defined function.</remarks>
     Public Sub AddTableFunction(f As TableFunction)
-        Dim selectString = _store.AddTableFunction(Me, f)
+        _store.AddTableFunction(Me, f)
     End Sub
 
     Public Function Clear() As Integer

@@ -48,8 +48,7 @@ Partial Public Class ObjectTable(Of T)
         ' Removes the trailing "and " (four characters) after the last condition. For example,
         ' "Name=@Name and Age=@Age and " becomes "Name=@Name and Age=@Age ".
         SQL.Length -= 4
-        Dim ret As Boolean = Contains(SQL.ToString, ParameterValues.ToArray)
-        Return ret
+        Return Contains(SQL.ToString, ParameterValues.ToArray)
     End Function
     Public Function Contains(ObjID As Guid) As Boolean
         Using sqTRN As SQLiteTransaction = _store.CN.BeginTransaction(IsolationLevel.ReadCommitted)
@@ -232,7 +231,7 @@ Partial Public Class ObjectTable(Of T)
             Using sqCMD As SQLiteCommand = _store.CN.CreateCommand
                 sqCMD.Transaction = sqTRN
                 sqCMD.CommandText = fullTable.ToString
-                Dim i As Integer = sqCMD.ExecuteNonQuery
+                sqCMD.ExecuteNonQuery()
             End Using
             sqTRN.Commit()
         End Using

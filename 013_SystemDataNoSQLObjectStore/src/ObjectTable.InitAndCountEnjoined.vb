@@ -151,8 +151,6 @@ Partial Public Class ObjectTable(Of T)
             CreateTable()
 
         ' Create Parameter definitions.
-        Dim SqlColumnNames As New StringBuilder
-
         ' Create and add the Add command.
         _cmdAdd = New SQLiteCommand
         If Descriptor.IndexedMembers.Count Then

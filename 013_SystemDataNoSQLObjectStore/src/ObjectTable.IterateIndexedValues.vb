@@ -154,8 +154,7 @@ Partial Public Class ObjectTable(Of T)
                                 End If
                                 Yield vTuple
                             Catch ex As Exception
-                                Dim LastError = ex
-                                File.AppendAllText($"{AppDomain.CurrentDomain.BaseDirectory}UnhandledExceptions.txt", $"{Now.ToString("s")}:: {Process.GetCurrentProcess.ProcessName} - Current Method: ObjectTable.GetItems{vbCrLf}{vbTab}{LastError.Message}{vbCrLf}{vbCrLf}{vbCrLf}")
+                                File.AppendAllText($"{AppDomain.CurrentDomain.BaseDirectory}UnhandledExceptions.txt", $"{Now.ToString("s")}:: {Process.GetCurrentProcess.ProcessName} - Current Method: ObjectTable.GetItems{vbCrLf}{vbTab}{ex.Message}{vbCrLf}{vbCrLf}{vbCrLf}")
                             End Try
                         End While
                     End If

@@ -456,8 +456,6 @@ Partial Public Class ObjectTable(Of T)
     End Function
 
     Public Function TakeOneItem(objTemplate As T) As (ObjID As Guid, Obj As T)?
-        Dim ti As Type = objTemplate.GetType
-
         ' The template's runtime type is used, and Nothing throws here. Value-type members are
         ' boxed and so never Nothing, which means they are always included. For example, Name =
         ' "a" with an Integer Age of 0 gives "Name = @Name AND Age = @Age".

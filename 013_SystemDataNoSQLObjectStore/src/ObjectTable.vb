@@ -175,7 +175,7 @@ Partial Public Class ObjectTable(Of T)
       ElseIf ReturnCount >= 0 Then
         cmd.CommandText &= $" LIMIT {ReturnCount}"
       End If
-      Dim affectedRows As Integer = cmd.ExecuteNonQuery
+      cmd.ExecuteNonQuery
       ' Passing the descriptor makes the new table run Init when it is constructed.
       Return New ObjectTable(Of T)(_store, tempTableName, Descriptor)
     End Using
@@ -406,7 +406,7 @@ Partial Public Class ObjectTable(Of T)
         ' can be attached to this transaction.
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
           cmd.CommandText = getCmd.CommandText
-          For Each p In CType(getCmd.Parameters, IEnumerable)
+          For Each p In getCmd.Parameters
             cmd.Parameters.Add(p)
           Next
           cmd.Transaction = t
@@ -454,7 +454,7 @@ Partial Public Class ObjectTable(Of T)
         Dim setCmd As SQLiteCommand = _store($"{_tableName}_set")
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
           cmd.CommandText = setCmd.CommandText
-          For Each p In CType(setCmd.Parameters, IEnumerable)
+          For Each p In setCmd.Parameters
             cmd.Parameters.Add(p)
           Next
           cmd.Transaction = t
@@ -462,7 +462,7 @@ Partial Public Class ObjectTable(Of T)
           ' The object is serialized before its row-id member is assigned, so the blob holds
           ' whatever id the object had on entry.
           cmd.Parameters("objblob").Value = Descriptor.Serializer.ToBytes(value)
-          Dim res = cmd.ExecuteNonQuery
+          cmd.ExecuteNonQuery
           ' The row-id member is assigned only after the commit succeeds.
           t.Commit()
           If Descriptor._rowIDMember IsNot Nothing Then
@@ -508,7 +508,7 @@ Partial Public Class ObjectTable(Of T)
         End If
         ' The store registers the handler as a SQL function and returns its name; argument 0 is
         ' paired with ConvertBytesToGuid and argument 1 with ConvertObj.
-        Dim funcName As String = _store.AddTableFunction(CType(Me, IObjectTable), "on_insert_trigger", value, New (Integer, TableFunction.ParameterConverter)() {
+        Dim funcName As String = _store.AddTableFunction(Me, "on_insert_trigger", value, New (Integer, TableFunction.ParameterConverter)() {
                                                          (0, AddressOf ConvertBytesToGuid),
                                                          (1, AddressOf ConvertObj)
         })
@@ -559,7 +559,7 @@ END;
         End If
         ' Argument 0 is paired with ConvertBytesToGuid and argument 1 with ConvertObj, as for the
         ' insert trigger.
-        Dim funcName As String = _store.AddTableFunction(CType(Me, IObjectTable), "on_delete_trigger", value, New (Integer, TableFunction.ParameterConverter)() {
+        Dim funcName As String = _store.AddTableFunction(Me, "on_delete_trigger", value, New (Integer, TableFunction.ParameterConverter)() {
                                                          (0, AddressOf ConvertBytesToGuid),
                                                          (1, AddressOf ConvertObj)
         })
