@@ -8,7 +8,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
             Dim indexSpec As IndexedAttribute = fld.GetCustomAttributes(False).OfType(Of IndexedAttribute).FirstOrDefault
             If indexSpec IsNot Nothing Then
                 _indexedMembers.Add(fld)
-                If indexSpec.IgnoreCase Then _cncMembers.Add(fld)
+                If indexSpec.IgnoreCase Then _ignoreCaseMembers.Add(fld)
                 If indexSpec.Unique Then _uniqueMembers.Add(fld)
                 If indexSpec.MemberConverterType IsNot Nothing Then
                     ' A member converter takes precedence, and the attribute's type converter
@@ -25,7 +25,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
             Dim indexSpec As IndexedAttribute = prp.GetCustomAttributes(False).OfType(Of IndexedAttribute).FirstOrDefault
             If indexSpec IsNot Nothing Then
                 _indexedMembers.Add(prp)
-                If indexSpec.IgnoreCase Then _cncMembers.Add(prp)
+                If indexSpec.IgnoreCase Then _ignoreCaseMembers.Add(prp)
                 If indexSpec.Unique Then _uniqueMembers.Add(prp)
                 If indexSpec.MemberConverterType IsNot Nothing Then
                     MemberConverters(prp.Name) = Activator.CreateInstance(indexSpec.MemberConverterType)
@@ -86,7 +86,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
                     ' A member added by name still becomes ignore-case if it carries
                     ' IgnoreCaseAttribute, whatever its type.
                     If prp.GetCustomAttributes(GetType(IgnoreCaseAttribute), False).Length <> 0 Then
-                        _cncMembers.Add(prp)
+                        _ignoreCaseMembers.Add(prp)
                     End If
                 End If
             End If
@@ -96,7 +96,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
             If MemberNames.Any(Function(__) __.Equals(fld.Name, StringComparison.OrdinalIgnoreCase)) Then
                 _indexedMembers.Add(fld)
                 If fld.GetCustomAttributes(GetType(IgnoreCaseAttribute), False).Length <> 0 Then
-                    _cncMembers.Add(fld)
+                    _ignoreCaseMembers.Add(fld)
                 End If
             End If
         Next
@@ -117,7 +117,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
                 ElseIf currentMember.MemberType = MemberTypes.Field Then
                     If DirectCast(currentMember, FieldInfo).FieldType.IsPrimitive Then Continue For
                 End If
-                _cncMembers.Add(_indexedMembers.First(Function(__) __.Name.Equals(memName, StringComparison.OrdinalIgnoreCase)))
+                _ignoreCaseMembers.Add(_indexedMembers.First(Function(__) __.Name.Equals(memName, StringComparison.OrdinalIgnoreCase)))
             End If
         Next
     End Sub
@@ -154,7 +154,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
     End Property
 
     Friend _indexedMembers As New HashSet(Of MemberInfo)
-    Friend _cncMembers As New HashSet(Of MemberInfo)
+    Friend _ignoreCaseMembers As New HashSet(Of MemberInfo)
     Private _uniqueMembers As New HashSet(Of MemberInfo)
     Friend _multiPropUnique As New List(Of HashSet(Of MemberInfo))
     Friend _rowIDMember As MemberInfo
@@ -212,7 +212,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
     End Property
     Public ReadOnly Property IgnoreCaseMembers As MemberInfo()
         Get
-            Return _cncMembers.ToArray
+            Return _ignoreCaseMembers.ToArray
         End Get
     End Property
     Public ReadOnly Property UniqueIndexMembers As MemberInfo()

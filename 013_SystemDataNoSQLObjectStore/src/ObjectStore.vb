@@ -245,9 +245,9 @@ Public Class ObjectStore
     ' The check is by interface name, so any generic interface named ITableClass`1 passes.
     If Not GetType(T).GetInterfaces.Any(Function(__) __.Name.StartsWith("ITableClass`1")) Then Throw New NotSupportedException("The type provided must implement ITableClass<T>")
     ' T needs a public parameterless constructor, or CreateInstance throws.
-    Dim Typ = Activator.CreateInstance(GetType(T))
-    ' Typ is typed as Object, so descriptor is resolved by late binding on the member name.
-    Return New ObjectTable(Of T)(Me, GetType(T).Name, Typ.descriptor)
+    Dim instance = Activator.CreateInstance(GetType(T))
+    ' The instance is typed as Object, so descriptor is resolved by late binding on the member name.
+    Return New ObjectTable(Of T)(Me, GetType(T).Name, instance.descriptor)
   End Function
 
 #End Region

@@ -77,19 +77,19 @@ Partial Public Class ObjectTable(Of T)
         ' The WHERE clause must mention an indexed member of either table, else the RowID
         ' member name. Matching is by substring, ignoring case, so a member "Id" is also found
         ' inside "Paid".
-        Dim TargetIndexIsActive As Boolean = True
+        Dim NoIndexedMemberNamed As Boolean = True
         If Not String.IsNullOrEmpty(WhereClause) Then
             For Each mi In Descriptor.IndexedMembers
                 If WhereClause.IndexOf(mi.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    TargetIndexIsActive = False
+                    NoIndexedMemberNamed = False
                     Exit For
                 End If
             Next
 
-            If TargetIndexIsActive Then
+            If NoIndexedMemberNamed Then
                 For Each mi In RelatedTable.Descriptor.IndexedMembers
                     If WhereClause.IndexOf(mi.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                        TargetIndexIsActive = False
+                        NoIndexedMemberNamed = False
                         Exit For
                     End If
                 Next
@@ -98,7 +98,7 @@ Partial Public Class ObjectTable(Of T)
             ' A clause given without the keyword is accepted, e.g. "Name=@n" becomes "WHERE
             ' Name=@n".
             If Not WhereClause.StartsWith("where", StringComparison.OrdinalIgnoreCase) Then WhereClause = $"WHERE {WhereClause}"
-            If TargetIndexIsActive Then
+            If NoIndexedMemberNamed Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object or the related table, or the value identifed by 'RowIDMemberName' of '{GetType(T).Name}'")
                 Else
@@ -173,7 +173,7 @@ Partial Public Class ObjectTable(Of T)
                         Do While rd.Read
                             Try
                                 Dim itm As T = Descriptor.Serializer.FromBytes(CType(rd.GetValue(1), Byte()))
-                                Dim itm2 As RelatedTableType = RelatedTable.Descriptor.Serializer.FromBytes(CType(rd.GetValue(2), Byte()))
+                                Dim relatedItm As RelatedTableType = RelatedTable.Descriptor.Serializer.FromBytes(CType(rd.GetValue(2), Byte()))
                                 ' Each object gets its RowID member from the ObjID column
                                 ' after it is deserialized.
                                 If Descriptor._rowIDMember IsNot Nothing Then
@@ -183,7 +183,7 @@ Partial Public Class ObjectTable(Of T)
                                         DirectCast(Descriptor._rowIDMember, PropertyInfo).SetValue(itm, rd.GetGuid(0))
                                     End If
                                 End If
-                                Yield (itm, itm2)
+                                Yield (itm, relatedItm)
                             Catch ex As Exception
                                 File.AppendAllText($"{AppDomain.CurrentDomain.BaseDirectory}UnhandledExceptions.txt",
                        $"{Now.ToString("s") & ":: " & Process.GetCurrentProcess.ProcessName} - Current Method: ObjectTable.GetItems{vbCrLf}{vbTab}{ex.Message}{vbCrLf}{vbCrLf}{vbCrLf}")

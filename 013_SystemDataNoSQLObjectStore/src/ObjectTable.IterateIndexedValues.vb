@@ -34,14 +34,14 @@ Partial Public Class ObjectTable(Of T)
             PropertyNamesToRetrieve = Descriptor.IndexedMembers.Select(Function(__) __.Name)
         End If
 
-        Dim WhereIsAllProperties As Boolean = True
+        Dim NoIndexedMemberNamed As Boolean = True
         If Not String.IsNullOrEmpty(WhereClause) Then
             For Each Member In Descriptor.IndexedMembers
                 ' This is a substring test, so an indexed member name appearing anywhere in
                 ' the clause, even inside another word or a string literal, counts as naming
                 ' it.
                 If WhereClause.IndexOf(Member.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    WhereIsAllProperties = False
+                    NoIndexedMemberNamed = False
                     Exit For
                 End If
             Next
@@ -49,7 +49,7 @@ Partial Public Class ObjectTable(Of T)
             If Not WhereClause.StartsWith("where", StringComparison.OrdinalIgnoreCase) Then
                 WhereClause = $"WHERE {WhereClause}"
             End If
-            If WhereIsAllProperties Then
+            If NoIndexedMemberNamed Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then
                         Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
@@ -132,27 +132,27 @@ Partial Public Class ObjectTable(Of T)
                             ' enumeration goes on with the next row.
                             Try
                                 ' T needs a parameterless constructor.
-                                Dim vTuple = Activator.CreateInstance(GetType(T))
+                                Dim obj = Activator.CreateInstance(GetType(T))
 
                                 ' Each requested member is read from the column of the same
                                 ' name. Members not requested keep their constructor defaults.
                                 For Each Member In From __ In Descriptor.IndexedMembers Where PropertyNamesToRetrieve.Contains(__.Name, StringComparer.OrdinalIgnoreCase)
                                     If Member.MemberType = MemberTypes.Property Then
-                                        CType(Member, PropertyInfo).SetValue(vTuple, ConvertColumnValue(RDR(Member.Name), CType(Member, PropertyInfo).PropertyType))
+                                        CType(Member, PropertyInfo).SetValue(obj, ConvertColumnValue(RDR(Member.Name), CType(Member, PropertyInfo).PropertyType))
                                     ElseIf Member.MemberType = MemberTypes.Field Then
-                                        CType(Member, FieldInfo).SetValue(vTuple, ConvertColumnValue(RDR(Member.Name), CType(Member, FieldInfo).FieldType))
+                                        CType(Member, FieldInfo).SetValue(obj, ConvertColumnValue(RDR(Member.Name), CType(Member, FieldInfo).FieldType))
                                     End If
                                 Next
                                 ' The row id member is filled whenever it exists, whether or
                                 ' not it was requested, from column 0 (ObjID) read as a Guid.
                                 If Descriptor._rowIDMember IsNot Nothing Then
                                     If Descriptor._rowIDMember.MemberType = MemberTypes.Field Then
-                                        CType(Descriptor._rowIDMember, FieldInfo).SetValue(vTuple, RDR.GetGuid(0))
+                                        CType(Descriptor._rowIDMember, FieldInfo).SetValue(obj, RDR.GetGuid(0))
                                     ElseIf Descriptor._rowIDMember.MemberType = MemberTypes.Property Then
-                                        CType(Descriptor._rowIDMember, PropertyInfo).SetValue(vTuple, RDR.GetGuid(0))
+                                        CType(Descriptor._rowIDMember, PropertyInfo).SetValue(obj, RDR.GetGuid(0))
                                     End If
                                 End If
-                                Yield vTuple
+                                Yield obj
                             Catch ex As Exception
                                 File.AppendAllText($"{AppDomain.CurrentDomain.BaseDirectory}UnhandledExceptions.txt", $"{Now.ToString("s")}:: {Process.GetCurrentProcess.ProcessName} - Current Method: ObjectTable.GetItems{vbCrLf}{vbTab}{ex.Message}{vbCrLf}{vbCrLf}{vbCrLf}")
                             End Try

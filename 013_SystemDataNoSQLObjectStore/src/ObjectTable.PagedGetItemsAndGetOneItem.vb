@@ -9,14 +9,14 @@ Partial Public Class ObjectTable(Of T)
 
     Public Function GetItems(WhereClause As String, SkipCount As Integer, ReturnCount As Integer, ParamArray ParameterValues() As (String, Object)) As Dictionary(Of Guid, T)
 
-        Dim OK As Boolean = True
-        ' If the clause names any indexed member, OK becomes False and it is used as written. The
-        ' test is a substring match, so a member name that appears inside another word also
-        ' counts.
+        Dim NoIndexedMemberNamed As Boolean = True
+        ' If the clause names any indexed member, NoIndexedMemberNamed becomes False and the clause
+        ' is used as written. The test is a substring match, so a member name that appears inside
+        ' another word also counts.
         If Not String.IsNullOrEmpty(WhereClause) Then
             For Each mbr In Descriptor.IndexedMembers
                 If WhereClause.IndexOf(mbr.Name, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    OK = False
+                    NoIndexedMemberNamed = False
                     Exit For
                 End If
             Next
@@ -31,7 +31,7 @@ Partial Public Class ObjectTable(Of T)
             ' word. Otherwise a FormatException is thrown. Every mention of that member outside a
             ' parameter placeholder is renamed to the ObjID column, whether or not indexed members
             ' are named.
-            If OK Then
+            If NoIndexedMemberNamed Then
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, $"\b{Descriptor._rowIDMember.Name}\b", RegexOptions.IgnoreCase) Then
                         Throw New FormatException($"The where clause provided must contain at least one of the indexed members of the object, or the value identifed by 'RowIDMemberName' '{GetType(T).Name}'")
@@ -140,7 +140,7 @@ Partial Public Class ObjectTable(Of T)
     Public Function GetOneItem(item As T) As (ObjID As Guid, ObjValue As T)?
 
         Dim sb As New Text.StringBuilder()
-        Dim params As New List(Of (ColumnValue As String, Value As Object))
+        Dim params As New List(Of (ColumnName As String, Value As Object))
 
         For Each mbr In Descriptor.IndexedMembers
             If mbr.MemberType = MemberTypes.Property Then
@@ -172,7 +172,7 @@ Partial Public Class ObjectTable(Of T)
             Throw New NotSupportedException("The 'ValuesToSearch' must only contain names of IndexedMembers of the table's Descriptor.")
         End If
         Dim sb As New Text.StringBuilder()
-        Dim params As New List(Of (ColumnValue As String, Value As Object))
+        Dim params As New List(Of (ColumnName As String, Value As Object))
 
         For Each mbr In Descriptor.IndexedMembers.Where(Function(m) PropNamesOfItemToSearch.Any(Function(l) l.Equals(m.Name, StringComparison.OrdinalIgnoreCase)))
             If mbr.MemberType = MemberTypes.Property Then

@@ -496,27 +496,27 @@ Partial Public Class ObjectTable(Of T)
         ' This stays True only when the clause names no indexed member, no "ObjID" and, with
         ' UseRowID set, no "rowid". True therefore means the rowid-member check below must pass.
         ' All of these are substring checks, so a name inside a longer word also counts.
-        Dim WhereClauseIsIndexed As Boolean = True
+        Dim NoIndexedColumnNamed As Boolean = True
         If Not String.IsNullOrEmpty(WhereClause) Then
             For Each oi In Descriptor.IndexedMembers
                 If WhereClause.IndexOf(oi.Name, System.StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    WhereClauseIsIndexed = False
+                    NoIndexedColumnNamed = False
                     Exit For
                 End If
             Next
             If WhereClause.IndexOf("ObjID", System.StringComparison.OrdinalIgnoreCase) >= 0 Then
-                WhereClauseIsIndexed = False
+                NoIndexedColumnNamed = False
             End If
             If Descriptor.UseRowID Then
                 If WhereClause.IndexOf("rowid", System.StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    WhereClauseIsIndexed = False
+                    NoIndexedColumnNamed = False
                 End If
             End If
 
             If Not WhereClause.StartsWith("where", StringComparison.OrdinalIgnoreCase) Then
                 WhereClause = "WHERE " & WhereClause
             End If
-            If WhereClauseIsIndexed Then
+            If NoIndexedColumnNamed Then
                 'And, if we have a rowidMemberName (specified in the descriptor, see above)
                 If Descriptor._rowIDMember IsNot Nothing Then
                     If Not Regex.IsMatch(WhereClause, String.Format("\b{0}\b", Descriptor._rowIDMember.Name), RegexOptions.IgnoreCase) Then
