@@ -78,7 +78,7 @@ Public Class HttpRpcClient
     End Function
 
     Public Overridable Function Connect(ByVal AuthID As String, Optional ByVal ThrowExceptions As Boolean = False) As Boolean
-        Dimension1:
+        StartRequest:
         Dim u As String = $"http://{_remoteHost}:{_remotePort}{_baseUrl}/connect?clientTime={Date.Now.ToString("o")}&utcOffset={TimeZoneInfo.Local.BaseUtcOffset.TotalHours}"
         Dim request As HttpWebRequest = WebRequest.CreateHttp(u)
         Debug.WriteLine($"New Request: URL={request.RequestUri.ToString}; ServicePoint: {request.ServicePoint.ConnectionName} [{request.ServicePoint.GetHashCode.ToString("X")}]")
@@ -117,7 +117,7 @@ Public Class HttpRpcClient
 
                     onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                    If retryRequest Then GoTo Dimension1
+                    If retryRequest Then GoTo StartRequest
                     If Not suppressExceptions Then
                         Throw New RpcAuthTokenExpiredException()
                     End If
@@ -127,7 +127,7 @@ Public Class HttpRpcClient
 
                     onAuthTokenNull(suppressExceptions, retryRequest)
 
-                    If retryRequest Then GoTo Dimension1
+                    If retryRequest Then GoTo StartRequest
                     If Not suppressExceptions Then
                         Throw New RpcAuthTokenNullException()
                     End If
@@ -137,7 +137,7 @@ Public Class HttpRpcClient
 
                     onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                    If retryRequest Then GoTo Dimension1
+                    If retryRequest Then GoTo StartRequest
                     If Not suppressExceptions Then
                         Throw New RpcAuthTokenNotFoundException()
                     End If
@@ -346,7 +346,7 @@ Public Class HttpRpcClient
     ''' <returns></returns>
     ''' <remarks></remarks>
     Protected Overridable Function [Do](actionName As String, Optional parameters As Dictionary(Of String, Object) = Nothing) As Boolean
-Dimension1:
+StartRequest:
         Dim req As HttpWebRequest = GetRequest("DO", actionName)
         If parameters IsNot Nothing Then
             Dim p() As Dictionary(Of String, Object) = {parameters}
@@ -391,7 +391,7 @@ Dimension1:
 
                             onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenExpiredException()
                             End If
@@ -401,7 +401,7 @@ Dimension1:
 
                             onAuthTokenNull(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNullException()
                             End If
@@ -411,7 +411,7 @@ Dimension1:
 
                             onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNotFoundException()
                             End If
@@ -468,7 +468,7 @@ Dimension1:
 
                         onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenExpiredException()
                         End If
@@ -478,7 +478,7 @@ Dimension1:
 
                         onAuthTokenNull(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNullException()
                         End If
@@ -488,7 +488,7 @@ Dimension1:
 
                         onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNotFoundException()
                         End If
@@ -530,7 +530,7 @@ Dimension1:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Protected Overridable Function [Get](objectName As String, Optional parameters As Dictionary(Of String, Object) = Nothing) As Object
-Dimension1:
+StartRequest:
         Dim req As HttpWebRequest = GetRequest("GET", objectName)
         If parameters IsNot Nothing Then
             Dim p() As Dictionary(Of String, Object) = {parameters}
@@ -570,7 +570,7 @@ Dimension1:
 
                             onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenExpiredException()
                             End If
@@ -580,7 +580,7 @@ Dimension1:
 
                             onAuthTokenNull(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNullException()
                             End If
@@ -590,7 +590,7 @@ Dimension1:
 
                             onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNotFoundException()
                             End If
@@ -677,7 +677,7 @@ Dimension1:
 
                         onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenExpiredException()
                         End If
@@ -687,7 +687,7 @@ Dimension1:
 
                         onAuthTokenNull(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNullException()
                         End If
@@ -697,7 +697,7 @@ Dimension1:
 
                         onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNotFoundException()
                         End If
@@ -753,7 +753,7 @@ Dimension1:
     ''' <remarks></remarks>
     Protected Overridable Function [Set](objectName As String, value As Object, Optional parameters As Dictionary(Of String, Object) = Nothing) As Boolean
         Dim req As HttpWebRequest
-Dimension1:
+StartRequest:
 
         req = GetRequest("SET", objectName)
         If parameters IsNot Nothing OrElse value IsNot Nothing Then
@@ -799,7 +799,7 @@ Dimension1:
 
                             onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenExpiredException()
                             End If
@@ -809,7 +809,7 @@ Dimension1:
 
                             onAuthTokenNull(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNullException()
                             End If
@@ -819,7 +819,7 @@ Dimension1:
 
                             onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                            If retryRequest Then GoTo Dimension1
+                            If retryRequest Then GoTo StartRequest
                             If Not suppressExceptions Then
                                 Throw New RpcAuthTokenNotFoundException()
                             End If
@@ -877,7 +877,7 @@ Dimension1:
 
                         onAuthTokenExpired(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenExpiredException()
                         End If
@@ -887,7 +887,7 @@ Dimension1:
 
                         onAuthTokenNull(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNullException()
                         End If
@@ -897,7 +897,7 @@ Dimension1:
 
                         onAuthTokenNotFound(suppressExceptions, retryRequest)
 
-                        If retryRequest Then GoTo Dimension1
+                        If retryRequest Then GoTo StartRequest
                         If Not suppressExceptions Then
                             Throw New RpcAuthTokenNotFoundException()
                         End If
