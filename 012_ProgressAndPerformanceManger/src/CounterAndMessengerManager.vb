@@ -81,10 +81,8 @@ Public Class CounterAndMessengerManager
             minVal = Math.Abs(minVal)
             Dim maxVal As Object = CObj(eItems.Max()) + 1 + minVal
             Dim underlyingType As TypeCode = Type.GetTypeCode(t.GetEnumUnderlyingType)
-            Dim underlyingSize As Integer = Marshal.SizeOf(t.GetEnumUnderlyingType)
             Dim instanceTypeName As String = GetType(TCounterNameEnum).Name
             Dim vsAtr = t.GetCustomAttributes(GetType(System.Windows.Markup.ValueSerializerAttribute), False)
-            Dim nt As Type = GetType(Integer)
             If Not vsAtr Is Nothing AndAlso vsAtr.Length > 0 Then
                 Dim VsItems = vsAtr.OfType(Of System.Windows.Markup.ValueSerializerAttribute)
                 Dim ufEnumBasetType = VsItems.First.ValueSerializerType
