@@ -85,9 +85,9 @@ Public Class CounterAndMessengerManager
             Dim vsAtr = t.GetCustomAttributes(GetType(System.Windows.Markup.ValueSerializerAttribute), False)
             If Not vsAtr Is Nothing AndAlso vsAtr.Length > 0 Then
                 Dim VsItems = vsAtr.OfType(Of System.Windows.Markup.ValueSerializerAttribute)
-                Dim ufEnumBasetType = VsItems.First.ValueSerializerType
-                If ufEnumBasetType.IsPrimitive = False Then Throw New TypeLoadException("The 'ValueSerializer' attribute applied to the Enum type of this generic class does not describe primitive (numeric) type.")
-                underlyingType = Type.GetTypeCode(ufEnumBasetType)
+                Dim counterValueType = VsItems.First.ValueSerializerType
+                If counterValueType.IsPrimitive = False Then Throw New TypeLoadException("The 'ValueSerializer' attribute applied to the Enum type of this generic class does not describe primitive (numeric) type.")
+                underlyingType = Type.GetTypeCode(counterValueType)
             Else
                 underlyingType = Type.GetTypeCode(GetType(Integer))
             End If
