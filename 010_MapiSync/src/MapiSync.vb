@@ -509,7 +509,7 @@ Partial Public Class MapiSync
                                     Dim taskSize = _settings.GetValue(Of Integer)(SyncServiceSettings.SettingNames.MaxSerializedTaskMMFSize.ToString, UShort.MaxValue)
                                     Using mmf = MemoryMappedFile.CreateOrOpen($"{sessionID.ToString}-mmf", taskSize), earlySet = New EventWaitHandle(False, EventResetMode.ManualReset, $"{sessionID.ToString}-taskRead")
                                         Using mma = mmf.CreateViewAccessor
-                                            Dim serbuf = DirectCast(ServiceTaskItem.Descriptor, ObjectDescriptor(Of ServiceTaskItem)).Serializer.ToBytes(pkg)
+                                            Dim serbuf = ServiceTaskItem.Descriptor.Serializer.ToBytes(pkg)
                                             mma.Write(0, serbuf.Length)
                                             mma.WriteArray(4, serbuf, 0, serbuf.Length)
                                             ' OpenExisting throws if the worker has not created
