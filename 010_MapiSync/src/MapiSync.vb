@@ -413,7 +413,7 @@ Partial Public Class MapiSync
                         ' Created before launch so the worker's readiness signal cannot come
                         ' before the event exists. Every name used with the worker is built from
                         ' sessionID.
-                        Using earlyReturn = New EventWaitHandle(False, EventResetMode.AutoReset, $"{sessionID.ToString}-eventFromQueue")
+                        Using workerReadyEvent = New EventWaitHandle(False, EventResetMode.AutoReset, $"{sessionID.ToString}-eventFromQueue")
                             Dim workerStarted As Boolean = False
                             Try
                                 ' The worker file name is relative, so the current directory is
@@ -465,7 +465,7 @@ Partial Public Class MapiSync
 
                             If workerStarted Then
                                 'Wait for the process to communicate back that it has completed initialization. 
-                                If Not earlyReturn.WaitOne(_settings.WorkerProcessStartupTimeoutMS) Then
+                                If Not workerReadyEvent.WaitOne(_settings.WorkerProcessStartupTimeoutMS) Then
                                     'Kill child process
                                     If _ostJobWorkingTable.RemoveItem(qItem.Item1) Then
                                         ' RemoveItem returns True only if the exit handler has not
@@ -507,7 +507,7 @@ Partial Public Class MapiSync
                                     ' 4, so at most 65,531 bytes of task fit by default. A larger
                                     ' task throws, which ends the sync loop.
                                     Dim taskSize = _settings.GetValue(Of Integer)(SyncServiceSettings.SettingNames.MaxSerializedTaskMMFSize.ToString, UShort.MaxValue)
-                                    Using mmf = MemoryMappedFile.CreateOrOpen($"{sessionID.ToString}-mmf", taskSize), earlySet = New EventWaitHandle(False, EventResetMode.ManualReset, $"{sessionID.ToString}-taskRead")
+                                    Using mmf = MemoryMappedFile.CreateOrOpen($"{sessionID.ToString}-mmf", taskSize), taskReadEvent = New EventWaitHandle(False, EventResetMode.ManualReset, $"{sessionID.ToString}-taskRead")
                                         Using mma = mmf.CreateViewAccessor
                                             Dim serbuf = ServiceTaskItem.Descriptor.Serializer.ToBytes(pkg)
                                             mma.Write(0, serbuf.Length)
@@ -523,7 +523,7 @@ Partial Public Class MapiSync
                                         ' The mapping is not persisted and disappears when its
                                         ' last handle closes. It is therefore held until the
                                         ' worker signals "-taskRead" or 10 seconds pass.
-                                        earlySet.WaitOne(10000)
+                                        taskReadEvent.WaitOne(10000)
                                     End Using
                                 End If
                             End If
