@@ -39,17 +39,17 @@ Partial Public Class Folder
                         ' these are the props we always want to have
                         ' need to check whether propsToGet already holds a tag before adding it
                         ' otherwise we will get an LNOT_CMP error due to duplicate int tags
-                        propsToGet = {CType(&HFFF0102UI, Tags), CType(&H3001001FUI, Tags), CType(&H30050003UI, Tags)}
+                        propsToGet = {Tags.PR_ENTRYID, Tags.PR_DISPLAY_NAME, Tags.PR_DEPTH}
                     End If
                     ' Missing tags are appended after the caller's tags, so the caller's columns
                     ' keep their order.
-                    If Not propsToGet.Contains(CType(&HFFF0102UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&HFFF0102UI, Tags)})
-                    If Not propsToGet.Contains(CType(&H3001001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H3001001FUI, Tags)})
-                    If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
-                    If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
-                    If Not propsToGet.Contains(CType(&HE090102UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&HE090102UI, Tags)})
+                    If Not propsToGet.Contains(Tags.PR_ENTRYID) Then propsToGet = propsToGet.Concat({Tags.PR_ENTRYID})
+                    If Not propsToGet.Contains(Tags.PR_DISPLAY_NAME) Then propsToGet = propsToGet.Concat({Tags.PR_DISPLAY_NAME})
+                    If Not propsToGet.Contains(Tags.PR_DEPTH) Then propsToGet = propsToGet.Concat({Tags.PR_DEPTH})
+                    If Not propsToGet.Contains(Tags.PR_FOLDER_PATHNAME) Then propsToGet = propsToGet.Concat({Tags.PR_FOLDER_PATHNAME})
+                    If Not propsToGet.Contains(Tags.PR_PARENT_ENTRYID) Then propsToGet = propsToGet.Concat({Tags.PR_PARENT_ENTRYID})
                     If st.Success Then
-                        Dim sc = tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                        Dim sc = tab.SetColumns(propsToGet.ToArray, SetColumnsFlags.None)
                         If Not sc.Success Then Throw sc.GetException(AddressOf tab.GETLASTERROR, "")
                     End If
 
@@ -59,8 +59,8 @@ Partial Public Class Folder
                         For Each row In tab.AsMapiFolderTable(RowRequestCount)
                             ' Every row from this single-level table gets these two values forced,
                             ' overriding whatever the store returned for them.
-                            row.Int32Prop(CType(&H30050003, TagTypes.Ints)) = 1
-                            row.BooleanProp(CType(&H6705000B, TagTypes.Booleans)) = True
+                            row.Int32Prop(TagTypes.Ints.PR_DEPTH) = 1
+                            row.BooleanProp(TagTypes.Booleans.PR_PST_IPMSUBTREE_DESCENDANT) = True
                             Yield row
                         Next
                     End If
@@ -73,16 +73,16 @@ Partial Public Class Folder
                     ' these are the props we always want to have
                     ' need to check whether propsToGet already holds a tag before adding it
                     ' otherwise we will get an LNOT_CMP error due to duplicate int tags
-                    propsToGet = {CType(&H66700102UI, Tags), CType(&H3001001FUI, Tags), CType(&H30050003UI, Tags)}
+                    propsToGet = {Tags.PR_LONGTERM_ENTRYID_FROM_TABLE, Tags.PR_DISPLAY_NAME, Tags.PR_DEPTH}
                 End If
                 ' This list differs from the other branch in its first tag, and it adds no fifth
                 ' tag.
-                If Not propsToGet.Contains(CType(&H66700102UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66700102UI, Tags)})
-                If Not propsToGet.Contains(CType(&H3001001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H3001001FUI, Tags)})
-                If Not propsToGet.Contains(CType(&H30050003UI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H30050003UI, Tags)})
-                If Not propsToGet.Contains(CType(&H66B5001FUI, Tags)) Then propsToGet = propsToGet.Concat({CType(&H66B5001FUI, Tags)})
+                If Not propsToGet.Contains(Tags.PR_LONGTERM_ENTRYID_FROM_TABLE) Then propsToGet = propsToGet.Concat({Tags.PR_LONGTERM_ENTRYID_FROM_TABLE})
+                If Not propsToGet.Contains(Tags.PR_DISPLAY_NAME) Then propsToGet = propsToGet.Concat({Tags.PR_DISPLAY_NAME})
+                If Not propsToGet.Contains(Tags.PR_DEPTH) Then propsToGet = propsToGet.Concat({Tags.PR_DEPTH})
+                If Not propsToGet.Contains(Tags.PR_FOLDER_PATHNAME) Then propsToGet = propsToGet.Concat({Tags.PR_FOLDER_PATHNAME})
                 If st.Success Then
-                    Dim sc = tab.SetColumns(propsToGet.ToArray, CType(0, SetColumnsFlags))
+                    Dim sc = tab.SetColumns(propsToGet.ToArray, SetColumnsFlags.None)
                     If Not sc.Success Then Throw sc.GetException(AddressOf tab.GETLASTERROR, "")
                 End If
                 If st.Success Then

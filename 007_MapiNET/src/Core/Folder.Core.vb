@@ -81,7 +81,7 @@ Partial Public Class Folder
     Default Public ReadOnly Property Children(includeWellKnownTokens As Boolean) As Dictionary(Of String, EntryID)
         Get
             Dim r As New Dictionary(Of String, EntryID)(StringComparer.OrdinalIgnoreCase)
-            For Each row In IterateSubfolders(False, __hierarchyTableRowRequestCount, {CType(&HFFF0102UI, Tags), CType(&H3001001FUI, Tags)})
+            For Each row In IterateSubfolders(False, __hierarchyTableRowRequestCount, {Tags.PR_ENTRYID, Tags.PR_DISPLAY_NAME})
                 Dim id = row.EntryID
                 Dim name = row.TextProp(Strings.PR_DISPLAY_NAME)
                 If Not r.ContainsKey(name) Then r(name) = id
