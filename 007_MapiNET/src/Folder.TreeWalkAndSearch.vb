@@ -105,7 +105,7 @@ Partial Public Class Folder
             If tag = 0 Then
                 Throw New KeyNotFoundException($"The property {name} could not be matched to a known prop ID in the Mapi.NET.Tags enumeration.")
             Else
-                recipDict(tag) = name
+                attDict(tag) = name
                 ' PR_HASATTACH is added only once, however many attachment names the query holds.
                 If Not p.ContainsKey(Tags.PR_HASATTACH) Then
                     p(Tags.PR_HASATTACH) = "PR_HASATTACH"
@@ -120,7 +120,7 @@ Partial Public Class Folder
             If tag = 0 Then
                 Throw New KeyNotFoundException($"The property {name} could not be matched to a known prop ID in the Mapi.NET.Tags enumeration.")
             Else
-                attDict(tag) = name
+                recipDict(tag) = name
             End If
         Next
 
@@ -151,8 +151,8 @@ Partial Public Class Folder
         'Yield from all subfolders combined.
         For Each folder In IterateSubfolders(Recurse, 20, p.Keys)
             ' Each subfolder stays open only while its rows are being yielded.
-            Using psych = Store.FolderFromID(folder.EntryID, Flags.StoreOpenEntryFlags.MAPI_BEST_ACCESS)
-                For Each MessageRow In OuterLoop(psych)
+            Using subfolder = Store.FolderFromID(folder.EntryID, Flags.StoreOpenEntryFlags.MAPI_BEST_ACCESS)
+                For Each MessageRow In OuterLoop(subfolder)
                     Yield MessageRow
                 Next
             End Using

@@ -1176,15 +1176,15 @@ NonLargeExceptions:
                 Dim flags2 As WrapCompressedRTFFlags = 0
                 flags2 = CType(StoreSupportMask And &H8000, WrapCompressedRTFFlags)
 
-                Using blah = PropStream(PR_RTF_COMPRESSED, True)
+                Using compressedRtf = PropStream(PR_RTF_COMPRESSED, True)
                     Dim ptrAlternate As IStream
-                    hr = WrapCompressedRTFStream(blah, flags2, ptrAlternate)
+                    hr = WrapCompressedRTFStream(compressedRtf, flags2, ptrAlternate)
                     If hr.Success Then
                         Using ptrAlternate
                             ' Capacity starts at four times the compressed length. Reads come in
                             ' 4096-byte chunks until one comes back short. For 10,000 bytes that
                             ' is 4096 + 4096 + 1808, and the short chunk is appended through Take.
-                            Dim resList As New List(Of Byte)(CInt(blah.Length * 4))
+                            Dim resList As New List(Of Byte)(CInt(compressedRtf.Length * 4))
                             ptrProp = New Byte(4096 - 1) {}
                             Dim retSize = 0
                             hr = ptrAlternate.Read(ptrProp, ptrProp.Length, retSize)
@@ -1308,12 +1308,12 @@ ReturnValue:
                 Dim flags2 As WrapCompressedRTFFlags = 0
                 flags2 = CType(StoreSupportMask And &H8000, WrapCompressedRTFFlags)
 
-                Using blah = PropStream(PR_RTF_COMPRESSED, True)
+                Using compressedRtf = PropStream(PR_RTF_COMPRESSED, True)
                     Dim ptrAlternate As IStream
-                    hr = WrapCompressedRTFStream(blah, flags2, ptrAlternate)
+                    hr = WrapCompressedRTFStream(compressedRtf, flags2, ptrAlternate)
                     If hr.Success Then
                         Using ptrAlternate
-                            Dim resList As New List(Of Byte)(CInt(blah.Length * 4))
+                            Dim resList As New List(Of Byte)(CInt(compressedRtf.Length * 4))
                             ptrProp = New Byte(4096 - 1) {}
                             Dim retSize = 0
                             hr = ptrAlternate.Read(ptrProp, ptrProp.Length, retSize)
