@@ -138,8 +138,6 @@ Partial Public Class Folder
             End If
         Next
 
-        Dim noPathEnabled = False
-
         Dim OuterLoop As New Func(Of Folder, IEnumerable(Of MessageRow))(
                     Function(f) GetMessagesProcessor(f, associated, ParsedResultFromQuery, p.Keys, dateFilterTag, OnOrAfter, OnOrBefore))
 
