@@ -1,77 +1,83 @@
-Option Strict On
+Imports System.ServiceProcess
 Imports System.Management.Automation
-Imports MapiSyncEngine
-Imports MapiSyncEngine.Engine
 
-<Cmdlet("Disable", "ServiceStatusCheck")> _
-Public Class DisableServiceStatusCheck
-    Inherits BaseCmdlet
+Imports ServiceSettings
 
-    Public Sub New()
-        MyBase.New()
-    End Sub
-
-    Protected Overrides Sub ProcessRecord()
-        settings.CheckServiceStatus = False
-    End Sub
-End Class
-
-<Cmdlet("Enable", "ServiceStatusCheck")> _
-Public Class EnableServiceStatusCheck
-    Inherits BaseCmdlet
-
-    Public Sub New()
-        MyBase.New()
-
-    End Sub
-
-    Protected Overrides Sub ProcessRecord()
-        settings.CheckServiceStatus = True
-    End Sub
-End Class
-
-<Cmdlet(VerbsData.Export, "License", SupportsShouldProcess:=True, ConfirmImpact:=ConfirmImpact.High)> _
-Public Class ExportLicense
+''' <summary>
+''' This is the shared base for cmdlets that need the licence-expiry warning, forced verbose output
+''' and the service status check.
+''' </summary>
+Public MustInherit Class BaseCmdlet
     Inherits PSCmdlet
 
-    <Parameter(Mandatory:=True, Position:=0)> _
-    <ValidateNotNullOrEmpty()> _
-    Public Property FileName As String
+    Protected settings As New SyncServiceSettings
 
-    <Parameter(Mandatory:=True, Position:=1)> _
-    <ValidateNotNullOrEmpty()> _
-    Public Property HostKey As String
+    Private _forceVerbose As Boolean
+    Friend Property ForceVerbose As Boolean
+        Get
+            Return _forceVerbose
+        End Get
+        Set(value As Boolean)
+            _forceVerbose = value
+            ' Verbose is set both in BoundParameters and through the runtime's non-public Verbose
+            ' property. The reflection call throws if the runtime type has no such property. A
+            ' -Verbose the user passed is left as given when forcing.
+            If _forceVerbose AndAlso Not MyInvocation.BoundParameters.ContainsKey("Verbose") Then
+                MyInvocation.BoundParameters("Verbose") = True
+                Me.CommandRuntime.GetType.GetProperty("Verbose", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Me.CommandRuntime, True)
+            ElseIf Not _forceVerbose Then
+                MyInvocation.BoundParameters("Verbose") = False
+                Me.CommandRuntime.GetType.GetProperty("Verbose", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Me.CommandRuntime, False)
+            End If
+        End Set
+    End Property
 
-    <Parameter(Mandatory:=False, Position:=2)> _
-    Public Property ForceOverwrite As SwitchParameter
+    Public Sub New()
 
-    Protected Overrides Sub ProcessRecord()
-        Dim l = Loader.be.GetCurrentLicense
-        ' An empty LicenseID marks the free-use license; only a paid, unexpired license may be
-        ' exported.
-        If l.LicenseID = Guid.Empty OrElse Loader.IsExpired = True Then
-            Throw New SessionStateException("Cannot export a free-use or expired license.")
+    End Sub
+
+    Public Sub New(ForceVerbose As Boolean)
+        Me.ForceVerbose = ForceVerbose
+    End Sub
+
+    Protected Overrides Sub BeginProcessing()
+        Loader.bf(False)
+
+        ' An expired licence only produces a warning, and processing carries on.
+        If Loader.IsExpired Then
+            WriteWarning("The currently installed license has expired.  Unlicensed and/or expired versions of SuperExMerge allow for only one sync task at a time.")
         End If
-        Dim f As New System.IO.FileInfo(FileName)
-        ' Short-circuits: the overwrite prompt appears only when the file exists and
-        ' ForceOverwrite is not set.
-        If f.Exists = False OrElse ForceOverwrite.ToBool OrElse ShouldContinue("The filename provided already exists.  Should the file be overwritten?", "Overwrite existing file?") Then
-            If ShouldProcess("", "Exporting the license from this host will replace it with the free-use license that limits processing to a single sync task at a time. Once exported, the license can only be imported onto the host that generated the HostKey provided.", "Continue with export?") Then
-                ' FileMode.Create truncates an existing file.
-                Using fo = f.Open(IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.None)
-                    ' Read the id before ExportLicense runs, so the value stored as
-                    ' PreviousLicenseID is the id of the license being exported.
-                    Dim licid = Loader.be.GetCurrentLicense.LicenseID.ToString
-                    Dim bw As New IO.BinaryWriter(fo)
-                    bw.Write(Loader.be.ExportLicense(HostKey))
-                    fo.Flush()
-                    Loader.be.StringValue("PreviousLicenseID", False) = licid
-                End Using
-                ' A fresh FileInfo is returned because f cached its state before the file was
-                ' written.
-                WriteObject(New IO.FileInfo(FileName))
+
+        If Me.ForceVerbose Then
+            ' A -Verbose value the user passed, including -Verbose:$false, is left as given.
+            If Not MyInvocation.BoundParameters.ContainsKey("Verbose") Then
+                MyInvocation.BoundParameters("Verbose") = True
+                Me.CommandRuntime.GetType.GetProperty("Verbose", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Me.CommandRuntime, True)
             End If
         End If
     End Sub
+
+
+    ''' <summary>
+    ''' This method never throws. Every problem is reported as a warning.
+    ''' </summary>
+    Protected Sub CheckServiceStatus()
+
+        Try
+            'Check to see if we're running under a debugger/manual on the console...
+            If Process.GetProcessesByName("UserModeSyncEngine").Any() Then Exit Sub
+
+            Using sc As New ServiceController("SuperExMerge")
+                If sc.Status <> ServiceControllerStatus.Running Then
+                    WriteWarning("The SuperExMerge service is not currently running.  Tasks added to the task queue will not be processed until the service is started.")
+                    WriteWarning("Use Start-SyncService to start the SuperExMerge service")
+                End If
+            End Using
+
+        Catch ex As Exception
+            WriteWarning("The SuperExMerge service could not be found or has issues.  A re-install may be necessary.  Tasks added to the task queue will not start unless the service is installed and running.")
+        End Try
+    End Sub
+
 
 End Class
