@@ -30,14 +30,14 @@ Partial Class frmTaskMonitor
         Me.txtUpdateInterval = New System.Windows.Forms.NumericUpDown()
         Me.lblUpdateIntervalseconds = New System.Windows.Forms.Label()
         Me.chkAutoUpdate = New System.Windows.Forms.CheckBox()
-        Me.Panel1 = New System.Windows.Forms.Panel()
+        Me.pnlFooter = New System.Windows.Forms.Panel()
         Me.btnClose = New System.Windows.Forms.Button()
         Me.pnlMonitors = New System.Windows.Forms.Panel()
         Me.timerUpdate = New System.Windows.Forms.Timer(Me.components)
         Me.lblNoteThisWindowMustBeClosedInOrderToInteractWithPowerShell = New System.Windows.Forms.Label()
         Me.pnlOptions.SuspendLayout()
         CType(Me.txtUpdateInterval, System.ComponentModel.ISupportInitialize).BeginInit()
-        Me.Panel1.SuspendLayout()
+        Me.pnlFooter.SuspendLayout()
         Me.SuspendLayout()
         '
         'pnlOptions
@@ -105,16 +105,16 @@ Partial Class frmTaskMonitor
         Me.chkAutoUpdate.Text = "Auto Update"
         Me.chkAutoUpdate.UseVisualStyleBackColor = True
         '
-        'Panel1
+        'pnlFooter
         '
-        Me.Panel1.Controls.Add(Me.lblNoteThisWindowMustBeClosedInOrderToInteractWithPowerShell)
-        Me.Panel1.Controls.Add(Me.btnClose)
-        Me.Panel1.Dock = System.Windows.Forms.DockStyle.Bottom
-        Me.Panel1.Location = New System.Drawing.Point(0, 420)
-        Me.Panel1.Name = "Panel1"
-        Me.Panel1.Padding = New System.Windows.Forms.Padding(2)
-        Me.Panel1.Size = New System.Drawing.Size(800, 30)
-        Me.Panel1.TabIndex = 2
+        Me.pnlFooter.Controls.Add(Me.lblNoteThisWindowMustBeClosedInOrderToInteractWithPowerShell)
+        Me.pnlFooter.Controls.Add(Me.btnClose)
+        Me.pnlFooter.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.pnlFooter.Location = New System.Drawing.Point(0, 420)
+        Me.pnlFooter.Name = "pnlFooter"
+        Me.pnlFooter.Padding = New System.Windows.Forms.Padding(2)
+        Me.pnlFooter.Size = New System.Drawing.Size(800, 30)
+        Me.pnlFooter.TabIndex = 2
         '
         'btnClose
         '
@@ -160,7 +160,7 @@ Partial Class frmTaskMonitor
         Me.BackColor = System.Drawing.Color.FromArgb(CType(CType(64, Byte), Integer), CType(CType(64, Byte), Integer), CType(CType(64, Byte), Integer))
         Me.ClientSize = New System.Drawing.Size(800, 450)
         Me.Controls.Add(Me.pnlMonitors)
-        Me.Controls.Add(Me.Panel1)
+        Me.Controls.Add(Me.pnlFooter)
         Me.Controls.Add(Me.pnlOptions)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.SizableToolWindow
         Me.Name = "frmTaskMonitor"
@@ -168,8 +168,8 @@ Partial Class frmTaskMonitor
         Me.pnlOptions.ResumeLayout(False)
         Me.pnlOptions.PerformLayout()
         CType(Me.txtUpdateInterval, System.ComponentModel.ISupportInitialize).EndInit()
-        Me.Panel1.ResumeLayout(False)
-        Me.Panel1.PerformLayout()
+        Me.pnlFooter.ResumeLayout(False)
+        Me.pnlFooter.PerformLayout()
         Me.ResumeLayout(False)
 
     End Sub
@@ -179,7 +179,7 @@ Partial Class frmTaskMonitor
     Private WithEvents txtUpdateInterval As NumericUpDown
     Private WithEvents lblUpdateIntervalseconds As Label
     Private WithEvents chkAutoUpdate As CheckBox
-    Private WithEvents Panel1 As Panel
+    Private WithEvents pnlFooter As Panel
     Private WithEvents btnClose As Button
     Friend WithEvents pnlMonitors As Panel
     Private WithEvents timerUpdate As Timer
