@@ -177,8 +177,8 @@ Public Class [NewConnectionInfo]
                     ' records are examined. A NameHost ending in office365.com or .outlook.com
                     ' produces a warning and does not stop the build. Exit For keeps it to a
                     ' single warning.
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The source connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -201,8 +201,8 @@ Public Class [NewConnectionInfo]
                         tmpSrcObj.ProfileTemplate = Me.MyInvocation.BoundParameters("SourceProfileTemplate").ToString()
                     End If
 
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The source connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -223,8 +223,8 @@ Public Class [NewConnectionInfo]
                         tmpSrcObj.ProfileTemplate = Me.MyInvocation.BoundParameters("SourceProfileTemplate").ToString()
                     End If
 
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpSrcObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The source connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -281,8 +281,8 @@ Public Class [NewConnectionInfo]
                     End If
 
                     ' Same CNAME check as for the source, with a target-specific warning.
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The target connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -303,8 +303,8 @@ Public Class [NewConnectionInfo]
                         tmpTgtObj.ProfileTemplate = Me.MyInvocation.BoundParameters("TargetProfileTemplate").ToString()
                     End If
 
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The target connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -325,8 +325,8 @@ Public Class [NewConnectionInfo]
                         tmpTgtObj.ProfileTemplate = Me.MyInvocation.BoundParameters("TargetProfileTemplate").ToString()
                     End If
 
-                    Dim tgtObj As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
-                    For Each item As PSObject In (From entries In tgtObj
+                    Dim dnsRecords As Collection(Of PSObject) = ScriptBlock.Create("param($name) Resolve-DnsName -Name $name").Invoke(tmpTgtObj.AutoDiscoverHost)
+                    For Each item As PSObject In (From entries In dnsRecords
                            Where entries.Properties("Type").Value.ToString().Equals("cname", StringComparison.OrdinalIgnoreCase))
                         If Regex.IsMatch(CType(item.Properties("NameHost").Value, String), "office365\.com$|\.outlook\.com$", RegexOptions.IgnoreCase) Then
                             Me.WriteWarning("NOTE: The target connection appears to be for Office 365.  You must use Start-UserModeSyncEngine " &
@@ -509,17 +509,17 @@ Public Class [NewConnectionInfo]
             ElseIf TypeOf inputData Is Security.FormattedCredential Then
                 Return CType(inputData, Security.FormattedCredential).FormattedString
             ElseIf TypeOf inputData Is Net.NetworkCredential Then
-                Dim tmpStr As Net.NetworkCredential = inputData
+                Dim cred As Net.NetworkCredential = inputData
                 Return New Security.FormattedCredential With {
-                    .Username = tmpStr.UserName,
-                    .Password = tmpStr.Password,
+                    .Username = cred.UserName,
+                    .Password = cred.Password,
                     .Encryption = Security.FormattedEncryptionTypes.NoEncryption
                 }.FormattedString
             ElseIf TypeOf inputData Is PSCredential Then
-                Dim tmpStr As PSCredential = inputData
+                Dim cred As PSCredential = inputData
                 Return New Security.FormattedCredential With {
-                    .Username = tmpStr.UserName,
-                    .Password = tmpStr.GetNetworkCredential.Password,
+                    .Username = cred.UserName,
+                    .Password = cred.GetNetworkCredential.Password,
                     .Encryption = Security.FormattedEncryptionTypes.NoEncryption
                 }.FormattedString
             ElseIf TypeOf inputData Is PSObject Then

@@ -274,15 +274,15 @@ Public Class ResetQueuePosition
         Public Overrides Function Transform(engineIntrinsics As EngineIntrinsics, inputData As Object) As Object
 
             If TypeOf inputData Is IEnumerable AndAlso CType(inputData, IEnumerable).OfType(Of PSObject).Count <> 0 Then
-                Dim a As IEnumerable(Of PSObject) = CType(inputData, IEnumerable).OfType(Of PSObject)
+                Dim items As IEnumerable(Of PSObject) = CType(inputData, IEnumerable).OfType(Of PSObject)
 
-                If a.All(Function(__) __.Properties.Match("TaskID", PSMemberTypes.NoteProperty).Count AndAlso TypeOf __.Properties("TaskID").Value Is Guid) Then
-                    Return a.Select(Function(__)
-                                        Dim z = __.Properties("TaskID").Value
-                                        If z Is Nothing Then
+                If items.All(Function(__) __.Properties.Match("TaskID", PSMemberTypes.NoteProperty).Count AndAlso TypeOf __.Properties("TaskID").Value Is Guid) Then
+                    Return items.Select(Function(__)
+                                        Dim taskId = __.Properties("TaskID").Value
+                                        If taskId Is Nothing Then
                                             Return Nothing
                                         Else
-                                            Return CType(z, Guid)
+                                            Return CType(taskId, Guid)
                                         End If
                                     End Function).ToArray
                 End If

@@ -19,8 +19,8 @@ Public Class ShowCachedCredential
         ' A failure to reach the service is not fatal. serviceCredCache stays Nothing, and the
         ' second block reports it as having no entries.
         Try
-            Dim crev As New CredCacheRPC
-            serviceCredCache = crev.GetServiceCredentials()
+            Dim rpc As New CredCacheRPC
+            serviceCredCache = rpc.GetServiceCredentials()
         Catch ex As Exception
             WriteWarning("Unable to retrive the SuperExMerge service's cached credential list.  Make sure the service is running.  Cached credentials only for the current user will be shown.")
         End Try

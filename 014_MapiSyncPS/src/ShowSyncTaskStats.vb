@@ -145,20 +145,20 @@ Public Class ShowSyncTaskStats
             If mgr.GetCounters(Of MapiSyncInt32Counters)().Any = False Then Exit Sub
 
 
-            Dim C As ProgressAndPerformanceManger.SharedMemoryCounter(Of MapiSyncFloatCounters) = mgr.GetCounter(Of MapiSyncFloatCounters)(task.Process.Id)
-            Dim C2 As ProgressAndPerformanceManger.SharedMemoryCounter(Of MapiSyncInt32Counters) = mgr.GetCounter(Of MapiSyncInt32Counters)(task.Process.Id)
+            Dim floatCounters As ProgressAndPerformanceManger.SharedMemoryCounter(Of MapiSyncFloatCounters) = mgr.GetCounter(Of MapiSyncFloatCounters)(task.Process.Id)
+            Dim intCounters As ProgressAndPerformanceManger.SharedMemoryCounter(Of MapiSyncInt32Counters) = mgr.GetCounter(Of MapiSyncInt32Counters)(task.Process.Id)
 
             ' The counter holds a fraction, for example 0.42 becomes 42.
-            PS.AddNote("StartupProgress", C.Counter(MapiSyncFloatCounters.CopyProgress) * 100)
-            For Each loopEntry In C2.Counters
+            PS.AddNote("StartupProgress", floatCounters.Counter(MapiSyncFloatCounters.CopyProgress) * 100)
+            For Each loopEntry In intCounters.Counters
                 If loopEntry.Key = MapiSyncInt32Counters.ItemsProcessed Then
                     ' ComparisonProgressMax is taken off first, for example 500 - 120 = 380.
-                    PS.AddNote(loopEntry.Key.ToString, loopEntry.Value - C2.CounterOf(Of Int32)(MapiSyncInt32Counters.ComparisonProgressMax))
+                    PS.AddNote(loopEntry.Key.ToString, loopEntry.Value - intCounters.CounterOf(Of Int32)(MapiSyncInt32Counters.ComparisonProgressMax))
                 Else
                     PS.AddNote(loopEntry.Key.ToString, loopEntry.Value)
                 End If
             Next
-            For Each loopEntry In C.Counters
+            For Each loopEntry In floatCounters.Counters
                 PS.AddNote(loopEntry.Key.ToString, loopEntry.Value)
             Next
 
@@ -166,8 +166,8 @@ Public Class ShowSyncTaskStats
             If _baselines.TryGetValue(TaskID, baseline) Then
                 ' The change since the last reading is divided by the seconds elapsed. For
                 ' example, (300 - 240) / 30 s = 2.0.
-                PS.AddNote("MsgsPerSecond-Processed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskProcessed) - baseline.Item2) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
-                PS.AddNote("MsgsPerSecond-Completed", Math.Round((C2.Counter(MapiSyncInt32Counters.TaskCompleted) - baseline.Item3) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
+                PS.AddNote("MsgsPerSecond-Processed", Math.Round((intCounters.Counter(MapiSyncInt32Counters.TaskProcessed) - baseline.Item2) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
+                PS.AddNote("MsgsPerSecond-Completed", Math.Round((intCounters.Counter(MapiSyncInt32Counters.TaskCompleted) - baseline.Item3) / Now.Subtract(baseline.Item1).TotalSeconds, 2))
 
             Else
                 ' With no earlier reading in this process, both rates start at 0.
@@ -176,14 +176,14 @@ Public Class ShowSyncTaskStats
 
             End If
             ' The baseline is updated only after both rates use the old values.
-            _baselines(TaskID) = New Tuple(Of DateTime, Int32, Object)(Now, C2.Counter(MapiSyncInt32Counters.TaskProcessed), C2.Counter(MapiSyncInt32Counters.TaskCompleted))
+            _baselines(TaskID) = New Tuple(Of DateTime, Int32, Object)(Now, intCounters.Counter(MapiSyncInt32Counters.TaskProcessed), intCounters.Counter(MapiSyncInt32Counters.TaskCompleted))
 
             ' Each value is divided by 1024 and formatted as a string with two decimals in the
             ' current culture. For example, 2048 becomes "2.00".
-            PS.AddNote("KbpsFromSource", CDbl(C.Counter(MapiSyncFloatCounters.KbReadFromSource) / 1024).ToString("N2"))
-            PS.AddNote("KbpsToTarget", CDbl(C.Counter(MapiSyncFloatCounters.KbWrittenToTarget) / 1024).ToString("N2"))
-            PS.AddNote("KbpsFromTarget", CDbl(C.Counter(MapiSyncFloatCounters.KbReadFromTarget) / 1024).ToString("N2"))
-            PS.AddNote("KbpsToSource", CDbl(C.Counter(MapiSyncFloatCounters.KbWrittenToSource) / 1024).ToString("N2"))
+            PS.AddNote("KbpsFromSource", CDbl(floatCounters.Counter(MapiSyncFloatCounters.KbReadFromSource) / 1024).ToString("N2"))
+            PS.AddNote("KbpsToTarget", CDbl(floatCounters.Counter(MapiSyncFloatCounters.KbWrittenToTarget) / 1024).ToString("N2"))
+            PS.AddNote("KbpsFromTarget", CDbl(floatCounters.Counter(MapiSyncFloatCounters.KbReadFromTarget) / 1024).ToString("N2"))
+            PS.AddNote("KbpsToSource", CDbl(floatCounters.Counter(MapiSyncFloatCounters.KbWrittenToSource) / 1024).ToString("N2"))
 
             ' The switches sit in separate parameter sets, so at most one applies. They only
             ' choose the default display columns, and every note stays on the object.
@@ -224,7 +224,7 @@ Public Class ShowSyncTaskStats
             ElseIf FullDetail.ToBool = False Then
                 ' This combined note is only added for the plain default view. FullDetail sets no
                 ' default columns, so all notes show.
-                PS.AddNote("KBSourceToTarget", CType(C.Counter(MapiSyncFloatCounters.KBCopiedSourceToTarget), Double) + CType(C.Counter(MapiSyncFloatCounters.KBUpdatedSourceToTarget), Double))
+                PS.AddNote("KBSourceToTarget", CType(floatCounters.Counter(MapiSyncFloatCounters.KBCopiedSourceToTarget), Double) + CType(floatCounters.Counter(MapiSyncFloatCounters.KBUpdatedSourceToTarget), Double))
                 PS.SetDefaultDisplayProps("TaskID",
                                           "TaskName",
                                           "ItemsProcessed",

@@ -137,10 +137,10 @@ Public Class StopSyncTask
 					inputData As Object) As Object
 			If TypeOf inputData Is IEnumerable _
 			AndAlso CType(inputData, IEnumerable).OfType(Of PSObject)().Count Then
-				Dim _p = CType(inputData, IEnumerable).OfType(Of PSObject)()
-				If _p.All(Function(__) __.Properties.Match("TaskID", PSMemberTypes.NoteProperty).Count _
+				Dim items = CType(inputData, IEnumerable).OfType(Of PSObject)()
+				If items.All(Function(__) __.Properties.Match("TaskID", PSMemberTypes.NoteProperty).Count _
 				 AndAlso TypeOf (__.Properties("TaskID").Value) Is Guid) Then
-					Return (From __ In _p
+					Return (From __ In items
 							Select CType(__.Properties("TaskID").Value, Guid)).ToArray
 				End If
 			ElseIf TypeOf inputData Is PSObject Then
