@@ -155,7 +155,7 @@ Public Class ShowCompletedTaskStats
 
                                                       End If
 
-                                                    End Sub, (CType(-1, Integer), CType(PagingParameters.First, Integer)))
+                                                    End Sub, (-1, CType(PagingParameters.First, Integer)))
 
 
         _ostTaskQueueTable.ProcessItemsWithLimits(Sub(TaskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
@@ -166,7 +166,7 @@ Public Class ShowCompletedTaskStats
 
                                                     End If
 
-                                                  End Sub, (CType(-1, Integer), CType(PagingParameters.First, Integer)))
+                                                  End Sub, (-1, CType(PagingParameters.First, Integer)))
 
 
       Else
@@ -183,7 +183,7 @@ Public Class ShowCompletedTaskStats
 
                                                         End If
 
-                                                      End Sub, (CType(PagingParameters.Skip, Integer), CType(-1, Integer)))
+                                                      End Sub, (CType(PagingParameters.Skip, Integer), -1))
 
           _ostTaskQueueTable.ProcessItemsWithLimits(Sub(TaskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
 
@@ -193,7 +193,7 @@ Public Class ShowCompletedTaskStats
 
                                                       End If
 
-                                                    End Sub, (CType(PagingParameters.Skip, Integer), CType(-1, Integer)))
+                                                    End Sub, (CType(PagingParameters.Skip, Integer), -1))
 
 
         Else

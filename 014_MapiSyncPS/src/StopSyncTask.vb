@@ -100,7 +100,6 @@ Public Class StopSyncTask
 	Private Sub StopAll(taskIDs As IEnumerable(Of Guid))
 
 		' no task IDs given: kill any worker process
-		Dim l As New List(Of Guid)
 		If taskIDs Is Nothing OrElse Not taskIDs.Any Then
 
 			' Appends 32 or 64 matching this process's bitness (IntPtr.Size 4 means 32-bit), so

@@ -38,7 +38,7 @@ Friend Class StringToDirectoryInfoTransformAttribute
             '   The input data is a DirectoryInfo object.
             If TypeOf inputData Is IO.DirectoryInfo Then
                 ' An existing DirectoryInfo is returned as the same instance.
-                Return CType(inputData, IO.DirectoryInfo)
+                Return inputData
             End If
 
             ' The input data is a PSObject, try to extract the BaseObject.

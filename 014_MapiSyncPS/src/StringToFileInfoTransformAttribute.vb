@@ -36,7 +36,7 @@ Friend Class StringToFileInfoTransformAttribute
             '   The input data is a FileInfo object.
             If TypeOf inputData Is IO.FileInfo Then
                 ' An existing FileInfo is returned as the same instance.
-                Return CType(inputData, IO.FileInfo)
+                Return inputData
             End If
 
             ' The input data is a PSObject, try to extract the BaseObject.

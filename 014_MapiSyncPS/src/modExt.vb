@@ -6,7 +6,7 @@ Public Module modExt
     Public Function AsErrorRecord(ex As System.Exception, Optional affectedObject As Object = Nothing, Optional errorID As String = Nothing, Optional Cat As ErrorCategory = ErrorCategory.NotSpecified) As ErrorRecord
 
 ' Without an errorID, the exception's Source becomes the error ID.
-Return New ErrorRecord(ex, CStr(If(errorID, ex.Source)), Cat, affectedObject)
+Return New ErrorRecord(ex, If(errorID, ex.Source), Cat, affectedObject)
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
