@@ -68,13 +68,12 @@ Imports Mapi.Net
         ' Otherwise only the given ID is monitored.
         If TaskID = Guid.Empty Then
             'Monitor all tasks in the task-working and task-queue tables.
-            If Me.PagingParameters.First < 2147483647 AndAlso Me.PagingParameters.Skip > 0 Then
+            If Me.PagingParameters.First < Int32.MaxValue AndAlso Me.PagingParameters.Skip > 0 Then
                 'Arguably, in this case the task should just end at this point.
                 'This is because this is working with a very specific set of tasks.
                 Dim taskIDs As New HashSet(Of Guid)()
-                ' 2147483647 is Int32.MaxValue. The same Skip and First pair goes to each
-                ' table separately, so -Skip 5 -First 10 can show up to 20 tasks, 10 from each
-                ' table.
+                ' The same Skip and First pair goes to each table separately, so -Skip 5
+                ' -First 10 can show up to 20 tasks, 10 from each table.
                 Do Until Me._stopped = True
                     ' Take a snapshot of the IDs the window shows. Each ID still found is
                     ' removed from the set, and whatever is left gets dropped from the window.
@@ -109,7 +108,7 @@ Imports Mapi.Net
                     ' This interval is also how long a stop request can take to end the loop.
                     Threading.Thread.Sleep(1000)
                 Loop
-            ElseIf Me.PagingParameters.First < 2147483647 Then
+            ElseIf Me.PagingParameters.First < Int32.MaxValue Then
                 'Same as the above comment applies here.
                 Dim taskIDs As New HashSet(Of Guid)()
                 ' This branch applies First only; Skip is passed as -1.
