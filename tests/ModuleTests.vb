@@ -5,7 +5,7 @@ Imports System.Security
 ' credential cache that Show-CachedCredential lists.
 Public Class ModuleTests
 
-    ' A props file as the engine writes it (009 MapiSyncEngine.6.vb), one line per AppendLine.
+    ' A props file as the engine writes it (009 MapiSyncEngine.SetupAndLaneMonitor.vb), one line per AppendLine.
     Private Shared Function PropsText(newLine As String) As String
         Return String.Join(newLine, {
             "SourceStoreID      = 0f8fad5b-d9cb-469f-a165-70867728950e",
