@@ -1,6 +1,6 @@
 Imports System.Management.Automation
 
-<Cmdlet(VerbsCommon.Get, "MaxConcurrency")> Public Class GetCmdletName
+<Cmdlet(VerbsCommon.Get, "MaxConcurrency")> Public Class GetMaxConcurrency
     Inherits PSCmdlet
 
     Protected Overrides Sub ProcessRecord()
