@@ -5,7 +5,7 @@ Imports Mapi.NET.Structs
 Imports Mapi.NET.Wrappers
 
 ' Mapi.NET (005 + 007) over the mapi32 stand-in (stubs/mapi32): tags, native property values,
-' entry IDs, source keys, the query parser and a logon with no profile.
+' entry IDs, source keys, the query parser, a logon with no profile and a date restriction.
 Public Class MapiNetTests
 
     <Theory>
@@ -279,5 +279,12 @@ Public Class MapiNetTests
     Public Sub LogonWithoutProfileFailsWithMapiException()
         Dim ex = Assert.Throws(Of MapiException)(Function() New Session("NoSuchProfile"))
         Assert.Equal(Enums.Mapi_Error.LogonFailed, ex.Error)
+    End Sub
+
+    <Fact>
+    Public Sub DateCompareTakesTheFileTimeEpochForTheMinimumDate()
+        Dim res As New Wrappers.Restrictions.RestrictionBuilder
+        res.AddDateCompare(Tags.PR_LAST_MODIFICATION_TIME, Date.MinValue, Enums.Operators.GreaterOrEqual)
+        Assert.Equal(Date.FromFileTimeUtc(0), res.FirstNode.Properties("value"))
     End Sub
 End Class

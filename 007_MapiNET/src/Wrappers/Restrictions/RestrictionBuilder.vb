@@ -148,7 +148,7 @@ Public Class RestrictionBuilder
 
     Public Sub AddDateCompare(ByVal Prop As Tags, ByVal Value As Date, ByVal [Operator] As Enums.Operators)
         If Value = System.DateTime.MinValue Then
-            Value = New Date(System.DateTime.MinValue.ToFileTimeUtc())
+            Value = Date.FromFileTimeUtc(0)
         End If
         ' Dates go through AddValueCompare, so they follow the same parent rules and are stored as
         ' the node's value.
