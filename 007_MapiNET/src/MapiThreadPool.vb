@@ -102,7 +102,7 @@ Public Class MapiThreadPool
 #Disable Warning BC42016 ' Conversion from 'Boolean' to 'Long' is not allowed.
         Do While _threads.Count
 #Enable Warning BC42016 ' Conversion from 'Boolean' to 'Long' is not allowed.
-            If _threads.First.ThreadState = ThreadState.Stopped Then _threads.Remove(_threads.First)
+            If (_threads.First.ThreadState And Not ThreadState.Background) = ThreadState.Stopped Then _threads.Remove(_threads.First)
         Loop
         _blocker.Dispose()
         _idleEvent.Dispose()
