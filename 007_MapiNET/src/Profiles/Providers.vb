@@ -70,6 +70,8 @@ Namespace Profiles
                                                 hrCreate = pPA.CreateProvider(ProviderName, propsToSet.ToArray, 0, CreateProviderFlags.MAPI_UNICODE, newProviderUID)
                                             End If
                                             If hrCreate.Success Then
+                                                _lastRefresh = Date.MinValue
+                                                RefreshProviders()
                                                 Dim ret = GetProvider(newProviderUID)
 
                                                 Return ret
