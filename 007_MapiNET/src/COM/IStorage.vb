@@ -232,7 +232,7 @@ Namespace COM
         <UnmanagedFunctionPointer(CallingConvention.StdCall)>
         Private Delegate Function D_Stat(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.COM.IUnknown]")> ByVal this As IUnknown, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalType:="Mapi.NET.Utils.MapiMarshaller`1[Mapi.NET.StatStg]")> ByRef pstatstg As StatStg, ByVal grfStatFlag As StatStg.Flags) As Mapi.NET.Structs.HResult
 
-        Public Function Stat(ByVal status As StatStg, ByVal flags As StatStg.Flags) As Mapi.NET.Structs.HResult
+        Public Function Stat(ByRef status As StatStg, ByVal flags As StatStg.Flags) As Mapi.NET.Structs.HResult
             Return __Stat(Me, status, flags)
         End Function
     End Class
