@@ -219,14 +219,24 @@ Namespace COM
 
         Private __QueryDefaultRecipOpt As D_QueryDefaultRecipOpt
 
-        Private Delegate Function D_QueryDefaultRecipOpt(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of String)))> AddrType As String, ZeroFlags As Integer, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of Wrappers.PropValue())))> values() As Wrappers.PropValue) As HResult
+        Private Delegate Function D_QueryDefaultRecipOpt(<MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of IUnknown)))> this As IUnknown, <MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef:=GetType(MapiMarshaller(Of String)))> AddrType As String, ZeroFlags As Integer, ByRef count As Integer, ByRef values As IntPtr) As HResult
 
 
         ''' <summary>
         ''' The native flags argument is always passed as 0 here.
         ''' </summary>
-        Public Function QueryDefaultRecipOpt(AddrType As String, values As Wrappers.PropValue()) As HResult
-            Return __QueryDefaultRecipOpt(Me, AddrType, 0, values)
+        Public Function QueryDefaultRecipOpt(AddrType As String, ByRef values As Wrappers.PropValue()) As HResult
+            Dim count As Integer = 0
+            Dim ptr As IntPtr = IntPtr.Zero
+            Dim hr = __QueryDefaultRecipOpt(Me, AddrType, 0, count, ptr)
+            If ptr <> IntPtr.Zero Then
+                Try
+                    values = ReadProps(ptr, count)
+                Finally
+                    Unmanaged.__.MapiFreeBuffer(ptr)
+                End Try
+            End If
+            Return hr
         End Function
 
 
