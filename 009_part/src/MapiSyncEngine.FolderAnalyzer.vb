@@ -19,22 +19,35 @@ Partial Public Class MapiSyncEngine
             ' Two signals are expected, one from each subtree enumeration. Wait below returns only
             ' after both worker items have called Signal.
             _folderEnumerationBarrier = New CountdownEvent(2)
+            ' An enumeration that fails still signals; its error is thrown after the wait.
+            Dim enumerationError As Exception = Nothing
             Dim targetFoldersToSkip As New HashSet(Of PR_SOURCE_KEY)
             Dim folders As New FolderSyncContext(Nothing) With {.SourceFolder = sourceFolder, .TargetFolder = targetFolder, .Engine = Me}
             If IncludeSubfolders = True Then
                 Logger.Log(TraceEventType.Information, EventSources.Main, <gray>Requesting folder hierarchy from source and destination mailboxes...</gray>, -1, False)
                 'Get folder info from the source folder and destination folder
                 _folderProcessingThreadPool.QueueWork(Sub()
-                                                          _foldersSrc = GetFolderSubtree(sourceFolder)
-                                                          _folderEnumerationBarrier.Signal()
+                                                          Try
+                                                              _foldersSrc = GetFolderSubtree(sourceFolder)
+                                                          Catch ex As Exception
+                                                              enumerationError = ex
+                                                          Finally
+                                                              _folderEnumerationBarrier.Signal()
+                                                          End Try
                                                       End Sub)
                 _folderProcessingThreadPool.QueueWork(Sub()
-                                                          _foldersDst = GetFolderSubtree(targetFolder)
-                                                          _folderEnumerationBarrier.Signal()
+                                                          Try
+                                                              _foldersDst = GetFolderSubtree(targetFolder)
+                                                          Catch ex As Exception
+                                                              enumerationError = ex
+                                                          Finally
+                                                              _folderEnumerationBarrier.Signal()
+                                                          End Try
                                                       End Sub)
                 ' _foldersSrc and _foldersDst are assigned on worker threads, so they are read
                 ' only after this wait returns.
                 _folderEnumerationBarrier.Wait()
+                If enumerationError IsNot Nothing Then Throw enumerationError
                 Thread.Sleep(100)
 
                 Logger.Log(TraceEventType.Information, EventSources.Main, "Folder subtrees received.", -1, False)
