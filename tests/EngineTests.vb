@@ -59,6 +59,11 @@ Public Class EngineTests
         field("_exiting").SetValue(engine, True)
         field("_itemProcessQueueCount").SetValue(engine, 5)
         field("_folderProcessQueueCount").SetValue(engine, 5)
+        ' One item is still queued for the item lanes.
+        Dim store As New ObjectStore("lanes.processing", TempFolder("EngineLanes"), Nothing)
+        Dim queued = store.CreateTable(Of MessageTrackingItem)("MessageQueue", MessageTrackingItem.Descriptor)
+        queued.AddOrUpdate(New MessageTrackingItem With {.FolderPath = "Inbox", .srcItem = New PR_SOURCE_KEY(Guid.NewGuid(), 1)})
+        field("_ostProcessingTableMessages").SetValue(engine, queued)
 
         ' Item lanes: lane 1 throws on its first run; the handler lets it run again.
         Dim runs As New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, Integer)
@@ -72,7 +77,8 @@ Public Class EngineTests
         itemLanes.Start()
         Assert.True(WaitFor(Function() runs.ContainsKey(1) AndAlso runs(1) = 2 AndAlso runs.ContainsKey(2) AndAlso runs(2) = 1))
         Assert.Equal(1, laneErrors)
-        Assert.Equal(0, CInt(field("_itemProcessQueueCount").GetValue(engine)))
+        Assert.Equal(5, CInt(field("_itemProcessQueueCount").GetValue(engine)))
+        store.Dispose()
 
         ' Folder lanes: the action always throws; the handler ends the lane after one run.
         Dim folderRuns = 0

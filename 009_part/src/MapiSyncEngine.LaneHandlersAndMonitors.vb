@@ -29,9 +29,10 @@ Partial Public Class MapiSyncEngine
 
     Private Sub _threadLanesItemProcessor_LaneException(LaneNumber As Integer, Ex As Exception, ByRef AbortThread As Boolean) Handles _threadLanesItemProcessor.LaneException
         Logger.Log(TraceEventType.Error, EventSources.Main, $"Item Processor thread exception on lane {LaneNumber}: {Ex.ToString}", -1, True)
-        ' Zeroing the item queue count lets the four-queue sum in MonitorFolderProcessing reach
-        ' zero after a lane fault, so the wait loop does not spin until the stall timeout.
-        _itemProcessQueueCount = 0
+        ' The lane runs its action again. Only when no item is left queued is the item queue count
+        ' zeroed, so the four-queue sum in MonitorFolderProcessing reaches zero after a lane fault
+        ' and the wait loop does not spin until the stall timeout.
+        If _ostProcessingTableMessages.Count = 0 Then _itemProcessQueueCount = 0
         AbortThread = False
     End Sub
 
