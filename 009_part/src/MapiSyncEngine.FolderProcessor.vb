@@ -289,7 +289,7 @@ Partial Public Class MapiSyncEngine
                         End If
                         Dim fSrc = _folderCacheSource.Folder(Item.srcFolderID)
                         Dim fDst = _folderCacheTarget.Folder(Item.dstFolderID)
-                        If Not Item.IsStartingFolder Then Merge.Invoke(fSrc, fDst, Item.WellKnownType)
+                        If Not Item.IsStartingFolder Then Merge.Invoke(fDst, fSrc, Item.WellKnownType)
                         fSrc.RefreshProps(Tags.PR_LAST_MODIFICATION_TIME)
                         Item.srcLastModified = fSrc.LastModificationTime
                         _numCounters.IncrementCounter(MapiSyncInt32Counters.SourceFoldersUpdated)
