@@ -20,6 +20,7 @@ Public Class CounterTests
         writer.IncrementCounter(TestCounters.Second, 5)
         Dim reader = mgr.GetCounter(Of TestCounters)(False)
         Assert.Equal(12, reader.CounterOf(Of Integer)(TestCounters.Second))
+        Assert.Contains(mgr, Function(i) i.AsCounter IsNot Nothing AndAlso i.InstanceTypeName = NameOf(TestCounters))
     End Sub
 
     <Fact>
@@ -39,5 +40,6 @@ Public Class CounterTests
         Dim reader = mgr.GetMessenger(Of TestCounters)(False)
         Assert.Equal("hello", reader(TestCounters.Second).Text)
         Assert.Equal(0, reader(TestCounters.First).Length)
+        Assert.Contains(mgr, Function(i) i.AsMessenger IsNot Nothing AndAlso i.InstanceTypeName = NameOf(TestCounters) AndAlso i.ProcessID = 0)
     End Sub
 End Class

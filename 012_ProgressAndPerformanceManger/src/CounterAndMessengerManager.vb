@@ -220,9 +220,9 @@ Public Class CounterAndMessengerManager
         Dim clist As New HashSet(Of Instance)
         For i = 1 To count
             Dim iName As String = Br.ReadString
-            If iName.StartsWith("Counter#") Then
+            If iName.StartsWith("Global\Counter#") Then
                 clist.Add(New CounterAndMessengerManager.CounterInstance(iName))
-            ElseIf iName.StartsWith("Messenger#") Then
+            ElseIf iName.StartsWith("Global\Messenger#") Then
                 clist.Add(New CounterAndMessengerManager.MessengerInstance(iName))
             End If
         Next
@@ -364,7 +364,7 @@ Public Class CounterAndMessengerManager
 
         Friend Sub New(name As String)
             MyBase.New(name)
-            Dim m = Regex.Match(name, "Messenger#(?<tname>[a-z0-9_]+)#(?<pid>[0-9]+)#(?<msize>[0-9a-f]+)#(?<pname>.+)$", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+            Dim m = Regex.Match(name, MessengerNamePattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
             _procID = Integer.Parse(m.Groups("pid").Value)
             _procName = m.Groups("pname").Value
             _typeName = m.Groups("tname").Value
