@@ -45,10 +45,14 @@ Test 'queue: the task added, got, changed, positions reset, removed' {
     $got = (Get-SyncTask $id).SyncTask.TaskID -eq $task.TaskID
     Set-SyncTask $id -QueuePosition 7
     $set = (Get-SyncTask $id).QueuePosition
-    Reset-QueuePosition
+    $rights = { param($path) $r = [MapiSyncTask.AllowedActionsCollection]::new(); $r.AddExactPath($path); $r }
+    $null = Set-SyncTask $id -FolderSpecificAllowedActions (& $rights Inbox)
+    $null = Set-SyncTask $id -FolderSpecificAllowedActions (& $rights Sent) -AppendToFolderSpecificAllowedActions
+    $appended = (Get-SyncTask $id).SyncTask.FolderSpecificRights.Count -eq 2
+    $null = Reset-QueuePosition
     $reset = (Get-SyncTask $id).QueuePosition
-    Remove-SyncTask $id -Force
-    $got -and $set -eq 7 -and $reset -eq 0 -and $id -notin (Get-SyncTask -TaskIDsOnly)
+    $null = Remove-SyncTask $id -Force
+    $got -and $set -eq 7 -and $appended -and $reset -eq 0 -and $id -notin (Get-SyncTask -TaskIDsOnly)
 }
 
 Test 'queue: a task picked out by its SyncTask property updated and added' {

@@ -86,9 +86,12 @@ Public Class SetSyncTask
         If Me.AppendToFolderSpecificAllowedActions = False AndAlso Not Me.FolderSpecificAllowedActions Is Nothing AndAlso Me.FolderSpecificAllowedActions.Count <> 0 Then
             taskTest.SyncTask.FolderSpecificRights.Clear()
         End If
-        ' Nothing or an empty collection leaves the folder-specific rights as they are.
+        ' Nothing or an empty collection leaves the folder-specific rights as they are. The given
+        ' rights are added to the task's, which were cleared above unless the append switch is set.
         If Not Me.FolderSpecificAllowedActions Is Nothing AndAlso Me.FolderSpecificAllowedActions.Count <> 0 Then
-            taskTest.SyncTask.FolderSpecificRights = Me.FolderSpecificAllowedActions
+            Dim rights = Me.FolderSpecificAllowedActions.ToStream
+            rights.Position = 0
+            taskTest.SyncTask.FolderSpecificRights.LoadFromStream(rights)
         End If
 
         ' Folders follow the same rule as exclusions: they replace the list unless the append
