@@ -69,8 +69,9 @@ Public Class GetSyncTask
                     Next
                 Else
                     Dim items As New Dictionary(Of Guid, ServiceTaskItem)
+                    ' A task in both tables is listed once, with its queue table entry.
                     Dim combinedItemAdder = Sub(itemID As Guid, item As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
-                                                items.Add(itemID, item)
+                                                items(itemID) = item
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, Me.PagingParameters.First))
@@ -96,7 +97,7 @@ Public Class GetSyncTask
                 Else
                     Dim items As New Dictionary(Of Guid, ServiceTaskItem)
                     Dim combinedItemAdder = Sub(itemID As Guid, item As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
-                                                items.Add(itemID, item)
+                                                items(itemID) = item
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (-1, Me.PagingParameters.First))
@@ -121,7 +122,7 @@ Public Class GetSyncTask
                 Else
                     Dim items As New Dictionary(Of Guid, ServiceTaskItem)
                     Dim combinedItemAdder = Sub(itemID As Guid, item As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
-                                                items.Add(itemID, item)
+                                                items(itemID) = item
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, -1))
