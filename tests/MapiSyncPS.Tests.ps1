@@ -55,6 +55,17 @@ Test 'queue: the task added, got, changed, positions reset, removed' {
     $got -and $set -eq 7 -and $appended -and $reset -eq 0 -and $id -notin (Get-SyncTask -TaskIDsOnly)
 }
 
+Test 'queue: -First pages the working and queue tables as one list; a task in both listed once' {
+    $ids = ($task | Add-SyncTask).TaskID, ($task | Add-SyncTask).TaskID
+    $working = [MapiSyncPS.Loader].GetField('_ostTaskWorkingTable', 'NonPublic,Static').GetValue($null)
+    $null = $working.AddOrUpdate($ids[0], (Get-SyncTask $ids[0]).psobject.BaseObject)
+    $listed = @(Get-SyncTask -First 5).Count -eq 2
+    Show-SyncTaskProgress -First 1 -WarningVariable shown -WarningAction SilentlyContinue
+    $paged = @(Get-SyncTask -First 1 -TaskIDsOnly).Count -eq 1 -and @($shown -like '*not currently being processed*').Count -eq 1
+    $null = $working.RemoveItem($ids[0]); $null = Remove-SyncTask $ids -Force
+    $listed -and $paged
+}
+
 Test 'queue: a task picked out by its SyncTask property updated and added' {
     $id = ($task | Add-SyncTask).TaskID
     $picked = Get-SyncTask $id | Select-Object SyncTask

@@ -56,15 +56,15 @@ Public Class GetSyncTask
                 ' are in different parameter sets and cannot be combined.
                 If Me.TaskIDsOnly Then
                     Dim resultsWorking = Loader._ostTaskWorkingTable.GetItemIDs
-                    ' Paging is applied to each table separately, and the results are
-                    ' concatenated. With -First 5 -Skip 2, up to 5 IDs come from each table, so up
-                    ' to 10 in all, each table skipping its own first 2.
+                    ' Paging runs over the working table's IDs followed by the queue table's, so
+                    ' -First 5 -Skip 2 gives at most 5 IDs in all.
                     For Each item In resultsWorking.Skip(Me.PagingParameters.Skip).Take(Me.PagingParameters.First)
                         Me.WriteObject(item)
                     Next
 
                     Dim resultsQueue = Loader._ostTaskQueueTable.GetItemIDs
-                    For Each item In resultsQueue.Skip(Me.PagingParameters.Skip).Take(Me.PagingParameters.First)
+                    Dim queuePaging = Loader.QueueTablePaging(Me.PagingParameters.Skip, Me.PagingParameters.First)
+                    For Each item In resultsQueue.Skip(queuePaging.Item1).Take(queuePaging.Item2)
                         Me.WriteObject(item)
                     Next
                 Else
@@ -75,7 +75,7 @@ Public Class GetSyncTask
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, Me.PagingParameters.First))
-                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, Me.PagingParameters.First))
+                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, Loader.QueueTablePaging(Me.PagingParameters.Skip, Me.PagingParameters.First))
 
                     ' Output starts only after both tables have been read. The States filter runs
                     ' after paging, so a page can hold fewer items than -First.
@@ -91,7 +91,7 @@ Public Class GetSyncTask
                     Next
 
                     Dim resultsQueue = Loader._ostTaskQueueTable.GetItemIDs
-                    For Each item In resultsQueue.Take(Me.PagingParameters.First)
+                    For Each item In resultsQueue.Take(Loader.QueueTablePaging(-1, Me.PagingParameters.First).Item2)
                         Me.WriteObject(item)
                     Next
                 Else
@@ -101,7 +101,7 @@ Public Class GetSyncTask
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (-1, Me.PagingParameters.First))
-                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, (-1, Me.PagingParameters.First))
+                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, Loader.QueueTablePaging(-1, Me.PagingParameters.First))
 
                     For Each item In items
                         writeTaskItem(item.Key, item.Value)
@@ -116,7 +116,7 @@ Public Class GetSyncTask
                     Next
 
                     Dim resultsQueue = Loader._ostTaskQueueTable.GetItemIDs
-                    For Each item In resultsQueue.Skip(CInt(Me.PagingParameters.Skip))
+                    For Each item In resultsQueue.Skip(Loader.QueueTablePaging(Me.PagingParameters.Skip, -1).Item1)
                         Me.WriteObject(item)
                     Next
                 Else
@@ -126,7 +126,7 @@ Public Class GetSyncTask
                                             End Sub
 
                     Loader._ostTaskWorkingTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, -1))
-                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, (Me.PagingParameters.Skip, -1))
+                    Loader._ostTaskQueueTable.ProcessItemsWithLimits(combinedItemAdder, Loader.QueueTablePaging(Me.PagingParameters.Skip, -1))
 
                     For Each item In items
                         writeTaskItem(item.Key, item.Value)

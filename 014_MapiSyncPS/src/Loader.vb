@@ -26,6 +26,17 @@ Public Class Loader
     Friend Shared _settings As SyncServiceSettings
 
     ''' <summary>
+    ''' Task listings walk the working table, then the queue table, as one list. From the paging of
+    ''' that list (-1 for no skip or no count, as TableLimiter reads it), this gives the skip and
+    ''' count left for the queue table once the working table's rows are passed.
+    ''' </summary>
+    Friend Shared Function QueueTablePaging(skip As Long, first As Long) As (Integer, Integer)
+        Dim working = _ostTaskWorkingTable.Count
+        Dim skipped = Math.Min(Math.Max(skip, 0), working)
+        Return (If(skip < 0, -1, CInt(skip - skipped)), If(first < 0, -1, CInt(Math.Max(0, first - (working - skipped)))))
+    End Function
+
+    ''' <summary>
     ''' Gets the maximum number of megabytes of data that the current license allows to be processed before throttling occurs.
     ''' This is in megabytes because that is how the data processing limit is stored in the license.
     ''' </summary>

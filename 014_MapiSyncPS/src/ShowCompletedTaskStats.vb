@@ -120,8 +120,8 @@ Public Class ShowCompletedTaskStats
 
       If PagingParameters.First < Int32.MaxValue AndAlso PagingParameters.Skip > 0 Then
 
-        ' Paging is applied to each table separately, so with -First 5 up to five tasks can come
-        ' from each table.
+        ' Paging runs over the working table's tasks followed by the queue table's, so -First 5
+        ' gives at most five tasks in all.
         _ostTaskWorkingTable.ProcessItemsWithLimits(Sub(TaskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean)
 
                                                       If task.CompletedStats IsNot Nothing Then
@@ -140,7 +140,7 @@ Public Class ShowCompletedTaskStats
 
                                                     End If
 
-                                                  End Sub, (CType(PagingParameters.Skip, Integer), CType(PagingParameters.First, Integer)))
+                                                  End Sub, Loader.QueueTablePaging(PagingParameters.Skip, PagingParameters.First))
 
 
       ElseIf PagingParameters.First < Int32.MaxValue Then
@@ -166,7 +166,7 @@ Public Class ShowCompletedTaskStats
 
                                                     End If
 
-                                                  End Sub, (-1, CType(PagingParameters.First, Integer)))
+                                                  End Sub, Loader.QueueTablePaging(-1, PagingParameters.First))
 
 
       Else
@@ -193,7 +193,7 @@ Public Class ShowCompletedTaskStats
 
                                                       End If
 
-                                                    End Sub, (CType(PagingParameters.Skip, Integer), -1))
+                                                    End Sub, Loader.QueueTablePaging(PagingParameters.Skip, -1))
 
 
         Else

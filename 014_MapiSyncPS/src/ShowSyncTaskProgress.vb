@@ -233,7 +233,7 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
                     (Me.PagingParameters.Skip, Me.PagingParameters.First))
                 Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                     Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean) writeTask(taskID, task),
-                    (Me.PagingParameters.Skip, Me.PagingParameters.First))
+                    Loader.QueueTablePaging(Me.PagingParameters.Skip, Me.PagingParameters.First))
             Else
                 If Me.PagingParameters.First < Int32.MaxValue Then
                     ' -1 is passed where a skip or a count was not requested.
@@ -242,7 +242,7 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
                         (-1, Me.PagingParameters.First))
                     Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                         Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean) writeTask(taskID, task),
-                        (-1, Me.PagingParameters.First))
+                        Loader.QueueTablePaging(-1, Me.PagingParameters.First))
                 Else
                     ' Skip is converted to Boolean here, so any nonzero value takes this
                     ' branch.
@@ -252,7 +252,7 @@ Public Class ShowSyncTaskProgress : Inherits BaseCmdlet
                             (Me.PagingParameters.Skip, -1))
                         Loader._ostTaskQueueTable.ProcessItemsWithLimits(
                             Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean) writeTask(taskID, task),
-                            (Me.PagingParameters.Skip, -1))
+                            Loader.QueueTablePaging(Me.PagingParameters.Skip, -1))
                     Else
                         Loader._ostTaskWorkingTable.ProcessItems(
                             Sub(taskID As Guid, task As ServiceTaskItem, tag As Object, ByRef cancel As Boolean) writeTask(taskID, task))
