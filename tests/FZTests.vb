@@ -61,6 +61,12 @@ Public Class FZTests
     End Sub
 
     <Fact>
+    Public Sub NestedMultiDimensionalByteArrayFailsToFreeze()
+        Dim root As New Node With {.Items = New Object() {New Byte(1, 1) {}}}
+        Assert.Throws(Of RankException)(Function() FZ.Freeze(root))
+    End Sub
+
+    <Fact>
     Public Sub SecureStringRoundTrips()
         Dim s As New SecureString()
         For Each c In "pa$$wörd" : s.AppendChar(c) : Next

@@ -314,6 +314,7 @@ Partial Public Class FZ
 			End If
 
 		Catch ex As Exception
+			Throw
 		End Try
 
 		Return CInt((bw.BaseStream.Position - strtPosition))
