@@ -18,6 +18,7 @@ Public Class FZTests
         Public Kind As DayOfWeek
         Public Table As Dictionary(Of String, Object)
         Public Secret As SecureString
+        Public Note As StringBuilder
     End Class
 
     Private Shared Function Plain(s As SecureString) As String
@@ -64,6 +65,15 @@ Public Class FZTests
     Public Sub NestedMultiDimensionalByteArrayFailsToFreeze()
         Dim root As New Node With {.Items = New Object() {New Byte(1, 1) {}}}
         Assert.Throws(Of RankException)(Function() FZ.Freeze(root))
+    End Sub
+
+    <Fact>
+    Public Sub StringAfterStringBuildersOfSameTextThawsAsString()
+        Dim root As New Node With {.Items = New Object() {New Node With {.Note = New StringBuilder()}, New StringBuilder(), ""}}
+        Dim back = DirectCast(FZ.Thaw(FZ.Freeze(root)), Node)
+        Assert.IsType(Of StringBuilder)(DirectCast(back.Items(0), Node).Note)
+        Assert.IsType(Of StringBuilder)(back.Items(1))
+        Assert.IsType(Of String)(back.Items(2))
     End Sub
 
     <Fact>

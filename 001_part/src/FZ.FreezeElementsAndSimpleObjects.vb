@@ -35,7 +35,7 @@ Partial Public Class FZ
     End Function
     ''' <summary>
     ''' Text already in sref is written as an ElementIsLinkedStrBldr index, so the reader still gets a
-    ''' new StringBuilder. The string, not the builder, is stored in oref.
+    ''' new StringBuilder. The builder, not its string, is stored in oref, as the reader stores it.
     ''' </summary>
     Private Shared Function FreezeArrayElementStringBuilder(sb As StringBuilder, oref As objRefs, sref As strRefs, bw As BinaryWriter) As Integer
         Dim start As Long = bw.BaseStream.Position
@@ -47,7 +47,7 @@ Partial Public Class FZ
         If srcStringIdx = -1 Then sref.Add(s)
 
         Dim idx As Integer = GetRefIndex(sb, oref)
-        If idx = -1 Then oref.Add(s)
+        If idx = -1 Then oref.Add(sb)
 
         If idx <> -1 Then
             bw.Write(GetMarker(Markers.ElementIsLinkedRef))

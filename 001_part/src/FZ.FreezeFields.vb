@@ -743,7 +743,8 @@ Partial Public Class FZ
         If strIndex = -1 Then sref.Add(str)
 
         Dim comboIndex As Integer = GetRefIndex(fObj, oref)
-        If comboIndex = -1 Then oref.Add(str)
+        ' Stored as the reader stores it: the builder when its text is written, the string when linked.
+        If comboIndex = -1 Then oref.Add(If(strIndex = -1, CObj(fObj), str))
 
 
         Dim start As Long = bw.BaseStream.Position
