@@ -114,6 +114,14 @@ Public Class TaskModelTests
         Assert.Equal("CreateFullPath", pair.TargetFolderOption.ToString())
     End Sub
 
+    <Fact>
+    Public Sub ExactExclusionCoversSubfoldersButNotASiblingWithALongerName()
+        Dim filters As New FolderFilters
+        filters.AddExactPath("Inbox\Old")
+        Assert.True(filters.PathMatchSelfOrChildren("Inbox\Old\2020"))
+        Assert.False(filters.PathMatchSelfOrChildren("Inbox\Older"))
+    End Sub
+
     <Theory>
     <InlineData("ASC ATC ASD ATD ASM ATM PPLM")>
     <InlineData("ASC ASD RSFT PPS")>

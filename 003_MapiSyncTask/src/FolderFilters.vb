@@ -184,12 +184,12 @@ Public Class FolderFilters
     ' the folder "Inbox" itself.
     Dim folderPathWithDelimiter As String = folderPath & PathnameDelimiter
 
-    ' An exact filter on any ancestor also matches, e.g. filter "Inbox" accepts "Inbox\Sub\Deep".
-    ' The prefix test ignores case, like the dictionary keys.
+    ' An exact filter on any ancestor also matches, e.g. filter "Inbox" accepts "Inbox\Sub\Deep"
+    ' but not the sibling "Inbox Old". The prefix test ignores case, like the dictionary keys.
     If Me._filterStrings.ContainsKey(folderPath) AndAlso Not Me._filterStrings(folderPath) Then
       'Exact Match Filter
       Return True
-    ElseIf Me._filterStrings.Any(Function(item) Not item.Value AndAlso folderPathWithDelimiter.StartsWith(item.Key, StringComparison.OrdinalIgnoreCase)) Then
+    ElseIf Me._filterStrings.Any(Function(item) Not item.Value AndAlso folderPathWithDelimiter.StartsWith(If(item.Key.EndsWith(PathnameDelimiter), item.Key, item.Key & PathnameDelimiter), StringComparison.OrdinalIgnoreCase)) Then
       'Found Child Folder Exact Match
       Return True
 
