@@ -115,6 +115,13 @@ Public Class TaskModelTests
     End Sub
 
     <Fact>
+    Public Sub FolderSyncPairAddedByPathsSplitsAtBackslash()
+        Dim pairs As New FolderSyncPairs
+        pairs.Add("Inbox\Sub", "Archive\Sub")
+        Assert.Equal("\", pairs.First().PathDelimiter)
+    End Sub
+
+    <Fact>
     Public Sub ExactExclusionCoversSubfoldersButNotASiblingWithALongerName()
         Dim filters As New FolderFilters
         filters.AddExactPath("Inbox\Old")

@@ -24,7 +24,7 @@ Public Class FolderSyncPairs
   ''' Unlike Add(pair), this overload keeps a QueuePosition of 0, so a second pair at 0 is not
   ''' added.
   ''' </summary>
-  Public Sub Add(sourcePath As String, targetPath As String, Optional QueuePosition As Int32 = 0, Optional pathDelimiter As String = " \")  'PowerShell Mitigation
+  Public Sub Add(sourcePath As String, targetPath As String, Optional QueuePosition As Int32 = 0, Optional pathDelimiter As String = "\")  'PowerShell Mitigation
     ' A null, empty or whitespace-only delimiter falls back to "\".
     If String.IsNullOrWhiteSpace(pathDelimiter) Then pathDelimiter = "\"  'PowerShell Mitigation
 
