@@ -42,4 +42,12 @@ Public Class JsonParserTests
         Dim json = "{""pad"":""" & New String("x"c, 3000) & """,""v"":""found""}"
         Assert.Equal("found", Parser(json).FindValue("v"))
     End Sub
+
+    <Fact>
+    Public Sub ReaderStepsBackOverTextReadAsAString()
+        Dim reader As New SeekingTextReader(New MemoryStream(Encoding.UTF8.GetBytes("aébcd")), Encoding.UTF8)
+        Assert.Equal("aébc", reader.ReadString(4))
+        reader.CharPosition = 1
+        Assert.Equal("é"c, reader.ReadChar())
+    End Sub
 End Class

@@ -49,6 +49,7 @@ Public Class SeekingTextReader
 
     Public Overrides Function Read(buff() As Char, index As Integer, count As Integer) As Integer
         Dim charBuff(count - 1) As Char
+        Dim pos = _baseStream.Position
         Dim byteBuff(count * 4 - 1) As Byte
         Dim byteCount = _baseStream.Read(byteBuff, 0, byteBuff.Length)
         Dim outChars As Integer
@@ -58,6 +59,12 @@ Public Class SeekingTextReader
         ' Steps back over bytes the decoder did not use, so the position lands on the next
         ' undecoded character.
         _baseStream.Position -= (byteCount - bytesUsed)
+        ' Records the byte widths as ReadChar does, so CharPosition can step back over this text.
+        For i = 0 To outChars - 1
+            Dim width = _encoder.GetByteCount(charBuff, i, 1, True)
+            If _mbi.LastOrDefault.Item1 < pos AndAlso Not _mbi.LastOrDefault.Item2 = width Then _mbi.Add((pos, width))
+            pos += width
+        Next
         _charPos += outChars
         If buff Is Nothing Then Return outChars
         Buffer.BlockCopy(charBuff, 0, buff, index * 2, count * 2)
@@ -112,8 +119,8 @@ Public Class SeekingTextReader
                 End If
 
                 ' Steps back through the recorded widths, newest first. Each step moves back one
-                ' character of that width until _charPos reaches the target. Only ReadChar records
-                ' widths.
+                ' character of that width until _charPos reaches the target. ReadChar and Read
+                ' record the widths.
                 For c = _mbi.Count - 1 To 0 Step -1
 
                     If _mbi(c).Item1 > _baseStream.Position Then Continue For
