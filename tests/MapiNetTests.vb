@@ -36,6 +36,20 @@ Public Class MapiNetTests
         Assert.Equal(&H8001001FUI, CType(CType("S001F8001", Profiles.RegistryProfile.PropID), UInteger))
     End Sub
 
+    <Fact>
+    Public Sub RegistryPropReadsBackTheGuidItStored()
+        Dim key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("BackEndTests\RegistryProp")
+        Try
+            Dim prop As New Profiles.RegistryProfile.Prop(key, CType(&H66090048UI, Profiles.RegistryProfile.PropID))
+            Dim g As New Guid("0123456789abcdef0123456789abcdef")
+            prop.Value = g
+            Assert.Equal(g, prop.AsGuid)
+        Finally
+            key.Close()
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("BackEndTests")
+        End Try
+    End Sub
+
     Public Shared Iterator Function NativeValues() As IEnumerable(Of Object())
         Yield {&H66000002UI, CShort(-12)}
         Yield {&H66010003UI, 123456789}

@@ -305,6 +305,9 @@ Public Class Prop
                         ' Reads the 8-byte FILETIME that the setter writes. The result has Kind
                         ' Utc.
                         Return DateTime.FromFileTimeUtc(BitConverter.ToInt64(Value, 0))
+                    Case PropID.PropType.Guid
+                        ' Reads the 16 bytes that the setter writes, in stored order.
+                        Return New Guid(BitConverter.ToString(CType(Value, Byte())).Replace("-", ""))
                     Case PropID.PropType.Integer
                         Return BitConverter.ToInt32(Value, 0)
                     Case PropID.PropType.Long
