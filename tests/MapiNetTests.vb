@@ -198,6 +198,19 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub ProblemArrayAllocatedByTheNativeSideIsRead()
+        Dim marshallerType = GetType(Problem).Assembly.GetType("Mapi.NET.Utils.MapiMarshaller`1").MakeGenericType(GetType(Problem()))
+        Dim marshaller = CType(marshallerType.GetMethod("GetInstance").Invoke(Nothing, {""}), ICustomMarshaler)
+        Dim ptr As IntPtr = LPSPropProblems.CreateInstance(1)
+        ' SPropProblemArray: ULONG cProblem, then ulIndex, ulPropTag and scode per problem.
+        Marshal.WriteInt32(ptr, 4, 2)
+        Marshal.WriteInt32(ptr, 8, CInt(Tags.PR_SUBJECT))
+        Dim problem = Assert.Single(CType(marshaller.MarshalNativeToManaged(ptr), Problem()))
+        Assert.Equal(2, problem.Index)
+        Assert.Equal(Tags.PR_SUBJECT, problem.Tag)
+    End Sub
+
+    <Fact>
     Public Sub AddressListThroughMapiBufferKeepsEveryRow()
         Dim list As New AddressList
         list.Add(PropValue.Factory(Tags.PR_DISPLAY_NAME, "First"), PropValue.Factory(Tags.PR_RECIPIENT_TYPE, 1))

@@ -285,8 +285,8 @@ Friend Class MapiMarshaller(Of T)
                 Dim hr = __.MapiAllocateBuffer(IntPtr.Size, ret)
                 Dim PropProblemsStruct = LPSPropProblems.CreateInstance(PropProblems.Length)
                 ' The count handed to the native side is recorded under the new array's pointer.
-                ' MarshalNativeToManaged returns problems only for a pointer found in this record,
-                ' so the same instance must marshal both directions.
+                ' MarshalNativeToManaged of the same instance skips this array's entries if it
+                ' reads back a smaller count.
                 _problemArrayCountTracker(PropProblemsStruct._ptr) = PropProblems.Length
                 Marshal.WriteIntPtr(ret, PropProblemsStruct)
             End If
@@ -434,11 +434,10 @@ Friend Class MapiMarshaller(Of T)
                 PropProblemsArray = CType(pNativeData, LPSPropProblems)
             End If
             Dim toReturn As New List(Of Wrappers.Problem)
-            ' An array pointer this instance did not record, or a zero count, gives an empty
-            ' result. If the recorded count is larger than the count read back, the entries are
-            ' not read.
-            If _problemArrayCountTracker.ContainsKey(PropProblemsArray._ptr) AndAlso PropProblemsArray.Problems.Count Then
-                If _problemArrayCountTracker(PropProblemsArray._ptr) > PropProblemsArray.Problems.Count Then
+            ' A null array or a zero count gives an empty result. If this instance recorded a
+            ' larger count for the array than the count read back, the entries are not read.
+            If PropProblemsArray.Problems.Count Then
+                If _problemArrayCountTracker.ContainsKey(PropProblemsArray._ptr) AndAlso _problemArrayCountTracker(PropProblemsArray._ptr) > PropProblemsArray.Problems.Count Then
                     Debug.WriteLine("Error in calling method...LPSPropProblems will be skipped")
                 Else
                     Try
