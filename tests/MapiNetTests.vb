@@ -211,6 +211,19 @@ Public Class MapiNetTests
     End Sub
 
     <Fact>
+    Public Sub MarshalledStringReadsAWideStringThatStartsWithAnAsciiLetter()
+        Dim wide = Marshal.StringToHGlobalUni("IPM.Note")
+        Dim ansi = Marshal.StringToHGlobalAnsi("IPM.Note")
+        Try
+            Assert.Equal("IPM.Note", CType(wide, Mapi.NET.Utils.MarshalledString).AsUnicode)
+            Assert.Equal("IPM.Note", CType(ansi, Mapi.NET.Utils.MarshalledString).AsAnsi)
+        Finally
+            Marshal.FreeHGlobal(wide)
+            Marshal.FreeHGlobal(ansi)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AddressListThroughMapiBufferKeepsEveryRow()
         Dim list As New AddressList
         list.Add(PropValue.Factory(Tags.PR_DISPLAY_NAME, "First"), PropValue.Factory(Tags.PR_RECIPIENT_TYPE, 1))

@@ -38,9 +38,10 @@ Public Class MarshalledString
          Return New MarshalledString
       End If
       Dim ms As New MarshalledString With {._isNotNull = True}
-      ' ANSI is tried first, so text is read as wide only when its first byte is zero. Both caches
-      ' get the same text, so either accessor returns it.
-      If Functions.lstrlenA(p) > 0 Then
+      ' ANSI is tried first, so text is read as wide when its first byte is zero, or when one ANSI
+      ' character is followed by more wide ones, as in a wide string starting with ASCII. Both
+      ' caches get the same text, so either accessor returns it.
+      If Functions.lstrlenA(p) > 1 OrElse (Functions.lstrlenA(p) = 1 AndAlso Functions.lstrlenW(p) = 1) Then
          ms._ansi = Marshal.PtrToStringAnsi(p)
          ms._unicode = ms._ansi
       ElseIf Functions.lstrlenW(p) > 0 Then
