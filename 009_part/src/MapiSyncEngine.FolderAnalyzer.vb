@@ -26,24 +26,17 @@ Partial Public Class MapiSyncEngine
             If IncludeSubfolders = True Then
                 Logger.Log(TraceEventType.Information, EventSources.Main, <gray>Requesting folder hierarchy from source and destination mailboxes...</gray>, -1, False)
                 'Get folder info from the source folder and destination folder
-                _folderProcessingThreadPool.QueueWork(Sub()
-                                                          Try
-                                                              _foldersSrc = GetFolderSubtree(sourceFolder)
-                                                          Catch ex As Exception
-                                                              enumerationError = ex
-                                                          Finally
-                                                              _folderEnumerationBarrier.Signal()
-                                                          End Try
-                                                      End Sub)
-                _folderProcessingThreadPool.QueueWork(Sub()
-                                                          Try
-                                                              _foldersDst = GetFolderSubtree(targetFolder)
-                                                          Catch ex As Exception
-                                                              enumerationError = ex
-                                                          Finally
-                                                              _folderEnumerationBarrier.Signal()
-                                                          End Try
-                                                      End Sub)
+                Dim enumerate = Sub(folder As Folder, side As Environment)
+                                    Try
+                                        FolderEnumerator(folder, side, True)
+                                    Catch ex As Exception
+                                        enumerationError = ex
+                                    Finally
+                                        _folderEnumerationBarrier.Signal()
+                                    End Try
+                                End Sub
+                _folderProcessingThreadPool.QueueWork(Sub() enumerate(sourceFolder, Environment.Source))
+                _folderProcessingThreadPool.QueueWork(Sub() enumerate(targetFolder, Environment.Target))
                 ' _foldersSrc and _foldersDst are assigned on worker threads, so they are read
                 ' only after this wait returns.
                 _folderEnumerationBarrier.Wait()
