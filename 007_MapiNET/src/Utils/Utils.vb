@@ -41,7 +41,8 @@ Public Class MarshalledString
       ' ANSI is tried first, so text is read as wide when its first byte is zero, or when one ANSI
       ' character is followed by more wide ones, as in a wide string starting with ASCII. Both
       ' caches get the same text, so either accessor returns it.
-      If Functions.lstrlenA(p) > 1 OrElse (Functions.lstrlenA(p) = 1 AndAlso Functions.lstrlenW(p) = 1) Then
+      Dim ansiLength = Functions.lstrlenA(p)
+      If ansiLength > 1 OrElse (ansiLength = 1 AndAlso Functions.lstrlenW(p) = 1) Then
          ms._ansi = Marshal.PtrToStringAnsi(p)
          ms._unicode = ms._ansi
       ElseIf Functions.lstrlenW(p) > 0 Then
