@@ -68,6 +68,12 @@ Public Class FZTests
     End Sub
 
     <Fact>
+    Public Sub EmptyNestedArrayKeepsItsElementType()
+        Dim back = DirectCast(FZ.Thaw(FZ.Freeze(New Node With {.Items = New Object() {New Node() {}}})), Node)
+        Assert.IsType(Of Node())(back.Items(0))
+    End Sub
+
+    <Fact>
     Public Sub StringAfterStringBuildersOfSameTextThawsAsString()
         Dim root As New Node With {.Items = New Object() {New Node With {.Note = New StringBuilder()}, New StringBuilder(), ""}}
         Dim back = DirectCast(FZ.Thaw(FZ.Freeze(root)), Node)

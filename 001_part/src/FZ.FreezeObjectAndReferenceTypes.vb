@@ -211,6 +211,7 @@ Partial Public Class FZ
             End If
 
             If IgnoreUnsupportedTypes Then
+                oref.RemoveAt(GetRefIndex(obj, oref))
                 Return 0
             Else
                 Throw New NotSupportedException("Cannot Freeze objects that do not have a parameterless constructor and are not decorated as Serializable.  ObjectType: " & t.FullName)
@@ -442,6 +443,7 @@ GotConstructor:
         If refIndex = -1 Then oref.Add(obj)
         If refIndex <> -1 Then
             bw.Write(CUShort(GetMarker(Markers.ObjectIsLinkedRef))) : bw.Write(refIndex)
+            bw.Write(CUShort(GetMarker(Markers.ObjectEnd)))
             Return CInt(bw.BaseStream.Position - startPos)
         End If
 

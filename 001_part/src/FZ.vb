@@ -292,7 +292,7 @@ Partial Public Class FZ
 						cntr += 1
 					End If
 				Next
-				If cntr = e.Length Then
+				If e.Length > 0 AndAlso cntr = e.Length Then
 					bw.Write(GetMarker(markers.ElementIsByteArrayInObjectArray))
 					bw.Write(e.Length)
 					Dim data As Byte() = New Byte(e.Length - 1) {}
