@@ -122,11 +122,22 @@ Public Class TaskModelTests
     End Sub
 
     <Fact>
+    Public Sub PairWithoutPositionIsAppendedAfterTheLastPosition()
+        Dim pairs As New FolderSyncPairs
+        pairs.Add({CType("1:Inbox", FolderSyncPair), CType("2:Sent", FolderSyncPair), CType("Notes", FolderSyncPair)})
+        Assert.Equal({1, 2, 3}, pairs.Select(Function(p) p.QueuePosition))
+    End Sub
+
+    <Fact>
     Public Sub ExactExclusionCoversSubfoldersButNotASiblingWithALongerName()
         Dim filters As New FolderFilters
         filters.AddExactPath("Inbox\Old")
         Assert.True(filters.PathMatchSelfOrChildren("Inbox\Old\2020"))
         Assert.False(filters.PathMatchSelfOrChildren("Inbox\Older"))
+        For Each f In {"////:Inbox/Old", "rx:^Inbox\\Old$"}
+            filters.AddFilter(f)
+            Assert.True(filters.RemoveFilter(f))
+        Next
     End Sub
 
     <Theory>

@@ -102,7 +102,8 @@ Public Class FolderFilters
   End Sub
 
   Public Function RemoveFilter(filter As FolderFilter) As Boolean
-    Return Me.RemovePath(filter.Value)
+    If filter.IsPattern Then Return Me.RemovePattern(filter.Value)
+    Return Me.RemovePath(filter.Value, filter.PathDelimiter)
   End Function
 
   ''' <summary>

@@ -15,7 +15,7 @@ Public Class FolderSyncPairs
 
   Public Sub Add(pair As FolderSyncPair)
     'When adding pairs individually, if a position is not specified, then append it to the end of the queue. 
-    If pair.QueuePosition = 0 Then pair.QueuePosition = Me._folderPairs.Count()
+    If pair.QueuePosition = 0 Then pair.QueuePosition = If(Me._folderPairs.Count() = 0, 0, Me._folderPairs.Max.QueuePosition + 1)
 
     Me._folderPairs.Add(pair)
   End Sub
