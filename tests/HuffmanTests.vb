@@ -28,6 +28,12 @@ Public Class JsonParserTests
         Assert.Equal("42", Parser(json).FindValue("b\c"))
         Assert.Equal("20", Parser(json).FindValue("d[1]"))
         Assert.Equal("true", Parser(json).FindValue("g"))
+        Dim p = Parser(json)
+        Assert.Equal("", p.FindValue("d[5]"))
+        Assert.Equal(0, p.FindValueStart("d[5]", True))
+        Assert.Equal("x", p.FindValue("a"))
+        Dim start = p.FindValueStart("b\c")
+        Assert.Equal(start + 2, p.FindValueEnd())
     End Sub
 
     <Fact>
@@ -49,5 +55,7 @@ Public Class JsonParserTests
         Assert.Equal("aébc", reader.ReadString(4))
         reader.CharPosition = 1
         Assert.Equal("é"c, reader.ReadChar())
+        Assert.Equal("bcd", reader.ReadLine())
+        Assert.Equal(-1, reader.Read())
     End Sub
 End Class

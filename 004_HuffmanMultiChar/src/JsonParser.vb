@@ -666,7 +666,7 @@ Public Class JsonParser
             Case CursorStates.AtValueEnd
 
         End Select
-
+        Return json.CharPosition
     End Function
 
     ''' <summary>
@@ -681,7 +681,10 @@ Public Class JsonParser
         Dim valueType As ValueTypes
         valueStart = FindValueStart(valuePath, valueType, False)
         Dim valueEnd As Int32
-        If MoveToValueEnd(valueType) = False Then Return Nothing
+        If MoveToValueEnd(valueType) = False Then
+            If RestoreCharPosition Then json.CharPosition = curPos
+            Return Nothing
+        End If
         ' Dropping the quotes works like this: a string "x" opening at 10 ends with the reader at
         ' 13, which gives (11, 12).
         If valueType = ValueTypes.Str Then
@@ -698,7 +701,10 @@ Public Class JsonParser
 
 
     Public Function FindValueStart(valuePath As String, Optional RestoreCharPosition As Boolean = False) As Int32
-        Return FindValueStart(valuePath, ValueTypes.Unk, RestoreCharPosition)
+        Dim curPos = json.CharPosition
+        Dim found = FindValueStart(valuePath, ValueTypes.Unk, RestoreCharPosition)
+        If found = 0 AndAlso RestoreCharPosition Then json.CharPosition = curPos
+        Return found
 
     End Function
 

@@ -156,12 +156,14 @@ Public Class SeekingTextReader
         End If
     End Function
     ''' <summary>
-    ''' Throws InvalidDataException at end of stream, through PeekChar.
+    ''' Returns -1 at end of stream, as Read does.
     ''' </summary>
     Public Overrides Function Peek() As Integer
+        If _baseStream.Position >= _baseStream.Length Then Return -1
         Return AscW(PeekChar())
     End Function
     Public Overrides Function Read() As Integer
+        If _baseStream.Position >= _baseStream.Length Then Return -1
         Return AscW(ReadChar())
 
     End Function
