@@ -326,5 +326,9 @@ Public Class MapiNetTests
         Dim res As New Wrappers.Restrictions.RestrictionBuilder
         res.AddDateCompare(Tags.PR_LAST_MODIFICATION_TIME, Date.MinValue, Enums.Operators.GreaterOrEqual)
         Assert.Equal(Date.FromFileTimeUtc(0), res.FirstNode.Properties("value"))
+        res = New Wrappers.Restrictions.RestrictionBuilder
+        res.BeginNot()
+        res.AddPropExistsCompare(Tags.PR_SUBJECT)
+        Assert.Throws(Of NotSupportedException)(Sub() res.AddDateCompare(Tags.PR_LAST_MODIFICATION_TIME, Date.Now, Enums.Operators.GreaterOrEqual))
     End Sub
 End Class

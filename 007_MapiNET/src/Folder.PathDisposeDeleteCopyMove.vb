@@ -473,13 +473,17 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                                 If Result IsNot Nothing Then
                                     Dim trackingId As ItemTrackingID = Result.BinaryProp(Binaries.PidTagMessageTrackingIdentifier)
                                     r(pair.Value) = Result.EntryID
-                                    ' The marker is removed only from the source message, so a
-                                    ' later call does not treat it as an unverified copy. The copy
-                                    ' in the destination keeps its marker.
+                                    ' The marker is removed from the source message, so a later
+                                    ' call does not treat it as an unverified copy, and from the
+                                    ' copy, so a later copy to this folder is not matched to it.
                                     If Not trackingId.IsEmtpy Then
                                         Using _item As Message = Me.ItemFromID(pair.Value, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
                                             _item.DeleteProps({PidTagMessageTrackingIdentifier})
                                             _item.SaveChanges()
+                                        End Using
+                                        Using _copy As Message = Destination.ItemFromID(Result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
+                                            _copy.DeleteProps({PidTagMessageTrackingIdentifier})
+                                            _copy.SaveChanges()
                                         End Using
                                     End If
                                     StillToCopy.Remove(pair.Value)
@@ -519,6 +523,10 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                                     Using _item As Message = Me.ItemFromID(pair.Value, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
                                         _item.DeleteProps({PidTagMessageTrackingIdentifier})
                                         _item.SaveChanges()
+                                    End Using
+                                    Using _copy As Message = Destination.ItemFromID(Result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
+                                        _copy.DeleteProps({PidTagMessageTrackingIdentifier})
+                                        _copy.SaveChanges()
                                     End Using
                                 End If
                                 StillToCopy.Remove(pair.Value)

@@ -158,7 +158,8 @@ Public Class Message
 
     ''' <summary>
     ''' Looks in the destination for the copy that carries this message's marker. Found, the
-    ''' marker is removed from this message and the copy's entry ID returned; else Nothing.
+    ''' marker is removed from this message and the copy, and the copy's entry ID returned; else
+    ''' Nothing.
     ''' </summary>
     Public Function FinalizeUnverifiedCopyAction(destination As Folder) As EntryID
         Dim marker As ItemTrackingID = BinaryProp(Binaries.PidTagMessageTrackingIdentifier)
@@ -170,6 +171,10 @@ Public Class Message
             If result Is Nothing Then Return Nothing
             DeleteProps({Tags.PidTagMessageTrackingIdentifier})
             SaveChanges()
+            Using copy As Message = destination.ItemFromID(result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
+                copy.DeleteProps({Tags.PidTagMessageTrackingIdentifier})
+                copy.SaveChanges()
+            End Using
             Return result.EntryID
         End Using
     End Function

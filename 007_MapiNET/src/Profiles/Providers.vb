@@ -75,6 +75,8 @@ Namespace Profiles
                                                 Dim ret = GetProvider(newProviderUID)
 
                                                 Return ret
+                                            Else
+                                                Throw hrCreate(New Delegates.D_GETLASTERROR(AddressOf pPA.GETLASTERROR), "")
                                             End If
                                         End Using
                                     Else
@@ -84,7 +86,7 @@ Namespace Profiles
                                     pPA?.Dispose()
                                 End Try
                             Else
-                                Throw hr(New Delegates.D_GETLASTERROR(AddressOf pMSA.GETLASTERROR), "")
+                                Throw hr(New Delegates.D_GETLASTERROR(AddressOf pA.GETLASTERROR), "")
                             End If
                         Finally
                             pMSA?.Dispose()
@@ -211,7 +213,7 @@ Namespace Profiles
                                     pPA?.Dispose()
                                 End Try
                             Else
-                                Stop
+                                Throw hr(New Delegates.D_GETLASTERROR(AddressOf pA.GETLASTERROR), "")
                             End If
                         Finally
                             pMSA?.Dispose()

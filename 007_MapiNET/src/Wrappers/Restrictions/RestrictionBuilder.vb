@@ -54,8 +54,9 @@ Public Class RestrictionBuilder
                 ' Leaf comparisons may sit at the root or under any group type. ATTACHMENT covers
                 ' both attachment and recipient sub-restrictions, since both use that node type.
                 ' Adding a leaf does not change _currentNode, so the enclosing group stays open
-                ' for more siblings.
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                ' for more siblings. NOT, ATTACHMENT and COMMENT take one child, as in BeginAnd.
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("EXISTS restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             Dim compare = _currentNode.AddNode(RestrictionTypes.EXIST) : compare.Properties("prop") = Prop
@@ -68,7 +69,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("BITMASK restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.BITMASK)
@@ -86,7 +88,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("BITMASK restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.BITMASK)
@@ -102,7 +105,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("Size Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.SIZE)
@@ -118,7 +122,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("Prop Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.PROPCOMPARE)
@@ -134,7 +139,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("Value Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.VALUECOMPARE)
@@ -163,7 +169,8 @@ Public Class RestrictionBuilder
         Dim compare As TreeNode(Of Enums.RestrictionTypes) = Nothing
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
-                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP, RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT
+                Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
                 Case Else : Throw New NotSupportedException("String Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.CONTENTCOMPARE)
