@@ -121,6 +121,10 @@ Public Class EngineTests
             Assert.Equal(m.srcSearchKey, mBack.srcSearchKey)
             Assert.Equal(MessageTrackingItem.WorkStates.Completed, mBack.State)
             Assert.Equal(MessageTrackingItem.ItemActions.CopySourceToTarget, mBack.Action)
+            ' An older record ends at the state byte.
+            Dim full = MessageTrackingItem.Descriptor.Serializer.ToBytes(m)
+            Dim older = full.Take(full.Length - 10 - HUFFMAN.CompressWithLengthPrefix(path, Nothing).Length).ToArray()
+            Assert.Equal(MessageTrackingItem.WorkStates.Completed, MessageTrackingItem.Descriptor.Serializer.FromBytes(older).State)
 
             Dim f As New FolderTrackingItem With {
                 .srcFolderID = srcParent, .srcStartingID = srcParent, .FolderPath = path,

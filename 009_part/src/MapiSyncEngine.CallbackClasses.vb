@@ -203,8 +203,8 @@ Partial Public Class MapiSyncEngine
 						folderDst.Disposition = FolderTrackingItem.FolderDisposition.Moved
 					End If
 					folderDst.LinkedID = prev.srcFolderID
-					Engine._folderMappingSrcToDst(folderDst.FolderID) = folderDst.LinkedID
-					Engine._folderMappingDstToSrc(folderDst.LinkedID) = folderDst.FolderID
+					Engine._folderMappingDstToSrc(folderDst.FolderID) = folderDst.LinkedID
+					Engine._folderMappingSrcToDst(folderDst.LinkedID) = folderDst.FolderID
 
 				Else
 					If (Not prev.dstFolderID.IsEmpty) AndAlso Engine._targetMapiConnection.PreviousSyncStatus <> MapiConnection.SyncStates.Incomplete Then 'Do not generate excess messages
@@ -216,8 +216,8 @@ Partial Public Class MapiSyncEngine
 						folder.ParentID = prev.dstParentID
 						folder.Modified = prev.dstLastModified
 						folder.LinkedID = prev.srcFolderID
-						Engine._folderMappingSrcToDst(folder.FolderID) = folder.LinkedID
-						Engine._folderMappingDstToSrc(folder.LinkedID) = folder.FolderID
+						Engine._folderMappingDstToSrc(folder.FolderID) = folder.LinkedID
+						Engine._folderMappingSrcToDst(folder.LinkedID) = folder.FolderID
 
 						folder.Path = prev.FolderPath
 						folder.WKPath = prev.WKPath

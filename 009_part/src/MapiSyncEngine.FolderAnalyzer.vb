@@ -383,17 +383,32 @@ Partial Public Class MapiSyncEngine
                                     item.dstLastModified = dstFolder.Modified
                                     item.dstFolderDisposition = dstFolder.Disposition
                                     If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
-                                        item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                        If effectiveRights.AllowTargetModify Then
+                                            item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                        Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+                                        End If
                                     ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
-                                        item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
+                                        If effectiveRights.AllowSourceModify Then
+                                            item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
+                                        Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
+                                        End If
                                     Else    'No preference rights
                                         'consider time drift and just go with mod dates 
                                         If srcFolder.Modified.Add(_timeDriftSrc) > dstFolder.Modified Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                            If effectiveRights.AllowTargetModify Then
+                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+                                            End If
                                         ElseIf dstFolder.Modified.Add(_timeDriftDst) > srcFolder.Modified Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
+                                            If effectiveRights.AllowSourceModify Then
+                                                item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
+                                            Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
+                                            End If
                                         Else
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                            If effectiveRights.AllowTargetModify Then
+                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
+                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+                                            End If
                                         End If
                                     End If
 
@@ -539,6 +554,9 @@ Partial Public Class MapiSyncEngine
                 Dim effectiveRights As MapiSyncTask.AllowedFolderActions = _task.SyncRights.Folders
                 If _task.FolderSpecificRights.ContainsMatchingPath(item.FolderPath, True) Then
                     effectiveRights = _task.FolderSpecificRights.FolderRightsFromPath(item.FolderPath, True)
+                End If
+                If effectiveRights Is Nothing Then
+                    effectiveRights = _task.SyncRights.Folders
                 End If
                 Select Case dstFolder.Disposition
                     ' The destination was deleted and has no source pair, so there is nothing to

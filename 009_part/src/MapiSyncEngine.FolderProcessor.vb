@@ -311,12 +311,12 @@ Partial Public Class MapiSyncEngine
                         Else
                             fParentSrc = _folderCacheSource.Folder(FoundParent.Value.FolderID)
                             Dim folderAtParentPath = (From folder In _foldersSrc
-                                        Where folder.Value.Path.EqualsIgnoreCase(ParentPath)
+                                        Where folder.Value.Path.EqualsIgnoreCase(Item.WKPath) AndAlso folder.Key <> CLng(Item.srcFolderID)
                                         Select folder).FirstOrDefault
                             If folderAtParentPath.Value IsNot Nothing Then
                                 'Must rename the existing folder since the moved folder is trying to overwrite it
                                 Dim c As Integer = 1
-                                Do While _foldersSrc.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", ParentPath, c)))
+                                Do While _foldersSrc.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", Item.WKPath, c)))
                                     c += 1
                                 Loop
 
@@ -349,12 +349,12 @@ Partial Public Class MapiSyncEngine
                         Else
                             fParentDst = _folderCacheTarget.Folder(FoundParent.Value.FolderID)
                             Dim folderAtParentPath = (From folder In _foldersDst
-                                        Where folder.Value.Path.EqualsIgnoreCase(ParentPath)
+                                        Where folder.Value.Path.EqualsIgnoreCase(Item.WKPath) AndAlso folder.Key <> CLng(Item.dstFolderID)
                                         Select folder).FirstOrDefault
                             If folderAtParentPath.Value IsNot Nothing Then
                                 'Must rename the existing folder since the moved folder is trying to overwrite it
                                 Dim c As Integer = 1
-                                Do While _foldersDst.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", ParentPath, c)))
+                                Do While _foldersDst.Any(Function(l) l.Value.Path.EqualsIgnoreCase(String.Format("{0} ({1})", Item.WKPath, c)))
                                     c += 1
                                 Loop
 

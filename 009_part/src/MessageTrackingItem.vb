@@ -352,16 +352,17 @@ Public Class MessageTrackingItem
 					' State is set before LastStateChange is read back, because the State setter
 					' overwrites LastStateChange.
 					mti.State = CType(reader.ReadByte(), WorkStates)
-					' RetryCount is read only when bytes remain after State.
+					' RetryCount, LastStateChange and FolderPath are read only when bytes remain
+					' after State.
 					If (reader.BaseStream.Position < bytes.Length) Then
 
 						mti.RetryCount = reader.ReadInt16()
+
+						mti.LastStateChange = New Date(reader.ReadInt64())
+						lenSub = HUFFMAN.ReadLengthPrefix(reader)
+
+						mti.FolderPath = HUFFMAN.Decompress(reader.ReadBytes(lenSub), Nothing)
 					End If
-
-					mti.LastStateChange = New Date(reader.ReadInt64())
-					lenSub = HUFFMAN.ReadLengthPrefix(reader)
-
-					mti.FolderPath = HUFFMAN.Decompress(reader.ReadBytes(lenSub), Nothing)
 
 					Return mti
 				End Using
