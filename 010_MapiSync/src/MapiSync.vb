@@ -426,13 +426,15 @@ Partial Public Class MapiSync
                                 _ostJobWorkingTable.AddOrUpdate(qItem.Item2, qItem.Item1, False)
                                 ' The maps are filled before the Exited handler is attached, so
                                 ' the handler finds the entries for its process.
-                                _taskProcesses(pkg.Process.Id) = pkg.Process
-                                _procToTaskMap(pkg.Process.Id) = qItem.Item1
-                                _procToTaskName(pkg.Process.Id) = qItem.Item2.TaskName
-                                _sessionToName(sessionID) = qItem.Item2.TaskName
-                                _procToSession(pkg.Process.Id) = sessionID
+                                SyncLock _taskProcesses
+                                    _taskProcesses(pkg.Process.Id) = pkg.Process
+                                    _procToTaskMap(pkg.Process.Id) = qItem.Item1
+                                    _procToTaskName(pkg.Process.Id) = qItem.Item2.TaskName
+                                    _sessionToName(sessionID) = qItem.Item2.TaskName
+                                    _procToSession(pkg.Process.Id) = sessionID
 
-                                _taskToProcMap(qItem.Item1) = pkg.Process.Id
+                                    _taskToProcMap(qItem.Item1) = pkg.Process.Id
+                                End SyncLock
 
                                 pkg.Process.EnableRaisingEvents = True
                                 AddHandler pkg.Process.Exited, AddressOf TaskProcessExited
@@ -446,15 +448,17 @@ Partial Public Class MapiSync
                                 _ostJobWorkingTable.RemoveItem(qItem.Item1)
                                 If pkg.Process IsNot Nothing AndAlso pkg.Process.Id <> 0 Then
                                     Try
-                                        If _taskProcesses.ContainsKey(pkg.Process.Id) Then
-                                            _taskProcesses.Remove(pkg.Process.Id)
-                                        End If
-                                        If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
-                                            If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
-                                                _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
+                                        SyncLock _taskProcesses
+                                            If _taskProcesses.ContainsKey(pkg.Process.Id) Then
+                                                _taskProcesses.Remove(pkg.Process.Id)
                                             End If
-                                            _procToTaskMap.Remove(pkg.Process.Id)
-                                        End If
+                                            If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
+                                                If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
+                                                    _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
+                                                End If
+                                                _procToTaskMap.Remove(pkg.Process.Id)
+                                            End If
+                                        End SyncLock
                                     Catch
 
                                     End Try
@@ -485,15 +489,17 @@ Partial Public Class MapiSync
                                         End If
                                         If pkg.Process.Id <> 0 Then
                                             Try
-                                                If _taskProcesses.ContainsKey(pkg.Process.Id) Then
-                                                    _taskProcesses.Remove(pkg.Process.Id)
-                                                End If
-                                                If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
-                                                    If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
-                                                        _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
+                                                SyncLock _taskProcesses
+                                                    If _taskProcesses.ContainsKey(pkg.Process.Id) Then
+                                                        _taskProcesses.Remove(pkg.Process.Id)
                                                     End If
-                                                    _procToTaskMap.Remove(pkg.Process.Id)
-                                                End If
+                                                    If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
+                                                        If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
+                                                            _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
+                                                        End If
+                                                        _procToTaskMap.Remove(pkg.Process.Id)
+                                                    End If
+                                                End SyncLock
                                             Catch ex As Exception
 
                                             End Try
@@ -594,49 +600,51 @@ Partial Public Class MapiSync
     ''' </summary>
     Private Sub TaskProcessExited(s As Object, e As EventArgs)
 
-        If TypeOf s Is Process Then
-            Dim proc As Process = CType(s, Process)
-            If proc.Id = 0 Then Return
-            If _taskProcesses.ContainsKey(proc.Id) Then
-                RemoveHandler _taskProcesses(proc.Id).Exited, AddressOf TaskProcessExited
+        SyncLock _taskProcesses
+            If TypeOf s Is Process Then
+                Dim proc As Process = CType(s, Process)
+                If proc.Id = 0 Then Return
+                If _taskProcesses.ContainsKey(proc.Id) Then
+                    RemoveHandler _taskProcesses(proc.Id).Exited, AddressOf TaskProcessExited
 
-                _taskProcesses.Remove(proc.Id)
-                _eventTaskProcessExited.Set()
-            End If
-            If _procToTaskMap.ContainsKey(proc.Id) Then
-
-                'Move Task from the working task table to the available task table
-                If _ostJobWorkingTable.Contains(_procToTaskMap(proc.Id)) Then
-                    Dim npkg = _ostJobWorkingTable.TakeOneItem(_procToTaskMap(proc.Id))
-                    If npkg IsNot Nothing Then
-                        Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited with a last status of: {npkg.Value.Item2.State}", -1, False)
-                        If npkg.Value.Item2.State < ServiceTaskItem.WorkStatus.Complete Then
-                            npkg.Value.Item2.State = ServiceTaskItem.WorkStatus.Error
-                        End If
-                        _ostJobQueueTable.AddOrUpdate(npkg.Value.Item2, npkg.Value.Item1, False)
-                    End If
-                ElseIf _ostJobQueueTable.Contains(_procToTaskMap(proc.Id)) Then
-                    ' The task is already in the queue table, so only its state is updated in
-                    ' place.
-                    Dim npkg = _ostJobQueueTable(_procToTaskMap(proc.Id))
-                    If npkg IsNot Nothing Then
-                        Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has been requeued with a last status of: {npkg.State}", -1, False)
-                        If npkg.State < ServiceTaskItem.WorkStatus.Complete Then
-                            npkg.State = ServiceTaskItem.WorkStatus.Error
-                        End If
-                        _ostJobQueueTable.AddOrUpdate(npkg, _procToTaskMap(proc.Id), False)
-                    End If
-                Else
-                    Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited but could not be mapped to a SyncTask.", -1, False)
+                    _taskProcesses.Remove(proc.Id)
+                    _eventTaskProcessExited.Set()
                 End If
-                If _procToTaskMap.ContainsKey(proc.Id) AndAlso _taskToProcMap.ContainsKey(_procToTaskMap(proc.Id)) Then
-                    _taskToProcMap.Remove(_procToTaskMap(proc.Id))
+                If _procToTaskMap.ContainsKey(proc.Id) Then
+
+                    'Move Task from the working task table to the available task table
+                    If _ostJobWorkingTable.Contains(_procToTaskMap(proc.Id)) Then
+                        Dim npkg = _ostJobWorkingTable.TakeOneItem(_procToTaskMap(proc.Id))
+                        If npkg IsNot Nothing Then
+                            Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited with a last status of: {npkg.Value.Item2.State}", -1, False)
+                            If npkg.Value.Item2.State < ServiceTaskItem.WorkStatus.Complete Then
+                                npkg.Value.Item2.State = ServiceTaskItem.WorkStatus.Error
+                            End If
+                            _ostJobQueueTable.AddOrUpdate(npkg.Value.Item2, npkg.Value.Item1, False)
+                        End If
+                    ElseIf _ostJobQueueTable.Contains(_procToTaskMap(proc.Id)) Then
+                        ' The task is already in the queue table, so only its state is updated in
+                        ' place.
+                        Dim npkg = _ostJobQueueTable(_procToTaskMap(proc.Id))
+                        If npkg IsNot Nothing Then
+                            Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has been requeued with a last status of: {npkg.State}", -1, False)
+                            If npkg.State < ServiceTaskItem.WorkStatus.Complete Then
+                                npkg.State = ServiceTaskItem.WorkStatus.Error
+                            End If
+                            _ostJobQueueTable.AddOrUpdate(npkg, _procToTaskMap(proc.Id), False)
+                        End If
+                    Else
+                        Logger.Log(TraceEventType.Information, EventSources.Main, $"Sync session {_procToSession(proc.Id)} with taskName '{_procToTaskName(proc.Id)}' has exited but could not be mapped to a SyncTask.", -1, False)
+                    End If
+                    If _procToTaskMap.ContainsKey(proc.Id) AndAlso _taskToProcMap.ContainsKey(_procToTaskMap(proc.Id)) Then
+                        _taskToProcMap.Remove(_procToTaskMap(proc.Id))
+                    End If
+                    _procToTaskMap.Remove(proc.Id)
+
                 End If
-                _procToTaskMap.Remove(proc.Id)
 
             End If
-
-        End If
+        End SyncLock
     End Sub
 
 
