@@ -161,7 +161,7 @@ Public MustInherit Class ObjectDescriptor(Of T)
 
     Public Property RowIDMemberName As String
         Get
-            Return _rowIDMember.Name
+            Return _rowIDMember?.Name
         End Get
         Set(value As String)
             _rowIDMember = Nothing

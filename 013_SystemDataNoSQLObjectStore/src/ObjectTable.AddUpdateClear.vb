@@ -27,6 +27,7 @@ Partial Public Class ObjectTable(Of T)
                     cmd.ExecuteNonQuery()
                     DbTrans.Commit()
                 End Using
+                _onUpdateTrigger = Nothing
                 Return
             End If
 
@@ -93,7 +94,7 @@ END;
                 Using Cmd2 = _store.CN.CreateCommand
                     Cmd2.CommandText = cmd.CommandText
                     For Each p In cmd.Parameters
-                        Cmd2.Parameters.Add(p)
+                        Cmd2.Parameters.Add(p.Clone)
                     Next
                     Cmd2.Transaction = dbTrans
                     For Each m In Descriptor.IndexedMembers

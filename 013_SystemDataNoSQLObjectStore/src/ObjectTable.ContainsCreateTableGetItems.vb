@@ -58,7 +58,7 @@ Partial Public Class ObjectTable(Of T)
             Using containsCMD As SQLiteCommand = _store.CN.CreateCommand()
                 containsCMD.CommandText = CachedCMD.CommandText
                 For Each p As Object In CachedCMD.Parameters
-                    containsCMD.Parameters.Add(p)
+                    containsCMD.Parameters.Add(p.Clone)
                 Next
                 containsCMD.Transaction = sqTRN
                 ' The key must be bound in the same form as the ObjID column was created in

@@ -407,7 +407,7 @@ Partial Public Class ObjectTable(Of T)
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
           cmd.CommandText = getCmd.CommandText
           For Each p In getCmd.Parameters
-            cmd.Parameters.Add(p)
+            cmd.Parameters.Add(p.Clone)
           Next
           cmd.Transaction = t
           ' The key is bound as text or as a Guid according to the descriptor, and must match the
@@ -455,7 +455,7 @@ Partial Public Class ObjectTable(Of T)
         Using cmd As SQLiteCommand = _store.CN.CreateCommand()
           cmd.CommandText = setCmd.CommandText
           For Each p In setCmd.Parameters
-            cmd.Parameters.Add(p)
+            cmd.Parameters.Add(p.Clone)
           Next
           cmd.Transaction = t
           cmd.Parameters("ObjID").Value = If(Descriptor.StoreObjIDAsText, objID.ToString, objID)
