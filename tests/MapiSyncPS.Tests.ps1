@@ -88,7 +88,9 @@ Test 'tracking: a store of the engine''s types read, exported and imported back'
     $null = $store.CreateTable[MessageTrackingItem]('Messages', [MessageTrackingItem]::Descriptor).AddOrUpdate([MessageTrackingItem]@{ Subject = 'hello'; FolderPath = 'Inbox'; srcItem = [Mapi.NET.PR_SOURCE_KEY]::new([guid]::NewGuid(), 1) })
     $store.Dispose()
     $found = (Get-TrackingInfo -SyncTrackingID $id).TrackingInfo -eq '[Mailbox]a == [Mailbox]b' -and (Get-ItemTrackingDetail $id).Subject -eq 'hello'
-    # Export-TrackingTable asks (ShouldContinue, no -Force): Yes to All comes on the input of a pwsh of its own.
+    # Export-TrackingTable asks (ShouldContinue, no -Force): the answers come on the input of a pwsh of its own.
+    "N`nY" | & "$PSHOME/pwsh" -NoProfile -Command "$behind; Export-TrackingTable '$id' '$tmp'" | Out-Null
+    $found = $found -and (Get-TrackingInfo -SyncTrackingID $id)
     'A' | & "$PSHOME/pwsh" -NoProfile -Command "$behind; Export-TrackingTable '$id' '$tmp'" | Out-Null
     $gone = -not (Get-TrackingInfo -SyncTrackingID $id)
     $null = Import-TrackingTable (Get-ChildItem $tmp -Filter *.tracking.export).FullName

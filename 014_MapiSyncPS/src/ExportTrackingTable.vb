@@ -30,12 +30,13 @@ Public Class ExportTrackingTable
         ' ExportTo is created before the prompt, so it exists even if the user declines.
         If Not ExportTo.Exists Then ExportTo.Create()
         If Not ShouldContinue("This cmdlet will export and remove all sync tasks associated with the tracking table as well as removing the tracking table itself.", "Continue with export?", yta, nta) Then
+            nta = True
             StopProcessing()
         End If
     End Sub
 
     Protected Overrides Sub ProcessRecord()
-        ' When No to All was answered in BeginProcessing, all work is skipped.
+        ' When the prompt in BeginProcessing was declined, with No or No to All, all work is skipped.
         If Not nta Then
 
             ' Every file whose name starts with the ID belongs to this tracking table: the props
