@@ -205,36 +205,7 @@ Partial Public Class MapiSyncEngine
                                 ' time is later (equal times and zero drift), the target is
                                 ' updated.
                                 Case FolderTrackingItem.FolderDisposition.Modified
-                                    'Which folder is more recent and trust that.
-                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
-                                        If effectiveRights.AllowTargetModify Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                        Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                        End If
-                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
-                                        If effectiveRights.AllowSourceModify Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
-                                        Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
-                                        End If
-                                    Else
-                                        'consider time drift
-                                        If srcFolder.Modified.Add(_timeDriftSrc) > dstFolder.Modified Then
-                                            If effectiveRights.AllowTargetModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                            End If
-                                        ElseIf dstFolder.Modified.Add(_timeDriftDst) > srcFolder.Modified Then
-                                            If effectiveRights.AllowSourceModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
-                                            End If
-                                        Else
-                                            If effectiveRights.AllowTargetModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                            End If
-                                        End If
-                                    End If
+                                    item.Action = UpdateActionByPreference(effectiveRights, srcFolder, dstFolder)
 
                                 ' The target was deleted while the source changed. Recreating the
                                 ' target takes priority. Otherwise the source is deleted if
@@ -382,35 +353,7 @@ Partial Public Class MapiSyncEngine
                                     item.dstParentID = dstFolder.ParentID
                                     item.dstLastModified = dstFolder.Modified
                                     item.dstFolderDisposition = dstFolder.Disposition
-                                    If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
-                                        If effectiveRights.AllowTargetModify Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                        Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                        End If
-                                    ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
-                                        If effectiveRights.AllowSourceModify Then
-                                            item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
-                                        Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
-                                        End If
-                                    Else    'No preference rights
-                                        'consider time drift and just go with mod dates 
-                                        If srcFolder.Modified.Add(_timeDriftSrc) > dstFolder.Modified Then
-                                            If effectiveRights.AllowTargetModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                            End If
-                                        ElseIf dstFolder.Modified.Add(_timeDriftDst) > srcFolder.Modified Then
-                                            If effectiveRights.AllowSourceModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateSourceFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
-                                            End If
-                                        Else
-                                            If effectiveRights.AllowTargetModify Then
-                                                item.Action = FolderTrackingItem.FolderActions.UpdateTargetFolder
-                                            Else : item.Action = FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
-                                            End If
-                                        End If
-                                    End If
+                                    item.Action = UpdateActionByPreference(effectiveRights, srcFolder, dstFolder)
 
                                 ' A path match on a deleted destination folder leads to creating
                                 ' the target again, if creation is allowed.
@@ -702,5 +645,43 @@ Partial Public Class MapiSyncEngine
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' The update action for a source and target folder that both changed, or are both new at one
+    ''' path: by property preference, else by drift-adjusted modification time, each gated by its
+    ''' modify right.
+    ''' </summary>
+    Private Function UpdateActionByPreference(effectiveRights As MapiSyncTask.AllowedFolderActions, srcFolder As FolderInfo, dstFolder As FolderInfo) As FolderTrackingItem.FolderActions
+        'Which folder is more recent and trust that.
+        If effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Target Then
+            If effectiveRights.AllowTargetModify Then
+                Return FolderTrackingItem.FolderActions.UpdateTargetFolder
+            Else : Return FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+            End If
+        ElseIf effectiveRights.PropertyPreference = AllowedFolderActions.EnvironmentPreference.Source Then
+            If effectiveRights.AllowSourceModify Then
+                Return FolderTrackingItem.FolderActions.UpdateSourceFolder
+            Else : Return FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
+            End If
+        Else
+            'consider time drift
+            If srcFolder.Modified.Add(_timeDriftSrc) > dstFolder.Modified Then
+                If effectiveRights.AllowTargetModify Then
+                    Return FolderTrackingItem.FolderActions.UpdateTargetFolder
+                Else : Return FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+                End If
+            ElseIf dstFolder.Modified.Add(_timeDriftDst) > srcFolder.Modified Then
+                If effectiveRights.AllowSourceModify Then
+                    Return FolderTrackingItem.FolderActions.UpdateSourceFolder
+                Else : Return FolderTrackingItem.FolderActions.SourceUpdateDeniedBySettings
+                End If
+            Else
+                If effectiveRights.AllowTargetModify Then
+                    Return FolderTrackingItem.FolderActions.UpdateTargetFolder
+                Else : Return FolderTrackingItem.FolderActions.TargetUpdateDeniedBySettings
+                End If
+            End If
+        End If
+    End Function
 
 End Class
