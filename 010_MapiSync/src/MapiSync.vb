@@ -448,17 +448,7 @@ Partial Public Class MapiSync
                                 _ostJobWorkingTable.RemoveItem(qItem.Item1)
                                 If pkg.Process IsNot Nothing AndAlso pkg.Process.Id <> 0 Then
                                     Try
-                                        SyncLock _taskProcesses
-                                            If _taskProcesses.ContainsKey(pkg.Process.Id) Then
-                                                _taskProcesses.Remove(pkg.Process.Id)
-                                            End If
-                                            If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
-                                                If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
-                                                    _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
-                                                End If
-                                                _procToTaskMap.Remove(pkg.Process.Id)
-                                            End If
-                                        End SyncLock
+                                        ForgetWorker(pkg.Process.Id)
                                     Catch
 
                                     End Try
@@ -489,17 +479,7 @@ Partial Public Class MapiSync
                                         End If
                                         If pkg.Process.Id <> 0 Then
                                             Try
-                                                SyncLock _taskProcesses
-                                                    If _taskProcesses.ContainsKey(pkg.Process.Id) Then
-                                                        _taskProcesses.Remove(pkg.Process.Id)
-                                                    End If
-                                                    If _procToTaskMap.ContainsKey(pkg.Process.Id) Then
-                                                        If _taskToProcMap.ContainsKey(_procToTaskMap(pkg.Process.Id)) Then
-                                                            _taskToProcMap.Remove(_procToTaskMap(pkg.Process.Id))
-                                                        End If
-                                                        _procToTaskMap.Remove(pkg.Process.Id)
-                                                    End If
-                                                End SyncLock
+                                                ForgetWorker(pkg.Process.Id)
                                             Catch ex As Exception
 
                                             End Try
@@ -592,6 +572,23 @@ Partial Public Class MapiSync
         End If
 
 
+    End Sub
+
+    ''' <summary>
+    ''' Takes a worker whose start failed out of the maps, under the lock the exit handler takes.
+    ''' </summary>
+    Private Sub ForgetWorker(procID As Integer)
+        SyncLock _taskProcesses
+            If _taskProcesses.ContainsKey(procID) Then
+                _taskProcesses.Remove(procID)
+            End If
+            If _procToTaskMap.ContainsKey(procID) Then
+                If _taskToProcMap.ContainsKey(_procToTaskMap(procID)) Then
+                    _taskToProcMap.Remove(_procToTaskMap(procID))
+                End If
+                _procToTaskMap.Remove(procID)
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
