@@ -393,6 +393,16 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
 
 
     ''' <summary>
+    ''' Removes the copy marker from one of this folder's messages.
+    ''' </summary>
+    Friend Sub DeleteCopyMarker(itemID As EntryID)
+        Using _item As Message = Me.ItemFromID(itemID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
+            _item.DeleteProps({PidTagMessageTrackingIdentifier})
+            _item.SaveChanges()
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Copy the list of items from this folder to the destination folder
     ''' </summary>
     ''' <param name="ItemIDs">The Items to be copied</param>
@@ -477,14 +487,8 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                                     ' call does not treat it as an unverified copy, and from the
                                     ' copy, so a later copy to this folder is not matched to it.
                                     If Not trackingId.IsEmtpy Then
-                                        Using _item As Message = Me.ItemFromID(pair.Value, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
-                                            _item.DeleteProps({PidTagMessageTrackingIdentifier})
-                                            _item.SaveChanges()
-                                        End Using
-                                        Using _copy As Message = Destination.ItemFromID(Result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
-                                            _copy.DeleteProps({PidTagMessageTrackingIdentifier})
-                                            _copy.SaveChanges()
-                                        End Using
+                                        DeleteCopyMarker(pair.Value)
+                                        Destination.DeleteCopyMarker(Result.EntryID)
                                     End If
                                     StillToCopy.Remove(pair.Value)
                                     PriorCopyAttempts.Remove(pair.Key)
@@ -520,14 +524,8 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                                 Dim trackingId As ItemTrackingID = Result.BinaryProp(Binaries.PidTagMessageTrackingIdentifier)
                                 r(pair.Value) = Result.EntryID
                                 If Not trackingId.IsEmtpy Then
-                                    Using _item As Message = Me.ItemFromID(pair.Value, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
-                                        _item.DeleteProps({PidTagMessageTrackingIdentifier})
-                                        _item.SaveChanges()
-                                    End Using
-                                    Using _copy As Message = Destination.ItemFromID(Result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
-                                        _copy.DeleteProps({PidTagMessageTrackingIdentifier})
-                                        _copy.SaveChanges()
-                                    End Using
+                                    DeleteCopyMarker(pair.Value)
+                                    Destination.DeleteCopyMarker(Result.EntryID)
                                 End If
                                 StillToCopy.Remove(pair.Value)
                                 PriorCopyAttempts.Remove(pair.Key)

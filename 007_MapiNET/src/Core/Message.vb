@@ -171,10 +171,7 @@ Public Class Message
             If result Is Nothing Then Return Nothing
             DeleteProps({Tags.PidTagMessageTrackingIdentifier})
             SaveChanges()
-            Using copy As Message = destination.ItemFromID(result.EntryID, ContainerOpenEntryFlags.BestAccess Or ContainerOpenEntryFlags.Modify)
-                copy.DeleteProps({Tags.PidTagMessageTrackingIdentifier})
-                copy.SaveChanges()
-            End Using
+            destination.DeleteCopyMarker(result.EntryID)
             Return result.EntryID
         End Using
     End Function

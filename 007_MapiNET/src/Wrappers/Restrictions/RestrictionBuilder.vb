@@ -56,7 +56,7 @@ Public Class RestrictionBuilder
                 ' Adding a leaf does not change _currentNode, so the enclosing group stays open
                 ' for more siblings. NOT, ATTACHMENT and COMMENT take one child, as in BeginAnd.
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("EXISTS restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             Dim compare = _currentNode.AddNode(RestrictionTypes.EXIST) : compare.Properties("prop") = Prop
@@ -70,7 +70,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("BITMASK restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.BITMASK)
@@ -89,7 +89,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("BITMASK restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.BITMASK)
@@ -106,7 +106,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("Size Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.SIZE)
@@ -123,7 +123,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("Prop Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.PROPCOMPARE)
@@ -140,7 +140,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("Value Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.VALUECOMPARE)
@@ -170,7 +170,7 @@ Public Class RestrictionBuilder
         If _currentNode IsNot Nothing Then
             Select Case _currentNode.Value
                 Case RestrictionTypes.ANDOP, RestrictionTypes.OROP
-                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
+                Case RestrictionTypes.NOTOP, RestrictionTypes.ATTACHMENT, RestrictionTypes.COMMENT : CheckSingleChildFree()
                 Case Else : Throw New NotSupportedException("String Compare restrictions can only be added as a root item or as a child of an AND, OR, NOT, ATTACH, RECIP, or COMMENT restriction")
             End Select
             compare = _currentNode.AddNode(RestrictionTypes.CONTENTCOMPARE)
@@ -180,6 +180,13 @@ Public Class RestrictionBuilder
         With compare
             .Properties("prop") = Prop : .Properties("value") = CompareValue : .Properties("operator") = [Operator]
         End With
+    End Sub
+
+    ''' <summary>
+    ''' A NOT, COMMENT or sub-restriction holds one child, so a leaf is refused once it has one.
+    ''' </summary>
+    Private Sub CheckSingleChildFree()
+        If _currentNode.Count > 0 Then Throw New NotSupportedException("NOT, COMMENT and SubRestriction restrictions only accept a single element.  The current one already contains a " & _currentNode.First().Value.ToString.ToUpper & " restriction.")
     End Sub
 
     Public Sub BeginAnd()
