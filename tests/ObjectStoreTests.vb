@@ -86,6 +86,8 @@ Public Class ObjectStoreTests
         Dim seen As New List(Of String)
         tbl.ProcessItems(Sub(objID As Guid, obj As Job, tag As Object, ByRef cancel As Boolean) seen.Add(obj.Name), "Priority > @p", ("p", 2))
         Assert.Equal({"b"}, seen.ToArray)
+        ' A placeholder may stand twice for one parameter.
+        Assert.Equal(1L, tbl.Count("Priority > @p and Priority < @p + 10", ("p", 2)))
 
         Dim taken = tbl.TakeOneItem("Name = @n", ("n", "a"))
         Assert.Equal(idA, taken.Value.ObjID)

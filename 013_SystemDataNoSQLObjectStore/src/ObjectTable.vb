@@ -147,8 +147,8 @@ Partial Public Class ObjectTable(Of T)
             ' the value's type; with neither, the raw value is bound.
             If Descriptor.MemberConverterExists(a.Value) Then
               cmd.Parameters.AddWithValue(a.Value, Descriptor.GetMemberConverter(a.Value).ConvertToDatabaseType(.ParamValue))
-            ElseIf Descriptor.TypeConverterExists(Parameters(pCount).ParamValue.GetType) Then
-              cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(Parameters(pCount).ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
+            ElseIf .ParamValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(.ParamValue.GetType) Then
+              cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(.ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
             Else
               cmd.Parameters.AddWithValue(a.Value, .ParamValue)
             End If
@@ -247,8 +247,8 @@ Partial Public Class ObjectTable(Of T)
             If Not String.IsNullOrEmpty(.ParamName) Then
               If Descriptor.MemberConverterExists(a.Value) Then
                 cmd.Parameters.AddWithValue(a.Value, Descriptor.GetMemberConverter(a.Value).ConvertToDatabaseType(.ParamValue))
-              ElseIf Descriptor.TypeConverterExists(Parameters(pCount).ParamValue.GetType) Then
-                cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(Parameters(pCount).ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
+              ElseIf .ParamValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(.ParamValue.GetType) Then
+                cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(.ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
               Else
                 cmd.Parameters.AddWithValue(a.Value, .ParamValue)
               End If
@@ -325,8 +325,8 @@ Partial Public Class ObjectTable(Of T)
               If Not String.IsNullOrEmpty(.ParamName) Then
                 If Descriptor.MemberConverterExists(a.Value) Then
                   cmd.Parameters.AddWithValue(a.Value, Descriptor.GetMemberConverter(a.Value).ConvertToDatabaseType(.ParamValue))
-                ElseIf Descriptor.TypeConverterExists(Parameters(pCount).ParamValue.GetType) Then
-                  cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(Parameters(pCount).ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
+                ElseIf .ParamValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(.ParamValue.GetType) Then
+                  cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(.ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
                 Else
                   cmd.Parameters.AddWithValue(a.Value, .ParamValue)
                 End If
@@ -367,8 +367,8 @@ Partial Public Class ObjectTable(Of T)
               If Not String.IsNullOrEmpty(.ParamName) Then
                 If Descriptor.MemberConverterExists(a.Value) Then
                   cmd.Parameters.AddWithValue(a.Value, Descriptor.GetMemberConverter(a.Value).ConvertToDatabaseType(.ParamValue))
-                ElseIf Descriptor.TypeConverterExists(Parameters(pCount).ParamValue.GetType) Then
-                  cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(Parameters(pCount).ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
+                ElseIf .ParamValue IsNot Nothing AndAlso Descriptor.TypeConverterExists(.ParamValue.GetType) Then
+                  cmd.Parameters.AddWithValue(a.Value, Descriptor.GetTypeConverter(.ParamValue.GetType).ConvertToDatabaseType(.ParamValue))
                 Else
                   cmd.Parameters.AddWithValue(a.Value, .ParamValue)
                 End If
