@@ -169,7 +169,7 @@ Public Class CounterAndMessengerManager
         End Using
     End Sub
     Public Sub Remove(name As String)
-        Using theMutex As New Mutex(False, "ProgressManager-Mutex")
+        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
             Try
                 theMutex.WaitOne()
             Catch ex As AbandonedMutexException
@@ -204,6 +204,14 @@ Public Class CounterAndMessengerManager
     End Sub
     Private Function GetNames() As HashSet(Of String)
         Dim clist As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        ' The list is read under the writers' mutex (which a writer calling here already holds),
+        ' so no other thread moves the shared view's position while it is read.
+        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
+            Try
+                theMutex.WaitOne()
+            Catch ex As AbandonedMutexException
+            End Try
+            Try
         _acc.Position = 0
         Dim Br As New BinaryReader(_acc, Encoding.UTF8)
         Dim count = Br.ReadInt32
@@ -211,13 +219,23 @@ Public Class CounterAndMessengerManager
             Dim iName As String = Br.ReadString
             clist.Add(iName)
         Next
+            Finally
+                theMutex.ReleaseMutex()
+            End Try
+        End Using
         Return clist
     End Function
     Public Function GetList() As HashSet(Of Instance)
+        Dim clist As New HashSet(Of Instance)
+        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
+            Try
+                theMutex.WaitOne()
+            Catch ex As AbandonedMutexException
+            End Try
+            Try
         _acc.Position = 0
         Dim Br As New BinaryReader(_acc, Encoding.UTF8)
         Dim count = Br.ReadInt32
-        Dim clist As New HashSet(Of Instance)
         For i = 1 To count
             Dim iName As String = Br.ReadString
             If iName.StartsWith("Global\Counter#") Then
@@ -226,6 +244,10 @@ Public Class CounterAndMessengerManager
                 clist.Add(New CounterAndMessengerManager.MessengerInstance(iName))
             End If
         Next
+            Finally
+                theMutex.ReleaseMutex()
+            End Try
+        End Using
         Return clist
     End Function
 
