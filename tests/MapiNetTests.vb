@@ -287,6 +287,9 @@ Public Class MapiNetTests
         Dim sw = QueryParser.Parser.Parse("PR_SUBJECT -sw ""Quar""")
         Assert.True(sw.Test(Nothing, hit))
         Assert.False(sw.Test(Nothing, miss))
+        ' A parenthesis inside quotes is part of the criteria, and a bitwise test may come without "::".
+        Assert.True(QueryParser.Parser.Parse("PR_SUBJECT -eq ""Q (draft)""").Test(Nothing, Row((Tags.PR_SUBJECT, "Q (draft)"))))
+        Assert.True(QueryParser.Parser.Parse("PR_MESSAGE_FLAGS -band 4").Test(Nothing, Row((Tags.PR_MESSAGE_FLAGS, 6))))
     End Sub
 
     <Fact>

@@ -210,7 +210,14 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
     If contentsTableForNotify IsNot Nothing Then
       If contentsTableForNotify.Unadvise(contentsTableAdviseSink.ConnectionID).Success Then
       End If
+      ' Everything BeginContentsNotify set up is undone, so notifications can begin again.
+      RemoveHandler contentsTableAdviseSink.TableNotification, AddressOf tableNotify
+      contentsNotifyTags.Remove(contentsTableAdviseSink.ConnectionID)
+      SyncLock MyClass.Store._connectedTables
+        MyClass.Store._connectedTables.Remove(contentsTableForNotify)
+      End SyncLock
       contentsTableForNotify.Dispose()
+      contentsTableForNotify = Nothing
     End If
   End Sub
 
@@ -311,12 +318,14 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
         Loop
         If UseAtomicOperation Then
           If Not x.Success Then
+            Dim failed As HResult = 0
             For m = 0 To rows.Count - 1
               Dim r As New RowListForModifyTable
               Dim row As RowListForModifyTable.RowListItem = rows.Skip(m).First()
               r.Add(row.Operation, row.Properties)
               x = PropTable.ModifyTable(0, r)
               If Not x.Success Then
+                failed = x
                 System.IO.File.AppendAllText(String.Format("{0}\PFSync.Permissions.Errors.txt", My.Application.Info.DirectoryPath),
                                              String.Format("{0} - Current Method: Folder.SetPermissions{1} Error {2} while trying to set permission for '{3}' {4}",
                                                            Now.ToString("s") & ":: " & Process.GetCurrentProcess().ProcessName,
@@ -326,7 +335,7 @@ Partial Public Class Folder : Inherits MapiProps : Implements IDisposable
                                                            vbCrLf & vbCrLf & vbCrLf))
               End If
             Next
-            Throw x.ToMapiException(AddressOf PropTable.GETLASTERROR, "")
+            If Not failed.Success Then Throw failed.ToMapiException(AddressOf PropTable.GETLASTERROR, "")
           End If
         Else
           Dim errors As New StringBuilder

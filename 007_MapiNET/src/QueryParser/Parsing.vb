@@ -25,8 +25,13 @@ Namespace QueryParser
 			Dim wrkGroup As Parser = Nothing
 			Dim QueryStack As New Stack(Of TestGroup)
 			Dim lastIx = 0
+			Dim bQuoted = False
 
 			For ix = 0 To queryString.Length - 1
+				' A quote after a space opens a quoted criteria, and the next quote closes it. Nothing
+				' between them is a token, so a parenthesis there stays part of the criteria.
+				If queryString(ix) = """"c AndAlso (bQuoted OrElse Char.IsWhiteSpace(queryString(ix - 1))) Then bQuoted = Not bQuoted
+				If bQuoted Then Continue For
 				Dim bNot = False
 				Dim bCase = False
 				Dim bOpenParen = False
@@ -211,8 +216,8 @@ Namespace QueryParser
 
 				Select Case testItem.Operator
 					Case Operators.BitAnd, Operators.BitOr, Operators.BitXor
-						testItem.Criteria = tstMatch.Groups("crit").Value.Substring(0, tstMatch.Groups("crit").Value.IndexOf("::"))
 						If tstMatch.Groups("crit").Value.Contains("::") Then
+							testItem.Criteria = tstMatch.Groups("crit").Value.Substring(0, tstMatch.Groups("crit").Value.IndexOf("::"))
 							testItem.Criteria2 = tstMatch.Groups("crit").Value.Substring(tstMatch.Groups("crit").Value.IndexOf("::") + 2)
 						End If
 					Case Operators.Between
