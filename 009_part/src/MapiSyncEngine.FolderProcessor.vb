@@ -451,12 +451,18 @@ Partial Public Class MapiSyncEngine
             Loop
         Catch ex As MapiException When ex.Error = Mapi_Error.Offline OrElse ex.Error = Mapi_Error.NetworkError OrElse ex.Error = Mapi_Error.LogonFailed
             ' Connection failures end the loop and flag a reconnect, unless the service is already
-            ' stopping. In that case the method returns at once.
-            If _stopRequested OrElse _exiting Then Exit Sub
+            ' stopping. In that case MAPI is uninitialized and the method returns.
+            If _stopRequested OrElse _exiting Then
+                Mapi.NET.Utils.Utils.Uninitialize()
+                Exit Sub
+            End If
             _mapiReconnect = True
             Logger.Log(TraceEventType.Warning, EventSources.Main, ex.Message)
         Catch ex As Exception
-            If _stopRequested OrElse _exiting Then Exit Sub
+            If _stopRequested OrElse _exiting Then
+                Mapi.NET.Utils.Utils.Uninitialize()
+                Exit Sub
+            End If
             ' Any other failure is logged and ends the loop. The item being worked on stays in
             ' Processing.
             Logger.Log(TraceEventType.Error, EventSources.Mapi, ex.ToString, , True)
