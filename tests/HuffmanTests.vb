@@ -34,6 +34,8 @@ Public Class JsonParserTests
         Assert.Equal("x", p.FindValue("a"))
         Dim start = p.FindValueStart("b\c")
         Assert.Equal(start + 2, p.FindValueEnd())
+        ' A nesting level steps over an earlier match that holds a number.
+        Assert.Equal("3", Parser("{""a"":1,""b"":2,""a"":3}").FindValue("a(1)"))
     End Sub
 
     <Fact>
@@ -57,5 +59,10 @@ Public Class JsonParserTests
         Assert.Equal("é"c, reader.ReadChar())
         Assert.Equal("bcd", reader.ReadLine())
         Assert.Equal(-1, reader.Read())
+        ' A reader opened from a path lets go of its file when disposed.
+        Dim path = IO.Path.GetTempFileName()
+        Call New SeekingTextReader(path, Encoding.UTF8).Dispose()
+        IO.File.Open(path, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        IO.File.Delete(path)
     End Sub
 End Class

@@ -795,10 +795,15 @@ Public Class JsonParser
                                 End If
                             Else
                                 ' Each earlier match raises the level by one, and the scan
-                                ' continues from that match's value. So "(1)" takes the second
-                                ' match found scanning forward.
+                                ' continues from that match's value, or after it and its
+                                ' delimiter when it is not an object or array. So "(1)" takes the
+                                ' second match found scanning forward.
                                 currentNestedLevel += 1
                                 nestedPoint = json.CharPosition
+                                If foundValueType <> ValueTypes.Obj AndAlso foundValueType <> ValueTypes.Arr Then
+                                    Dim terminatorType As Terminators
+                                    If MoveToValueEnd(foundValueType) = False OrElse MoveToValueTerminator(terminatorType) = False Then Return 0
+                                End If
                             End If
                         End If
                 End Select

@@ -9,12 +9,22 @@ Public Class SeekingTextReader
     Private _encoder As Encoder
     Private _charPos As Integer
     Private _mbi As List(Of (Integer, Byte))
+    Private _ownsStream As Boolean
     Public Property SeekBufferSize As Integer = 256
     ''' <summary>
     ''' FileShare.Read lets other readers open the same file.
     ''' </summary>
     Public Sub New(path As String, encoding As Encoding)
         Me.New(New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 512), encoding)
+        _ownsStream = True
+    End Sub
+
+    ''' <summary>
+    ''' Closes the file that the reader opened from a path; a stream handed in stays open.
+    ''' </summary>
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing AndAlso _ownsStream Then _baseStream.Dispose()
+        MyBase.Dispose(disposing)
     End Sub
 
     Public Sub New(baseStream As Stream, encoding As Encoding)
