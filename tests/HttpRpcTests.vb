@@ -52,6 +52,14 @@ Public Class HttpRpcTests
         Assert.False(New Client(_server.Port).Connect("bad"))
         Dim ex = Assert.ThrowsAny(Of Exception)(Function() New Client(_server.Port).Connect("bad", True))
         Assert.Equal("The AuthID was not valid", ex.Message)
+        ' A client that connects again keeps one watch on its connection, so a loss is told once.
+        Dim c As New Client(_server.Port), fails = 0
+        AddHandler c.ConnectionFail, Sub() Threading.Interlocked.Increment(fails)
+        Assert.True(c.Connect("good"))
+        Assert.True(c.Connect("good"))
+        CType(c.ConnectionLostWaitHandle, Threading.EventWaitHandle).Set()
+        Threading.Thread.Sleep(500)
+        Assert.Equal(1, fails)
     End Sub
 
     <Fact>

@@ -11,6 +11,7 @@ Public Class HttpRpcClient
     Private _authToken As String
     Private _baseUrl As String = ""
     Private _connected As Boolean
+    Private _connectionMonitor As Thread
     Private _lastException As Exception
     Private _remoteHost As String
     Private _remotePort As UInt16
@@ -177,12 +178,12 @@ Public Class HttpRpcClient
                                         Throw New InvalidOperationException("The remote endpoint did not return an authorization token.")
                                     End If
 
-                                    'Monitor the ConnectionLostEvent
-                                    If Not _connected Then
-                                        _connected = True
+                                    'Monitor the ConnectionLostEvent, with one thread until the connection is lost
+                                    _connected = True
+                                    If _connectionMonitor Is Nothing OrElse Not _connectionMonitor.IsAlive Then
 
                                         _connectionLostSignaler.Reset()
-                                        Dim thr As New Thread(Sub()
+                                        _connectionMonitor = New Thread(Sub()
                                                                   Do Until _connectionLostSignaler.WaitOne(5000)
                                                                   Loop
                                                                   _connected = False
@@ -193,7 +194,7 @@ Public Class HttpRpcClient
                                                                       RaiseEvent ConnectionLost(request.RequestUri.Host, "connect")
                                                                   End If
                                                               End Sub)
-                                        With thr
+                                        With _connectionMonitor
                                             .Name = "HttpRPC.HttpRpcClient.ConnectionLost"
                                             .IsBackground = True
                                             .Start()
