@@ -227,27 +227,13 @@ Public Class CounterAndMessengerManager
     End Function
     Public Function GetList() As HashSet(Of Instance)
         Dim clist As New HashSet(Of Instance)
-        Using theMutex As New Mutex(False, $"{CounterManagerKernelName}-Mutex")
-            Try
-                theMutex.WaitOne()
-            Catch ex As AbandonedMutexException
-            End Try
-            Try
-        _acc.Position = 0
-        Dim Br As New BinaryReader(_acc, Encoding.UTF8)
-        Dim count = Br.ReadInt32
-        For i = 1 To count
-            Dim iName As String = Br.ReadString
+        For Each iName As String In GetNames()
             If iName.StartsWith("Global\Counter#") Then
                 clist.Add(New CounterAndMessengerManager.CounterInstance(iName))
             ElseIf iName.StartsWith("Global\Messenger#") Then
                 clist.Add(New CounterAndMessengerManager.MessengerInstance(iName))
             End If
         Next
-            Finally
-                theMutex.ReleaseMutex()
-            End Try
-        End Using
         Return clist
     End Function
 
