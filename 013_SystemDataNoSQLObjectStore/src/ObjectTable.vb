@@ -137,7 +137,6 @@ Partial Public Class ObjectTable(Of T)
       ' The lookbehind captures each @name without the "@", e.g. "@minAge" yields "minAge", which
       ' is then matched case-insensitively against the supplied parameter names.
       Dim matches As MatchCollection = Text.RegularExpressions.Regex.Matches(WhereClause, "(?<=@)[a-z0-9_]+", Text.RegularExpressions.RegexOptions.IgnoreCase)
-      Dim pCount As Integer = 0
       If Parameters Is Nothing Then Parameters = {}
       For Each a As Text.RegularExpressions.Match In matches
         With Parameters.FirstOrDefault(Function(pv) a.Value.Equals(pv.ParamName, StringComparison.OrdinalIgnoreCase))
@@ -154,7 +153,6 @@ Partial Public Class ObjectTable(Of T)
             End If
           End If
         End With
-        pCount += 1
       Next
 
       ' Each call gets a fresh name: table "Order" gives "TEMP_Order_" plus the current ticks as
@@ -240,7 +238,6 @@ Partial Public Class ObjectTable(Of T)
           WhereClause = ""
         End If
         Dim matches As MatchCollection = Text.RegularExpressions.Regex.Matches(WhereClause, "(?<=@)[a-z0-9_]+", Text.RegularExpressions.RegexOptions.IgnoreCase)
-        Dim pCount As Integer = 0
         If Parameters Is Nothing Then Parameters = {}
         For Each a As Text.RegularExpressions.Match In matches
           With Parameters.FirstOrDefault(Function(pv) a.Value.Equals(pv.ParamName, StringComparison.OrdinalIgnoreCase))
@@ -254,7 +251,6 @@ Partial Public Class ObjectTable(Of T)
               End If
             End If
           End With
-          pCount += 1
         Next
 
         cmd.CommandText = $"select sum({PropName}) from OBJTBL_{_tableName} {WhereClause}"
@@ -319,7 +315,6 @@ Partial Public Class ObjectTable(Of T)
 
           ' Placeholders are looked for in the caller's statement, not in the wrapping text.
           Dim matches As MatchCollection = Text.RegularExpressions.Regex.Matches(sqlStatement, "(?<=@)[a-z0-9_]+", Text.RegularExpressions.RegexOptions.IgnoreCase)
-          Dim pCount As Integer = 0
           For Each a As Text.RegularExpressions.Match In matches
             With Parameters.FirstOrDefault(Function(pv) a.Value.Equals(pv.ParamName, StringComparison.OrdinalIgnoreCase))
               If Not String.IsNullOrEmpty(.ParamName) Then
@@ -332,7 +327,6 @@ Partial Public Class ObjectTable(Of T)
                 End If
               End If
             End With
-            pCount += 1
           Next
 
           Dim res = cmd.ExecuteScalar
@@ -361,7 +355,6 @@ Partial Public Class ObjectTable(Of T)
           End If
 
           Dim matches As MatchCollection = Text.RegularExpressions.Regex.Matches(whereClause, "(?<=@)[a-z0-9_]+", Text.RegularExpressions.RegexOptions.IgnoreCase)
-          Dim pCount As Integer = 0
           For Each a As Text.RegularExpressions.Match In matches
             With Parameters.FirstOrDefault(Function(pv) a.Value.Equals(pv.ParamName, StringComparison.OrdinalIgnoreCase))
               If Not String.IsNullOrEmpty(.ParamName) Then
@@ -374,7 +367,6 @@ Partial Public Class ObjectTable(Of T)
                 End If
               End If
             End With
-            pCount += 1
           Next
 
           Dim res = cmd.ExecuteScalar
